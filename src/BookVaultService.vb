@@ -1,11 +1,11 @@
-Imports BrateNoCommon
-Imports BrateNoCommon.Arguments
-Imports BrateNoCommon.POCO
-Imports BrateNoCommon.Entities
-Imports BrateNoCommon.Criteria
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.Core
-Imports BrateNoCommon.Core.Attributes
+Imports DocuProCommon
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.POCO
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Enums
+Imports DocuProCommon.Core
+Imports DocuProCommon.Core.Attributes
 Imports Processors
 
 ''' <summary>

@@ -1,5 +1,5 @@
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Enums
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Enums
 Imports Processors
 
 ''' <summary>

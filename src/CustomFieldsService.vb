@@ -1,10 +1,10 @@
-Imports BrateNoCommon.Core
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.Entities
-Imports BrateNoCommon.POCO
-Imports BrateNoCommon.POCO.Lookups
-Imports BrateNoCommon.Criteria
+Imports DocuProCommon.Core
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Enums
+Imports DocuProCommon.Entities
+Imports DocuProCommon.POCO
+Imports DocuProCommon.POCO.Lookups
+Imports DocuProCommon.Criteria
 Imports Processors
 
 ''' <summary>

@@ -1,7 +1,7 @@
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.POCO
-Imports BrateNoCommon.POCO.Lookups
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
+Imports DocuProCommon.POCO.Lookups
 Imports Processors
 
 ''' <summary>

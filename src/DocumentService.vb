@@ -2,15 +2,15 @@ Imports System.ServiceModel
 
 Imports Processors
 
-Imports BrateNoCommon.Core
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Criteria
-Imports BrateNoCommon.Entities
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.POCO
-Imports BrateNoCommon.POCO.InitializationInfo
-Imports BrateNoCommon.POCO.Lookups
-Imports BrateNoCommon.POCO.Results
+Imports DocuProCommon.Core
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
+Imports DocuProCommon.POCO.InitializationInfo
+Imports DocuProCommon.POCO.Lookups
+Imports DocuProCommon.POCO.Results
 
 ''' <summary>
 ''' Thin service layer over the processors. Most members forward straight to DocumentProcessor, and

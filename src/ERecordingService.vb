@@ -1,11 +1,11 @@
-Imports BrateNoCommon.POCO
-Imports BrateNoCommon.POCO.Lookups
-Imports BrateNoCommon.Entities
-Imports BrateNoCommon.Arguments
-Imports BrateNoCommon.Criteria
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.Core
-Imports BrateNoCommon.Core.Attributes
+Imports DocuProCommon.POCO
+Imports DocuProCommon.POCO.Lookups
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Enums
+Imports DocuProCommon.Core
+Imports DocuProCommon.Core.Attributes
 Imports Processors
 Imports System.IO
 

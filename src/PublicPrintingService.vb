@@ -1,8 +1,8 @@
-Imports BrateNoCommon.Core
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Criteria
-Imports BrateNoCommon.Enums
-Imports BrateNoCommon.POCO
+Imports DocuProCommon.Core
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
 Imports Processors
 
 ''' <summary>

@@ -1,6 +1,6 @@
-Imports BrateNoCommon.Core.Attributes
-Imports BrateNoCommon.Entities
-Imports BrateNoCommon.Enums
+Imports DocuProCommon.Core.Attributes
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
 Imports Processors
 
 ''' <summary>

@@ -1,0 +1,45 @@
+Imports System.Configuration
+Imports Processors.Data
+
+''' <summary>
+''' What every processor shares: where its connection string comes from, and a fresh context for
+''' each unit of work. Neither constructor opens a connection.
+''' </summary>
+Public MustInherit Class ProcessorBase
+#Region " Constructor(s) "
+    ''' <summary>
+    ''' Reads the connection string that the calling program's app.config names in the appSetting
+    ''' ConnectionStringName.
+    ''' </summary>
+    Protected Sub New()
+        Me.New(_ConnectionStringFromConfig())
+    End Sub
+
+    Protected Sub New(connectionString As String)
+        _connectionString = connectionString
+    End Sub
+#End Region
+#Region " Private Class Members "
+    Private ReadOnly _connectionString As String
+#End Region
+#Region " Protected Members "
+    Protected ReadOnly Property ConnectionString As String
+        Get
+            Return _connectionString
+        End Get
+    End Property
+
+    Protected Function CreateContext() As DocuProContext
+        Return New DocuProContext(_connectionString)
+    End Function
+#End Region
+#Region " Private Methods "
+    Private Shared Function _ConnectionStringFromConfig() As String
+        Dim name As String = ConfigurationManager.AppSettings("ConnectionStringName")
+        If String.IsNullOrWhiteSpace(name) Then Throw New ConfigurationErrorsException("The appSetting ConnectionStringName is not set.")
+        Dim setting As ConnectionStringSettings = ConfigurationManager.ConnectionStrings(name)
+        If setting Is Nothing Then Throw New ConfigurationErrorsException($"No connection string is named {name}.")
+        Return setting.ConnectionString
+    End Function
+#End Region
+End Class
