@@ -1,0 +1,214 @@
+Imports System.Text.RegularExpressions
+Imports DocuProCommon.Core
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.POCO
+Imports DocuProCommon.POCO.Lookups
+Imports Microsoft.EntityFrameworkCore
+Imports Processors.Data
+
+''' <summary>Customers (account holders): rows, groups, prepaid balance, sign-in, default sources and return methods.</summary>
+Partial Public Class CustomerProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Customers "
+    Public Function GetCustomers(criteria As CustomerCriteria) As List(Of Customer)
+        Using context = CreateContext()
+            Dim rows = _Filter(context, criteria).OrderBy(Function(c) c.Name).ToList()
+            Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
+            Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
+            Return rows.Select(Function(row) _ToCustomer(row, groups)).ToList()
+        End Using
+    End Function
+
+    Public Function GetCustomer(customerId As Integer) As Customer
+        Return GetCustomers(New CustomerCriteria With {.CustomerId = customerId, .IncludeInactiveCustomers = True}).FirstOrDefault()
+    End Function
+
+    Public Function GetById(customerId As Integer) As CustomerEntity
+        Using context = CreateContext()
+            Return context.Customers.AsNoTracking().FirstOrDefault(Function(c) c.CustomerId = customerId)
+        End Using
+    End Function
+
+    ''' <summary>Stores the row (a new password hashed) and the customer's groups as given.</summary>
+    Public Function SaveCustomer(customer As Customer, ignoreValidation As Boolean) As List(Of ValidationItem)
+        Dim items As New List(Of ValidationItem)
+        Using context = CreateContext()
+            Dim name As String = If(customer.Name, String.Empty).Trim()
+            If Not ignoreValidation Then
+                If name.Length = 0 Then items.Add(New ValidationItem("Name", "The customer needs a name."))
+                If context.Customers.Any(Function(c) c.Name = name AndAlso c.CustomerId <> customer.CustomerId) Then items.Add(New ValidationItem("Name", $"Another customer is named {name}."))
+                If items.Count > 0 Then Return items
+            End If
+            Dim row = If(context.Customers.Find(customer.CustomerId), New CustomerEntity)
+            If row.CustomerId = 0 Then context.Customers.Add(row)
+            _Copy(customer, row)
+            If String.IsNullOrEmpty(row.SelectionName) Then row.SelectionName = GetSelectionNameFromCustomerName(name)
+            If Not String.IsNullOrEmpty(customer.Password) Then row.PasswordHash = New UtilitiesProcessor(ConnectionString).Hash(customer.Password)
+            context.SaveChanges()
+            customer.CustomerId = row.CustomerId
+            customer.SelectionName = row.SelectionName
+            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = row.CustomerId).ExecuteDelete()
+            context.CustomerGroupMembers.AddRange(customer.GroupIds.Distinct().Select(Function(g) New CustomerGroupMember With {.CustomerId = row.CustomerId, .GroupId = g}))
+            context.SaveChanges()
+        End Using
+        Return items
+    End Function
+
+    ''' <summary>Refused while documents or receipts name the customer.</summary>
+    Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
+        Dim items As New List(Of ValidationItem)
+        Using context = CreateContext()
+            _AddInUse(items, "CustomerId", "document(s) name", _Uses(context, "documents", "customer_id", customerId))
+            _AddInUse(items, "CustomerId", "receipt(s) name", _Uses(context, "receipts", "customer_id", customerId))
+            If items.Count > 0 Then Return items
+            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId).ExecuteDelete()
+            context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId).ExecuteDelete()
+            context.Customers.Where(Function(c) c.CustomerId = customerId).ExecuteDelete()
+        End Using
+        Return items
+    End Function
+
+    Public Function GetCustomerDropDownItems(criteria As CustomerCriteria) As List(Of StandardComboBoxItem)
+        Using context = CreateContext()
+            Dim items = _Filter(context, criteria).OrderBy(Function(c) c.Name).Select(Function(c) New StandardComboBoxItem(c.CustomerId, c.Name)).ToList()
+            If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
+            Return items
+        End Using
+    End Function
+
+    ''' <summary>At most ten upper-case letters and digits of the name: "Abc Title Co." gives ABCTITLECO.</summary>
+    Public Function GetSelectionNameFromCustomerName(customerName As String) As String
+        Dim name As String = Regex.Replace(If(customerName, String.Empty).ToUpperInvariant(), "[^A-Z0-9]", String.Empty)
+        Return name.Substring(0, Math.Min(name.Length, 10))
+    End Function
+
+    ''' <summary>The active customers; every user sees the same list.</summary>
+    Public Function GetCustomerLookup(userId As Integer) As List(Of CustomerLookup)
+        Using context = CreateContext()
+            Return context.Customers.Where(Function(c) c.Active).OrderBy(Function(c) c.Name).
+                Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName,
+                    .DefaultSourceId = c.DefaultSourceId, .DefaultReturnMethodId = c.DefaultReturnMethodId, .IsPrepaid = c.IsPrepaid}).ToList()
+        End Using
+    End Function
+#End Region
+#Region " Groups "
+    Public Sub AddCustomerGroup(customerId As Integer, groupId As Integer)
+        Using context = CreateContext()
+            If context.CustomerGroupMembers.Find(customerId, groupId) IsNot Nothing Then Return
+            context.CustomerGroupMembers.Add(New CustomerGroupMember With {.CustomerId = customerId, .GroupId = groupId})
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    Public Sub DeleteCustomerGroup(customerId As Integer, groupId As Integer)
+        Using context = CreateContext()
+            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId AndAlso m.GroupId = groupId).ExecuteDelete()
+        End Using
+    End Sub
+
+    Public Function GetGroupsForSelection(includeBlankEntry As Boolean, initialEntryText As String) As List(Of StandardComboBoxItem)
+        Using context = CreateContext()
+            Dim items = context.CustomerGroups.OrderBy(Function(g) g.Name).Select(Function(g) New StandardComboBoxItem(g.CustomerGroupId, g.Name)).ToList()
+            If includeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(initialEntryText, String.Empty)))
+            Return items
+        End Using
+    End Function
+#End Region
+#Region " Balance And Sign-In "
+    ''' <summary>Deposits less charges on the customer's account up to and including the date.</summary>
+    Public Function GetCustomerBalance(customerId As Integer, asOfDate As Date) As Decimal
+        Using context = CreateContext()
+            Return context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId AndAlso e.EntryDate <= asOfDate).Sum(Function(e) e.Amount)
+        End Using
+    End Function
+
+    ''' <summary>The active customer with that e-mail (any case) and password, else Nothing.</summary>
+    Public Function GetAuthenticatedCustomer(email As String, password As String) As CustomerEntity
+        If String.IsNullOrWhiteSpace(email) OrElse String.IsNullOrEmpty(password) Then Return Nothing
+        Dim passwordHash As String = New UtilitiesProcessor(ConnectionString).Hash(password)
+        Dim address As String = email.Trim().ToLowerInvariant()
+        Using context = CreateContext()
+            Return context.Customers.AsNoTracking().FirstOrDefault(Function(c) c.Email.ToLower() = address AndAlso c.Active AndAlso c.PasswordHash = passwordHash)
+        End Using
+    End Function
+#End Region
+#Region " Sources And Return Methods "
+    Public Function GetNumberOfCustomersUsingSourceAsDefault(sourceId As Integer) As Integer
+        Using context = CreateContext()
+            Return context.Customers.Count(Function(c) c.DefaultSourceId = sourceId)
+        End Using
+    End Function
+
+    Public Function GetNumberOfCustomersUsingReturnMethodAsDefault(returnMethodId As Integer) As Integer
+        Using context = CreateContext()
+            Return context.Customers.Count(Function(c) c.DefaultReturnMethodId = returnMethodId)
+        End Using
+    End Function
+
+    Public Function CanDeleteSource(sourceId As Integer) As List(Of ValidationItem)
+        Return _CanDelete("SourceId", GetNumberOfCustomersUsingSourceAsDefault(sourceId), "source_id", sourceId)
+    End Function
+
+    Public Function CanDeleteReturnMethod(returnMethodId As Integer) As List(Of ValidationItem)
+        Return _CanDelete("ReturnMethodId", GetNumberOfCustomersUsingReturnMethodAsDefault(returnMethodId), "return_method_id", returnMethodId)
+    End Function
+#End Region
+#Region " Private Methods "
+    Private Shared Function _Filter(context As DocuProContext, criteria As CustomerCriteria) As IQueryable(Of CustomerEntity)
+        Dim query = context.Customers.AsNoTracking()
+        If Not criteria.IncludeInactiveCustomers Then query = query.Where(Function(c) c.Active)
+        Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
+        If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
+        If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
+        If Not String.IsNullOrWhiteSpace(criteria.Name) Then
+            Dim pattern As String = $"%{criteria.Name.Trim()}%"
+            query = query.Where(Function(c) EF.Functions.ILike(c.Name, pattern) OrElse EF.Functions.ILike(c.SelectionName, pattern))
+        End If
+        Return query
+    End Function
+
+    Private Shared Function _ToCustomer(row As CustomerEntity, groups As List(Of CustomerGroupMember)) As Customer
+        Dim customer As New Customer With {.CustomerId = row.CustomerId, .PasswordHash = row.PasswordHash}
+        _Copy(row, customer)
+        customer.GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()
+        Return customer
+    End Function
+
+    ' Every field but the id and the password hash.
+    Private Shared Sub _Copy(source As CustomerEntity, target As CustomerEntity)
+        For Each prop In GetType(CustomerEntity).GetProperties().Where(Function(p) p.Name <> "CustomerId" AndAlso p.Name <> "PasswordHash")
+            prop.SetValue(target, prop.GetValue(source))
+        Next
+    End Sub
+
+    ' The shared tables are read by SQL, as other areas map them; the id goes in as a parameter.
+    Private Shared Function _Uses(context As DocuProContext, table As String, column As String, id As Integer) As Integer
+        Return context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {table} WHERE {column} = {{0}}", id).Single()
+    End Function
+
+    ''' <summary>Empty when no customer has the source or return method as default and no document names it.</summary>
+    Private Function _CanDelete(propertyName As String, customers As Integer, documentColumn As String, id As Integer) As List(Of ValidationItem)
+        Dim items As New List(Of ValidationItem)
+        _AddInUse(items, propertyName, "customer(s) default to", customers)
+        Using context = CreateContext()
+            _AddInUse(items, propertyName, "document(s) name", _Uses(context, "documents", documentColumn, id))
+        End Using
+        Return items
+    End Function
+
+    Private Shared Sub _AddInUse(items As List(Of ValidationItem), propertyName As String, what As String, count As Integer)
+        If count > 0 Then items.Add(New ValidationItem(propertyName, $"{count} {what} it."))
+    End Sub
+#End Region
+End Class

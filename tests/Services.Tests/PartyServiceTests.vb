@@ -1,0 +1,44 @@
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
+Imports Xunit
+
+Public Class PartyServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _db As DatabaseFixture
+    Private ReadOnly _service As PartyService
+
+    Public Sub New(db As DatabaseFixture)
+        _db = db
+        _service = New PartyService(db.ConnectionString)
+    End Sub
+
+    <Fact>
+    Public Sub Parties_FilterTransposeNamesAndSorts()
+        Using context = _db.CreateContext()
+            context.Parties.AddRange(
+                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .FirstName = "John", .MiddleName = "A", .LastName = "Smith", .IsPrimary = True, .SortOrder = 1},
+                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .LastName = "Acme LLC", .SortOrder = 7},
+                New Party With {.DocumentId = 502, .PartyType = PartyTypes.Grantee, .FirstName = "Mary", .LastName = "Jones", .IsPrimary = True, .SortOrder = 3})
+            context.SaveChanges()
+        End Using
+        Dim criteria As New PartyCriteria With {.DocumentIds = {501, 502}.ToList(), .PartyType = PartyTypes.Grantor, .Deliminate = True}
+        Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(criteria).Select(Function(p) p.Name))
+        criteria = New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .OnlyPrimary = True, .PartyType = PartyTypes.Grantee}
+        Assert.Equal("Mary Jones", _service.GetPartiesByDocumentId(criteria).Single().Name)
+        Assert.Equal("Acme LLC", _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .ExcludePrimary = True}).Single().Name)
+        Assert.Equal({"Acme LLC", "John A Smith", "Mary Jones"}, _service.GetAllNames())
+        Assert.Equal(2, _service.CorrectPartySorts(501, 502))
+        Assert.Equal(0, _service.CorrectPartySorts(501, 502))
+    End Sub
+
+    <Fact>
+    Public Sub Races_SaveReplacesAndReads()
+        _service.SaveRaces(77, {2, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
+        _service.SaveRaces(77, {3, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
+        Assert.Equal({3, 5}, _service.GetRacesForParty(77))
+        Assert.All(_service.GetRaceEntitiesForParty(77), Sub(r) Assert.Equal(77, r.PartyId))
+    End Sub
+End Class
