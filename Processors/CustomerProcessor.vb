@@ -7,7 +7,7 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>Customers (account holders): rows, groups, prepaid balance, sign-in, default sources and return methods.</summary>
+''' <summary>Customers (account holders): groups, prepaid balance, sign-in, default source and return method.</summary>
 Partial Public Class CustomerProcessor
     Inherits ProcessorBase
 
@@ -40,7 +40,6 @@ Partial Public Class CustomerProcessor
         End Using
     End Function
 
-    ''' <summary>Stores the row (a new password hashed) and the customer's groups as given.</summary>
     Public Function SaveCustomer(customer As Customer, ignoreValidation As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
@@ -65,7 +64,6 @@ Partial Public Class CustomerProcessor
         Return items
     End Function
 
-    ''' <summary>Refused while documents or receipts name the customer.</summary>
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
@@ -133,7 +131,7 @@ Partial Public Class CustomerProcessor
         End Using
     End Function
 
-    ''' <summary>The active customer with that e-mail (any case) and password, else Nothing.</summary>
+    ''' <summary>Nothing unless the password is right.</summary>
     Public Function GetAuthenticatedCustomer(email As String, password As String) As CustomerEntity
         If String.IsNullOrWhiteSpace(email) OrElse String.IsNullOrEmpty(password) Then Return Nothing
         Dim passwordHash As String = New UtilitiesProcessor(ConnectionString).Hash(password)
@@ -197,7 +195,6 @@ Partial Public Class CustomerProcessor
         Return context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {table} WHERE {column} = {{0}}", id).Single()
     End Function
 
-    ''' <summary>Empty when no customer has the source or return method as default and no document names it.</summary>
     Private Function _CanDelete(propertyName As String, customers As Integer, documentColumn As String, id As Integer) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         _AddInUse(items, propertyName, "customer(s) default to", customers)

@@ -35,7 +35,6 @@ Partial Public Class PartyProcessor
         End Using
     End Function
 
-    ''' <summary>Every party name once, sorted.</summary>
     Public Function GetAllNames() As List(Of String)
         Using context = CreateContext()
             Return context.Parties.AsNoTracking().Select(Function(p) New Party With {.LastName = p.LastName, .FirstName = p.FirstName, .MiddleName = p.MiddleName}).
@@ -65,7 +64,6 @@ Partial Public Class PartyProcessor
     End Function
 #End Region
 #Region " Races "
-    ''' <summary>Replaces the party's races with those given.</summary>
     Public Sub SaveRaces(partyId As Integer, races As List(Of MarriagePartyRacesEntity))
         Using context = CreateContext()
             context.MarriagePartyRaces.Where(Function(r) r.PartyId = partyId).ExecuteDelete()

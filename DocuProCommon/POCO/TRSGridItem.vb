@@ -1,0 +1,11 @@
+Namespace POCO
+    Public Class TRSGridItem
+        Public Property TownshipRangeSectionId As Integer
+        Public Property Township As String
+        Public Property Range As String
+        Public Property Section As String
+        Public Property TownshipSort As String
+        Public Property RangeSort As String
+        Public Property SectionSort As String
+    End Class
+End Namespace
