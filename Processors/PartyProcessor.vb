@@ -21,10 +21,8 @@ Partial Public Class PartyProcessor
         Dim documentIds = If(criteria.DocumentIds, New List(Of Integer))
         Using context = CreateContext()
             Dim query = context.Parties.AsNoTracking().Where(Function(p) documentIds.Contains(p.DocumentId))
-            If criteria.PartyType.HasValue Then
-                Dim partyType = criteria.PartyType.Value
-                query = query.Where(Function(p) p.PartyType = partyType)
-            End If
+            Dim partyType = criteria.PartyType
+            If partyType.HasValue Then query = query.Where(Function(p) p.PartyType = partyType.Value)
             If criteria.OnlyPrimary Then query = query.Where(Function(p) p.IsPrimary)
             If criteria.ExcludePrimary Then query = query.Where(Function(p) Not p.IsPrimary)
             Dim parties = query.OrderBy(Function(p) p.DocumentId).ThenBy(Function(p) p.PartyType).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId).ToList()
@@ -37,8 +35,7 @@ Partial Public Class PartyProcessor
 
     Public Function GetAllNames() As List(Of String)
         Using context = CreateContext()
-            Return context.Parties.AsNoTracking().Select(Function(p) New Party With {.LastName = p.LastName, .FirstName = p.FirstName, .MiddleName = p.MiddleName}).
-                AsEnumerable().Select(Function(p) _FormatName(p, False, Nothing)).Where(Function(n) n.Length > 0).
+            Return context.Parties.AsNoTracking().AsEnumerable().Select(Function(p) _FormatName(p, False, Nothing)).Where(Function(n) n.Length > 0).
                 Distinct().OrderBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
         End Using
     End Function
@@ -51,10 +48,8 @@ Partial Public Class PartyProcessor
             For Each group In parties.GroupBy(Function(p) New With {Key p.DocumentId, Key p.PartyType})
                 Dim sortOrder As Integer = 1
                 For Each party In group.OrderByDescending(Function(p) p.IsPrimary).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId)
-                    If party.SortOrder <> sortOrder Then
-                        party.SortOrder = sortOrder
-                        changed += 1
-                    End If
+                    If party.SortOrder <> sortOrder Then changed += 1
+                    party.SortOrder = sortOrder
                     sortOrder += 1
                 Next
             Next
