@@ -1,0 +1,16 @@
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+
+Namespace Arguments
+    ''' <summary>
+    ''' Where the G2G packages wait (one folder each), where they and the endpoint's answers go, and
+    ''' how the endpoint is reached.
+    ''' </summary>
+    Public Class SubmitG2GPriaPackageArgs
+        Public Property SubmissionFolder As String
+        Public Property ArchiveFolder As String
+        Public Property ResponseFolder As String
+        Public Property EndpointAddress As EndpointAddress
+        Public Property Binding As Binding
+    End Class
+End Namespace

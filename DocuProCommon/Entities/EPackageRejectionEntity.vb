@@ -1,0 +1,10 @@
+Namespace Entities
+    Public Class EPackageRejectionEntity
+        Public Property EPackageRejectionId As Integer
+        Public Property EPackageId As Integer
+        Public Property ERejectionReasonId As Integer
+        Public Property RejectedByUserId As Integer
+        Public Property RejectionDate As DateTime
+        Public Property Notes As String
+    End Class
+End Namespace

@@ -1,0 +1,30 @@
+' eRecording rows that only the processors see.
+Namespace Data
+    ''' <summary>A package a vendor sent; StatusId as in ERecordingProcessor's package statuses.</summary>
+    Public Class EPackage
+        Public Property EPackageId As Integer
+        Public Property PackageNumber As String
+        ''' <summary>The package this one resubmits after a rejection.</summary>
+        Public Property PriorPackageNumber As String
+        Public Property EVendorId As Integer
+        Public Property StatusId As Integer
+        Public Property WorkflowTaskId As Integer?
+        Public Property ReceivedDate As DateTime
+    End Class
+
+    ''' <summary>A page of a package's document, by sequence; UserAdded when the office added it.</summary>
+    Public Class EPackageImage
+        Public Property EPackageImageId As Integer
+        Public Property EPackageId As Integer
+        Public Property DocumentSequence As Integer
+        Public Property PageNumber As Integer
+        Public Property ImageType As Integer
+        Public Property UserAdded As Boolean
+        Public Property FilePath As String
+    End Class
+
+    Public Class StandardEVendor
+        Public Property Code As String
+        Public Property Name As String
+    End Class
+End Namespace

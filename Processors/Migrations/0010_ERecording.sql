@@ -1,0 +1,52 @@
+-- eRecording: vendors, rejection reasons, packages with their pages and rejections.
+CREATE TABLE e_vendors (
+    e_vendor_id serial PRIMARY KEY,
+    code text NOT NULL UNIQUE,
+    name text NOT NULL
+);
+CREATE TABLE standard_e_vendors (
+    code text PRIMARY KEY,
+    name text NOT NULL
+);
+CREATE TABLE e_rejection_reasons (
+    e_rejection_reason_id serial PRIMARY KEY,
+    reason text NOT NULL,
+    active boolean NOT NULL DEFAULT true
+);
+-- status_id: 1 new, 2 pending, 3 recorded, 4 rejected.
+CREATE TABLE e_packages (
+    e_package_id serial PRIMARY KEY,
+    package_number text NOT NULL,
+    prior_package_number text,
+    e_vendor_id integer NOT NULL REFERENCES e_vendors,
+    status_id integer NOT NULL DEFAULT 1,
+    workflow_task_id integer,
+    received_date timestamp NOT NULL DEFAULT localtimestamp
+);
+CREATE TABLE e_package_images (
+    e_package_image_id serial PRIMARY KEY,
+    e_package_id integer NOT NULL REFERENCES e_packages ON DELETE CASCADE,
+    document_sequence integer NOT NULL,
+    page_number integer NOT NULL,
+    image_type integer NOT NULL,
+    user_added boolean NOT NULL DEFAULT false,
+    file_path text
+);
+CREATE TABLE e_package_rejections (
+    e_package_rejection_id serial PRIMARY KEY,
+    e_package_id integer NOT NULL REFERENCES e_packages ON DELETE CASCADE,
+    e_rejection_reason_id integer NOT NULL REFERENCES e_rejection_reasons,
+    rejected_by_user_id integer NOT NULL,
+    rejection_date timestamp NOT NULL,
+    notes text
+);
+CREATE TABLE IF NOT EXISTS images (image_id serial PRIMARY KEY);
+ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS page_number integer,
+    ADD COLUMN IF NOT EXISTS file_path text;
+
+-- Reference data: the vendors offered when a vendor is set up.
+INSERT INTO standard_e_vendors (code, name) VALUES
+    ('CSC', 'CSC eRecording'),
+    ('EPN', 'ePN'),
+    ('SIMP', 'Simplifile'),
+    ('IND', 'Indecomm');
