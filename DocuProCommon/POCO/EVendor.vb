@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' An eRecording vendor that sends packages to the office, known by its code.
-    ''' </summary>
+    ''' <summary>An eRecording vendor that sends packages to the office, known by its code.</summary>
     Public Class EVendor
         Public Property EVendorId As Integer
         Public Property Code As String

@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' One page image of a document: its file, relative to the resource_path folder.
-    ''' </summary>
+    ''' <summary>One page image of a document: its file, relative to the resource_path folder.</summary>
     Public Class ImageInfo
         Public Property ImageId As Integer
         Public Property DocumentId As Integer

@@ -1,13 +1,9 @@
 Namespace POCO
-    ''' <summary>
-    ''' One earlier submission in a package's resubmission chain, with its latest rejection.
-    ''' </summary>
+    ''' <summary>One earlier submission in a package's resubmission chain.</summary>
     Public Class PriorPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String
         Public Property ReceivedDate As DateTime
-        Public Property RejectionDate As DateTime?
-        Public Property RejectionReason As String
-        Public Property RejectedBy As String
+        Public Property StatusId As Integer
     End Class
 End Namespace

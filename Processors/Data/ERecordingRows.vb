@@ -1,6 +1,5 @@
 ' eRecording rows that only the processors see.
 Namespace Data
-    ''' <summary>A package a vendor sent; StatusId as in ERecordingProcessor's package statuses.</summary>
     Public Class EPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String
@@ -12,7 +11,7 @@ Namespace Data
         Public Property ReceivedDate As DateTime
     End Class
 
-    ''' <summary>A page of a package's document, by sequence; UserAdded when the office added it.</summary>
+    ''' <summary>A page of a package document; UserAdded when the office added it.</summary>
     Public Class EPackageImage
         Public Property EPackageImageId As Integer
         Public Property EPackageId As Integer

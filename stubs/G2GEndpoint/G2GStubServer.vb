@@ -1,22 +1,19 @@
-' STAND-IN: the real G2G eRecording endpoint can't be had here. This small server answers the
-' SOAP 1.1 call that a WCF client over a BasicHttpBinding makes (contract IG2GEndpoint, operation
-' SubmitPackage, namespace urn:docupro:g2g) on a loopback address.
-Imports System.IO
+' STAND-IN for the G2G eRecording endpoint, which can't be had here. It answers the SOAP 1.1 call
+' that a WCF client over a BasicHttpBinding makes (contract IG2GEndpoint, operation SubmitPackage,
+' namespace urn:docupro:g2g) on a loopback address.
 Imports System.Net
-Imports System.Text
 Imports System.Xml
 
 ''' <summary>
-''' Accepts a package when its PRIA XML is well formed, it has at least one image, every image is a
-''' TIFF whose pages are all CCITT group 4, and the package was not accepted before; refuses it
-''' otherwise, saying why. Accepted packages are held (in memory) by their id.
+''' Accepts a package whose PRIA XML is well formed, that has images, all of them TIFFs with CCITT
+''' group 4 pages, and whose id it has not accepted before; refuses any other, saying why.
 ''' </summary>
 Public Class G2GStubServer
     Implements IDisposable
 
-    Private Const _contractNamespace As String = "urn:docupro:g2g"
+    Private Shared ReadOnly _ns As XNamespace = "urn:docupro:g2g"
     Private ReadOnly _listener As New HttpListener()
-    Private ReadOnly _accepted As New HashSet(Of String)
+    Private ReadOnly _accepted As New List(Of String)
 
     ''' <summary>Starts listening on the prefix, e.g. "http://127.0.0.1:8085/g2g/".</summary>
     Public Sub New(prefix As String)
@@ -25,7 +22,7 @@ Public Class G2GStubServer
         Task.Run(AddressOf _ServeAsync)
     End Sub
 
-    Public ReadOnly Property AcceptedPackages As IReadOnlyCollection(Of String)
+    Public ReadOnly Property AcceptedPackages As List(Of String)
         Get
             SyncLock _accepted
                 Return _accepted.ToList()
@@ -34,89 +31,61 @@ Public Class G2GStubServer
     End Property
 
     Private Async Function _ServeAsync() As Task
-        While _listener.IsListening
+        Do
             Dim context As HttpListenerContext
             Try
                 context = Await _listener.GetContextAsync()
             Catch ex As Exception When TypeOf ex Is HttpListenerException OrElse TypeOf ex Is ObjectDisposedException
                 Return
             End Try
-            Dim status As Integer = 200
-            Dim body As String
+            Dim content As XElement
             Try
-                Dim request As XDocument = XDocument.Load(context.Request.InputStream)
-                Dim call_ = request.Descendants(XName.Get("SubmitPackage", _contractNamespace)).Single()
-                body = _Envelope(<SubmitPackageResponse xmlns="urn:docupro:g2g"><SubmitPackageResult><%= _Decide(call_) %></SubmitPackageResult></SubmitPackageResponse>)
+                Dim request = XDocument.Load(context.Request.InputStream).Descendants(_ns + "SubmitPackage").Single()
+                content = <SubmitPackageResponse xmlns="urn:docupro:g2g"><SubmitPackageResult><%= _Decide(request) %></SubmitPackageResult></SubmitPackageResponse>
             Catch ex As Exception
-                status = 500
-                body = _Envelope(<s:Fault xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><faultcode>s:Client</faultcode><faultstring><%= ex.Message %></faultstring></s:Fault>)
+                context.Response.StatusCode = 500
+                content = <s:Fault xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><faultcode>s:Client</faultcode><faultstring><%= ex.Message %></faultstring></s:Fault>
             End Try
-            Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
-            context.Response.StatusCode = status
+            Dim body = Text.Encoding.UTF8.GetBytes(<s:Envelope xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><s:Body><%= content %></s:Body></s:Envelope>.ToString())
             context.Response.ContentType = "text/xml; charset=utf-8"
-            Await context.Response.OutputStream.WriteAsync(bytes)
+            Await context.Response.OutputStream.WriteAsync(body)
             context.Response.Close()
-        End While
+        Loop
     End Function
 
-    ''' <summary>The answer for one package, as the XML text the client gets back.</summary>
-    Private Function _Decide(call_ As XElement) As String
-        Dim value = Function(name As String) call_.Element(XName.Get(name, _contractNamespace))
-        Dim packageId As String = value("packageId").Value
-        Dim names = value("imageNames").Elements().Select(Function(e) e.Value).ToList()
-        Dim images = value("images").Elements().Select(Function(e) Convert.FromBase64String(e.Value)).ToList()
+    Private Function _Decide(request As XElement) As String
+        Dim packageId = request.Element(_ns + "packageId").Value
+        Dim names = request.Element(_ns + "imageNames").Elements().Select(Function(e) e.Value).ToList()
+        Dim images = request.Element(_ns + "images").Elements().Select(Function(e) Convert.FromBase64String(e.Value)).ToList()
         Dim problem As String = Nothing
         Try
-            XDocument.Parse(value("packageXml").Value)
+            XDocument.Parse(request.Element(_ns + "packageXml").Value)
         Catch ex As XmlException
             problem = "The PRIA XML is missing or not well formed."
         End Try
         If problem Is Nothing AndAlso images.Count = 0 Then problem = "The package has no images."
-        For i As Integer = 0 To images.Count - 1
-            If problem Is Nothing AndAlso Not _IsGroup4Tiff(images(i)) Then problem = $"The image {names(i)} is not a CCITT group 4 TIFF."
-        Next
+        Dim bad = names.Where(Function(n, i) Not _IsGroup4Tiff(images(i))).FirstOrDefault()
+        If problem Is Nothing AndAlso bad IsNot Nothing Then problem = $"The image {bad} is not a CCITT group 4 TIFF."
         SyncLock _accepted
-            If problem Is Nothing AndAlso Not _accepted.Add(packageId) Then problem = "The package was accepted before."
+            If problem Is Nothing AndAlso _accepted.Contains(packageId) Then problem = "The package was accepted before."
+            If problem Is Nothing Then _accepted.Add(packageId)
         End SyncLock
-        Return <G2GResponse>
-                   <PackageId><%= packageId %></PackageId>
-                   <Status><%= If(problem Is Nothing, "Accepted", "Refused") %></Status>
-                   <Message><%= If(problem, $"{images.Count} image(s) received.") %></Message>
-               </G2GResponse>.ToString()
+        Return <G2GResponse><PackageId><%= packageId %></PackageId><Status><%= If(problem Is Nothing, "Accepted", "Refused") %></Status>
+                   <Message><%= If(problem, $"{images.Count} image(s) received.") %></Message></G2GResponse>.ToString()
     End Function
 
-    ''' <summary>True when the bytes are a TIFF and every page's compression tag (259) is 4.</summary>
+    ''' <summary>True when the bytes are a TIFF and every page's compression (tag 259) is 4.</summary>
     Private Shared Function _IsGroup4Tiff(data As Byte()) As Boolean
-        If data.Length < 8 Then Return False
-        Dim little As Boolean = data(0) = &H49 AndAlso data(1) = &H49
-        If Not little AndAlso Not (data(0) = &H4D AndAlso data(1) = &H4D) Then Return False
-        Dim read = Function(offset As Integer, size As Integer) As Long
-                       Dim result As Long = 0
-                       For i As Integer = 0 To size - 1
-                           result = result Or (CLng(data(offset + i)) << (8 * If(little, i, size - 1 - i)))
-                       Next
-                       Return result
-                   End Function
-        If read(2, 2) <> 42 Then Return False
-        Dim offsetOfPage As Long = read(4, 4)
-        Dim pages As Integer = 0
-        While offsetOfPage <> 0 AndAlso offsetOfPage + 2 <= data.Length
-            Dim count As Integer = CInt(read(CInt(offsetOfPage), 2))
-            Dim compression As Long = 1
-            For entry As Integer = 0 To count - 1
-                Dim at As Integer = CInt(offsetOfPage) + 2 + entry * 12
-                If read(at, 2) = 259 Then compression = read(at + 8, 2)
-            Next
-            If compression <> 4 Then Return False
+        If data.Length < 8 OrElse Not (data(0) = data(1) AndAlso (data(0) = &H49 OrElse data(0) = &H4D)) Then Return False
+        Dim read = Function(at As Long, size As Integer) Enumerable.Range(0, size).Sum(Function(i) CLng(data(CInt(at) + i)) << (8 * If(data(0) = &H49, i, size - 1 - i)))
+        Dim page As Long = read(4, 4), pages As Integer = 0
+        While page > 0 AndAlso page + 2 <= data.Length
+            Dim count = CInt(read(page, 2))
+            If Not Enumerable.Range(0, count).Any(Function(e) read(page + 2 + e * 12, 2) = 259 AndAlso read(page + 10 + e * 12, 2) = 4) Then Return False
             pages += 1
-            offsetOfPage = read(CInt(offsetOfPage) + 2 + count * 12, 4)
+            page = read(page + 2 + count * 12, 4)
         End While
-        Return pages > 0
-    End Function
-
-    Private Shared Function _Envelope(content As XElement) As String
-        Return "<?xml version=""1.0"" encoding=""utf-8""?>" &
-            <s:Envelope xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><s:Body><%= content %></s:Body></s:Envelope>.ToString(SaveOptions.DisableFormatting)
+        Return pages > 0 AndAlso read(2, 2) = 42
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
