@@ -13,7 +13,6 @@ CREATE TABLE e_rejection_reasons (
     reason text NOT NULL,
     active boolean NOT NULL DEFAULT true
 );
--- status_id: 1 new, 2 pending, 3 recorded, 4 rejected.
 CREATE TABLE e_packages (
     e_package_id serial PRIMARY KEY,
     package_number text NOT NULL,
@@ -44,9 +43,5 @@ CREATE TABLE IF NOT EXISTS images (image_id serial PRIMARY KEY);
 ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS page_number integer,
     ADD COLUMN IF NOT EXISTS file_path text;
 
--- Reference data: the vendors offered when a vendor is set up.
 INSERT INTO standard_e_vendors (code, name) VALUES
-    ('CSC', 'CSC eRecording'),
-    ('EPN', 'ePN'),
-    ('SIMP', 'Simplifile'),
-    ('IND', 'Indecomm');
+    ('CSC', 'CSC eRecording'), ('EPN', 'ePN'), ('SIMP', 'Simplifile'), ('IND', 'Indecomm');
