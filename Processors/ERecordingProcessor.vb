@@ -130,7 +130,6 @@ Partial Public Class ERecordingProcessor
         End Using
     End Function
 
-    ''' <summary>Who made the package's latest rejection; empty when none.</summary>
     Public Function GetRejectedByUser(ePackageId As Integer) As String
         Using context = CreateContext()
             Dim user = (From r In context.EPackageRejections Join u In context.Users On r.RejectedByUserId Equals u.UserId
@@ -145,7 +144,6 @@ Partial Public Class ERecordingProcessor
         End Using
     End Sub
 
-    ''' <summary>Deletes the pages (rows and files) of the packages of that number; new ones kept when asked.</summary>
     Public Sub RemovePackageImages(ePackageNumber As String, ignoreNewPackages As Boolean)
         Using context = CreateContext()
             Dim images = (From i In context.EPackageImages Join p In context.EPackages On i.EPackageId Equals p.EPackageId
@@ -156,7 +154,7 @@ Partial Public Class ERecordingProcessor
         End Using
     End Sub
 
-    ''' <summary>The page numbers the office added to a package document, comma separated.</summary>
+    ''' <summary>The page numbers the office added, comma separated.</summary>
     Public Function GetUserAddedPagesForDocument(packageNumber As String, documentSequence As Integer, imageType As eRecordingImageTypes, eVendorId As Integer) As String
         Dim type As Integer = imageType
         Using context = CreateContext()
@@ -174,9 +172,8 @@ Partial Public Class ERecordingProcessor
 #End Region
 #Region " G2G Files "
     ''' <summary>
-    ''' Each package folder, oldest first: its PRIA XML and the G4 images already in its archive
-    ''' folder go to the endpoint, the answer is written as "(package)_response.xml", and the rest of
-    ''' the package moves into its archive folder. A failed call leaves the package for the next run.
+    ''' Each package: its PRIA XML and the G4 images already archived go to the endpoint, the answer
+    ''' to "(package)_response.xml", the rest into the archive. A failed call leaves it for next time.
     ''' </summary>
     Public Sub ProcessG2GERecordingPackages(args As SubmitG2GPriaPackageArgs)
         Directory.CreateDirectory(args.ResponseFolder)
@@ -217,7 +214,7 @@ Partial Public Class ERecordingProcessor
     End Sub
 #End Region
 #Region " Private Methods "
-    ''' <summary>The packages of that number, the ones they resubmitted, and so on back.</summary>
+    ''' <summary>The packages of that number, those they resubmitted, and so on back.</summary>
     Private Function _GetPackageChain(context As DocuProContext, packageNumber As String) As List(Of EPackage)
         Dim chain As New List(Of EPackage), seen As New HashSet(Of String)
         Dim number As String = packageNumber

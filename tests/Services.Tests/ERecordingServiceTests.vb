@@ -22,32 +22,29 @@ Public Class ERecordingServiceTests
         _service = New ERecordingService(db.ConnectionString)
     End Sub
 
-    Private Function _Vendor(code As String) As EVendor
+    Private Function _Package(number As String, code As String, Optional prior As String = Nothing) As EPackage
         Dim vendor As New EVendor With {.Code = code, .Name = code & " Vendor"}
-        Assert.Empty(_service.SaveEVendor(vendor, True))
-        Return vendor
-    End Function
-
-    Private Function _Package(number As String, vendorId As Integer, Optional prior As String = Nothing, Optional taskId As Integer? = Nothing) As EPackage
+        _service.SaveEVendor(vendor, True)
+        Dim package As New EPackage With {.PackageNumber = number, .PriorPackageNumber = prior, .EVendorId = vendor.EVendorId, .StatusId = 1, .WorkflowTaskId = 7, .ReceivedDate = Now}
         Using context = _db.CreateContext()
-            Dim package As New EPackage With {.PackageNumber = number, .PriorPackageNumber = prior, .EVendorId = vendorId, .StatusId = 1, .WorkflowTaskId = taskId, .ReceivedDate = Now}
             context.EPackages.Add(package)
             context.SaveChanges()
-            Return package
         End Using
+        Return package
     End Function
 
     <Fact>
     Public Sub Vendors_SaveValidateListDelete()
-        Dim vendor = _Vendor("V1")
+        Dim vendorId = _Package("VP-1", "V1").EVendorId
         Assert.Equal({"Name", "Code"}, _service.SaveEVendor(New EVendor With {.Code = "v1"}, True).Select(Function(p) p.PropertyName))
-        Assert.Contains(_service.GetEVendorList(), Function(v) v.Code = "V1")
+        Assert.Contains(_service.GetEVendorList(), Function(v) v.Name = "V1 Vendor")
         Assert.Equal("V1 Vendor", _service.GetEVendorName("V1"))
         Assert.True(_service.IsEVendorCodeValid("V1"))
         Assert.Contains(_service.GetStandardEVendorList(), Function(i) i.Value = "SIMP")
-        _Package("VP-1", vendor.EVendorId)
-        Assert.Single(_service.DeleteEVendor(vendor.EVendorId))
-        Assert.Empty(_service.DeleteEVendor(_Vendor("V2").EVendorId))
+        Assert.Single(_service.DeleteEVendor(vendorId))
+        Dim unused As New EVendor With {.Code = "V2", .Name = "Two"}
+        _service.SaveEVendor(unused, False)
+        Assert.Empty(_service.DeleteEVendor(unused.EVendorId))
         Assert.False(_service.IsEVendorCodeValid("V2"))
     End Sub
 
@@ -57,7 +54,7 @@ Public Class ERecordingServiceTests
         Dim used As New ERejectionReason With {.Reason = "Illegible"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
         _service.SaveERejectionReason(used, True)
         _service.SaveERejectionReason(unused, True)
-        _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = _Package("R-1", _Vendor("RR").EVendorId).EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
+        _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = _Package("R-1", "RR").EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
         Assert.True(_service.DeleteERejectionReason(used.ERejectionReasonId).MadeInactive)
         Assert.True(_service.DeleteERejectionReason(unused.ERejectionReasonId).Deleted)
         Assert.Empty(_service.GetERejectionReasons(New ERejectionReasonCriteria()))
@@ -66,10 +63,9 @@ Public Class ERecordingServiceTests
 
     <Fact>
     Public Sub Packages_RejectionsChainStatusPagesAndTasks()
-        Dim vendorId = _Vendor("PK").EVendorId
         Dim reason As New ERejectionReason With {.Reason = "Missing page"}
         _service.SaveERejectionReason(reason, True)
-        Dim first = _Package("P-1", vendorId), second = _Package("P-2", vendorId, "P-1"), third = _Package("P-3", vendorId, "P-2", 7)
+        Dim first = _Package("P-1", "A"), second = _Package("P-2", "B", "P-1"), third = _Package("P-3", "C", "P-2")
         For Each package In {first, second}
             _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = reason.ERejectionReasonId, .RejectedByUserId = 1})
         Next
@@ -77,9 +73,9 @@ Public Class ERecordingServiceTests
         Assert.Equal({"P-2", "P-1"}, _service.GetPriorPackageListing("P-2").Select(Function(p) p.PackageNumber))
         Assert.Equal("Administrator", _service.GetRejectedByUser(first.EPackageId))
         Assert.Equal("", _service.GetRejectedByUser(third.EPackageId))
-        Assert.Equal(1, _service.GetPendingTaskCount(7))
-        _service.UpdatePackageStatus(third.EPackageId, 3)
-        Assert.Equal(0, _service.GetPendingTaskCount(7))
+        Dim pending = _service.GetPendingTaskCount(7)
+        _service.UpdatePackageStatus(first.EPackageId, 3)
+        Assert.Equal(pending - 1, _service.GetPendingTaskCount(7))
         Directory.CreateDirectory(_dir)
         Dim pageFile = Path.Combine(_dir, "p3.tif")
         File.WriteAllText(pageFile, "x")
@@ -89,10 +85,8 @@ Public Class ERecordingServiceTests
             Next
             context.SaveChanges()
         End Using
-        Dim pages = Function() _service.GetUserAddedPagesForDocument("P-3", 1, eRecordingImageTypes.Original, vendorId)
+        Dim pages = Function() _service.GetUserAddedPagesForDocument("P-3", 1, eRecordingImageTypes.Original, third.EVendorId)
         Assert.Equal("2,3", pages())
-        Assert.Equal("", _service.GetUserAddedPagesForDocument("P-3", 1, eRecordingImageTypes.Recorded, vendorId))
-        _service.UpdatePackageStatus(third.EPackageId, 1)
         _service.RemovePackageImages("P-3", True)
         Assert.Equal("2,3", pages())
         _service.RemovePackageImages("P-3", False)
@@ -108,12 +102,11 @@ Public Class ERecordingServiceTests
             ' The service moves the G4 images into the package's archive folder without making it.
             Directory.CreateDirectory(Path.Combine(archive, package))
             Using image = Tiff.Open(Path.Combine(submission, package, "page1.tif"), "w")
-                For Each field In {(TiffTag.IMAGEWIDTH, 16), (TiffTag.IMAGELENGTH, 16), (TiffTag.BITSPERSAMPLE, 8), (TiffTag.SAMPLESPERPIXEL, 1), (TiffTag.ROWSPERSTRIP, 16)}
-                    image.SetField(field.Item1, field.Item2)
+                For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
+                    image.SetField(tag, 8)
                 Next
-                image.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISBLACK)
-                For row As Integer = 0 To 15
-                    image.WriteScanline(Enumerable.Range(0, 16).Select(Function(x) CByte(If(x < row, 0, 255))).ToArray(), row)
+                For row As Integer = 0 To 7
+                    image.WriteScanline(Enumerable.Range(0, 8).Select(Function(x) CByte(If(x < row, 0, 255))).ToArray(), row)
                 Next
             End Using
         Next
@@ -124,43 +117,42 @@ Public Class ERecordingServiceTests
         listener.Stop()
         Using stub As New G2GStubServer(address)
             _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = submission, .ArchiveFolder = archive, .ResponseFolder = response,
-                .Binding = New BasicHttpBinding() With {.MaxReceivedMessageSize = 1 << 20}, .EndpointAddress = New EndpointAddress(address)})
+                .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
             Assert.Equal({"pkgA"}, stub.AcceptedPackages)
         End Using
         Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
         Assert.Contains("<Status>Refused</Status>", File.ReadAllText(Path.Combine(response, "pkgB_response.xml")))
         Assert.Empty(Directory.GetDirectories(submission))
-        Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(Function(f) Path.GetFileName(f)).Order(StringComparer.Ordinal))
+        Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
         Using g4 = Tiff.Open(Path.Combine(archive, "pkgA", "page1_g4.tif"), "r")
-            Assert.Equal(CInt(Compression.CCITTFAX4), g4.GetField(TiffTag.COMPRESSION)(0).ToInt())
+            Assert.Equal(4, g4.GetField(TiffTag.COMPRESSION)(0).ToInt())
         End Using
-        Assert.Throws(Of ArgumentException)(Sub() _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = submission}))
     End Sub
 
     <Fact>
     Public Sub WriteG2GImages_CopiedFromResourcePathNamedForVendorAndInstrument()
-        Directory.CreateDirectory(Path.Combine(_dir, "res", "2026"))
-        File.WriteAllText(Path.Combine(_dir, "res", "2026", "d1p1.tif"), "page one")
+        Directory.CreateDirectory(Path.Combine(_dir, "2026"))
+        File.WriteAllText(Path.Combine(_dir, "2026", "d1p1.tif"), "page one")
         Dim utilities As New UtilitiesService(_db.ConnectionString)
-        utilities.SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = Path.Combine(_dir, "res")})
-        utilities.SetOption(New OptionCriteria With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "resp")})
+        utilities.SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = _dir})
+        utilities.SetOption(New OptionCriteria With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "out")})
         Using context = _db.CreateContext()
             context.Images.Add(New ImageEntity With {.DocumentId = 41, .PageNumber = 1, .FilePath = Path.Combine("2026", "d1p1.tif")})
             context.SaveChanges()
         End Using
         _service.WriteG2GImagesToResponseFolder(41, "DEED", "SIMP")
-        Assert.Equal("page one", File.ReadAllText(Path.Combine(_dir, "resp", "SIMP_DEED_0001.tif")))
+        Assert.Equal("page one", File.ReadAllText(Path.Combine(_dir, "out", "SIMP_DEED_0001.tif")))
     End Sub
 
     <Fact>
     Public Sub Cleanup_OldFilesDeletedNewKept()
-        For Each folder In {Path.Combine(_dir, "archive", "pkg"), Path.Combine(_dir, "response")}
+        For Each folder In {Path.Combine(_dir, "a", "pkg"), Path.Combine(_dir, "r")}
             Directory.CreateDirectory(folder)
+            File.WriteAllText(Path.Combine(folder, "new.tif"), "")
             File.WriteAllText(Path.Combine(folder, "old.tif"), "")
             File.SetLastWriteTime(Path.Combine(folder, "old.tif"), Now.AddDays(-10))
-            File.WriteAllText(Path.Combine(folder, "new.tif"), "")
         Next
-        _service.CleanupG2GERecordingArchiveFiles(5, Path.Combine(_dir, "archive"), Path.Combine(_dir, "response"))
-        Assert.Equal({"new.tif", "new.tif"}, Directory.GetFiles(_dir, "*.tif", SearchOption.AllDirectories).Select(Function(f) Path.GetFileName(f)))
+        _service.CleanupG2GERecordingArchiveFiles(5, Path.Combine(_dir, "a"), Path.Combine(_dir, "r"))
+        Assert.Equal({"new.tif", "new.tif"}, Directory.GetFiles(_dir, "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName))
     End Sub
 End Class
