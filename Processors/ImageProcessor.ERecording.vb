@@ -11,11 +11,7 @@ Partial Public Class ImageProcessor
         End Using
     End Function
 
-    ''' <summary>
-    ''' Writes every page again in black and white (dark below half brightness) with CCITT group 4
-    ''' compression, as "(name)_g4(extension)" beside the file; returns that path, or Nothing when
-    ''' the file can't be read as a TIFF.
-    ''' </summary>
+    ''' <summary>Every page again in black and white, CCITT group 4, as "(name)_g4(ext)" beside the file; Nothing for no TIFF.</summary>
     Public Function ConvertTifToG4(tifFile As String) As String
         Dim g4File As String = Path.ChangeExtension(tifFile, Nothing) & "_g4" & Path.GetExtension(tifFile)
         Dim read As Boolean = False

@@ -2,10 +2,7 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 
 Namespace Arguments
-    ''' <summary>
-    ''' Where the G2G packages wait (one folder each), where they and the endpoint's answers go, and
-    ''' how the endpoint is reached.
-    ''' </summary>
+    ''' <summary>The G2G package folders (one per package), where they and the answers go, and the endpoint.</summary>
     Public Class SubmitG2GPriaPackageArgs
         Public Property SubmissionFolder As String
         Public Property ArchiveFolder As String

@@ -4,7 +4,6 @@ Imports Microsoft.EntityFrameworkCore
 
 Namespace Data
 Partial Public Class DocuProContext
-#Region " ERecording Sets "
     Public Property EVendors As DbSet(Of EVendor)
     Public Property StandardEVendors As DbSet(Of StandardEVendor)
     Public Property ERejectionReasons As DbSet(Of ERejectionReason)
@@ -12,13 +11,10 @@ Partial Public Class DocuProContext
     Public Property EPackageImages As DbSet(Of EPackageImage)
     Public Property EPackageRejections As DbSet(Of EPackageRejectionEntity)
     Public Property Images As DbSet(Of ImageEntity)
-#End Region
-#Region " ERecording Keys "
     Private Sub _ConfigureERecording(modelBuilder As ModelBuilder)
         modelBuilder.Entity(Of StandardEVendor)().HasKey(Function(x) x.Code)
         modelBuilder.Entity(Of EPackageRejectionEntity)().HasKey(Function(x) x.EPackageRejectionId)
         modelBuilder.Entity(Of ImageEntity)().HasKey(Function(x) x.ImageId)
     End Sub
-#End Region
 End Class
 End Namespace

@@ -23,15 +23,14 @@ Public Class G2GStubServer
     Private Async Function _ServeAsync() As Task
         While _listener.IsListening
             Dim context = Await _listener.GetContextAsync()
-            Dim content As XElement
             Try
-                content = <SubmitPackageResponse xmlns="urn:docupro:g2g"><SubmitPackageResult><%= _Decide(XDocument.Load(context.Request.InputStream).Descendants(_ns + "SubmitPackage").Single()) %></SubmitPackageResult></SubmitPackageResponse>
+                Dim answer = _Decide(XDocument.Load(context.Request.InputStream).Descendants(_ns + "SubmitPackage").Single())
+                context.Response.ContentType = "text/xml; charset=utf-8"
+                Await context.Response.OutputStream.WriteAsync(Text.Encoding.UTF8.GetBytes(<s:Envelope xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><s:Body>
+                    <SubmitPackageResponse xmlns="urn:docupro:g2g"><SubmitPackageResult><%= answer %></SubmitPackageResult></SubmitPackageResponse></s:Body></s:Envelope>.ToString()))
             Catch ex As Exception
-                context.Response.StatusCode = 500
-                content = <s:Fault xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><faultcode>s:Client</faultcode><faultstring><%= ex.Message %></faultstring></s:Fault>
+                context.Response.StatusCode = 400 ' a request it can't read
             End Try
-            context.Response.ContentType = "text/xml; charset=utf-8"
-            Await context.Response.OutputStream.WriteAsync(Text.Encoding.UTF8.GetBytes(<s:Envelope xmlns:s="http://schemas.xmlsoap.org/soap/envelope/"><s:Body><%= content %></s:Body></s:Envelope>.ToString()))
             context.Response.Close()
         End While
     End Function
