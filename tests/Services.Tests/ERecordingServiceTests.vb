@@ -106,7 +106,7 @@ Public Class ERecordingServiceTests
                     image.SetField(tag, 8)
                 Next
                 For row As Integer = 0 To 7
-                    image.WriteScanline(Enumerable.Range(0, 8).Select(Function(x) CByte(If(x < row, 0, 255))).ToArray(), row)
+                    image.WriteScanline(Enumerable.Repeat(CByte(row * 30), 8).ToArray(), row)
                 Next
             End Using
         Next
