@@ -44,4 +44,4 @@ ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF N
     ADD COLUMN IF NOT EXISTS file_path text;
 
 INSERT INTO standard_e_vendors (code, name) VALUES
-    ('CSC', 'CSC eRecording'), ('EPN', 'ePN'), ('SIMP', 'Simplifile'), ('IND', 'Indecomm');
+    ('CSC', 'CSC eRecording'), ('EPN', 'ePN'), ('SIMP', 'Simplifile');
