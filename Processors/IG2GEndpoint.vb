@@ -1,9 +1,6 @@
 Imports System.ServiceModel
 
-''' <summary>
-''' The G2G eRecording endpoint's service contract, as the WCF client calls it: one package (its
-''' PRIA XML and its G4 images) in, the endpoint's answer (an XML document) out.
-''' </summary>
+''' <summary>The G2G endpoint's contract: a package (PRIA XML, G4 images) in, the answer (XML) out.</summary>
 <ServiceContract(Namespace:="urn:docupro:g2g")>
 Public Interface IG2GEndpoint
     <OperationContract>

@@ -118,15 +118,12 @@ Public Class ERecordingServiceTests
         Using stub As New G2GStubServer(address)
             _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = submission, .ArchiveFolder = archive, .ResponseFolder = response,
                 .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
-            Assert.Equal({"pkgA"}, stub.AcceptedPackages)
+            Assert.Equal({"pkgA"}, stub.AcceptedPackages) ' its images checked as CCITT group 4
         End Using
         Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
         Assert.Contains("<Status>Refused</Status>", File.ReadAllText(Path.Combine(response, "pkgB_response.xml")))
         Assert.Empty(Directory.GetDirectories(submission))
         Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
-        Using g4 = Tiff.Open(Path.Combine(archive, "pkgA", "page1_g4.tif"), "r")
-            Assert.Equal(4, g4.GetField(TiffTag.COMPRESSION)(0).ToInt())
-        End Using
     End Sub
 
     <Fact>
