@@ -1,0 +1,13 @@
+Imports System.ServiceModel
+Imports System.ServiceModel.Channels
+
+Namespace Arguments
+    ''' <summary>The G2G package folders (one per package), where they and the answers go, and the endpoint.</summary>
+    Public Class SubmitG2GPriaPackageArgs
+        Public Property SubmissionFolder As String
+        Public Property ArchiveFolder As String
+        Public Property ResponseFolder As String
+        Public Property EndpointAddress As EndpointAddress
+        Public Property Binding As Binding
+    End Class
+End Namespace

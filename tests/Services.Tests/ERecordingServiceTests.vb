@@ -1,0 +1,155 @@
+Imports System.IO
+Imports System.ServiceModel
+Imports BitMiracle.LibTiff.Classic
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
+Imports G2GEndpoint
+Imports Processors.Data
+Imports Xunit
+
+Public Class ERecordingServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _db As DatabaseFixture
+    Private ReadOnly _service As ERecordingService
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "erec_" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New(db As DatabaseFixture)
+        _db = db
+        _service = New ERecordingService(db.ConnectionString)
+    End Sub
+
+    Private Function _Package(number As String, code As String, Optional prior As String = Nothing) As EPackage
+        Dim vendor As New EVendor With {.Code = code, .Name = code & " Vendor"}
+        _service.SaveEVendor(vendor, True)
+        Dim package As New EPackage With {.PackageNumber = number, .PriorPackageNumber = prior, .EVendorId = vendor.EVendorId, .StatusId = 1, .WorkflowTaskId = 7, .ReceivedDate = Now}
+        Using context = _db.CreateContext()
+            context.EPackages.Add(package)
+            context.SaveChanges()
+        End Using
+        Return package
+    End Function
+
+    <Fact>
+    Public Sub Vendors_SaveValidateListDelete()
+        Dim vendorId = _Package("VP-1", "V1").EVendorId
+        Assert.Equal({"Name", "Code"}, _service.SaveEVendor(New EVendor With {.Code = "v1"}, True).Select(Function(p) p.PropertyName))
+        Assert.Contains(_service.GetEVendorList(), Function(v) v.Name = "V1 Vendor")
+        Assert.Equal("V1 Vendor", _service.GetEVendorName("V1"))
+        Assert.True(_service.IsEVendorCodeValid("V1"))
+        Assert.Contains(_service.GetStandardEVendorList(), Function(i) i.Value = "SIMP")
+        Assert.Single(_service.DeleteEVendor(vendorId))
+        Dim unused As New EVendor With {.Code = "V2", .Name = "Two"}
+        _service.SaveEVendor(unused, False)
+        Assert.Empty(_service.DeleteEVendor(unused.EVendorId))
+        Assert.False(_service.IsEVendorCodeValid("V2"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectionReasons_SaveListDeleteOrMakeInactive()
+        Assert.Single(_service.SaveERejectionReason(New ERejectionReason With {.Reason = " "}, True))
+        Dim used As New ERejectionReason With {.Reason = "Illegible"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
+        _service.SaveERejectionReason(used, True)
+        _service.SaveERejectionReason(unused, True)
+        _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = _Package("R-1", "RR").EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
+        Assert.True(_service.DeleteERejectionReason(used.ERejectionReasonId).MadeInactive)
+        Assert.True(_service.DeleteERejectionReason(unused.ERejectionReasonId).Deleted)
+        Assert.Empty(_service.GetERejectionReasons(New ERejectionReasonCriteria()))
+        Assert.False(_service.GetERejectionReasons(New ERejectionReasonCriteria With {.IncludeInactive = True}).Single().Active)
+    End Sub
+
+    <Fact>
+    Public Sub Packages_RejectionsChainStatusPagesAndTasks()
+        Dim reason As New ERejectionReason With {.Reason = "Missing page"}
+        _service.SaveERejectionReason(reason, True)
+        Dim first = _Package("P-1", "A"), second = _Package("P-2", "B", "P-1"), third = _Package("P-3", "C", "P-2")
+        For Each package In {first, second}
+            _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = reason.ERejectionReasonId, .RejectedByUserId = 1})
+        Next
+        Assert.Equal(2, _service.GetRejectionCount("P-2"))
+        Assert.Equal({"P-2", "P-1"}, _service.GetPriorPackageListing("P-2").Select(Function(p) p.PackageNumber))
+        Assert.Equal("Administrator", _service.GetRejectedByUser(first.EPackageId))
+        Assert.Equal("", _service.GetRejectedByUser(third.EPackageId))
+        Dim pending = _service.GetPendingTaskCount(7)
+        _service.UpdatePackageStatus(first.EPackageId, 3)
+        Assert.Equal(pending - 1, _service.GetPendingTaskCount(7))
+        Directory.CreateDirectory(_dir)
+        Dim pageFile = Path.Combine(_dir, "p3.tif")
+        File.WriteAllText(pageFile, "x")
+        Using context = _db.CreateContext()
+            For Each page In {(1, False, ""), (3, True, pageFile), (2, True, "")}
+                context.EPackageImages.Add(New EPackageImage With {.EPackageId = third.EPackageId, .DocumentSequence = 1, .PageNumber = page.Item1, .ImageType = 1, .UserAdded = page.Item2, .FilePath = page.Item3})
+            Next
+            context.SaveChanges()
+        End Using
+        Dim pages = Function() _service.GetUserAddedPagesForDocument("P-3", 1, eRecordingImageTypes.Original, third.EVendorId)
+        Assert.Equal("2,3", pages())
+        _service.RemovePackageImages("P-3", True)
+        Assert.Equal("2,3", pages())
+        _service.RemovePackageImages("P-3", False)
+        Assert.Equal("", pages())
+        Assert.False(File.Exists(pageFile))
+    End Sub
+
+    <Fact>
+    Public Sub G2G_PackagesConvertedSubmittedAnsweredAndArchived()
+        Dim submission = Path.Combine(_dir, "in"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
+        For Each package In {"pkgA", "pkgB"}
+            Directory.CreateDirectory(Path.Combine(submission, package))
+            ' The service moves the G4 images into the package's archive folder without making it.
+            Directory.CreateDirectory(Path.Combine(archive, package))
+            Using image = Tiff.Open(Path.Combine(submission, package, "page1.tif"), "w")
+                For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
+                    image.SetField(tag, 8)
+                Next
+                For row As Integer = 0 To 7
+                    image.WriteScanline(Enumerable.Repeat(CByte(row * 30), 8).ToArray(), row)
+                Next
+            End Using
+        Next
+        File.WriteAllText(Path.Combine(submission, "pkgA", "pkgA.xml"), "<PRIA_DOCUMENT/>")
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim address = $"http://127.0.0.1:{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}/g2g/"
+        listener.Stop()
+        Using stub As New G2GStubServer(address)
+            _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = submission, .ArchiveFolder = archive, .ResponseFolder = response,
+                .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
+            Assert.Equal({"pkgA"}, stub.AcceptedPackages) ' its images checked as CCITT group 4
+        End Using
+        Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
+        Assert.Contains("<Status>Refused</Status>", File.ReadAllText(Path.Combine(response, "pkgB_response.xml")))
+        Assert.Empty(Directory.GetDirectories(submission))
+        Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
+    End Sub
+
+    <Fact>
+    Public Sub WriteG2GImages_CopiedFromResourcePathNamedForVendorAndInstrument()
+        Directory.CreateDirectory(Path.Combine(_dir, "2026"))
+        File.WriteAllText(Path.Combine(_dir, "2026", "d1p1.tif"), "page one")
+        Dim utilities As New UtilitiesService(_db.ConnectionString)
+        utilities.SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = _dir})
+        utilities.SetOption(New OptionCriteria With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "out")})
+        Using context = _db.CreateContext()
+            context.Images.Add(New ImageEntity With {.DocumentId = 41, .PageNumber = 1, .FilePath = Path.Combine("2026", "d1p1.tif")})
+            context.SaveChanges()
+        End Using
+        _service.WriteG2GImagesToResponseFolder(41, "DEED", "SIMP")
+        Assert.Equal("page one", File.ReadAllText(Path.Combine(_dir, "out", "SIMP_DEED_0001.tif")))
+    End Sub
+
+    <Fact>
+    Public Sub Cleanup_OldFilesDeletedNewKept()
+        For Each folder In {Path.Combine(_dir, "a", "pkg"), Path.Combine(_dir, "r")}
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(Path.Combine(folder, "new.tif"), "")
+            File.WriteAllText(Path.Combine(folder, "old.tif"), "")
+            File.SetLastWriteTime(Path.Combine(folder, "old.tif"), Now.AddDays(-10))
+        Next
+        _service.CleanupG2GERecordingArchiveFiles(5, Path.Combine(_dir, "a"), Path.Combine(_dir, "r"))
+        Assert.Equal({"new.tif", "new.tif"}, Directory.GetFiles(_dir, "*", SearchOption.AllDirectories).Select(AddressOf Path.GetFileName))
+    End Sub
+End Class
