@@ -1,0 +1,8 @@
+Namespace POCO
+    ''' <summary>One of a user's email addresses.</summary>
+    Public Class EmailAddress
+        Public Property EmailAddressId As Integer
+        Public Property UserId As Integer
+        Public Property Address As String
+    End Class
+End Namespace

@@ -1,0 +1,8 @@
+Imports DocuProCommon.POCO.Lookups
+
+Namespace POCO.InitializationInfo
+    Public Class EditDepartmentInitializationInfo
+        Public Property Department As Department
+        Public Property Instruments As List(Of StandardComboBoxItem)
+    End Class
+End Namespace

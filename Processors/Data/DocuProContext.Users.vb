@@ -1,0 +1,18 @@
+Imports DocuProCommon.Entities
+Imports DocuProCommon.POCO
+Imports Microsoft.EntityFrameworkCore
+
+Namespace Data
+Partial Public Class DocuProContext
+#Region " Users Sets "
+    Public Property Departments As DbSet(Of Department)
+    Public Property UserDepartments As DbSet(Of UserDepartment)
+    Public Property UserEmailAddresses As DbSet(Of EmailAddress)
+    Public Property Instruments As DbSet(Of InstrumentEntity)
+    Public Property FeeStructures As DbSet(Of FeeStructure)
+    Public Property DepartmentInstruments As DbSet(Of DepartmentInstrument)
+    Public Property Checkouts As DbSet(Of Checkout)
+    Public Property FieldOptions As DbSet(Of FieldOption)
+#End Region
+End Class
+End Namespace

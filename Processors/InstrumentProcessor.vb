@@ -1,0 +1,16 @@
+''' <summary>
+''' Class header only: the instruments area owns this processor, and its file replaces this one.
+''' </summary>
+Partial Public Class InstrumentProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+End Class
