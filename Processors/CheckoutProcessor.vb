@@ -41,9 +41,8 @@ Partial Public Class CheckoutProcessor
     Public Function IsCheckedOut(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String) As CheckoutResponse
         Using context = CreateContext()
             Dim found = (From c In context.Checkouts
-                         From u In context.Users.Where(Function(x) x.UserId = c.UserId).DefaultIfEmpty()
                          Where c.ItemId = itemId AndAlso c.ItemType = itemType
-                         Select c, UserName = u.UserName).FirstOrDefault()
+                         Select c, UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault()).FirstOrDefault()
             If found Is Nothing OrElse _IsHeldBy(found.c, userId, workstation, applicationId) Then Return New CheckoutResponse()
             Return New CheckoutResponse With {
                 .IsCheckedOut = True,
@@ -75,14 +74,13 @@ Partial Public Class CheckoutProcessor
     Public Function GetCheckouts() As List(Of CheckOutItem)
         Using context = CreateContext()
             Return (From c In context.Checkouts
-                    From u In context.Users.Where(Function(x) x.UserId = c.UserId).DefaultIfEmpty()
                     Order By c.CheckOutDate
                     Select New CheckOutItem With {
                         .CheckoutId = c.CheckoutId,
                         .ItemId = c.ItemId,
                         .ItemType = c.ItemType,
                         .UserId = c.UserId,
-                        .UserName = u.UserName,
+                        .UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
                         .Workstation = c.Workstation,
                         .ApplicationId = c.ApplicationId,
                         .CheckOutDate = c.CheckOutDate}).ToList()

@@ -1,0 +1,26 @@
+Imports DocuProCommon.POCO
+Imports Xunit
+
+Public Class FieldOptionServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _service As FieldOptionService
+
+    Public Sub New(db As DatabaseFixture)
+        _service = New FieldOptionService(db.ConnectionString)
+    End Sub
+
+    <Fact>
+    Public Sub FieldOptions_SavedPerFormAndField()
+        _service.SaveFieldOptions(New List(Of FieldOption) From {
+            New FieldOption With {.FormId = 4, .FieldName = "Grantor", .IsRequired = True},
+            New FieldOption With {.FormId = 4, .FieldName = "Book", .IsVisible = False},
+            New FieldOption With {.FormId = 5, .FieldName = "Grantor", .DefaultValue = "x"}})
+        _service.SaveFieldOptions(New List(Of FieldOption) From {New FieldOption With {.FormId = 4, .FieldName = "Grantor", .DefaultValue = "COUNTY"}})
+        Dim options = _service.GetFieldOptions(4)
+        Assert.Equal({"Book", "Grantor"}, options.Select(Function(o) o.FieldName))
+        Assert.False(options(0).IsVisible)
+        Assert.Equal((False, "COUNTY"), (options(1).IsRequired, options(1).DefaultValue))
+        Assert.Empty(_service.GetFieldOptions(6))
+    End Sub
+End Class
