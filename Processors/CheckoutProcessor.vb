@@ -2,10 +2,7 @@ Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Checkouts: an item (an id of an item type) held by one user at one workstation in one
-''' application, so that no one else edits it meanwhile.
-''' </summary>
+''' <summary>Checkouts: an item held by one user, at one workstation, in one application.</summary>
 Partial Public Class CheckoutProcessor
     Inherits ProcessorBase
 
@@ -19,10 +16,7 @@ Partial Public Class CheckoutProcessor
     End Sub
 #End Region
 #Region " Public Methods "
-    ''' <summary>
-    ''' Checks the item out to the caller. Checking out again what the caller holds renews the date;
-    ''' an item that someone else holds is refused.
-    ''' </summary>
+    ' Checking out again what the caller holds renews it; what someone else holds is refused.
     Public Sub CheckOut(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String)
         Using context = CreateContext()
             Dim row = context.Checkouts.FirstOrDefault(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType)
@@ -30,41 +24,31 @@ Partial Public Class CheckoutProcessor
                 row = New Checkout With {.ItemId = itemId, .ItemType = itemType, .UserId = userId, .Workstation = workstation, .ApplicationId = applicationId}
                 context.Checkouts.Add(row)
             ElseIf Not _IsHeldBy(row, userId, workstation, applicationId) Then
-                Throw New InvalidOperationException($"Item {itemId} of type {itemType} is checked out by user {row.UserId} on {row.Workstation}.")
+                Throw New InvalidOperationException($"Item {itemId} is checked out by user {row.UserId} on {row.Workstation}.")
             End If
             row.CheckOutDate = Now
             context.SaveChanges()
         End Using
     End Sub
 
-    ''' <summary>Whether someone other than this user, at this workstation, in this application, holds the item.</summary>
+    ' Checked out means held by anyone but this user, at this workstation, in this application.
     Public Function IsCheckedOut(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String) As CheckoutResponse
         Using context = CreateContext()
-            Dim found = (From c In context.Checkouts
-                         Where c.ItemId = itemId AndAlso c.ItemType = itemType
-                         Select c, UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault()).FirstOrDefault()
-            If found Is Nothing OrElse _IsHeldBy(found.c, userId, workstation, applicationId) Then Return New CheckoutResponse()
-            Return New CheckoutResponse With {
-                .IsCheckedOut = True,
-                .UserId = found.c.UserId,
-                .UserName = found.UserName,
-                .Workstation = found.c.Workstation,
-                .ApplicationId = found.c.ApplicationId,
-                .CheckOutDate = found.c.CheckOutDate}
+            Dim row = context.Checkouts.FirstOrDefault(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType)
+            If row Is Nothing OrElse _IsHeldBy(row, userId, workstation, applicationId) Then Return New CheckoutResponse()
+            Return New CheckoutResponse With {.IsCheckedOut = True, .UserName = context.Users.Find(row.UserId)?.UserName, .Workstation = row.Workstation, .ApplicationId = row.ApplicationId}
         End Using
     End Function
 
-    ''' <summary>Checks in the item only where this user, at this workstation, in this application, holds it.</summary>
+    ' Only the caller's own checkout.
     Public Sub CheckIn(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String)
         Using context = CreateContext()
-            Dim row = context.Checkouts.FirstOrDefault(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType)
-            If row Is Nothing OrElse Not _IsHeldBy(row, userId, workstation, applicationId) Then Return
-            context.Checkouts.Remove(row)
-            context.SaveChanges()
+            context.Checkouts.Where(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType AndAlso c.UserId = userId AndAlso
+                c.Workstation = workstation AndAlso c.ApplicationId = applicationId).ExecuteDelete()
         End Using
     End Sub
 
-    ''' <summary>Checks in the item whoever holds it.</summary>
+    ' Whoever holds it.
     Public Sub CheckIn(itemId As Integer, itemType As Integer)
         Using context = CreateContext()
             context.Checkouts.Where(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType).ExecuteDelete()
@@ -73,17 +57,10 @@ Partial Public Class CheckoutProcessor
 
     Public Function GetCheckouts() As List(Of CheckOutItem)
         Using context = CreateContext()
-            Return (From c In context.Checkouts
-                    Order By c.CheckOutDate
-                    Select New CheckOutItem With {
-                        .CheckoutId = c.CheckoutId,
-                        .ItemId = c.ItemId,
-                        .ItemType = c.ItemType,
-                        .UserId = c.UserId,
-                        .UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
-                        .Workstation = c.Workstation,
-                        .ApplicationId = c.ApplicationId,
-                        .CheckOutDate = c.CheckOutDate}).ToList()
+            Return context.Checkouts.OrderBy(Function(c) c.CheckOutDate).Select(Function(c) New CheckOutItem With {
+                .CheckoutId = c.CheckoutId, .ItemId = c.ItemId, .ItemType = c.ItemType, .UserId = c.UserId,
+                .UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
+                .Workstation = c.Workstation, .ApplicationId = c.ApplicationId, .CheckOutDate = c.CheckOutDate}).ToList()
         End Using
     End Function
 
@@ -95,9 +72,7 @@ Partial Public Class CheckoutProcessor
 #End Region
 #Region " Private Methods "
     Private Shared Function _IsHeldBy(row As Checkout, userId As Integer, workstation As String, applicationId As String) As Boolean
-        Return row.UserId = userId AndAlso
-            String.Equals(row.Workstation, workstation, StringComparison.OrdinalIgnoreCase) AndAlso
-            String.Equals(row.ApplicationId, applicationId, StringComparison.OrdinalIgnoreCase)
+        Return row.UserId = userId AndAlso row.Workstation = workstation AndAlso row.ApplicationId = applicationId
     End Function
 #End Region
 End Class

@@ -1,10 +1,6 @@
 Imports DocuProCommon.POCO
-Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' Field options: for each field of a form, whether it is shown, whether it must be filled, and
-''' its default value.
-''' </summary>
+''' <summary>Field options: for each field of a form, whether it is shown or required, and its default.</summary>
 Partial Public Class FieldOptionProcessor
     Inherits ProcessorBase
 
@@ -20,19 +16,17 @@ Partial Public Class FieldOptionProcessor
 #Region " Public Methods "
     Public Function GetFieldOptions(formID As Integer) As List(Of FieldOption)
         Using context = CreateContext()
-            Return context.FieldOptions.AsNoTracking().Where(Function(f) f.FormId = formID).OrderBy(Function(f) f.FieldName).ToList()
+            Return context.FieldOptions.Where(Function(f) f.FormId = formID).OrderBy(Function(f) f.FieldName).ToList()
         End Using
     End Function
 
-    ''' <summary>Stores each option over the one saved for the same field of the same form, or as a new one.</summary>
+    ' Each option replaces the one saved for the same field of the same form.
     Public Sub SaveFieldOptions(options As List(Of FieldOption))
         Using context = CreateContext()
             For Each item In options
-                Dim formId As Integer = item.FormId
-                Dim fieldName As String = item.FieldName
-                Dim row = context.FieldOptions.FirstOrDefault(Function(f) f.FormId = formId AndAlso f.FieldName = fieldName)
+                Dim row = context.FieldOptions.FirstOrDefault(Function(f) f.FormId = item.FormId AndAlso f.FieldName = item.FieldName)
                 If row Is Nothing Then
-                    row = New FieldOption With {.FormId = formId, .FieldName = fieldName}
+                    row = New FieldOption With {.FormId = item.FormId, .FieldName = item.FieldName}
                     context.FieldOptions.Add(row)
                 End If
                 row.IsRequired = item.IsRequired

@@ -1,9 +1,6 @@
 Imports DocuProCommon.POCO
 
-''' <summary>
-''' Public printing: the department (and instrument) that public printing uses, set in the
-''' public_printing_department and public_printing_instrument options.
-''' </summary>
+''' <summary>Public printing, through the department set in the public_printing_department option.</summary>
 Partial Public Class PublicPrintingProcessor
     Inherits ProcessorBase
 
@@ -17,25 +14,22 @@ Partial Public Class PublicPrintingProcessor
     End Sub
 #End Region
 #Region " Public Methods "
-    ''' <summary>A user may use the public printing department when it is set, exists and is one of the user's departments.</summary>
+    ' The department must be set, exist, and be one of the user's.
     Public Function DoesUserHaveAccessToPublicPrintingDepartment(userID As Long) As CanAccessPublicPrintingDepartmentResponse
+        Dim response As New CanAccessPublicPrintingDepartmentResponse
         Dim departmentId As Integer
-        If Not Integer.TryParse(New UtilitiesProcessor(ConnectionString).GetGlobalOption("public_printing_department"), departmentId) OrElse departmentId <= 0 Then
-            Return _Refuse("The public printing department is not set.")
-        End If
+        Integer.TryParse(New UtilitiesProcessor(ConnectionString).GetGlobalOption("public_printing_department"), departmentId)
         Using context = CreateContext()
             Dim department = context.Departments.Find(departmentId)
-            If department Is Nothing Then Return _Refuse("The public printing department no longer exists.")
-            If Not context.UserDepartments.Any(Function(ud) ud.UserId = userID AndAlso ud.DepartmentId = departmentId) Then
-                Return _Refuse($"The user is not assigned to the public printing department, {department.Name}.")
+            If department Is Nothing Then
+                response.Reason = "The public printing department is not set."
+            ElseIf Not context.UserDepartments.Any(Function(ud) ud.UserId = userID AndAlso ud.DepartmentId = departmentId) Then
+                response.Reason = $"The user is not assigned to the public printing department, {department.Name}."
+            Else
+                response.CanAccess = True
             End If
         End Using
-        Return New CanAccessPublicPrintingDepartmentResponse With {.CanAccess = True}
-    End Function
-#End Region
-#Region " Private Methods "
-    Private Shared Function _Refuse(reason As String) As CanAccessPublicPrintingDepartmentResponse
-        Return New CanAccessPublicPrintingDepartmentResponse With {.CanAccess = False, .Reason = reason}
+        Return response
     End Function
 #End Region
 End Class

@@ -5,9 +5,7 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Users: lookups, roles, departments, email addresses and the email signature.
-''' </summary>
+''' <summary>Users: lookups, roles, departments, email addresses and the email signature.</summary>
 Partial Public Class UserProcessor
     Inherits ProcessorBase
 
@@ -19,9 +17,6 @@ Partial Public Class UserProcessor
     Public Sub New(connectionString As String)
         MyBase.New(connectionString)
     End Sub
-#End Region
-#Region " Private Class Members "
-    Private Const _emailSignatureOptionKey As String = "email_signature"
 #End Region
 #Region " Lookups "
     Public Function GetUser(userName As String) As UserEntity
@@ -36,15 +31,12 @@ Partial Public Class UserProcessor
         End Using
     End Function
 
-    ''' <summary>Users by name, shown by full name where they have one.</summary>
+    ' Shown by full name where there is one.
     Public Function GetUsersForSelection(userCriteria As UserCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim query = context.Users.AsQueryable()
-            If userCriteria.OnlyTrackingPrintsUsers Then query = query.Where(Function(u) u.TrackPrints)
-            Dim items = query.OrderBy(Function(u) u.FullName).ThenBy(Function(u) u.UserName).
-                AsEnumerable().
-                Select(Function(u) New StandardComboBoxItem(u.UserId, If(String.IsNullOrWhiteSpace(u.FullName), u.UserName, u.FullName))).
-                ToList()
+            Dim items = context.Users.Where(Function(u) u.TrackPrints OrElse Not userCriteria.OnlyTrackingPrintsUsers).
+                Select(Function(u) New StandardComboBoxItem With {.Value = u.UserId, .Display = If(u.FullName, u.UserName)}).
+                OrderBy(Function(i) i.Display).ToList()
             If userCriteria.IncludeAllUserEntry Then items.Insert(0, New StandardComboBoxItem(0, userCriteria.AllUserEntryText))
             Return items
         End Using
@@ -52,80 +44,64 @@ Partial Public Class UserProcessor
 
     Public Function GetUsersWithRoles() As List(Of UserWithRoles)
         Using context = CreateContext()
-            Dim roles = (From userRole In context.UserRoles
-                         Join role In context.Roles On userRole.RoleId Equals role.RoleId
-                         Order By role.Name
-                         Select userRole.UserId, role.RoleId, role.Name).ToList().ToLookup(Function(r) r.UserId)
-            Return context.Users.OrderBy(Function(u) u.UserName).AsEnumerable().
-                Select(Function(u) New UserWithRoles With {
-                    .UserId = u.UserId,
-                    .UserName = u.UserName,
-                    .FullName = u.FullName,
-                    .Roles = roles(u.UserId).Select(Function(r) New StandardComboBoxItem(r.RoleId, r.Name)).ToList()}).
+            Return context.Users.OrderBy(Function(u) u.UserName).
+                Select(Function(u) New UserWithRoles With {.UserId = u.UserId, .UserName = u.UserName, .FullName = u.FullName,
+                    .Roles = (From ur In context.UserRoles Join r In context.Roles On ur.RoleId Equals r.RoleId
+                              Where ur.UserId = u.UserId Select New StandardComboBoxItem With {.Value = r.RoleId, .Display = r.Name}).ToList()}).
                 ToList()
         End Using
     End Function
 
     Public Function GetUserDepartments(userId As Integer) As List(Of Integer)
         Using context = CreateContext()
-            Return context.UserDepartments.Where(Function(ud) ud.UserId = userId).
-                Select(Function(ud) ud.DepartmentId).Distinct().OrderBy(Function(id) id).ToList()
+            Return context.UserDepartments.Where(Function(ud) ud.UserId = userId).Select(Function(ud) ud.DepartmentId).Distinct().OrderBy(Function(id) id).ToList()
         End Using
     End Function
 #End Region
-#Region " Roles "
-    ''' <summary>Gives the user the role, or takes it away; giving it twice or taking it from one without it changes nothing.</summary>
+#Region " Roles And Email "
     Public Sub SaveUserRole(userId As Integer, roleId As Long, hasRole As Boolean)
-        Dim role As Integer = CInt(roleId)
         Using context = CreateContext()
-            Dim row = context.UserRoles.Find(userId, role)
-            If hasRole AndAlso row Is Nothing Then
-                context.UserRoles.Add(New UserRole With {.UserId = userId, .RoleId = role})
-            ElseIf Not hasRole AndAlso row IsNot Nothing Then
-                context.UserRoles.Remove(row)
-            End If
+            Dim row = context.UserRoles.Find(userId, CInt(roleId))
+            If hasRole AndAlso row Is Nothing Then context.UserRoles.Add(New UserRole With {.UserId = userId, .RoleId = CInt(roleId)})
+            If Not hasRole AndAlso row IsNot Nothing Then context.UserRoles.Remove(row)
             context.SaveChanges()
         End Using
     End Sub
-#End Region
-#Region " Email Addresses "
+
     Public Function GetUserEmailAddressListing(userID As Integer) As List(Of EmailAddress)
         Using context = CreateContext()
-            Return context.UserEmailAddresses.AsNoTracking().Where(Function(e) e.UserId = userID).OrderBy(Function(e) e.Address).ToList()
+            Return context.UserEmailAddresses.Where(Function(e) e.UserId = userID).OrderBy(Function(e) e.Address).ToList()
         End Using
     End Function
 
-    ''' <summary>The list becomes the user's addresses: those missing are added, those not in it removed (case aside).</summary>
+    ' The list becomes the user's addresses, case aside.
     Public Sub UpdateUserEmailAddressList(usedAddresses As List(Of String), userId As Integer)
         Dim wanted = usedAddresses.Select(Function(a) a.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         Using context = CreateContext()
             Dim existing = context.UserEmailAddresses.Where(Function(e) e.UserId = userId).ToList()
             context.UserEmailAddresses.RemoveRange(existing.Where(Function(e) Not wanted.Contains(e.Address, StringComparer.OrdinalIgnoreCase)))
-            For Each address In wanted.Where(Function(a) Not existing.Any(Function(e) String.Equals(e.Address, a, StringComparison.OrdinalIgnoreCase)))
-                context.UserEmailAddresses.Add(New EmailAddress With {.UserId = userId, .Address = address})
-            Next
+            context.UserEmailAddresses.AddRange(wanted.Where(Function(a) Not existing.Any(Function(e) String.Equals(e.Address, a, StringComparison.OrdinalIgnoreCase))).
+                Select(Function(a) New EmailAddress With {.UserId = userId, .Address = a}))
             context.SaveChanges()
         End Using
     End Sub
 
     Public Sub RemoveUserEmailAddress(userId As Integer, emailAddressToRemove As String)
-        Dim address As String = If(emailAddressToRemove, String.Empty).Trim().ToLower()
+        Dim address As String = If(emailAddressToRemove, "").Trim().ToLower()
         Using context = CreateContext()
             context.UserEmailAddresses.Where(Function(e) e.UserId = userId AndAlso e.Address.ToLower() = address).ExecuteDelete()
         End Using
     End Sub
-#End Region
-#Region " Email Signature "
-    ''' <summary>The signature is the user's own value of the email_signature option.</summary>
+
+    ' The signature is the user's own email_signature option.
     Public Function GetEmailSignature(userId As Integer) As String
         Using context = CreateContext()
-            Return If(context.Options.Where(Function(o) o.OptionKey = _emailSignatureOptionKey AndAlso o.UserId = userId).
-                Select(Function(o) o.OptionValue).FirstOrDefault(), String.Empty)
+            Return If(context.Options.Where(Function(o) o.OptionKey = "email_signature" AndAlso o.UserId = userId).Select(Function(o) o.OptionValue).FirstOrDefault(), "")
         End Using
     End Function
 
     Public Sub SaveEmailSignature(userId As Integer, signature As String)
-        Call New UtilitiesProcessor(ConnectionString).SetOption(New OptionCriteria With {.OptionKey = _emailSignatureOptionKey, .OptionValue = signature, .UserId = userId})
+        Call New UtilitiesProcessor(ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "email_signature", .OptionValue = signature, .UserId = userId})
     End Sub
 #End Region
 End Class

@@ -1,8 +1,4 @@
 Namespace Criteria
-    ''' <summary>
-    ''' Which departments a selection list holds: those of one user, those of the ids given, or all;
-    ''' and whether an additional item (value 0) leads it.
-    ''' </summary>
     Public Class DepartmentCriteria
         Public Property UserId As Integer?
         Public Property DepartmentIDFilters As List(Of Integer)

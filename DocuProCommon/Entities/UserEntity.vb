@@ -6,7 +6,6 @@ Namespace Entities
         ''' <summary>Hash of the password, as UtilitiesProcessor.Hash writes it.</summary>
         Public Property PasswordHash As String
         Public Property Active As Boolean
-        ''' <summary>Whether the prints this user makes are tracked (the user prints report).</summary>
         Public Property TrackPrints As Boolean
         Public Property IsPublicPrintingUser As Boolean
     End Class

@@ -1,7 +1,7 @@
 Namespace POCO
-    ''' <summary>Whether a user may use the public printing department, and when not, why.</summary>
     Public Class CanAccessPublicPrintingDepartmentResponse
         Public Property CanAccess As Boolean
-        Public Property Reason As String = String.Empty
+        ' Why not, when not.
+        Public Property Reason As String
     End Class
 End Namespace

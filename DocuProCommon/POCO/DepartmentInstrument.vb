@@ -1,5 +1,5 @@
 Namespace POCO
-    ''' <summary>The fee structure that a department gives an instrument.</summary>
+    ' The fee structure that a department gives an instrument.
     Public Class DepartmentInstrument
         Public Property DepartmentInstrumentId As Integer
         Public Property DepartmentId As Integer

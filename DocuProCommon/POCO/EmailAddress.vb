@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>One of a user's email addresses.</summary>
     Public Class EmailAddress
         Public Property EmailAddressId As Integer
         Public Property UserId As Integer

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>How one field of a form behaves: whether it is shown, whether it must be filled, and its default.</summary>
     Public Class FieldOption
         Public Property FieldOptionId As Integer
         Public Property FormId As Integer

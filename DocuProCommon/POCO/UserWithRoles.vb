@@ -1,11 +1,9 @@
-Imports DocuProCommon.POCO.Lookups
-
 Namespace POCO
-    ''' <summary>A user and the roles given to them (value: role id, display: role name).</summary>
+    ' Roles: value is the role id, display its name.
     Public Class UserWithRoles
         Public Property UserId As Integer
         Public Property UserName As String
         Public Property FullName As String
-        Public Property Roles As New List(Of StandardComboBoxItem)
+        Public Property Roles As List(Of Lookups.StandardComboBoxItem)
     End Class
 End Namespace

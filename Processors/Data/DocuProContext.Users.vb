@@ -14,11 +14,9 @@ Partial Public Class DocuProContext
     Public Property Checkouts As DbSet(Of Checkout)
     Public Property FieldOptions As DbSet(Of FieldOption)
 #End Region
-#Region " Users Hook "
     Private Sub _ConfigureUsers(modelBuilder As ModelBuilder)
-        ' The instruments area sets this key too; setting it twice is harmless.
+        ' The instruments area sets this key too; twice is harmless.
         modelBuilder.Entity(Of InstrumentEntity)().HasKey(Function(x) x.InstrumentId)
     End Sub
-#End Region
 End Class
 End Namespace

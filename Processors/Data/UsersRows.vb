@@ -1,4 +1,4 @@
-' Stored rows of the users and departments area that no service passes.
+' Rows of the users area that no service passes.
 Namespace Data
     Public Class UserDepartment
         Public Property UserDepartmentId As Integer

@@ -1,5 +1,4 @@
--- Users and departments: users' flags, email addresses, departments and their numbering, the fee
--- structure a department gives an instrument, checkouts and form field options.
+-- Users, departments, checkouts and field options.
 ALTER TABLE users
     ADD COLUMN IF NOT EXISTS track_prints boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS is_public_printing_user boolean NOT NULL DEFAULT false;
@@ -25,12 +24,11 @@ CREATE TABLE IF NOT EXISTS fee_structures (fee_structure_id serial PRIMARY KEY);
 ALTER TABLE fee_structures
     ADD COLUMN IF NOT EXISTS name text;
 
--- Read here only to refuse deleting a department that documents still use.
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
 ALTER TABLE documents
     ADD COLUMN IF NOT EXISTS department_id integer;
 
--- Also written by the instruments area, hence the shared form.
+-- Shared with the instruments area.
 CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
 ALTER TABLE department_instruments
     ADD COLUMN IF NOT EXISTS department_id integer,

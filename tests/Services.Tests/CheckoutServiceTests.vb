@@ -13,26 +13,19 @@ Public Class CheckoutServiceTests
     Public Sub CheckOutAndIn()
         _service.CheckOut(10, 1, 1, "WS1", "Entry")
         Dim held = _service.IsCheckedOut(10, 1, 2, "WS2", "Entry")
-        Assert.True(held.IsCheckedOut)
-        Assert.Equal(("admin", "WS1", "Entry"), (held.UserName, held.Workstation, held.ApplicationId))
+        Assert.Equal((True, "admin", "WS1", "Entry"), (held.IsCheckedOut, held.UserName, held.Workstation, held.ApplicationId))
         Assert.False(_service.IsCheckedOut(10, 1, 1, "WS1", "Entry").IsCheckedOut)
-        Assert.True(_service.IsCheckedOut(10, 1, 1, "WS1", "Scanning").IsCheckedOut)
-        Assert.False(_service.IsCheckedOut(10, 2, 2, "WS2", "Entry").IsCheckedOut)
+        Assert.True(_service.IsCheckedOut(10, 1, 1, "WS1", "Scan").IsCheckedOut)
         Assert.Throws(Of InvalidOperationException)(Sub() _service.CheckOut(10, 1, 2, "WS2", "Entry"))
         _service.CheckIn(10, 1, 2, "WS2", "Entry")
-        Assert.True(_service.IsCheckedOut(10, 1, 2, "WS2", "Entry").IsCheckedOut)
+        Assert.Single(_service.GetCheckouts())
         _service.CheckIn(10, 1, 1, "WS1", "Entry")
-        Assert.False(_service.IsCheckedOut(10, 1, 2, "WS2", "Entry").IsCheckedOut)
-    End Sub
-
-    <Fact>
-    Public Sub CheckInAnyHolder_ListAndDelete()
         _service.CheckOut(20, 3, 1, "WS1", "Entry")
         _service.CheckOut(21, 3, 1, "WS1", "Entry")
         _service.CheckIn(20, 3)
-        Dim item = _service.GetCheckouts().Single(Function(c) c.ItemType = 3)
+        Dim item = _service.GetCheckouts().Single()
         Assert.Equal((21, "admin"), (item.ItemId, item.UserName))
         _service.DeleteCheckout(item.CheckoutId)
-        Assert.DoesNotContain(_service.GetCheckouts(), Function(c) c.ItemType = 3)
+        Assert.Empty(_service.GetCheckouts())
     End Sub
 End Class

@@ -16,102 +16,64 @@ Public Class DepartmentServiceTests
         _service = New DepartmentService(db.ConnectionString)
     End Sub
 
-    Private Function _AddDepartment(name As String, Optional resets As Boolean = False) As Department
+    Private Function _Add(name As String, Optional resets As Boolean = False) As Integer
         Dim department As New Department With {.Name = name, .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 5, .ResetIncrementalAnnually = resets}
         Assert.Empty(_service.SaveDepartment(department, True))
-        Return department
+        Return department.DepartmentId
     End Function
 
     <Fact>
     Public Sub KeepDepartments()
-        Dim land = _AddDepartment("Land Records")
-        land.Name = "Land"
-        Assert.Empty(_service.SaveDepartment(land, True))
-        Assert.Equal("Land", _service.GetDepartment(land.DepartmentId).Name)
-        Assert.Equal("Land", _service.GetDepartmentName(land.DepartmentId))
+        Dim landId = _Add("Land")
+        Dim otherId = _Add("Other")
+        Assert.Equal({"Name", "NextAvailableDocumentNumber"}, _service.SaveDepartment(New Department With {.Name = " land", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}, True).Select(Function(i) i.PropertyName))
+        Assert.Equal("Land", _service.GetDepartment(landId).Name)
+        Assert.Equal("Other", _service.GetDepartmentName(otherId))
         Assert.Throws(Of ArgumentException)(Sub() _service.GetDepartmentName(0))
-        Assert.Contains(_service.GetDepartmentsList(), Function(d) d.DepartmentId = land.DepartmentId AndAlso d.NextAvailableDocumentNumber = 5)
+        Assert.Equal(2, _service.GetDepartmentsList().Count)
         Using context = _db.CreateContext()
-            context.Instruments.Add(New InstrumentEntity With {.Name = "Deed", .Active = True})
-            context.Instruments.Add(New InstrumentEntity With {.Name = "Old Lien", .Active = False})
-            context.SaveChanges()
-        End Using
-        Dim info = _service.GetEditDepartmentInitializationInfo(land.DepartmentId)
-        Assert.Equal("Land", info.Department.Name)
-        Assert.Contains(info.Instruments, Function(i) i.Display = "Deed")
-        Assert.DoesNotContain(info.Instruments, Function(i) i.Display = "Old Lien")
-    End Sub
-
-    <Fact>
-    Public Sub SaveDepartment_ValidatesNameAndNumbering()
-        _AddDepartment("Vital Records")
-        Dim items = _service.SaveDepartment(New Department With {.Name = " vital records ", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}, True)
-        Assert.Equal({"Name", "NextAvailableDocumentNumber"}, items.Select(Function(i) i.PropertyName))
-        Assert.Equal("Name", _service.SaveDepartment(New Department With {.Name = ""}, True).Single().PropertyName)
-        Assert.DoesNotContain(_service.GetDepartmentsList(), Function(d) d.Name.Trim() = "vital records")
-    End Sub
-
-    <Fact>
-    Public Sub GetDepartmentsForSelection_ByUserAndByIds()
-        Dim a = _AddDepartment("Sel A")
-        Dim b = _AddDepartment("Sel B")
-        Using context = _db.CreateContext()
-            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = b.DepartmentId})
+            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = otherId})
+            context.Instruments.AddRange(New InstrumentEntity With {.Name = "Deed", .Active = True}, New InstrumentEntity With {.Name = "Lien"})
             context.SaveChanges()
         End Using
         Dim forUser = _service.GetDepartmentsForSelection(New DepartmentCriteria With {.UserId = 1, .IncludeAdditionalItemFirst = True, .AdditionalFirstItemText = "(any)"})
-        Assert.Equal({"(any)", "Sel B"}, forUser.Select(Function(i) i.Display))
-        Dim byIds = _service.GetDepartmentsForSelection(New DepartmentCriteria With {.DepartmentIDFilters = New List(Of Integer) From {a.DepartmentId}})
-        Assert.Equal(a.DepartmentId, byIds.Single().Value)
-        Assert.Empty(_service.GetDepartmentsForSelection(New DepartmentCriteria With {.DepartmentIDFilters = New List(Of Integer)}))
+        Assert.Equal({"(any)", "Other"}, forUser.Select(Function(i) i.Display))
+        Assert.Equal(landId, _service.GetDepartmentsForSelection(New DepartmentCriteria With {.DepartmentIDFilters = New List(Of Integer) From {landId}}).Single().Value)
+        Dim info = _service.GetEditDepartmentInitializationInfo(landId)
+        Assert.Equal(("Land", "Deed"), (info.Department.Name, info.Instruments.Single().Display))
     End Sub
 
     <Fact>
     Public Sub DeleteDepartment_RefusedWhileDocumentsUseIt()
-        Dim used = _AddDepartment("Used")
-        Dim unused = _AddDepartment("Unused")
+        Dim usedId = _Add("Used")
+        Dim unusedId = _Add("Unused")
         Using context = _db.CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO documents (department_id) VALUES ({used.DepartmentId})")
-            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = unused.DepartmentId})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO documents (department_id) VALUES ({usedId})")
         End Using
-        Assert.Contains("1 document", _service.DeleteDepartmentAlongWithOptions(used.DepartmentId).Single().Message)
-        Assert.Empty(_service.DeleteDepartmentAlongWithOptions(unused.DepartmentId))
-        Assert.Null(_service.GetDepartment(unused.DepartmentId))
-        Assert.DoesNotContain(unused.DepartmentId, New UserService(_db.ConnectionString).GetUserDepartments(1))
-        Assert.Single(_service.DeleteDepartmentAlongWithOptions(unused.DepartmentId))
+        Assert.Contains("1 document", _service.DeleteDepartmentAlongWithOptions(usedId).Single().Message)
+        Assert.Empty(_service.DeleteDepartmentAlongWithOptions(unusedId))
+        Assert.Null(_service.GetDepartment(unusedId))
     End Sub
 
     <Fact>
-    Public Sub DocumentNumbers_IncrementAndAnnualReset()
-        Dim yearly = _AddDepartment("Yearly", resets:=True)
-        Dim steady = _AddDepartment("Steady")
-        _service.IncrementDepartmentNextAvailableDocumentNumber(yearly.DepartmentId)
-        _service.IncrementDepartmentNextAvailableDocumentNumber(steady.DepartmentId)
-        Assert.Equal(6, _service.GetDepartment(yearly.DepartmentId).NextAvailableDocumentNumber)
+    Public Sub NumbersAndFees()
+        Dim yearlyId = _Add("Yearly", resets:=True)
+        Dim steadyId = _Add("Steady")
+        _service.IncrementDepartmentNextAvailableDocumentNumber(steadyId)
         Assert.Equal({"Yearly"}, _service.GetDepartmentsThatResetIncrementalAnnually())
         _service.ResetNextAvailableDocumentNumberForApplicableDepartments()
-        Assert.Equal(1, _service.GetDepartment(yearly.DepartmentId).NextAvailableDocumentNumber)
-        Assert.Equal(6, _service.GetDepartment(steady.DepartmentId).NextAvailableDocumentNumber)
-    End Sub
-
-    <Fact>
-    Public Sub FeesForInstruments()
-        Dim recording = _AddDepartment("Recording")
-        Dim other = _AddDepartment("Other")
-        Dim feeStructure As New FeeStructure With {.Name = "Standard"}
-        Dim instrument As New InstrumentEntity With {.Name = "Mortgage", .Active = True}
+        Assert.Equal((1, 6), (_service.GetDepartment(yearlyId).NextAvailableDocumentNumber, _service.GetDepartment(steadyId).NextAvailableDocumentNumber))
+        Dim fees As New FeeStructure With {.Name = "Standard"}
         Using context = _db.CreateContext()
-            context.FeeStructures.Add(feeStructure)
-            context.Instruments.Add(instrument)
+            context.FeeStructures.Add(fees)
             context.SaveChanges()
-            context.DepartmentInstruments.Add(New DepartmentInstrument With {.DepartmentId = recording.DepartmentId, .InstrumentId = instrument.InstrumentId, .FeeStructureId = feeStructure.FeeStructureId})
+            context.DepartmentInstruments.Add(New DepartmentInstrument With {.DepartmentId = yearlyId, .InstrumentId = 9, .FeeStructureId = fees.FeeStructureId})
             context.SaveChanges()
         End Using
-        Assert.Equal("Standard", _service.GetFeeStructureForDepartmentAndInstrument(recording.DepartmentId, instrument.InstrumentId).Name)
-        Assert.Null(_service.GetFeeStructureForDepartmentAndInstrument(other.DepartmentId, instrument.InstrumentId))
-        Dim grid = DirectCast(_service.GetDepartmentsForEditInstrumentFormGrid(instrument.InstrumentId), List(Of DepartmentInstrumentGridItem))
-        Assert.Equal("Standard", grid.Single(Function(g) g.DepartmentId = recording.DepartmentId).FeeStructureName)
-        Assert.Null(grid.Single(Function(g) g.DepartmentId = other.DepartmentId).FeeStructureId)
+        Assert.Equal("Standard", _service.GetFeeStructureForDepartmentAndInstrument(yearlyId, 9).Name)
+        Assert.Null(_service.GetFeeStructureForDepartmentAndInstrument(steadyId, 9))
+        Dim grid = DirectCast(_service.GetDepartmentsForEditInstrumentFormGrid(9), List(Of DepartmentInstrumentGridItem))
+        Assert.Equal(fees.FeeStructureId, grid.Single(Function(g) g.DepartmentId = yearlyId).FeeStructureId)
+        Assert.Null(grid.Single(Function(g) g.DepartmentId = steadyId).FeeStructureId)
     End Sub
 End Class

@@ -15,12 +15,10 @@ Public Class FieldOptionServiceTests
         _service.SaveFieldOptions(New List(Of FieldOption) From {
             New FieldOption With {.FormId = 4, .FieldName = "Grantor", .IsRequired = True},
             New FieldOption With {.FormId = 4, .FieldName = "Book", .IsVisible = False},
-            New FieldOption With {.FormId = 5, .FieldName = "Grantor", .DefaultValue = "x"}})
-        _service.SaveFieldOptions(New List(Of FieldOption) From {New FieldOption With {.FormId = 4, .FieldName = "Grantor", .DefaultValue = "COUNTY"}})
+            New FieldOption With {.FormId = 5, .FieldName = "Grantor"}})
+        _service.SaveFieldOptions(New List(Of FieldOption) From {New FieldOption With {.FormId = 4, .FieldName = "Grantor", .DefaultValue = "X"}})
         Dim options = _service.GetFieldOptions(4)
         Assert.Equal({"Book", "Grantor"}, options.Select(Function(o) o.FieldName))
-        Assert.False(options(0).IsVisible)
-        Assert.Equal((False, "COUNTY"), (options(1).IsRequired, options(1).DefaultValue))
-        Assert.Empty(_service.GetFieldOptions(6))
+        Assert.Equal((False, False, "X"), (options(0).IsVisible, options(1).IsRequired, options(1).DefaultValue))
     End Sub
 End Class

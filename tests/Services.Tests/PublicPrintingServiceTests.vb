@@ -18,28 +18,25 @@ Public Class PublicPrintingServiceTests
         Assert.False(_service.ArePublicPrintingOptionsSet())
         Assert.Contains("not set", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
         Dim departments As New DepartmentService(_db.ConnectionString)
-        Dim publicDepartment As New Department With {.Name = "Public"}
-        departments.SaveDepartment(publicDepartment, True)
-        _service.SavePublicPrintingOptions(publicDepartment.DepartmentId, 0)
+        Dim department As New Department With {.Name = "Public"}
+        departments.SaveDepartment(department, True)
+        _service.SavePublicPrintingOptions(department.DepartmentId, 0)
         Assert.False(_service.ArePublicPrintingOptionsSet())
-        _service.SavePublicPrintingOptions(publicDepartment.DepartmentId, 3)
+        _service.SavePublicPrintingOptions(department.DepartmentId, 3)
         Assert.True(_service.ArePublicPrintingOptionsSet())
-
-        Dim refused = _service.DoesUserHaveAccessToPublicPrintingDepartment(1)
-        Assert.False(refused.CanAccess)
-        Assert.Contains("not assigned", refused.Reason)
+        Assert.Contains("not assigned", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
         Using context = _db.CreateContext()
-            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = publicDepartment.DepartmentId})
+            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = department.DepartmentId})
             context.SaveChanges()
         End Using
         Assert.True(_service.DoesUserHaveAccessToPublicPrintingDepartment(1).CanAccess)
-
         Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
         Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
-        Assert.Equal((publicDepartment.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
+        Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
         Assert.Throws(Of ArgumentException)(Sub() _service.GetPublicPrintingOptionsInitializationInfo(0))
-
-        departments.DeleteDepartmentAlongWithOptions(publicDepartment.DepartmentId)
+        ' Deleting the department takes its assignments and the option with it.
+        departments.DeleteDepartmentAlongWithOptions(department.DepartmentId)
         Assert.False(_service.ArePublicPrintingOptionsSet())
+        Assert.Empty(New UserService(_db.ConnectionString).GetUserDepartments(1))
     End Sub
 End Class

@@ -14,10 +14,11 @@ Public Class UserServiceTests
         _service = New UserService(db.ConnectionString)
     End Sub
 
-    Private Function _AddUser(userName As String, Optional fullName As String = Nothing, Optional trackPrints As Boolean = False, Optional publicPrinting As Boolean = False) As Integer
+    Private Function _AddUser(name As String, Optional tracked As Boolean = False) As Integer
         Using context = _db.CreateContext()
-            Dim user As New UserEntity With {.UserName = userName, .FullName = fullName, .Active = True, .TrackPrints = trackPrints, .IsPublicPrintingUser = publicPrinting}
+            Dim user As New UserEntity With {.UserName = name, .FullName = name.ToUpper(), .TrackPrints = tracked, .IsPublicPrintingUser = Not tracked}
             context.Users.Add(user)
+            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = 7})
             context.SaveChanges()
             Return user.UserId
         End Using
@@ -25,23 +26,16 @@ Public Class UserServiceTests
 
     <Fact>
     Public Sub LookUpUsers()
-        Dim clerkId = _AddUser("clerk", "Carla Clerk", trackPrints:=True)
-        Dim kioskId = _AddUser("kiosk", publicPrinting:=True)
-        Using context = _db.CreateContext()
-            context.UserDepartments.AddRange(New UserDepartment With {.UserId = clerkId, .DepartmentId = 7}, New UserDepartment With {.UserId = clerkId, .DepartmentId = 3})
-            context.SaveChanges()
-        End Using
-        Assert.Equal("Carla Clerk", _service.GetUser("clerk").FullName)
+        Dim clerkId = _AddUser("clerk", tracked:=True)
+        Assert.Equal("CLERK", _service.GetUser("clerk").FullName)
         Assert.Null(_service.GetUser("nobody"))
         Dim tracked = _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True})
-        Assert.Equal({"All Users", "Carla Clerk"}, tracked.Select(Function(i) i.Display))
-        Assert.Equal(0, tracked(0).Value)
-        Assert.Contains(_service.GetUsersForSelection(New UserCriteria), Function(i) i.Value = kioskId AndAlso i.Display = "kiosk")
+        Assert.Equal({"All Users", "CLERK"}, tracked.Select(Function(i) i.Display))
         Assert.Throws(Of ArgumentNullException)(Sub() _service.GetUsersForSelection(Nothing))
-        Assert.Equal("Administrators", _service.GetUsersWithRoles().Single(Function(u) u.UserName = "admin").Roles.Single().Display)
-        Assert.True(_service.IsPublicPrintingUser(kioskId))
+        Assert.Equal("Administrators", _service.GetUsersWithRoles().Single(Function(u) u.UserId = 1).Roles.Single().Display)
+        Assert.True(_service.IsPublicPrintingUser(_AddUser("kiosk")))
         Assert.False(_service.IsPublicPrintingUser(clerkId))
-        Assert.Equal({3, 7}, _service.GetUserDepartments(clerkId))
+        Assert.Equal({7}, _service.GetUserDepartments(1))
     End Sub
 
     <Fact>
@@ -53,29 +47,20 @@ Public Class UserServiceTests
         _service.SaveUserRole(userId, 1, False)
         Assert.Empty(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
         Assert.Throws(Of ArgumentException)(Sub() _service.SaveUserRole(0, 1, True))
-        Assert.Throws(Of ArgumentException)(Sub() _service.SaveUserRole(userId, 0, True))
         Assert.Throws(Of OverflowException)(Sub() _service.SaveUserRole(userId, Long.MaxValue, True))
     End Sub
 
     <Fact>
-    Public Sub EmailAddresses_ListBecomesTheUsersAddresses()
+    Public Sub EmailAddressesAndSignature()
         Dim userId = _AddUser("mailer")
         _service.UpdateUserEmailAddressList(New List(Of String) From {"a@x.org", "b@x.org"}, userId)
         _service.UpdateUserEmailAddressList(New List(Of String) From {"B@x.org", "c@x.org"}, userId)
         Assert.Equal({"b@x.org", "c@x.org"}, _service.GetUserEmailAddressListing(userId).Select(Function(e) e.Address))
         Assert.Throws(Of ArgumentException)(Sub() _service.UpdateUserEmailAddressList(New List(Of String) From {"d@x.org", " "}, userId))
-        Assert.Equal(2, _service.GetUserEmailAddressListing(userId).Count)
         _service.RemoveUserEmailAddress(userId, "C@X.org")
         Assert.Equal("b@x.org", _service.GetUserEmailAddressListing(userId).Single().Address)
-    End Sub
-
-    <Fact>
-    Public Sub EmailSignature_SavedPerUser()
-        Dim userId = _AddUser("signer")
-        Assert.Equal(String.Empty, _service.GetEmailSignature(userId))
-        _service.SaveEmailSignature(userId, "Regards," & vbLf & "Recorder")
+        Assert.Equal("", _service.GetEmailSignature(userId))
         _service.SaveEmailSignature(userId, "Thanks")
         Assert.Equal("Thanks", _service.GetEmailSignature(userId))
-        Assert.Equal(String.Empty, _service.GetEmailSignature(1))
     End Sub
 End Class

@@ -1,8 +1,6 @@
-Imports DocuProCommon.POCO.Lookups
-
 Namespace POCO.InitializationInfo
     Public Class EditDepartmentInitializationInfo
         Public Property Department As Department
-        Public Property Instruments As List(Of StandardComboBoxItem)
+        Public Property Instruments As List(Of Lookups.StandardComboBoxItem)
     End Class
 End Namespace
