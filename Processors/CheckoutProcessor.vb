@@ -1,6 +1,5 @@
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>Checkouts: an item held by one user, at one workstation, in one application.</summary>
 Partial Public Class CheckoutProcessor
@@ -21,7 +20,7 @@ Partial Public Class CheckoutProcessor
         Using context = CreateContext()
             Dim row = context.Checkouts.FirstOrDefault(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType)
             If row Is Nothing Then
-                row = New Checkout With {.ItemId = itemId, .ItemType = itemType, .UserId = userId, .Workstation = workstation, .ApplicationId = applicationId}
+                row = New CheckOutItem With {.ItemId = itemId, .ItemType = itemType, .UserId = userId, .Workstation = workstation, .ApplicationId = applicationId}
                 context.Checkouts.Add(row)
             ElseIf Not _IsHeldBy(row, userId, workstation, applicationId) Then
                 Throw New InvalidOperationException($"Item {itemId} is checked out by user {row.UserId} on {row.Workstation}.")
@@ -57,10 +56,9 @@ Partial Public Class CheckoutProcessor
 
     Public Function GetCheckouts() As List(Of CheckOutItem)
         Using context = CreateContext()
-            Return context.Checkouts.OrderBy(Function(c) c.CheckOutDate).Select(Function(c) New CheckOutItem With {
-                .CheckoutId = c.CheckoutId, .ItemId = c.ItemId, .ItemType = c.ItemType, .UserId = c.UserId,
-                .UserName = context.Users.Where(Function(u) u.UserId = c.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
-                .Workstation = c.Workstation, .ApplicationId = c.ApplicationId, .CheckOutDate = c.CheckOutDate}).ToList()
+            Dim items = context.Checkouts.OrderBy(Function(c) c.CheckOutDate).ToList()
+            items.ForEach(Sub(c) c.UserName = context.Users.Find(c.UserId)?.UserName)
+            Return items
         End Using
     End Function
 
@@ -71,7 +69,7 @@ Partial Public Class CheckoutProcessor
     End Sub
 #End Region
 #Region " Private Methods "
-    Private Shared Function _IsHeldBy(row As Checkout, userId As Integer, workstation As String, applicationId As String) As Boolean
+    Private Shared Function _IsHeldBy(row As CheckOutItem, userId As Integer, workstation As String, applicationId As String) As Boolean
         Return row.UserId = userId AndAlso row.Workstation = workstation AndAlso row.ApplicationId = applicationId
     End Function
 #End Region

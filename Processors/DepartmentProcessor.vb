@@ -4,7 +4,7 @@ Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>Departments, their document numbering, and the fee structure each gives an instrument.</summary>
+''' <summary>Departments, their document numbers, and the fee structure each gives an instrument.</summary>
 Partial Public Class DepartmentProcessor
     Inherits ProcessorBase
 
@@ -24,16 +24,14 @@ Partial Public Class DepartmentProcessor
         End Using
     End Function
 
-    ' An id of 0 adds the department and sets its new id.
+    ' An id of 0 adds the department, and its new id is set.
     Public Function SaveDepartment(department As Department, doValidation As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
             If doValidation Then
                 Dim name As String = If(department.Name, "").Trim().ToLower()
-                If name = "" Then
-                    items.Add(New ValidationItem("Name", "A department needs a name."))
-                ElseIf context.Departments.Any(Function(d) d.DepartmentId <> department.DepartmentId AndAlso d.Name.ToLower() = name) Then
-                    items.Add(New ValidationItem("Name", $"Another department is named {department.Name}."))
+                If name = "" OrElse context.Departments.Any(Function(d) d.DepartmentId <> department.DepartmentId AndAlso d.Name.ToLower() = name) Then
+                    items.Add(New ValidationItem("Name", "A department needs a name of its own."))
                 End If
                 If department.UsesIncrementalNumbering AndAlso department.NextAvailableDocumentNumber < 1 Then
                     items.Add(New ValidationItem("NextAvailableDocumentNumber", "The next document number must be at least 1."))
@@ -46,27 +44,22 @@ Partial Public Class DepartmentProcessor
         Return items
     End Function
 
-    ' Its instruments' fee structures, its users' assignments and the public printing option that
-    ' names it go with it.
+    ' Its instruments' fee structures, its users and the public printing option naming it go too.
     Public Function DeleteDepartmentAlongWithOptions(departmentId As Integer) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
-            Dim department = context.Departments.Find(departmentId)
-            Dim documents As Integer = context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM documents WHERE department_id = {departmentId}").Single()
-            If department Is Nothing Then
-                items.Add(New ValidationItem("DepartmentId", $"No department has the id {departmentId}."))
-            ElseIf documents > 0 Then
-                items.Add(New ValidationItem("DepartmentId", $"{department.Name} can't be deleted: {documents} document(s) use it."))
-            Else
-                Using transaction = context.Database.BeginTransaction()
-                    context.DepartmentInstruments.Where(Function(di) di.DepartmentId = departmentId).ExecuteDelete()
-                    context.UserDepartments.Where(Function(ud) ud.DepartmentId = departmentId).ExecuteDelete()
-                    context.Options.Where(Function(o) o.OptionKey = "public_printing_department" AndAlso o.OptionValue = departmentId.ToString()).ExecuteDelete()
-                    context.Departments.Remove(department)
-                    context.SaveChanges()
-                    transaction.Commit()
-                End Using
+            Dim used As Integer = context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM documents WHERE department_id = {departmentId}").Single()
+            If used > 0 Then
+                items.Add(New ValidationItem("DepartmentId", $"The department can't be deleted: {used} document(s) use it."))
+                Return items
             End If
+            Using transaction = context.Database.BeginTransaction()
+                context.DepartmentInstruments.Where(Function(x) x.DepartmentId = departmentId).ExecuteDelete()
+                context.UserDepartments.Where(Function(x) x.DepartmentId = departmentId).ExecuteDelete()
+                context.Options.Where(Function(x) x.OptionKey = "public_printing_department" AndAlso x.OptionValue = departmentId.ToString()).ExecuteDelete()
+                context.Departments.Where(Function(x) x.DepartmentId = departmentId).ExecuteDelete()
+                transaction.Commit()
+            End Using
         End Using
         Return items
     End Function
@@ -79,16 +72,15 @@ Partial Public Class DepartmentProcessor
     End Function
 
     Public Function GetDepartmentName(departmentId As Integer) As String
-        Using context = CreateContext()
-            Return If(context.Departments.Where(Function(d) d.DepartmentId = departmentId).Select(Function(d) d.Name).FirstOrDefault(), "")
-        End Using
+        Return If(GetDepartment(departmentId)?.Name, "")
     End Function
 
     ' The user's departments when a user is given, those of the id filters when given, else all.
     Public Function GetDepartmentsForSelection(criteria As DepartmentCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim query = context.Departments.AsQueryable()
-            If criteria.UserId.HasValue Then query = query.Where(Function(d) context.UserDepartments.Any(Function(ud) ud.UserId = criteria.UserId.Value AndAlso ud.DepartmentId = d.DepartmentId))
+            If criteria.UserId.HasValue Then query = From d In query Join ud In context.UserDepartments On d.DepartmentId Equals ud.DepartmentId
+                                                     Where ud.UserId = criteria.UserId.Value Select d
             If criteria.DepartmentIDFilters IsNot Nothing Then query = query.Where(Function(d) criteria.DepartmentIDFilters.Contains(d.DepartmentId))
             Dim items = query.OrderBy(Function(d) d.Name).Select(Function(d) New StandardComboBoxItem With {.Value = d.DepartmentId, .Display = d.Name}).ToList()
             If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, criteria.AdditionalFirstItemText))
@@ -98,9 +90,7 @@ Partial Public Class DepartmentProcessor
 #End Region
 #Region " Document Numbers "
     Public Sub IncrementDepartmentNextAvailableDocumentNumber(departmentId As Integer)
-        Using context = CreateContext()
-            context.Database.ExecuteSql($"UPDATE departments SET next_available_document_number = next_available_document_number + 1 WHERE department_id = {departmentId}")
-        End Using
+        _Execute($"UPDATE departments SET next_available_document_number = next_available_document_number + 1 WHERE department_id = {departmentId}")
     End Sub
 
     ' Their names.
@@ -111,9 +101,7 @@ Partial Public Class DepartmentProcessor
     End Function
 
     Public Sub ResetNextAvailableDocumentNumberForApplicableDepartments()
-        Using context = CreateContext()
-            context.Database.ExecuteSql($"UPDATE departments SET next_available_document_number = 1 WHERE reset_incremental_annually")
-        End Using
+        _Execute($"UPDATE departments SET next_available_document_number = 1 WHERE reset_incremental_annually")
     End Sub
 #End Region
 #Region " Instruments "
@@ -130,8 +118,16 @@ Partial Public Class DepartmentProcessor
         Using context = CreateContext()
             Return context.Departments.OrderBy(Function(d) d.Name).Select(Function(d) New DepartmentInstrumentGridItem With {
                 .DepartmentId = d.DepartmentId, .DepartmentName = d.Name,
-                .FeeStructureId = context.DepartmentInstruments.Where(Function(di) di.DepartmentId = d.DepartmentId AndAlso di.InstrumentId = instrumentID).Select(Function(di) di.FeeStructureId).FirstOrDefault()}).ToList()
+                .FeeStructureId = context.DepartmentInstruments.Where(Function(x) x.DepartmentId = d.DepartmentId AndAlso x.InstrumentId = instrumentID).
+                    Select(Function(x) x.FeeStructureId).FirstOrDefault()}).ToList()
         End Using
     End Function
+#End Region
+#Region " Private Methods "
+    Private Sub _Execute(sql As FormattableString)
+        Using context = CreateContext()
+            context.Database.ExecuteSql(sql)
+        End Using
+    End Sub
 #End Region
 End Class

@@ -11,12 +11,13 @@ Partial Public Class DocuProContext
     Public Property Instruments As DbSet(Of InstrumentEntity)
     Public Property FeeStructures As DbSet(Of FeeStructure)
     Public Property DepartmentInstruments As DbSet(Of DepartmentInstrument)
-    Public Property Checkouts As DbSet(Of Checkout)
+    Public Property Checkouts As DbSet(Of CheckOutItem)
     Public Property FieldOptions As DbSet(Of FieldOption)
 #End Region
     Private Sub _ConfigureUsers(modelBuilder As ModelBuilder)
         ' The instruments area sets this key too; twice is harmless.
         modelBuilder.Entity(Of InstrumentEntity)().HasKey(Function(x) x.InstrumentId)
+        modelBuilder.Entity(Of CheckOutItem)().Ignore(Function(x) x.UserName).HasKey(Function(x) x.CheckoutId)
     End Sub
 End Class
 End Namespace

@@ -5,14 +5,4 @@ Namespace Data
         Public Property UserId As Integer
         Public Property DepartmentId As Integer
     End Class
-
-    Public Class Checkout
-        Public Property CheckoutId As Integer
-        Public Property ItemId As Integer
-        Public Property ItemType As Integer
-        Public Property UserId As Integer
-        Public Property Workstation As String
-        Public Property ApplicationId As String
-        Public Property CheckOutDate As DateTime
-    End Class
 End Namespace
