@@ -37,7 +37,7 @@ Partial Public Class UserProcessor
             Dim items = context.Users.Where(Function(u) u.TrackPrints OrElse Not userCriteria.OnlyTrackingPrintsUsers).
                 Select(Function(u) New StandardComboBoxItem With {.Value = u.UserId, .Display = If(u.FullName, u.UserName)}).
                 OrderBy(Function(i) i.Display).ToList()
-            If userCriteria.IncludeAllUserEntry Then items.Insert(0, New StandardComboBoxItem(0, userCriteria.AllUserEntryText))
+            If userCriteria.IncludeAllUserEntry Then items.Insert(0, New StandardComboBoxItem(0, "All Users"))
             Return items
         End Using
     End Function

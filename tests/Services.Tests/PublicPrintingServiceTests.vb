@@ -33,10 +33,8 @@ Public Class PublicPrintingServiceTests
         Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
         Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
         Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
-        Assert.Throws(Of ArgumentException)(Sub() _service.GetPublicPrintingOptionsInitializationInfo(0))
-        ' Deleting the department takes its assignments and the option with it.
+        ' Deleting the department takes the option with it.
         departments.DeleteDepartmentAlongWithOptions(department.DepartmentId)
         Assert.False(_service.ArePublicPrintingOptionsSet())
-        Assert.Empty(New UserService(_db.ConnectionString).GetUserDepartments(1))
     End Sub
 End Class

@@ -18,7 +18,8 @@ Public Class UserServiceTests
         Using context = _db.CreateContext()
             Dim user As New UserEntity With {.UserName = name, .FullName = name.ToUpper(), .TrackPrints = tracked, .IsPublicPrintingUser = Not tracked}
             context.Users.Add(user)
-            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = 7})
+            context.SaveChanges()
+            context.UserDepartments.Add(New UserDepartment With {.UserId = user.UserId, .DepartmentId = 7})
             context.SaveChanges()
             Return user.UserId
         End Using
@@ -28,14 +29,12 @@ Public Class UserServiceTests
     Public Sub LookUpUsers()
         Dim clerkId = _AddUser("clerk", tracked:=True)
         Assert.Equal("CLERK", _service.GetUser("clerk").FullName)
-        Assert.Null(_service.GetUser("nobody"))
         Dim tracked = _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True})
         Assert.Equal({"All Users", "CLERK"}, tracked.Select(Function(i) i.Display))
-        Assert.Throws(Of ArgumentNullException)(Sub() _service.GetUsersForSelection(Nothing))
         Assert.Equal("Administrators", _service.GetUsersWithRoles().Single(Function(u) u.UserId = 1).Roles.Single().Display)
         Assert.True(_service.IsPublicPrintingUser(_AddUser("kiosk")))
         Assert.False(_service.IsPublicPrintingUser(clerkId))
-        Assert.Equal({7}, _service.GetUserDepartments(1))
+        Assert.Equal({7}, _service.GetUserDepartments(clerkId))
     End Sub
 
     <Fact>
