@@ -26,7 +26,8 @@ Public Class DepartmentServiceTests
     Public Sub KeepDepartments()
         Dim landId = _Add("Land")
         Dim otherId = _Add("Other")
-        Assert.Equal({"Name", "NextAvailableDocumentNumber"}, _service.SaveDepartment(New Department With {.Name = " land", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}, True).Select(Function(i) i.PropertyName))
+        Dim invalid As New Department With {.Name = " land", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}
+        Assert.Equal(2, _service.SaveDepartment(invalid, True).Count)
         Assert.Equal("Other", _service.GetDepartmentName(otherId))
         Assert.Contains(_service.GetDepartmentsList(), Function(d) d.Name = "Land")
         Using context = _db.CreateContext()

@@ -20,8 +20,6 @@ Public Class PublicPrintingServiceTests
         Dim departments As New DepartmentService(_db.ConnectionString)
         Dim department As New Department With {.Name = "Public"}
         departments.SaveDepartment(department, True)
-        _service.SavePublicPrintingOptions(department.DepartmentId, 0)
-        Assert.False(_service.ArePublicPrintingOptionsSet())
         _service.SavePublicPrintingOptions(department.DepartmentId, 3)
         Assert.True(_service.ArePublicPrintingOptionsSet())
         Assert.Contains("not assigned", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)

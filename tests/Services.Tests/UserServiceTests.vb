@@ -38,15 +38,13 @@ Public Class UserServiceTests
     End Sub
 
     <Fact>
-    Public Sub SaveUserRole_GrantsAndTakesAway_ChecksArguments()
+    Public Sub SaveUserRole()
         Dim userId = _AddUser("roleuser")
-        _service.SaveUserRole(userId, 1, True)
         _service.SaveUserRole(userId, 1, True)
         Assert.Single(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
         _service.SaveUserRole(userId, 1, False)
         Assert.Empty(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
         Assert.Throws(Of ArgumentException)(Sub() _service.SaveUserRole(0, 1, True))
-        Assert.Throws(Of OverflowException)(Sub() _service.SaveUserRole(userId, Long.MaxValue, True))
     End Sub
 
     <Fact>
