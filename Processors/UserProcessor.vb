@@ -93,11 +93,9 @@ Partial Public Class UserProcessor
         End Using
     End Sub
 
-    ' The signature is the user's own email_signature option.
+    ' The signature is the user's email_signature option (else the office-wide one).
     Public Function GetEmailSignature(userId As Integer) As String
-        Using context = CreateContext()
-            Return If(context.Options.Where(Function(o) o.OptionKey = "email_signature" AndAlso o.UserId = userId).Select(Function(o) o.OptionValue).FirstOrDefault(), "")
-        End Using
+        Return New UtilitiesProcessor(ConnectionString).GetOption(New OptionCriteria With {.OptionKey = "email_signature", .UserId = userId})
     End Function
 
     Public Sub SaveEmailSignature(userId As Integer, signature As String)
