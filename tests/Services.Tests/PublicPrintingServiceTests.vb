@@ -1,0 +1,38 @@
+Imports DocuProCommon.POCO
+Imports Processors.Data
+Imports Xunit
+
+Public Class PublicPrintingServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _db As DatabaseFixture
+    Private ReadOnly _service As PublicPrintingService
+
+    Public Sub New(db As DatabaseFixture)
+        _db = db
+        _service = New PublicPrintingService(db.ConnectionString)
+    End Sub
+
+    <Fact>
+    Public Sub PublicPrintingOptions_AccessAndWhyNot()
+        Assert.False(_service.ArePublicPrintingOptionsSet())
+        Assert.Contains("not set", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
+        Dim departments As New DepartmentService(_db.ConnectionString)
+        Dim department As New Department With {.Name = "Public"}
+        departments.SaveDepartment(department, True)
+        _service.SavePublicPrintingOptions(department.DepartmentId, 3)
+        Assert.True(_service.ArePublicPrintingOptionsSet())
+        Assert.Contains("not assigned", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
+        Using context = _db.CreateContext()
+            context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = department.DepartmentId})
+            context.SaveChanges()
+        End Using
+        Assert.True(_service.DoesUserHaveAccessToPublicPrintingDepartment(1).CanAccess)
+        Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
+        Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
+        Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
+        ' Deleting the department takes the option with it.
+        departments.DeleteDepartmentAlongWithOptions(department.DepartmentId)
+        Assert.False(_service.ArePublicPrintingOptionsSet())
+    End Sub
+End Class

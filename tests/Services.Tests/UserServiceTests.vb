@@ -1,0 +1,63 @@
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports Processors.Data
+Imports Xunit
+
+Public Class UserServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _db As DatabaseFixture
+    Private ReadOnly _service As UserService
+
+    Public Sub New(db As DatabaseFixture)
+        _db = db
+        _service = New UserService(db.ConnectionString)
+    End Sub
+
+    Private Function _AddUser(name As String, Optional tracked As Boolean = False) As Integer
+        Using context = _db.CreateContext()
+            Dim user As New UserEntity With {.UserName = name, .FullName = name.ToUpper(), .TrackPrints = tracked, .IsPublicPrintingUser = Not tracked}
+            context.Users.Add(user)
+            context.SaveChanges()
+            context.UserDepartments.Add(New UserDepartment With {.UserId = user.UserId, .DepartmentId = 7})
+            context.SaveChanges()
+            Return user.UserId
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub LookUpUsers()
+        Dim clerkId = _AddUser("clerk", tracked:=True)
+        Assert.Equal("CLERK", _service.GetUser("clerk").FullName)
+        Dim tracked = _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True})
+        Assert.Equal({"All Users", "CLERK"}, tracked.Select(Function(i) i.Display))
+        Assert.Equal("Administrators", _service.GetUsersWithRoles().Single(Function(u) u.UserId = 1).Roles.Single().Display)
+        Assert.True(_service.IsPublicPrintingUser(_AddUser("kiosk")))
+        Assert.False(_service.IsPublicPrintingUser(clerkId))
+        Assert.Equal({7}, _service.GetUserDepartments(clerkId))
+    End Sub
+
+    <Fact>
+    Public Sub SaveUserRole()
+        Dim userId = _AddUser("roleuser")
+        _service.SaveUserRole(userId, 1, True)
+        Assert.Single(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
+        _service.SaveUserRole(userId, 1, False)
+        Assert.Empty(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
+        Assert.Throws(Of ArgumentException)(Sub() _service.SaveUserRole(0, 1, True))
+    End Sub
+
+    <Fact>
+    Public Sub EmailAddressesAndSignature()
+        Dim userId = _AddUser("mailer")
+        _service.UpdateUserEmailAddressList(New List(Of String) From {"a@x.org", "b@x.org"}, userId)
+        _service.UpdateUserEmailAddressList(New List(Of String) From {"B@x.org", "c@x.org"}, userId)
+        Assert.Equal({"b@x.org", "c@x.org"}, _service.GetUserEmailAddressListing(userId).Select(Function(e) e.Address))
+        Assert.Throws(Of ArgumentException)(Sub() _service.UpdateUserEmailAddressList(New List(Of String) From {"d@x.org", " "}, userId))
+        _service.RemoveUserEmailAddress(userId, "C@X.org")
+        Assert.Equal("b@x.org", _service.GetUserEmailAddressListing(userId).Single().Address)
+        Assert.Equal("", _service.GetEmailSignature(userId))
+        _service.SaveEmailSignature(userId, "Thanks")
+        Assert.Equal("Thanks", _service.GetEmailSignature(userId))
+    End Sub
+End Class
