@@ -13,5 +13,11 @@ Namespace POCO.Lookups
 
         Public Property Value As Integer
         Public Property Display As String
+        ''' <summary>The same text as Display, under the name that some services read.</summary>
+        Public ReadOnly Property DisplayText As String
+            Get
+                Return Display
+            End Get
+        End Property
     End Class
 End Namespace

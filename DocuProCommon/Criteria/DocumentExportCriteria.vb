@@ -1,0 +1,10 @@
+Namespace Criteria
+    Public Class DocumentExportCriteria
+        Public Property DocumentIds As List(Of Integer)
+        Public Property StartDate As Date?
+        Public Property EndDate As Date?
+        Public Property DepartmentId As Integer?
+        ''' <summary>Leaves out documents that have no public image.</summary>
+        Public Property IsForNDRINExport As Boolean
+    End Class
+End Namespace

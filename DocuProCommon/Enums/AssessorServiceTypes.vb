@@ -1,0 +1,7 @@
+Namespace Enums
+    Public Enum AssessorServiceTypes
+        None
+        Eagle
+        Orion
+    End Enum
+End Namespace

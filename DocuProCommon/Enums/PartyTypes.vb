@@ -1,0 +1,6 @@
+Namespace Enums
+    Public Enum PartyTypes
+        Grantor = 1
+        Grantee = 2
+    End Enum
+End Namespace

@@ -1,0 +1,7 @@
+Namespace POCO
+    Public Class DocumentIdNumberRecordDate
+        Public Property DocumentId As Integer
+        Public Property DocumentNumber As String
+        Public Property RecordDate As Date?
+    End Class
+End Namespace

@@ -1,0 +1,6 @@
+Namespace POCO
+    Public Class MinimalDocumentSearchResult
+        Public Property DocumentId As Integer
+        Public Property DocumentNumber As String
+    End Class
+End Namespace

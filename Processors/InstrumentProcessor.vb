@@ -1,0 +1,12 @@
+''' <summary>Instruments: the instruments area's file replaces this header at merge.</summary>
+Partial Public Class InstrumentProcessor
+    Inherits ProcessorBase
+
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+End Class
