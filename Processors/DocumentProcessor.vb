@@ -48,7 +48,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetDocumentEntity(documentId As Integer) As DocumentEntity
         Using context = CreateContext()
-            Return context.Documents.AsNoTracking().FirstOrDefault(Function(d) d.DocumentId = documentId)
+            Return context.Documents.FirstOrDefault(Function(d) d.DocumentId = documentId)
         End Using
     End Function
 
@@ -58,9 +58,9 @@ Partial Public Class DocumentProcessor
 
     Public Function GetDocumentEntityByNumber(documentNumber As String, departmentFilter As Integer?, includeDocInstruments As Boolean) As DocumentEntity
         Using context = CreateContext()
-            Dim document = _ByNumber(context, documentNumber, departmentFilter).AsNoTracking().OrderBy(Function(d) d.DocumentId).FirstOrDefault()
+            Dim document = _ByNumber(context, documentNumber, departmentFilter).OrderBy(Function(d) d.DocumentId).FirstOrDefault()
             If document IsNot Nothing AndAlso includeDocInstruments Then
-                document.DocumentInstruments = context.DocumentInstruments.AsNoTracking().Where(Function(i) i.DocumentId = document.DocumentId).
+                document.DocumentInstruments = context.DocumentInstruments.Where(Function(i) i.DocumentId = document.DocumentId).
                     OrderBy(Function(i) i.SortOrder).ToList()
             End If
             Return document
@@ -70,10 +70,10 @@ Partial Public Class DocumentProcessor
     ''' <summary>The instrument marked primary, else the first by sort order; Nothing when the document has none.</summary>
     Public Function GetPrimaryDocumentInstrumentEntity(documentID As Integer, includeInstrumentEntity As Boolean) As DocumentInstrumentEntity
         Using context = CreateContext()
-            Dim docInstrument = context.DocumentInstruments.AsNoTracking().Where(Function(i) i.DocumentId = documentID).
+            Dim docInstrument = context.DocumentInstruments.Where(Function(i) i.DocumentId = documentID).
                 OrderByDescending(Function(i) i.IsPrimary).ThenBy(Function(i) i.SortOrder).FirstOrDefault()
             If docInstrument IsNot Nothing AndAlso includeInstrumentEntity Then
-                docInstrument.Instrument = context.Instruments.AsNoTracking().FirstOrDefault(Function(i) i.InstrumentId = docInstrument.InstrumentId)
+                docInstrument.Instrument = context.Instruments.FirstOrDefault(Function(i) i.InstrumentId = docInstrument.InstrumentId)
             End If
             Return docInstrument
         End Using
@@ -87,7 +87,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetDocumentClasses(documentId As Integer) As List(Of DocumentClass)
         Using context = CreateContext()
-            Return context.DocumentClasses.AsNoTracking().Where(Function(c) c.DocumentId = documentId).OrderBy(Function(c) c.Name).ToList()
+            Return context.DocumentClasses.Where(Function(c) c.DocumentId = documentId).OrderBy(Function(c) c.Name).ToList()
         End Using
     End Function
 
@@ -111,18 +111,13 @@ Partial Public Class DocumentProcessor
         _UpdateDocument(documentId, Sub(d) d.LastModifiedDate = Now)
     End Sub
 
-    ''' <summary>Removes the document with the rows that hang on it.</summary>
     Public Sub RemoveDocument(documentId As Integer)
         Using context = CreateContext()
-            context.DocumentInstruments.RemoveRange(context.DocumentInstruments.Where(Function(i) i.DocumentId = documentId))
-            context.Images.RemoveRange(context.Images.Where(Function(i) i.DocumentId = documentId))
-            context.RelatedDocuments.RemoveRange(context.RelatedDocuments.Where(Function(r) r.DocumentId = documentId OrElse r.RelatedId = documentId))
-            context.AssessorNumbers.RemoveRange(context.AssessorNumbers.Where(Function(a) a.DocumentId = documentId))
-            context.DocumentClasses.RemoveRange(context.DocumentClasses.Where(Function(c) c.DocumentId = documentId))
-            context.Documents.RemoveRange(context.Documents.Where(Function(d) d.DocumentId = documentId))
-            context.Database.ExecuteSql($"DELETE FROM parties WHERE document_id = {documentId}")
-            context.Database.ExecuteSql($"DELETE FROM legals WHERE document_id = {documentId}")
-            context.SaveChanges()
+            For Each table In {"document_instruments", "images", "assessor_numbers", "document_classes", "parties", "legals", "documents"}
+                ' The table names are this list's own; only the id goes in as a parameter.
+                context.Database.ExecuteSqlRaw($"DELETE FROM {table} WHERE document_id = {{0}}", documentId)
+            Next
+            context.RelatedDocuments.Where(Function(r) r.DocumentId = documentId OrElse r.RelatedId = documentId).ExecuteDelete()
         End Using
     End Sub
 #End Region
@@ -199,7 +194,7 @@ Partial Public Class DocumentProcessor
     Public Function GetDocumentsForDocumentGrids(criteria As DocumentSearchCriteria(Of DocumentsGridDocumentQueryableItem)) As List(Of DocumentsGridDocument)
         Dim dateFormat As String = If(criteria.UseLongTimeFormat, "MM/dd/yyyy hh:mm:ss tt", "MM/dd/yyyy hh:mm tt")
         Using context = CreateContext()
-            Dim documents = _Search(context, criteria).AsNoTracking().OrderBy(Function(d) d.DocumentNumber).ToList()
+            Dim documents = _Search(context, criteria).OrderBy(Function(d) d.DocumentNumber).ToList()
             Dim instruments = _PrimaryInstrumentNames(context, documents.Select(Function(d) d.DocumentId).ToList())
             Return documents.Select(Function(d) New DocumentsGridDocument With {
                 .DocumentId = d.DocumentId, .DocumentNumber = d.DocumentNumber, .Book = d.Book, .Page = d.Page, .NumberOfPages = d.NumberOfPages,
@@ -275,7 +270,7 @@ Partial Public Class DocumentProcessor
         Using context = CreateContext()
             Dim query = _InRange(context.Documents, criteria.StartDate, criteria.EndDate, If(criteria.DepartmentId.HasValue, New List(Of Integer) From {criteria.DepartmentId.Value}, Nothing))
             If criteria.DocumentIds IsNot Nothing Then query = query.Where(Function(d) criteria.DocumentIds.Contains(d.DocumentId))
-            Dim documents = query.AsNoTracking().OrderBy(Function(d) d.DocumentNumber).ToList()
+            Dim documents = query.OrderBy(Function(d) d.DocumentNumber).ToList()
             Dim ids = documents.Select(Function(d) d.DocumentId).ToList()
             Dim instruments = _PrimaryInstrumentNames(context, ids)
             Dim imageCounts = context.Images.Where(Function(i) ids.Contains(i.DocumentId) AndAlso Not i.IsPrivate).GroupBy(Function(i) i.DocumentId).
@@ -291,13 +286,13 @@ Partial Public Class DocumentProcessor
     ''' <summary>The document with its instrument names, grantors, grantees and images; Nothing when it does not exist.</summary>
     Public Function GetDocumentForExtract(documentID As Integer) As DocumentExtract
         Using context = CreateContext()
-            Dim document = context.Documents.AsNoTracking().FirstOrDefault(Function(d) d.DocumentId = documentID)
+            Dim document = context.Documents.FirstOrDefault(Function(d) d.DocumentId = documentID)
             If document Is Nothing Then Return Nothing
             Dim instruments = (From di In context.DocumentInstruments Join i In context.Instruments On di.InstrumentId Equals i.InstrumentId
                                Where di.DocumentId = documentID Order By di.SortOrder Select i.Name).ToList()
             Return New DocumentExtract With {.Document = document, .Instruments = instruments,
                 .Grantors = _PartyNames(context, documentID, PartyTypes.Grantor), .Grantees = _PartyNames(context, documentID, PartyTypes.Grantee),
-                .Images = context.Images.AsNoTracking().Where(Function(i) i.DocumentId = documentID).OrderBy(Function(i) i.PageNumber).ToList()}
+                .Images = context.Images.Where(Function(i) i.DocumentId = documentID).OrderBy(Function(i) i.PageNumber).ToList()}
         End Using
     End Function
 #End Region
@@ -338,7 +333,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetBookType(bookTypeID As Integer) As BookType
         Using context = CreateContext()
-            Return context.BookTypes.AsNoTracking().FirstOrDefault(Function(b) b.BookTypeId = bookTypeID)
+            Return context.BookTypes.FirstOrDefault(Function(b) b.BookTypeId = bookTypeID)
         End Using
     End Function
 
@@ -361,8 +356,7 @@ Partial Public Class DocumentProcessor
 
     Public Sub DeleteBookType(bookTypeID As Integer)
         Using context = CreateContext()
-            context.BookTypes.RemoveRange(context.BookTypes.Where(Function(b) b.BookTypeId = bookTypeID))
-            context.SaveChanges()
+            context.BookTypes.Where(Function(b) b.BookTypeId = bookTypeID).ExecuteDelete()
         End Using
     End Sub
 
@@ -404,7 +398,7 @@ Partial Public Class DocumentProcessor
 #Region " Sources And Return Methods "
     Public Function GetSources() As List(Of DocumentSource)
         Using context = CreateContext()
-            Return context.Sources.AsNoTracking().OrderBy(Function(s) s.Name).ToList()
+            Return context.Sources.OrderBy(Function(s) s.Name).ToList()
         End Using
     End Function
 
@@ -416,7 +410,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetReturnMethods() As List(Of DocumentReturnMethod)
         Using context = CreateContext()
-            Return context.ReturnMethods.AsNoTracking().OrderBy(Function(r) r.Name).ToList()
+            Return context.ReturnMethods.OrderBy(Function(r) r.Name).ToList()
         End Using
     End Function
 
@@ -458,31 +452,15 @@ Partial Public Class DocumentProcessor
     End Sub
 
     Public Function ValidateDocumentSource(documentSource As DocumentSource) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(documentSource.Name) Then
-            items.Add(New ValidationItem(NameOf(documentSource.Name), "A source name is required."))
-        Else
-            Using context = CreateContext()
-                If context.Sources.Any(Function(s) s.Name = documentSource.Name AndAlso s.SourceId <> documentSource.SourceId) Then
-                    items.Add(New ValidationItem(NameOf(documentSource.Name), $"The source {documentSource.Name} already exists."))
-                End If
-            End Using
-        End If
-        Return items
+        Using context = CreateContext()
+            Return _ValidateName("source", documentSource.Name, context.Sources.Any(Function(s) s.Name = documentSource.Name AndAlso s.SourceId <> documentSource.SourceId))
+        End Using
     End Function
 
     Public Function ValidateDocumentReturnMethod(returnMethod As DocumentReturnMethod) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(returnMethod.Name) Then
-            items.Add(New ValidationItem(NameOf(returnMethod.Name), "A return method name is required."))
-        Else
-            Using context = CreateContext()
-                If context.ReturnMethods.Any(Function(r) r.Name = returnMethod.Name AndAlso r.ReturnMethodId <> returnMethod.ReturnMethodId) Then
-                    items.Add(New ValidationItem(NameOf(returnMethod.Name), $"The return method {returnMethod.Name} already exists."))
-                End If
-            End Using
-        End If
-        Return items
+        Using context = CreateContext()
+            Return _ValidateName("return method", returnMethod.Name, context.ReturnMethods.Any(Function(r) r.Name = returnMethod.Name AndAlso r.ReturnMethodId <> returnMethod.ReturnMethodId))
+        End Using
     End Function
 #End Region
 #Region " Images Of Documents "
@@ -521,7 +499,7 @@ Partial Public Class DocumentProcessor
 #Region " Assessor Numbers "
     Public Function GetAssessorNumbersByDocumentId(criteria As AssessorNumberCriteria) As List(Of AssessorNumber)
         Using context = CreateContext()
-            Return context.AssessorNumbers.AsNoTracking().Where(Function(a) a.DocumentId = criteria.DocumentId).OrderBy(Function(a) a.AssessorNumberId).ToList()
+            Return context.AssessorNumbers.Where(Function(a) a.DocumentId = criteria.DocumentId).OrderBy(Function(a) a.AssessorNumberId).ToList()
         End Using
     End Function
 
@@ -564,7 +542,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>Clears who released the documents with these numbers.</summary>
     Public Sub ClearReleasedByOnDocuments(documentsToClearReleasedByField As List(Of String))
         Using context = CreateContext()
             For Each document In context.Documents.Where(Function(d) documentsToClearReleasedByField.Contains(d.DocumentNumber)).ToList()
@@ -646,6 +623,12 @@ Partial Public Class DocumentProcessor
     Private Shared Function _PartyNames(context As DocuProContext, documentId As Integer, partyType As PartyTypes) As List(Of String)
         Dim typeValue As Integer = partyType
         Return context.Database.SqlQuery(Of String)($"SELECT name AS ""Value"" FROM parties WHERE document_id = {documentId} AND party_type = {typeValue} ORDER BY sort_order, party_id").ToList()
+    End Function
+
+    Private Shared Function _ValidateName(what As String, name As String, taken As Boolean) As List(Of ValidationItem)
+        If String.IsNullOrWhiteSpace(name) Then Return New List(Of ValidationItem) From {New ValidationItem("Name", $"A {what} name is required.")}
+        If taken Then Return New List(Of ValidationItem) From {New ValidationItem("Name", $"The {what} {name} already exists.")}
+        Return New List(Of ValidationItem)
     End Function
 
     Private Function _Label(optionKey As String, defaultLabel As String) As String
