@@ -175,12 +175,8 @@ Partial Public Class DocumentProcessor
 
     Public Function GetDocumentIds(criteria As GetDocumentIdsCriteria) As List(Of Integer)
         Using context = CreateContext()
-            Dim query = context.Documents.AsQueryable()
-            If criteria.DepartmentId.HasValue Then query = query.Where(Function(d) d.DepartmentId = criteria.DepartmentId.Value)
-            If criteria.RecordDateStart.HasValue Then query = query.Where(Function(d) d.RecordDate >= criteria.RecordDateStart.Value)
-            If criteria.RecordDateEnd.HasValue Then query = query.Where(Function(d) d.RecordDate <= criteria.RecordDateEnd.Value)
-            If criteria.ModifiedSince.HasValue Then query = query.Where(Function(d) d.LastModifiedDate >= criteria.ModifiedSince.Value)
-            Return query.OrderBy(Function(d) d.DocumentId).Select(Function(d) d.DocumentId).ToList()
+            Dim departments = If(criteria.DepartmentId.HasValue, New List(Of Integer) From {criteria.DepartmentId.Value}, Nothing)
+            Return _InRange(context.Documents, criteria.RecordDateStart, criteria.RecordDateEnd, departments).OrderBy(Function(d) d.DocumentId).Select(Function(d) d.DocumentId).ToList()
         End Using
     End Function
 
@@ -347,7 +343,6 @@ Partial Public Class DocumentProcessor
     Public Function GetBookTypeComboBoxItems(criteria As BookTypeCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim query = context.BookTypes.Where(Function(b) b.Active)
-            If criteria.OnlyAutoBooks Then query = query.Where(Function(b) b.AutoBook)
             Dim items = query.OrderBy(Function(b) b.Name).Select(Function(b) New StandardComboBoxItem(b.BookTypeId, b.Name)).ToList()
             If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.AdditionalFirstItemText, String.Empty)))
             Return items

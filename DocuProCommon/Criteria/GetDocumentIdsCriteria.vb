@@ -3,6 +3,5 @@ Namespace Criteria
         Public Property DepartmentId As Integer?
         Public Property RecordDateStart As Date?
         Public Property RecordDateEnd As Date?
-        Public Property ModifiedSince As Date?
     End Class
 End Namespace

@@ -12,8 +12,7 @@ CREATE TABLE IF NOT EXISTS return_methods (return_method_id serial PRIMARY KEY);
 ALTER TABLE return_methods ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS source_id integer;
 CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
 ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text,
-    ADD COLUMN IF NOT EXISTS auto_book boolean NOT NULL DEFAULT false,
-    ADD COLUMN IF NOT EXISTS current_book text,
+    ADD COLUMN IF NOT EXISTS auto_book boolean NOT NULL DEFAULT false, ADD COLUMN IF NOT EXISTS current_book text,
     ADD COLUMN IF NOT EXISTS next_available_page integer NOT NULL DEFAULT 1,
     ADD COLUMN IF NOT EXISTS max_pages integer NOT NULL DEFAULT 0,
     ADD COLUMN IF NOT EXISTS allow_overage boolean NOT NULL DEFAULT false,
@@ -22,22 +21,14 @@ ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text,
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
 ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text,
     ADD COLUMN IF NOT EXISTS department_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS record_date timestamp,
-    ADD COLUMN IF NOT EXISTS book text,
-    ADD COLUMN IF NOT EXISTS page text,
-    ADD COLUMN IF NOT EXISTS vol_cert text,
-    ADD COLUMN IF NOT EXISTS number_of_pages integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS source_id integer,
-    ADD COLUMN IF NOT EXISTS return_method_id integer,
-    ADD COLUMN IF NOT EXISTS file_number text,
-    ADD COLUMN IF NOT EXISTS return_to_selection_name text,
-    ADD COLUMN IF NOT EXISTS notes text,
-    ADD COLUMN IF NOT EXISTS ucc_description text,
-    ADD COLUMN IF NOT EXISTS released_by text,
-    ADD COLUMN IF NOT EXISTS e_package_number text,
-    ADD COLUMN IF NOT EXISTS e_package_sequence integer,
-    ADD COLUMN IF NOT EXISTS e_vendor_id integer,
-    ADD COLUMN IF NOT EXISTS pt55sequence_number text,
+    ADD COLUMN IF NOT EXISTS record_date timestamp, ADD COLUMN IF NOT EXISTS book text,
+    ADD COLUMN IF NOT EXISTS page text, ADD COLUMN IF NOT EXISTS vol_cert text,
+    ADD COLUMN IF NOT EXISTS number_of_pages integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS source_id integer,
+    ADD COLUMN IF NOT EXISTS return_method_id integer, ADD COLUMN IF NOT EXISTS file_number text,
+    ADD COLUMN IF NOT EXISTS return_to_selection_name text, ADD COLUMN IF NOT EXISTS notes text,
+    ADD COLUMN IF NOT EXISTS ucc_description text, ADD COLUMN IF NOT EXISTS released_by text,
+    ADD COLUMN IF NOT EXISTS e_package_number text, ADD COLUMN IF NOT EXISTS e_package_sequence integer,
+    ADD COLUMN IF NOT EXISTS e_vendor_id integer, ADD COLUMN IF NOT EXISTS pt55sequence_number text,
     ADD COLUMN IF NOT EXISTS flagged_for_i_doc boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS last_modified_date timestamp;
 CREATE INDEX IF NOT EXISTS documents_number ON documents (document_number, department_id);
@@ -48,10 +39,8 @@ ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer NO
     ADD COLUMN IF NOT EXISTS sort_order integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS images (image_id serial PRIMARY KEY);
 ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS page_number integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS relative_path text,
-    ADD COLUMN IF NOT EXISTS file_name text,
-    ADD COLUMN IF NOT EXISTS image_type_id integer,
+    ADD COLUMN IF NOT EXISTS page_number integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS relative_path text,
+    ADD COLUMN IF NOT EXISTS file_name text, ADD COLUMN IF NOT EXISTS image_type_id integer,
     ADD COLUMN IF NOT EXISTS is_private boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS last_modified_date timestamp;
 CREATE TABLE IF NOT EXISTS parties (party_id serial PRIMARY KEY);
