@@ -615,9 +615,10 @@ Partial Public Class DocumentProcessor
             Function(g) g.OrderByDescending(Function(r) r.IsPrimary).ThenBy(Function(r) r.SortOrder).First().Name)
     End Function
 
+    ''' <summary>The names of the document's parties of that type, last name first: "SMITH, JOHN A".</summary>
     Private Shared Function _PartyNames(context As DocuProContext, documentId As Integer, partyType As PartyTypes) As List(Of String)
         Dim typeValue As Integer = partyType
-        Return context.Database.SqlQuery(Of String)($"SELECT name AS ""Value"" FROM parties WHERE document_id = {documentId} AND party_type = {typeValue} ORDER BY sort_order, party_id").ToList()
+        Return context.Database.SqlQuery(Of String)($"SELECT concat_ws(', ', nullif(last_name, ''), nullif(concat_ws(' ', nullif(first_name, ''), nullif(middle_name, '')), '')) AS ""Value"" FROM parties WHERE document_id = {documentId} AND party_type = {typeValue} ORDER BY sort_order, party_id").ToList()
     End Function
 
     Private Shared Function _ValidateName(what As String, name As String, taken As Boolean) As List(Of ValidationItem)

@@ -16,14 +16,18 @@ Partial Public Class ExportProcessor
     End Sub
 #End Region
 #Region " Grantor Grantee "
-    ''' <summary>One row for each grantor and grantee of the documents, in document and party order.</summary>
+    ''' <summary>
+    ''' One row for each grantor and grantee of the documents, in document and party order, names last
+    ''' name first ("SMITH, JOHN A"; a business has only a last name).
+    ''' </summary>
     Public Function GetDataForGrantorGranteeCSVExport(documentIds As List(Of Int32)) As List(Of GrantorGranteeExport)
         Dim ids As Integer() = If(documentIds, New List(Of Integer)).ToArray()
         Dim grantor As Integer = PartyTypes.Grantor
         Dim grantee As Integer = PartyTypes.Grantee
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of GrantorGranteeExport)($"
-                SELECT d.document_number, d.record_date, d.book, d.page, p.name,
+                SELECT d.document_number, d.record_date, d.book, d.page,
+                       concat_ws(', ', nullif(p.last_name, ''), nullif(concat_ws(' ', nullif(p.first_name, ''), nullif(p.middle_name, '')), '')) AS name,
                        CASE p.party_type WHEN {grantor} THEN 'Grantor' ELSE 'Grantee' END AS party_type,
                        coalesce((SELECT i.name FROM document_instruments di JOIN instruments i ON i.instrument_id = di.instrument_id
                                  WHERE di.document_id = d.document_id ORDER BY di.is_primary DESC, di.sort_order LIMIT 1), '') AS instrument

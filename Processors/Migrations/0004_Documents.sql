@@ -45,7 +45,8 @@ ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer NOT NULL DEFAULT
     ADD COLUMN IF NOT EXISTS last_modified_date timestamp;
 CREATE TABLE IF NOT EXISTS parties (party_id serial PRIMARY KEY);
 ALTER TABLE parties ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS party_type integer,
-    ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS sort_order integer;
+    ADD COLUMN IF NOT EXISTS last_name text, ADD COLUMN IF NOT EXISTS first_name text, ADD COLUMN IF NOT EXISTS middle_name text,
+    ADD COLUMN IF NOT EXISTS sort_order integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS legals (legal_id serial PRIMARY KEY);
 ALTER TABLE legals ADD COLUMN IF NOT EXISTS document_id integer;
 CREATE TABLE IF NOT EXISTS receipts (receipt_id serial PRIMARY KEY);

@@ -103,12 +103,12 @@ Public Class DocumentServiceTests
         Dim withImage = _Add("E-1", 41, #2022-1-5#)
         Dim privateOnly = _Add("E-2", 41, #2022-1-6#)
         _Sql($"INSERT INTO images (document_id, page_number, is_private) VALUES ({withImage}, 1, false), ({privateOnly}, 1, true)")
-        _Sql($"INSERT INTO parties (document_id, party_type, name, sort_order) VALUES ({withImage}, {CInt(PartyTypes.Grantor)}, 'SMITH', 1), ({withImage}, {CInt(PartyTypes.Grantee)}, 'DOE', 1)")
+        _Sql($"INSERT INTO parties (document_id, party_type, last_name, first_name) VALUES ({withImage}, {CInt(PartyTypes.Grantor)}, 'SMITH', 'JOHN'), ({withImage}, {CInt(PartyTypes.Grantee)}, 'DOE', '')")
         Dim criteria As New DocumentExportCriteria With {.DepartmentId = 41}
         Assert.Equal(2, _service.GetDocumentsForExport(criteria).Count)
         Assert.Equal("E-1 1", _service.GetDocumentsForNDRINExport(criteria).Select(Function(d) $"{d.DocumentNumber} {d.ImageCount}").Single())
         Dim extract = _service.GetDocumentForExtract(withImage)
-        Assert.Equal({"SMITH", "DOE"}, extract.Grantors.Concat(extract.Grantees))
+        Assert.Equal({"SMITH, JOHN", "DOE"}, extract.Grantors.Concat(extract.Grantees))
         Assert.Single(extract.Images)
         Assert.Throws(Of ArgumentNullException)(Function() _service.GetDocumentsForExport(Nothing))
     End Sub
