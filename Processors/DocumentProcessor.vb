@@ -342,8 +342,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetBookTypeComboBoxItems(criteria As BookTypeCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim query = context.BookTypes.Where(Function(b) b.Active)
-            Dim items = query.OrderBy(Function(b) b.Name).Select(Function(b) New StandardComboBoxItem(b.BookTypeId, b.Name)).ToList()
+            Dim items = context.BookTypes.Where(Function(b) b.Active).OrderBy(Function(b) b.Name).Select(Function(b) New StandardComboBoxItem(b.BookTypeId, b.Name)).ToList()
             If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.AdditionalFirstItemText, String.Empty)))
             Return items
         End Using
