@@ -200,7 +200,7 @@ Partial Public Class ERecordingProcessor
     Public Sub WriteG2GImagesToResponseFolder(images As List(Of ImageInfo), resourcePath As String, eRecordingResponseFolder As String, instrumentCode As String, vendorCode As String)
         Directory.CreateDirectory(eRecordingResponseFolder)
         For Each image In images
-            Dim source As String = Path.Combine(resourcePath, image.FilePath)
+            Dim source As String = image.FullPath
             File.Copy(source, Path.Combine(eRecordingResponseFolder, $"{vendorCode}_{instrumentCode}_{image.PageNumber:D4}{Path.GetExtension(source)}"), True)
         Next
     End Sub

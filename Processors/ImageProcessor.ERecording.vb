@@ -4,13 +4,6 @@ Imports DocuProCommon.POCO
 
 Partial Public Class ImageProcessor
 #Region " ERecording "
-    Public Function GetImagesByDocumentId(documentId As Integer) As List(Of ImageInfo)
-        Using context = CreateContext()
-            Return context.Images.Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).
-                Select(Function(i) New ImageInfo With {.ImageId = i.ImageId, .DocumentId = i.DocumentId, .PageNumber = i.PageNumber, .FilePath = i.FilePath}).ToList()
-        End Using
-    End Function
-
     ''' <summary>Every page again in black and white, CCITT group 4, as "(name)_g4(ext)" beside the file; Nothing for no TIFF.</summary>
     Public Function ConvertTifToG4(tifFile As String) As String
         Dim g4File As String = Path.ChangeExtension(tifFile, Nothing) & "_g4" & Path.GetExtension(tifFile)

@@ -3,7 +3,10 @@ Namespace Entities
         Public Property ImageId As Integer
         Public Property DocumentId As Integer
         Public Property PageNumber As Integer
-        ''' <summary>The image file, relative to the resource_path folder.</summary>
-        Public Property FilePath As String
+        Public Property RelativePath As String
+        Public Property FileName As String
+        Public Property ImageTypeId As Integer?
+        Public Property IsPrivate As Boolean
+        Public Property LastModifiedDate As Date?
     End Class
 End Namespace

@@ -39,9 +39,6 @@ CREATE TABLE e_package_rejections (
     rejection_date timestamp NOT NULL,
     notes text
 );
-CREATE TABLE IF NOT EXISTS images (image_id serial PRIMARY KEY);
-ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS page_number integer,
-    ADD COLUMN IF NOT EXISTS file_path text;
 
 INSERT INTO standard_e_vendors (code, name) VALUES
     ('CSC', 'CSC eRecording'), ('EPN', 'ePN'), ('SIMP', 'Simplifile');

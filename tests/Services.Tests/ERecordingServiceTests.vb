@@ -134,7 +134,7 @@ Public Class ERecordingServiceTests
         utilities.SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = _dir})
         utilities.SetOption(New OptionCriteria With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "out")})
         Using context = _db.CreateContext()
-            context.Images.Add(New ImageEntity With {.DocumentId = 41, .PageNumber = 1, .FilePath = Path.Combine("2026", "d1p1.tif")})
+            context.Images.Add(New ImageEntity With {.DocumentId = 41, .PageNumber = 1, .RelativePath = "2026", .FileName = "d1p1.tif"})
             context.SaveChanges()
         End Using
         _service.WriteG2GImagesToResponseFolder(41, "DEED", "SIMP")
