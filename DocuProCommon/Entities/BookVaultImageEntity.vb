@@ -1,0 +1,14 @@
+Namespace Entities
+    ''' <summary>
+    ''' One scanned page of a vault (ParentId). FileName is relative to the resource_path folder.
+    ''' </summary>
+    Public Class BookVaultImageEntity
+        Public Property BookVaultId As Integer
+        Public Property ParentId As Integer
+        Public Property Name As String
+        Public Property FileName As String
+        Public Property PageNumber As Integer
+        Public Property Removed As Boolean
+        Public Property Restricted As Boolean
+    End Class
+End Namespace

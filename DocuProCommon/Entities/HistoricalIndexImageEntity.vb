@@ -1,0 +1,15 @@
+Namespace Entities
+    ''' <summary>
+    ''' One scanned page of a historical index listing (ParentId). FileName is relative to the
+    ''' resource_path folder.
+    ''' </summary>
+    Public Class HistoricalIndexImageEntity
+        Public Property HistoricalIndexId As Integer
+        Public Property ParentId As Integer
+        Public Property Name As String
+        Public Property FileName As String
+        Public Property PageNumber As Integer
+        Public Property Removed As Boolean
+        Public Property Restricted As Boolean
+    End Class
+End Namespace
