@@ -1,8 +1,5 @@
 Namespace Arguments
-    ''' <summary>
-    ''' What to export: the vault BookVaultId with everything under it (Nothing for all vaults), into
-    ''' the folder ExportPath. Removed and restricted items stay out unless included.
-    ''' </summary>
+    ''' <summary>The vault BookVaultId and all under it (Nothing: all), into ExportPath.</summary>
     Public Class ExportBookVaultArgs
         Public Property ExportPath As String
         Public Property BookVaultId As Integer?

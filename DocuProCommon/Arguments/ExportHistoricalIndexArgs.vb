@@ -1,8 +1,5 @@
 Namespace Arguments
-    ''' <summary>
-    ''' What to export: the listing HistoricalIndexId with everything under it (Nothing for the whole
-    ''' index), into the folder ExportPath. Removed and restricted items stay out unless included.
-    ''' </summary>
+    ''' <summary>The listing HistoricalIndexId and all under it (Nothing: all), into ExportPath.</summary>
     Public Class ExportHistoricalIndexArgs
         Public Property ExportPath As String
         Public Property HistoricalIndexId As Integer?

@@ -1,8 +1,5 @@
 Namespace Entities
-    ''' <summary>
-    ''' A named vault of the book vault tree. Vaults nest through ParentId (Nothing at the top) and
-    ''' hold images; vaults and images share one id sequence.
-    ''' </summary>
+    ''' <summary>A vault of the book vault; ParentId is Nothing at the top.</summary>
     Public Class BookVaultEntity
         Public Property BookVaultId As Integer
         Public Property ParentId As Integer?

@@ -1,7 +1,5 @@
 Namespace Entities
-    ''' <summary>
-    ''' One scanned page of a vault (ParentId). FileName is relative to the resource_path folder.
-    ''' </summary>
+    ''' <summary>A page of the vault ParentId; FileName is relative to resource_path.</summary>
     Public Class BookVaultImageEntity
         Public Property BookVaultId As Integer
         Public Property ParentId As Integer

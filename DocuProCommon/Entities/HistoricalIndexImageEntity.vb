@@ -1,8 +1,5 @@
 Namespace Entities
-    ''' <summary>
-    ''' One scanned page of a historical index listing (ParentId). FileName is relative to the
-    ''' resource_path folder.
-    ''' </summary>
+    ''' <summary>A page of the listing ParentId; FileName is relative to resource_path.</summary>
     Public Class HistoricalIndexImageEntity
         Public Property HistoricalIndexId As Integer
         Public Property ParentId As Integer

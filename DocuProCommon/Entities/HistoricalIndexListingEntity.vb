@@ -1,8 +1,5 @@
 Namespace Entities
-    ''' <summary>
-    ''' A named listing of the historical index. Listings nest through ParentId (Nothing at the top)
-    ''' and hold images; listings and images share one id sequence.
-    ''' </summary>
+    ''' <summary>A listing of the historical index; ParentId is Nothing at the top.</summary>
     Public Class HistoricalIndexListingEntity
         Public Property HistoricalIndexId As Integer
         Public Property ParentId As Integer?

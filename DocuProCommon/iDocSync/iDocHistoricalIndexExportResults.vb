@@ -1,8 +1,5 @@
 Namespace iDocSync
-    ''' <summary>
-    ''' What a historical index export wrote: when, how many listings and images, and the image
-    ''' files relative to the export folder.
-    ''' </summary>
+    ''' <summary>What a historical index export wrote; Files are relative to the export folder.</summary>
     Public Class iDocHistoricalIndexExportResults
         Public Property ExportDate As DateTime
         Public Property ListingCount As Integer

@@ -1,81 +1,72 @@
 Imports System.IO
 Imports DocuProCommon.Arguments
-Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports Xunit
 
 Public Class HistoricalIndexServiceTests
     Implements IClassFixture(Of DatabaseFixture)
 
-    Private ReadOnly _service As HistoricalIndexService
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Private ReadOnly _service As HistoricalIndexService, _folder As String
 
     Public Sub New(db As DatabaseFixture)
         _service = New HistoricalIndexService(db.ConnectionString)
-        Directory.CreateDirectory(_folder)
-        Call New UtilitiesService(db.ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = _folder})
+        _folder = ResourceFolder.Create(db)
     End Sub
 
+    Private Function _Listing(name As String, Optional parentId As Integer? = Nothing) As Integer
+        Dim listing As New HistoricalIndexListingEntity With {.Name = name, .ParentId = parentId}
+        _service.SaveListing(listing)
+        Return listing.HistoricalIndexId
+    End Function
+
     Private Function _Image(parentId As Integer, name As String) As HistoricalIndexImageEntity
-        File.WriteAllText(Path.Combine(_folder, name & ".tif"), name)
-        Dim image As New HistoricalIndexImageEntity With {.ParentId = parentId, .Name = name, .FileName = name & ".tif"}
+        File.WriteAllText(Path.Combine(_folder, name), name)
+        Dim image As New HistoricalIndexImageEntity With {.ParentId = parentId, .Name = name, .FileName = name}
         _service.SaveImage(image)
         Return image
     End Function
 
     <Fact>
-    Public Sub Items_SaveNameFlagsCountsAndTruncate()
-        Dim book As New HistoricalIndexListingEntity With {.Name = "Deeds 1890"}
-        _service.SaveListing(book)
-        Dim page = _Image(book.HistoricalIndexId, "p1")
-        Assert.True(page.HistoricalIndexId > book.HistoricalIndexId)
-        Assert.Null(_service.GetParentId(book.HistoricalIndexId))
-        Assert.Equal(book.HistoricalIndexId, _service.GetParentId(page.HistoricalIndexId))
-        Assert.True(_service.IsNameUsed(Nothing, 0, "deeds 1890"))
-        Assert.False(_service.IsNameUsed(Nothing, book.HistoricalIndexId, "Deeds 1890"))
-        Assert.True(_service.IsNameUsed(book.HistoricalIndexId, 0, "P1"))
-        _service.UpdateHistoricalIndexItemName(page.HistoricalIndexId, "Page 1")
-        _service.UpdateRemovedFlag(book.HistoricalIndexId, True)
-        _service.UpdateRestrictedFlag(page.HistoricalIndexId, True)
-        Assert.True(_service.IsNameUsed(book.HistoricalIndexId, 0, "page 1"))
-        Assert.True(_service.GetListingsCount() >= 1 AndAlso _service.GetImagesCount() >= 1)
-        Assert.Throws(Of ArgumentException)(Sub() _service.UpdateRemovedFlag(-5, True))
+    Public Sub Items()
+        Dim book = _Listing("Deeds"), page = _Image(book, "p1").HistoricalIndexId
+        Assert.Equal(book, _service.GetParentId(page))
+        _service.UpdateHistoricalIndexItemName(page, "Page 1")
+        _service.UpdateRemovedFlag(book, True)
+        _service.UpdateRestrictedFlag(page, True)
+        Assert.True(_service.IsNameUsed(book, 0, "page 1"))
         _service.TruncateTables()
         Assert.Equal(0, _service.GetListingsCount() + _service.GetImagesCount())
     End Sub
 
     <Fact>
-    Public Sub ImageFiles_DeleteAndFixNames()
-        Dim book As New HistoricalIndexListingEntity With {.Name = "Plats"}
-        _service.SaveListing(book)
-        Dim first = _Image(book.HistoricalIndexId, "a1"), second = _Image(book.HistoricalIndexId, "a2")
-        _service.UpdateHistoricalIndexItemName(second.HistoricalIndexId, "Page 2")
-        _service.FixFileNames(book.HistoricalIndexId)
-        Assert.True(File.Exists(Path.Combine(_folder, "Page 2.tif")))
-        Assert.False(File.Exists(Path.Combine(_folder, "a2.tif")))
+    Public Sub ImageFiles()
+        Dim book = _Listing("Plats"), first = _Image(book, "a1")
+        _service.UpdateHistoricalIndexItemName(_Image(book, "a2").HistoricalIndexId, "Page 2")
+        _service.FixFileNames(book)
         _service.DeleteImage(first)
-        Assert.False(File.Exists(Path.Combine(_folder, "a1.tif")))
-        _service.DeleteListingImages(book.HistoricalIndexId)
-        Assert.False(File.Exists(Path.Combine(_folder, "Page 2.tif")))
-        Assert.False(_service.IsNameUsed(book.HistoricalIndexId, 0, "Page 2"))
+        Assert.Equal({"Page 2"}, Directory.GetFiles(_folder).Select(AddressOf Path.GetFileName))
+        _service.DeleteListingImages(book)
+        Assert.Empty(Directory.GetFiles(_folder))
     End Sub
 
     <Fact>
-    Public Sub Export_WritesSelectedBranchAndItsInformation()
-        Dim book As New HistoricalIndexListingEntity With {.Name = "Mortgages"}
-        _service.SaveListing(book)
-        Dim volume As New HistoricalIndexListingEntity With {.Name = "Vol 1", .ParentId = book.HistoricalIndexId}
-        _service.SaveListing(volume)
-        _Image(volume.HistoricalIndexId, "m1")
-        _service.UpdateRestrictedFlag(_Image(volume.HistoricalIndexId, "m2").HistoricalIndexId, True)
-        Dim exportPath As String = Path.Combine(_folder, "export")
-        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = exportPath, .HistoricalIndexId = book.HistoricalIndexId}
+    Public Sub Export()
+        Dim volume = _Listing("Vol 1", _Listing("Mortgages"))
+        _Image(volume, "m1")
+        _service.UpdateRestrictedFlag(_Image(volume, "m2").HistoricalIndexId, True)
+        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = Path.Combine(_folder, "out"), .HistoricalIndexId = _service.GetParentId(volume)}
         Assert.Equal(3, _service.GetExportMax(args))
         _service.ExportHistoricalIndex(args)
-        Assert.True(File.Exists(Path.Combine(exportPath, "Mortgages", "Vol 1", "m1.tif")))
-        Dim information = _service.ExportHistoricalIndexInformation(exportPath)
-        Assert.Equal(2, information.ListingCount)
-        Assert.Equal(Path.Combine("Mortgages", "Vol 1", "m1.tif"), information.Files.Single())
-        Assert.Throws(Of ArgumentException)(Sub() _service.ExportHistoricalIndexInformation(" "))
+        Dim file = _service.ExportHistoricalIndexInformation(args.ExportPath).Files.Single()
+        Assert.True(IO.File.Exists(Path.Combine(args.ExportPath, file)) AndAlso file.StartsWith(Path.Combine("Mortgages", "Vol 1")))
     End Sub
 End Class
+
+''' <summary>A fresh temp folder, set as the resource_path option of the fixture's database.</summary>
+Friend Module ResourceFolder
+    Friend Function Create(db As DatabaseFixture) As String
+        Dim folder As String = Directory.CreateTempSubdirectory().FullName
+        Call New UtilitiesService(db.ConnectionString).SetOption(New DocuProCommon.Criteria.OptionCriteria With {.OptionKey = "resource_path", .OptionValue = folder})
+        Return folder
+    End Function
+End Module

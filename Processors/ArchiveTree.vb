@@ -1,0 +1,158 @@
+Imports System.IO
+Imports Microsoft.EntityFrameworkCore
+Imports Processors.Data
+
+''' <summary>
+''' What the historical index and the book vault share. Each is a tree: a table of named items
+''' (parent_id empty at the top) and a table of their images, whose files lie under the
+''' resource_path folder. Both tables draw their ids from the sequence "(id column)_seq", so an id
+''' names one row of either. Table and column names are the processors' constants; values go in as
+''' parameters.
+''' </summary>
+Friend Class ArchiveTree
+    Friend Class Row
+        Public Property Id As Integer
+        Public Property ParentId As Integer?
+        Public Property Name As String
+        Public Property FileName As String
+    End Class
+
+    Private ReadOnly _connectionString, _items, _images, _id As String
+
+    Friend Sub New(connectionString As String, items As String, images As String, idColumn As String)
+        _connectionString = connectionString
+        _items = items
+        _images = images
+        _id = idColumn
+    End Sub
+
+#Region " Items "
+    ''' <summary>Adds a new row (key 0; the key comes back on the entity) or updates a stored one.</summary>
+    Friend Sub Save(entity As Object)
+        Using context As New DocuProContext(_connectionString)
+            ' Update adds an entity whose generated key is not set yet.
+            context.Update(entity)
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    Friend Function GetParentId(id As Integer) As Integer?
+        Return _Query(Of Integer?)($"SELECT parent_id AS ""Value"" FROM {_Both()} WHERE id = {{0}}", id).FirstOrDefault()
+    End Function
+
+    ''' <summary>True when another item or image under the same parent has the name (any case).</summary>
+    Friend Function IsNameUsed(parentId As Integer?, id As Integer, name As String) As Boolean
+        Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {_Both()} WHERE coalesce(parent_id, 0) = {{0}} AND id <> {{1}} AND lower(name) = lower(trim({{2}}))",
+                                  parentId.GetValueOrDefault(), id, If(name, String.Empty)).Single() > 0
+    End Function
+
+    Friend Function HasActiveChildren(id As Integer) As Boolean
+        Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {_Both()} WHERE parent_id = {{0}} AND NOT removed", id).Single() > 0
+    End Function
+
+    ''' <summary>Sets the column of the item or image with the id.</summary>
+    Friend Sub SetValue(id As Integer, column As String, value As Object)
+        Dim changed As Integer = _Execute($"UPDATE {_items} SET {column} = {{0}} WHERE {_id} = {{1}}", value, id) +
+                                 _Execute($"UPDATE {_images} SET {column} = {{0}} WHERE {_id} = {{1}}", value, id)
+        If changed = 0 Then Throw New ArgumentException($"No item has the id {id}.", NameOf(id))
+    End Sub
+
+    Friend Function Count(images As Boolean) As Integer
+        Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {If(images, _images, _items)}").Single()
+    End Function
+
+    ''' <summary>Empties both tables (rows only; the files stay) and starts the ids again at 1.</summary>
+    Friend Sub Truncate()
+        _Execute($"TRUNCATE {_items}, {_images}; ALTER SEQUENCE {_id}_seq RESTART")
+    End Sub
+#End Region
+#Region " Image Files "
+    ''' <summary>Deletes the images whose column (the id, or parent_id) holds the value: files and rows.</summary>
+    Friend Sub DeleteImages(column As String, value As Integer, resourcePath As String)
+        For Each fileName In _Query(Of String)($"SELECT file_name AS ""Value"" FROM {_images} WHERE {column} = {{0}}", value)
+            If Not String.IsNullOrWhiteSpace(fileName) Then File.Delete(Path.Combine(resourcePath, fileName))
+        Next
+        _Execute($"DELETE FROM {_images} WHERE {column} = {{0}}", value)
+    End Sub
+
+    ''' <summary>
+    ''' Renames each image file under the item to its image's name (same folder and extension) and
+    ''' stores the new file name; a file that is missing keeps its old name.
+    ''' </summary>
+    Friend Sub FixFileNames(parentId As Integer, resourcePath As String)
+        For Each image In _Rows($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE parent_id = {{0}}", parentId)
+            If String.IsNullOrWhiteSpace(image.FileName) Then Continue For
+            Dim target As String = Path.Combine(If(Path.GetDirectoryName(image.FileName), String.Empty), _SafeName(image.Name) & Path.GetExtension(image.FileName))
+            Dim source As String = Path.Combine(resourcePath, image.FileName)
+            If target = image.FileName OrElse Not File.Exists(source) Then Continue For
+            File.Move(source, Path.Combine(resourcePath, target))
+            _Execute($"UPDATE {_images} SET file_name = {{0}} WHERE {_id} = {{1}}", target, image.Id)
+        Next
+    End Sub
+#End Region
+#Region " Export "
+    ''' <summary>
+    ''' The export folder of each item in the branch under rootId (the top items when Nothing),
+    ''' relative to the export folder, and the images in those items. Removed and restricted rows
+    ''' stay out, with their branches, unless included.
+    ''' </summary>
+    Friend Function SelectForExport(rootId As Integer?, includeRemoved As Boolean, includeRestricted As Boolean) As (Folders As Dictionary(Of Integer, String), Images As List(Of Row))
+        Dim filter As String = "({0} OR NOT removed) AND ({1} OR NOT restricted)"
+        Dim items = _Rows($"SELECT {_id} AS id, parent_id, name, NULL::text AS file_name FROM {_items} WHERE {filter}", includeRemoved, includeRestricted)
+        Dim children = items.ToLookup(Function(i) i.ParentId.GetValueOrDefault())
+        Dim folders As New Dictionary(Of Integer, String)
+        Dim pending As New Queue(Of (Id As Integer, Folder As String))
+        For Each top In If(rootId.HasValue, items.Where(Function(i) i.Id = rootId.Value), children(0))
+            pending.Enqueue((top.Id, _SafeName(top.Name)))
+        Next
+        While pending.Count > 0
+            Dim current = pending.Dequeue()
+            folders(current.Id) = current.Folder
+            For Each child In children(current.Id)
+                pending.Enqueue((child.Id, Path.Combine(current.Folder, _SafeName(child.Name))))
+            Next
+        End While
+        Dim images = _Rows($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE {filter} ORDER BY page_number", includeRemoved, includeRestricted)
+        Return (folders, images.Where(Function(i) folders.ContainsKey(i.ParentId.Value) AndAlso Not String.IsNullOrWhiteSpace(i.FileName)).ToList())
+    End Function
+
+    ''' <summary>Makes the folders and copies each image into its item's folder; returns the files written, relative to the export folder.</summary>
+    Friend Shared Function Export(selection As (Folders As Dictionary(Of Integer, String), Images As List(Of Row)), resourcePath As String, exportPath As String) As List(Of String)
+        For Each folder In selection.Folders.Values
+            Directory.CreateDirectory(Path.Combine(exportPath, folder))
+        Next
+        Dim written As New List(Of String)
+        For Each image In selection.Images
+            written.Add(Path.Combine(selection.Folders(image.ParentId.Value), Path.GetFileName(image.FileName)))
+            File.Copy(Path.Combine(resourcePath, image.FileName), Path.Combine(exportPath, written.Last()), True)
+        Next
+        Return written
+    End Function
+#End Region
+#Region " Private Methods "
+    Private Function _Both() As String
+        Return $"(SELECT {_id} AS id, parent_id, name, removed FROM {_items} UNION ALL SELECT {_id}, parent_id, name, removed FROM {_images}) AS t"
+    End Function
+
+    Private Function _Query(Of T)(sql As String, ParamArray values As Object()) As List(Of T)
+        Using context As New DocuProContext(_connectionString)
+            Return context.Database.SqlQueryRaw(Of T)(sql, values).AsEnumerable().ToList()
+        End Using
+    End Function
+
+    Private Function _Rows(sql As String, ParamArray values As Object()) As List(Of Row)
+        Return _Query(Of Row)(sql, values)
+    End Function
+
+    Private Function _Execute(sql As String, ParamArray values As Object()) As Integer
+        Using context As New DocuProContext(_connectionString)
+            Return context.Database.ExecuteSqlRaw(sql, values)
+        End Using
+    End Function
+
+    Private Shared Function _SafeName(name As String) As String
+        Dim invalid As Char() = Path.GetInvalidFileNameChars()
+        Return New String(If(name, String.Empty).Trim().Select(Function(c) If(invalid.Contains(c), "_"c, c)).ToArray())
+    End Function
+#End Region
+End Class
