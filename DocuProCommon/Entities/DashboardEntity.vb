@@ -1,0 +1,11 @@
+Imports DocuProCommon.Enums
+
+Namespace Entities
+    ''' <summary>A named layout of widgets for the county, the public, or one user (UserId).</summary>
+    Public Class DashboardEntity
+        Public Property DashboardId As Long
+        Public Property Name As String
+        Public Property DashboardType As DashboardTypes = DashboardTypes.County
+        Public Property UserId As Integer?
+    End Class
+End Namespace

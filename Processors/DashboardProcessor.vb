@@ -1,0 +1,149 @@
+Imports DocuProCommon.Core
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
+Imports Microsoft.EntityFrameworkCore
+Imports Processors.Data
+
+''' <summary>
+''' Dashboards (named layouts for the county, the public or one user) and the widgets placed on
+''' them. The widgets themselves are reference data.
+''' </summary>
+Partial Public Class DashboardProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Dashboards "
+    ''' <summary>Validates, then adds (id 0; the id comes back on the entity) or updates the dashboard.</summary>
+    Public Function SaveDashboard(ByRef currentDashboard As DashboardEntity) As List(Of ValidationItem)
+        Dim items = ValidateDashboard(currentDashboard)
+        If items.Count > 0 Then Return items
+        Using context = CreateContext()
+            context.Update(currentDashboard)
+            context.SaveChanges()
+        End Using
+        Return items
+    End Function
+
+    ''' <summary>A dashboard needs a name that no other dashboard has, and a user dashboard needs its user.</summary>
+    Public Function ValidateDashboard(currentDashboard As DashboardEntity) As List(Of ValidationItem)
+        Dim items As New List(Of ValidationItem)
+        If String.IsNullOrWhiteSpace(currentDashboard.Name) Then
+            items.Add(New ValidationItem(NameOf(DashboardEntity.Name), "A dashboard needs a name."))
+        ElseIf DoesDashboardNameExist(currentDashboard.Name, CInt(currentDashboard.DashboardId)) Then
+            items.Add(New ValidationItem(NameOf(DashboardEntity.Name), $"A dashboard is already named {currentDashboard.Name.Trim()}."))
+        End If
+        If currentDashboard.DashboardType = DashboardTypes.User AndAlso Not currentDashboard.UserId.HasValue Then
+            items.Add(New ValidationItem(NameOf(DashboardEntity.UserId), "A user dashboard needs its user."))
+        End If
+        Return items
+    End Function
+
+    ''' <summary>True when a dashboard other than the one to ignore has the name (any case).</summary>
+    Public Function DoesDashboardNameExist(dashboardName As String, dashboardIdToIgnore As Integer) As Boolean
+        Dim name As String = If(dashboardName, String.Empty).Trim().ToLower()
+        Using context = CreateContext()
+            Return context.Dashboards.Any(Function(d) d.DashboardId <> dashboardIdToIgnore AndAlso d.Name.ToLower() = name)
+        End Using
+    End Function
+
+    Public Function GetDashboardById(dashboardId As Long) As DashboardEntity
+        Using context = CreateContext()
+            Return context.Dashboards.AsNoTracking().FirstOrDefault(Function(d) d.DashboardId = dashboardId)
+        End Using
+    End Function
+
+    ''' <summary>Deletes the dashboard; its placed widgets go with it.</summary>
+    Public Sub DeleteDashboard(dashboardId As Long)
+        Using context = CreateContext()
+            context.Dashboards.Where(Function(d) d.DashboardId = dashboardId).ExecuteDelete()
+        End Using
+    End Sub
+
+    ''' <summary>The dashboards the user may open: the county's, the public's and the user's own.</summary>
+    Public Function GetUserDashboardList(userId As Integer) As List(Of UserDashboard)
+        Using context = CreateContext()
+            Return context.Dashboards.Where(Function(d) d.DashboardType <> DashboardTypes.User OrElse d.UserId.Value = userId).
+                OrderBy(Function(d) d.DashboardType).ThenBy(Function(d) d.Name).
+                Select(Function(d) New UserDashboard With {.DashboardId = d.DashboardId, .Name = d.Name, .DashboardType = d.DashboardType}).ToList()
+        End Using
+    End Function
+#End Region
+#Region " Widgets "
+    ''' <summary>Every category with its widgets; the service filters them by the user's rights.</summary>
+    Public Function GetWidgetCategories(criteria As DashboardCriteria) As List(Of WidgetCategory)
+        Using context = CreateContext()
+            Return context.WidgetCategories.Include(Function(c) c.Widgets).AsNoTracking().OrderBy(Function(c) c.Name).ToList()
+        End Using
+    End Function
+
+    ''' <summary>True when a widget placed on the dashboard already has the name (any case).</summary>
+    Public Function IsWidgetNameUsed(widgetName As String, dashboardId As Long) As Boolean
+        Dim name As String = If(widgetName, String.Empty).Trim().ToLower()
+        Using context = CreateContext()
+            Return context.UserDashboardWidgets.Any(Function(w) w.DashboardId = dashboardId AndAlso w.Name.ToLower() = name)
+        End Using
+    End Function
+
+    ''' <summary>The widget's id, or 0 when no widget has the key.</summary>
+    Public Function GetWidgetIdFromInternalKey(internalId As Integer) As Integer
+        Using context = CreateContext()
+            Return context.Widgets.Where(Function(w) w.InternalKey = internalId).Select(Function(w) w.WidgetId).FirstOrDefault()
+        End Using
+    End Function
+
+    ''' <summary>The widget's id, or 0 when no widget has the name.</summary>
+    Public Function GetWidgetIdFromName(widgetName As String) As Integer
+        Using context = CreateContext()
+            Return context.Widgets.Where(Function(w) w.Name = widgetName).Select(Function(w) w.WidgetId).FirstOrDefault()
+        End Using
+    End Function
+
+    ''' <summary>The dashboard's own layout.</summary>
+    Public Function GetDashboardWidgets(dashboardId As Long) As List(Of UserDashboardLoader)
+        Using context = CreateContext()
+            Return _Loaders(context, dashboardId, Nothing)
+        End Using
+    End Function
+
+    ''' <summary>The user's layout of the dashboard, or the dashboard's own while the user has none.</summary>
+    Public Function GetUserDashboardWidgets(userId As Integer, dashboardId As Integer) As List(Of UserDashboardLoader)
+        Using context = CreateContext()
+            Dim loaders = _Loaders(context, dashboardId, userId)
+            Return If(loaders.Count > 0, loaders, _Loaders(context, dashboardId, Nothing))
+        End Using
+    End Function
+
+    ''' <summary>The widgets become the layout of the dashboard for the user (Nothing: the dashboard's own).</summary>
+    Public Sub SaveUserDashboardWidgets(currentUserDashboardWidgets As List(Of UserDashboardWidgetEntity), dashboardId As Long, userId As Integer?)
+        Using context = CreateContext()
+            Dim stored = context.UserDashboardWidgets.Where(Function(w) w.DashboardId = dashboardId).AsEnumerable().Where(Function(w) Nullable.Equals(w.UserId, userId))
+            context.UserDashboardWidgets.RemoveRange(stored)
+            For Each widget In currentUserDashboardWidgets
+                context.UserDashboardWidgets.Add(New UserDashboardWidgetEntity With {.DashboardId = dashboardId, .UserId = userId,
+                    .WidgetId = widget.WidgetId, .Name = widget.Name, .Row = widget.Row, .Column = widget.Column})
+            Next
+            context.SaveChanges()
+        End Using
+    End Sub
+#End Region
+#Region " Private Methods "
+    Private Shared Function _Loaders(context As DocuProContext, dashboardId As Long, userId As Integer?) As List(Of UserDashboardLoader)
+        Dim placed = context.UserDashboardWidgets.Where(Function(w) w.DashboardId = dashboardId)
+        placed = If(userId.HasValue, placed.Where(Function(w) w.UserId.Value = userId.Value), placed.Where(Function(w) w.UserId Is Nothing))
+        Return (From w In placed Join widget In context.Widgets On w.WidgetId Equals widget.WidgetId
+                Order By w.Row, w.Column
+                Select New UserDashboardLoader With {.UserDashboardWidgetId = w.UserDashboardWidgetId, .DashboardId = w.DashboardId,
+                    .WidgetId = w.WidgetId, .InternalKey = widget.InternalKey, .WidgetName = widget.Name, .Name = w.Name, .Row = w.Row, .Column = w.Column}).ToList()
+    End Function
+#End Region
+End Class

@@ -1,0 +1,143 @@
+Imports System.Data
+Imports System.Globalization
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.POCO
+Imports Microsoft.EntityFrameworkCore
+
+''' <summary>
+''' Print queues: the pages a user or a public customer prints at a workstation, with their fees.
+''' </summary>
+Partial Public Class PrintQueueProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Print Queues "
+    ''' <summary>The user's newest open queue at the workstation with its items, or Nothing.</summary>
+    Public Function GetOpenPrintQueueEntity(userId As Integer, workstation As String) As PrintQueueEntity
+        Using context = CreateContext()
+            Return context.PrintQueues.Include(Function(q) q.Items).AsNoTracking().
+                Where(Function(q) q.UserId = userId AndAlso q.Workstation = workstation AndAlso q.IsOpen).
+                OrderByDescending(Function(q) q.CreatedDate).FirstOrDefault()
+        End Using
+    End Function
+
+    Public Function GetPrintQueue(printQueueId As Long) As PrintQueueEntity
+        Using context = CreateContext()
+            Return context.PrintQueues.Include(Function(q) q.Items).AsNoTracking().FirstOrDefault(Function(q) q.PrintQueueId = printQueueId)
+        End Using
+    End Function
+
+    Public Function GetPrintQueues(criteria As PrintQueueCriteria) As List(Of PrintQueue)
+        Using context = CreateContext()
+            Dim queues = context.PrintQueues.AsQueryable()
+            If criteria.UserId.HasValue Then queues = queues.Where(Function(q) q.UserId = criteria.UserId.Value)
+            If Not String.IsNullOrWhiteSpace(criteria.Workstation) Then queues = queues.Where(Function(q) q.Workstation = criteria.Workstation)
+            If criteria.IsOpen.HasValue Then queues = queues.Where(Function(q) q.IsOpen = criteria.IsOpen.Value)
+            If criteria.IsPublic.HasValue Then queues = queues.Where(Function(q) q.IsPublic = criteria.IsPublic.Value)
+            Return queues.OrderByDescending(Function(q) q.CreatedDate).Select(Function(q) New PrintQueue With {
+                .PrintQueueId = q.PrintQueueId, .UserId = q.UserId, .Workstation = q.Workstation, .IsPublic = q.IsPublic,
+                .UserName = context.Users.Where(Function(u) u.UserId = q.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
+                .CustomerName = q.CustomerName, .CreatedDate = q.CreatedDate, .IsOpen = q.IsOpen,
+                .ItemCount = q.Items.Count(), .Total = q.Items.Sum(Function(i) i.Fee)}).ToList()
+        End Using
+    End Function
+
+    ''' <summary>Adds a new queue (id 0; a blank created date becomes now) or updates a stored one, with its items.</summary>
+    Public Sub SavePrintQueueEntity(printQueueEntity As PrintQueueEntity)
+        If printQueueEntity.CreatedDate = Date.MinValue Then printQueueEntity.CreatedDate = Now
+        Using context = CreateContext()
+            ' Update adds the queue and items whose generated keys are not set yet.
+            context.Update(printQueueEntity)
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    ''' <summary>Stores the queue's own fields; its items stay as they are.</summary>
+    Public Sub UpdatePrintQueueEntity(printItem As PrintQueueEntity)
+        Using context = CreateContext()
+            context.Entry(printItem).State = EntityState.Modified
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    ''' <summary>Stores what a listed queue may change: its customer and whether it is open.</summary>
+    Public Sub UpdatePrintQueue(printItem As PrintQueue)
+        Using context = CreateContext()
+            Dim row = context.PrintQueues.Find(printItem.PrintQueueId)
+            row.CustomerName = printItem.CustomerName
+            row.IsOpen = printItem.IsOpen
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    Public Sub DeletePrintQueue(printQueueId As Long)
+        Using context = CreateContext()
+            context.PrintQueueItems.Where(Function(i) i.PrintQueueId = printQueueId).ExecuteDelete()
+            context.PrintQueues.Where(Function(q) q.PrintQueueId = printQueueId).ExecuteDelete()
+        End Using
+    End Sub
+#End Region
+#Region " Print Queue Items "
+    Public Function GetPrintQueueItems(printQueueId As Long) As List(Of PrintQueueItemEntity)
+        Using context = CreateContext()
+            Return context.PrintQueueItems.AsNoTracking().Where(Function(i) i.PrintQueueId = printQueueId).OrderBy(Function(i) i.PrintQueueItemId).ToList()
+        End Using
+    End Function
+
+    Public Function GetPrintQueueItemsRelatedToDocument(documentId As Integer) As List(Of PrintQueueItemEntity)
+        Using context = CreateContext()
+            Return context.PrintQueueItems.AsNoTracking().Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PrintQueueItemId).ToList()
+        End Using
+    End Function
+
+    Public Sub UpdatePrintQueueItem(printQueueItemEntity As PrintQueueItemEntity)
+        Using context = CreateContext()
+            context.PrintQueueItems.Update(printQueueItemEntity)
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    Public Sub DeletePrintQueueItem(printQueueItem As PrintQueueItemEntity)
+        Using context = CreateContext()
+            context.PrintQueueItems.Where(Function(i) i.PrintQueueItemId = printQueueItem.PrintQueueItemId).ExecuteDelete()
+        End Using
+    End Sub
+#End Region
+#Region " Fees "
+    ''' <summary>
+    ''' The fee for the job from the public printing fee setup: the fee items of the fee structure
+    ''' that the public printing department gives the public printing instrument, each formula
+    ''' worked out with PAGES as the pages of one copy, times the copies. Nothing set up costs 0.
+    ''' </summary>
+    Public Function CalculatePublicPrintingFeesForPrintJob(args As CalculatePublicPrintingFeeArgs) As Decimal
+        Dim utilities As New UtilitiesProcessor(ConnectionString)
+        Dim departmentId, instrumentId As Integer
+        If Not Integer.TryParse(utilities.GetGlobalOption("public_printing_department"), departmentId) OrElse
+           Not Integer.TryParse(utilities.GetGlobalOption("public_printing_instrument"), instrumentId) Then Return 0D
+        Using context = CreateContext()
+            Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId}").ToList()
+            Dim pages As String = args.Pages.ToString(CultureInfo.InvariantCulture)
+            ' DataTable.Compute works out the arithmetic of a formula such as "1 + (PAGES - 1) * 0.5".
+            Dim perCopy As Decimal = formulas.Where(Function(f) Not String.IsNullOrWhiteSpace(f)).
+                Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(f.Replace("PAGES", pages, StringComparison.OrdinalIgnoreCase), Nothing), CultureInfo.InvariantCulture))
+            Return Math.Round(perCopy * Math.Max(args.Copies, 1), 2)
+        End Using
+    End Function
+
+    Public Function GetPrintQueueTotal(printQueueId As Long) As Decimal
+        Using context = CreateContext()
+            Return context.PrintQueueItems.Where(Function(i) i.PrintQueueId = printQueueId).Sum(Function(i) i.Fee)
+        End Using
+    End Function
+#End Region
+End Class

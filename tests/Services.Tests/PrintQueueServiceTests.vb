@@ -1,0 +1,55 @@
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports Microsoft.EntityFrameworkCore
+Imports Xunit
+
+Public Class PrintQueueServiceTests
+    Implements IClassFixture(Of DatabaseFixture)
+
+    Private ReadOnly _db As DatabaseFixture, _service As PrintQueueService
+
+    Public Sub New(db As DatabaseFixture)
+        _db = db
+        _service = New PrintQueueService(db.ConnectionString)
+    End Sub
+
+    <Fact>
+    Public Sub Queues_SaveFindUpdateAndDelete()
+        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws1", .IsPublic = True}
+        queue.Items.Add(New PrintQueueItemEntity With {.DocumentId = 7, .Pages = "1-2", .PageCount = 2, .Fee = 2D})
+        _service.SavePrintQueueEntity(queue)
+        Dim open = _service.GetOpenPrintQueueEntity(1, "ws1")
+        Dim item = open.Items.Single()
+        item.Fee = 3.5D
+        _service.UpdatePrintQueueItem(item)
+        open.CustomerName = "J. Doe"
+        _service.UpdatePrintQueueEntity(open)
+        Dim listed = _service.GetPrintQueues(New PrintQueueCriteria With {.UserId = 1, .IsOpen = True}).Single()
+        Assert.Equal(("admin", "J. Doe", 3.5D), (listed.UserName, listed.CustomerName, listed.Total))
+        Assert.Equal(item.PrintQueueItemId, _service.GetPrintQueueItemsRelatedToDocument(7).Single().PrintQueueItemId)
+        listed.IsOpen = False
+        _service.UpdatePrintQueue(listed)
+        Assert.Null(_service.GetOpenPrintQueueEntity(1, "ws1"))
+        _service.DeletePrintQueueItem(item)
+        Assert.Empty(_service.GetPrintQueueItems(queue.PrintQueueId))
+        _service.DeletePrintQueue(queue.PrintQueueId)
+        Assert.Null(_service.GetPrintQueue(queue.PrintQueueId))
+    End Sub
+
+    <Fact>
+    Public Sub Fees_FromPublicPrintingSetupAndQueueItems()
+        Dim args As New CalculatePublicPrintingFeeArgs With {.Pages = 3, .Copies = 2}
+        Assert.Equal(0D, _service.CalculatePublicPrintingFeesForPrintJob(args))
+        Using context = _db.CreateContext()
+            context.Database.ExecuteSql($"INSERT INTO options (option_key, option_value) VALUES ('public_printing_department', '4'), ('public_printing_instrument', '9')")
+            context.Database.ExecuteSql($"INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5)")
+            context.Database.ExecuteSql($"INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, {"1 + (PAGES - 1) * 0.25"}), (5, {"0.5"})")
+        End Using
+        Assert.Equal(4D, _service.CalculatePublicPrintingFeesForPrintJob(args))
+        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws2"}
+        queue.Items.AddRange({New PrintQueueItemEntity With {.Fee = 1.25D}, New PrintQueueItemEntity With {.Fee = 2D}})
+        _service.SavePrintQueueEntity(queue)
+        Assert.Equal(3.25D, _service.GetPrintQueueTotal(queue.PrintQueueId))
+    End Sub
+End Class
