@@ -34,16 +34,14 @@ Partial Public Class DashboardProcessor
         Return items
     End Function
 
-    ''' <summary>A dashboard needs a name that no other dashboard has, and a user dashboard needs its user.</summary>
+    ''' <summary>A dashboard needs a name that no other has; a user's dashboard needs its user.</summary>
     Public Function ValidateDashboard(currentDashboard As DashboardEntity) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(currentDashboard.Name) Then
-            items.Add(New ValidationItem(NameOf(DashboardEntity.Name), "A dashboard needs a name."))
-        ElseIf DoesDashboardNameExist(currentDashboard.Name, CInt(currentDashboard.DashboardId)) Then
-            items.Add(New ValidationItem(NameOf(DashboardEntity.Name), $"A dashboard is already named {currentDashboard.Name.Trim()}."))
+        If String.IsNullOrWhiteSpace(currentDashboard.Name) OrElse DoesDashboardNameExist(currentDashboard.Name, CInt(currentDashboard.DashboardId)) Then
+            items.Add(New ValidationItem(NameOf(DashboardEntity.Name), "Give the dashboard a name that no other has."))
         End If
-        If currentDashboard.DashboardType = DashboardTypes.User AndAlso Not currentDashboard.UserId.HasValue Then
-            items.Add(New ValidationItem(NameOf(DashboardEntity.UserId), "A user dashboard needs its user."))
+        If currentDashboard.DashboardType = DashboardTypes.User AndAlso currentDashboard.UserId Is Nothing Then
+            items.Add(New ValidationItem(NameOf(DashboardEntity.UserId), "A user's dashboard needs its user."))
         End If
         Return items
     End Function
@@ -62,7 +60,7 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>Deletes the dashboard; its placed widgets go with it.</summary>
+    ''' <summary>Deletes the dashboard; its placed widgets go with it (ON DELETE CASCADE).</summary>
     Public Sub DeleteDashboard(dashboardId As Long)
         Using context = CreateContext()
             context.Dashboards.Where(Function(d) d.DashboardId = dashboardId).ExecuteDelete()
@@ -94,14 +92,14 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>The widget's id, or 0 when no widget has the key.</summary>
+    ''' <summary>The widget's id, or 0 when none has the key.</summary>
     Public Function GetWidgetIdFromInternalKey(internalId As Integer) As Integer
         Using context = CreateContext()
             Return context.Widgets.Where(Function(w) w.InternalKey = internalId).Select(Function(w) w.WidgetId).FirstOrDefault()
         End Using
     End Function
 
-    ''' <summary>The widget's id, or 0 when no widget has the name.</summary>
+    ''' <summary>The widget's id, or 0 when none has the name.</summary>
     Public Function GetWidgetIdFromName(widgetName As String) As Integer
         Using context = CreateContext()
             Return context.Widgets.Where(Function(w) w.Name = widgetName).Select(Function(w) w.WidgetId).FirstOrDefault()
@@ -110,40 +108,42 @@ Partial Public Class DashboardProcessor
 
     ''' <summary>The dashboard's own layout.</summary>
     Public Function GetDashboardWidgets(dashboardId As Long) As List(Of UserDashboardLoader)
-        Using context = CreateContext()
-            Return _Loaders(context, dashboardId, Nothing)
-        End Using
+        Return _Loaders(dashboardId, Nothing)
     End Function
 
     ''' <summary>The user's layout of the dashboard, or the dashboard's own while the user has none.</summary>
     Public Function GetUserDashboardWidgets(userId As Integer, dashboardId As Integer) As List(Of UserDashboardLoader)
-        Using context = CreateContext()
-            Dim loaders = _Loaders(context, dashboardId, userId)
-            Return If(loaders.Count > 0, loaders, _Loaders(context, dashboardId, Nothing))
-        End Using
+        Dim loaders = _Loaders(dashboardId, userId)
+        Return If(loaders.Count > 0, loaders, _Loaders(dashboardId, Nothing))
     End Function
 
-    ''' <summary>The widgets become the layout of the dashboard for the user (Nothing: the dashboard's own).</summary>
+    ''' <summary>The widgets become the dashboard's layout for the user (Nothing: the dashboard's own).</summary>
     Public Sub SaveUserDashboardWidgets(currentUserDashboardWidgets As List(Of UserDashboardWidgetEntity), dashboardId As Long, userId As Integer?)
         Using context = CreateContext()
-            Dim stored = context.UserDashboardWidgets.Where(Function(w) w.DashboardId = dashboardId).AsEnumerable().Where(Function(w) Nullable.Equals(w.UserId, userId))
-            context.UserDashboardWidgets.RemoveRange(stored)
+            context.UserDashboardWidgets.RemoveRange(_Placed(context, dashboardId, userId))
             For Each widget In currentUserDashboardWidgets
-                context.UserDashboardWidgets.Add(New UserDashboardWidgetEntity With {.DashboardId = dashboardId, .UserId = userId,
-                    .WidgetId = widget.WidgetId, .Name = widget.Name, .Row = widget.Row, .Column = widget.Column})
+                widget.UserDashboardWidgetId = 0
+                widget.DashboardId = dashboardId
+                widget.UserId = userId
+                context.UserDashboardWidgets.Add(widget)
             Next
             context.SaveChanges()
         End Using
     End Sub
 #End Region
 #Region " Private Methods "
-    Private Shared Function _Loaders(context As DocuProContext, dashboardId As Long, userId As Integer?) As List(Of UserDashboardLoader)
+    Private Shared Function _Placed(context As DocuProContext, dashboardId As Long, userId As Integer?) As IQueryable(Of UserDashboardWidgetEntity)
         Dim placed = context.UserDashboardWidgets.Where(Function(w) w.DashboardId = dashboardId)
-        placed = If(userId.HasValue, placed.Where(Function(w) w.UserId.Value = userId.Value), placed.Where(Function(w) w.UserId Is Nothing))
-        Return (From w In placed Join widget In context.Widgets On w.WidgetId Equals widget.WidgetId
-                Order By w.Row, w.Column
-                Select New UserDashboardLoader With {.UserDashboardWidgetId = w.UserDashboardWidgetId, .DashboardId = w.DashboardId,
-                    .WidgetId = w.WidgetId, .InternalKey = widget.InternalKey, .WidgetName = widget.Name, .Name = w.Name, .Row = w.Row, .Column = w.Column}).ToList()
+        Return If(userId.HasValue, placed.Where(Function(w) w.UserId.Value = userId.Value), placed.Where(Function(w) w.UserId Is Nothing))
+    End Function
+
+    Private Function _Loaders(dashboardId As Long, userId As Integer?) As List(Of UserDashboardLoader)
+        Using context = CreateContext()
+            Return (From w In _Placed(context, dashboardId, userId) Join widget In context.Widgets On w.WidgetId Equals widget.WidgetId
+                    Order By w.Row, w.Column
+                    Select New UserDashboardLoader With {.UserDashboardWidgetId = w.UserDashboardWidgetId, .DashboardId = w.DashboardId, .WidgetId = w.WidgetId,
+                        .InternalKey = widget.InternalKey, .WidgetName = widget.Name, .Name = w.Name, .Row = w.Row, .Column = w.Column}).ToList()
+        End Using
     End Function
 #End Region
 End Class

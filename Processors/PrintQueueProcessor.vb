@@ -6,9 +6,7 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' Print queues: the pages a user or a public customer prints at a workstation, with their fees.
-''' </summary>
+''' <summary>Print queues: the pages a user or a public customer prints at a workstation, with their fees.</summary>
 Partial Public Class PrintQueueProcessor
     Inherits ProcessorBase
 
@@ -25,9 +23,8 @@ Partial Public Class PrintQueueProcessor
     ''' <summary>The user's newest open queue at the workstation with its items, or Nothing.</summary>
     Public Function GetOpenPrintQueueEntity(userId As Integer, workstation As String) As PrintQueueEntity
         Using context = CreateContext()
-            Return context.PrintQueues.Include(Function(q) q.Items).AsNoTracking().
-                Where(Function(q) q.UserId = userId AndAlso q.Workstation = workstation AndAlso q.IsOpen).
-                OrderByDescending(Function(q) q.CreatedDate).FirstOrDefault()
+            Return context.PrintQueues.Include(Function(q) q.Items).AsNoTracking().OrderByDescending(Function(q) q.CreatedDate).
+                FirstOrDefault(Function(q) q.UserId = userId AndAlso q.Workstation = workstation AndAlso q.IsOpen)
         End Using
     End Function
 
@@ -37,29 +34,24 @@ Partial Public Class PrintQueueProcessor
         End Using
     End Function
 
+    ''' <summary>The queues that the criteria's filters select (a filter left Nothing selects all), newest first.</summary>
     Public Function GetPrintQueues(criteria As PrintQueueCriteria) As List(Of PrintQueue)
         Using context = CreateContext()
-            Dim queues = context.PrintQueues.AsQueryable()
-            If criteria.UserId.HasValue Then queues = queues.Where(Function(q) q.UserId = criteria.UserId.Value)
-            If Not String.IsNullOrWhiteSpace(criteria.Workstation) Then queues = queues.Where(Function(q) q.Workstation = criteria.Workstation)
-            If criteria.IsOpen.HasValue Then queues = queues.Where(Function(q) q.IsOpen = criteria.IsOpen.Value)
-            If criteria.IsPublic.HasValue Then queues = queues.Where(Function(q) q.IsPublic = criteria.IsPublic.Value)
-            Return queues.OrderByDescending(Function(q) q.CreatedDate).Select(Function(q) New PrintQueue With {
-                .PrintQueueId = q.PrintQueueId, .UserId = q.UserId, .Workstation = q.Workstation, .IsPublic = q.IsPublic,
-                .UserName = context.Users.Where(Function(u) u.UserId = q.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
-                .CustomerName = q.CustomerName, .CreatedDate = q.CreatedDate, .IsOpen = q.IsOpen,
-                .ItemCount = q.Items.Count(), .Total = q.Items.Sum(Function(i) i.Fee)}).ToList()
+            Return context.PrintQueues.Where(Function(q) (criteria.UserId Is Nothing OrElse q.UserId = criteria.UserId.Value) AndAlso
+                    (criteria.Workstation Is Nothing OrElse q.Workstation = criteria.Workstation) AndAlso
+                    (criteria.IsOpen Is Nothing OrElse q.IsOpen = criteria.IsOpen.Value)).
+                OrderByDescending(Function(q) q.CreatedDate).Select(Function(q) New PrintQueue With {
+                    .PrintQueueId = q.PrintQueueId, .UserId = q.UserId, .Workstation = q.Workstation, .IsPublic = q.IsPublic,
+                    .UserName = context.Users.Where(Function(u) u.UserId = q.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
+                    .CustomerName = q.CustomerName, .CreatedDate = q.CreatedDate, .IsOpen = q.IsOpen,
+                    .ItemCount = q.Items.Count(), .Total = q.Items.Sum(Function(i) i.Fee)}).ToList()
         End Using
     End Function
 
-    ''' <summary>Adds a new queue (id 0; a blank created date becomes now) or updates a stored one, with its items.</summary>
+    ''' <summary>Adds a new queue (id 0, created now) or updates a stored one, with its items.</summary>
     Public Sub SavePrintQueueEntity(printQueueEntity As PrintQueueEntity)
-        If printQueueEntity.CreatedDate = Date.MinValue Then printQueueEntity.CreatedDate = Now
-        Using context = CreateContext()
-            ' Update adds the queue and items whose generated keys are not set yet.
-            context.Update(printQueueEntity)
-            context.SaveChanges()
-        End Using
+        If printQueueEntity.PrintQueueId = 0 Then printQueueEntity.CreatedDate = Now
+        _Save(printQueueEntity)
     End Sub
 
     ''' <summary>Stores the queue's own fields; its items stay as they are.</summary>
@@ -73,10 +65,8 @@ Partial Public Class PrintQueueProcessor
     ''' <summary>Stores what a listed queue may change: its customer and whether it is open.</summary>
     Public Sub UpdatePrintQueue(printItem As PrintQueue)
         Using context = CreateContext()
-            Dim row = context.PrintQueues.Find(printItem.PrintQueueId)
-            row.CustomerName = printItem.CustomerName
-            row.IsOpen = printItem.IsOpen
-            context.SaveChanges()
+            context.PrintQueues.Where(Function(q) q.PrintQueueId = printItem.PrintQueueId).
+                ExecuteUpdate(Sub(s) s.SetProperty(Function(q) q.CustomerName, printItem.CustomerName).SetProperty(Function(q) q.IsOpen, printItem.IsOpen))
         End Using
     End Sub
 
@@ -101,10 +91,7 @@ Partial Public Class PrintQueueProcessor
     End Function
 
     Public Sub UpdatePrintQueueItem(printQueueItemEntity As PrintQueueItemEntity)
-        Using context = CreateContext()
-            context.PrintQueueItems.Update(printQueueItemEntity)
-            context.SaveChanges()
-        End Using
+        _Save(printQueueItemEntity)
     End Sub
 
     Public Sub DeletePrintQueueItem(printQueueItem As PrintQueueItemEntity)
@@ -115,9 +102,9 @@ Partial Public Class PrintQueueProcessor
 #End Region
 #Region " Fees "
     ''' <summary>
-    ''' The fee for the job from the public printing fee setup: the fee items of the fee structure
-    ''' that the public printing department gives the public printing instrument, each formula
-    ''' worked out with PAGES as the pages of one copy, times the copies. Nothing set up costs 0.
+    ''' The fee items of the fee structure that the public printing department gives the public
+    ''' printing instrument (both options), each formula worked out with PAGES as the pages of one
+    ''' copy, times the copies. With nothing set up the job costs 0.
     ''' </summary>
     Public Function CalculatePublicPrintingFeesForPrintJob(args As CalculatePublicPrintingFeeArgs) As Decimal
         Dim utilities As New UtilitiesProcessor(ConnectionString)
@@ -125,12 +112,10 @@ Partial Public Class PrintQueueProcessor
         If Not Integer.TryParse(utilities.GetGlobalOption("public_printing_department"), departmentId) OrElse
            Not Integer.TryParse(utilities.GetGlobalOption("public_printing_instrument"), instrumentId) Then Return 0D
         Using context = CreateContext()
-            Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId}").ToList()
-            Dim pages As String = args.Pages.ToString(CultureInfo.InvariantCulture)
-            ' DataTable.Compute works out the arithmetic of a formula such as "1 + (PAGES - 1) * 0.5".
-            Dim perCopy As Decimal = formulas.Where(Function(f) Not String.IsNullOrWhiteSpace(f)).
-                Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(f.Replace("PAGES", pages, StringComparison.OrdinalIgnoreCase), Nothing), CultureInfo.InvariantCulture))
-            Return Math.Round(perCopy * Math.Max(args.Copies, 1), 2)
+            Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId} AND f.formula <> ''").ToList()
+            ' DataTable.Compute works out a formula's arithmetic, such as "1 + (PAGES - 1) * 0.5".
+            Dim perCopy As Decimal = formulas.Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(f.Replace("PAGES", args.Pages.ToString(), StringComparison.OrdinalIgnoreCase), Nothing), CultureInfo.InvariantCulture))
+            Return Math.Round(perCopy * args.Copies, 2)
         End Using
     End Function
 
@@ -139,5 +124,14 @@ Partial Public Class PrintQueueProcessor
             Return context.PrintQueueItems.Where(Function(i) i.PrintQueueId = printQueueId).Sum(Function(i) i.Fee)
         End Using
     End Function
+#End Region
+#Region " Private Methods "
+    ''' <summary>Adds what has no key yet, updates the rest.</summary>
+    Private Sub _Save(entity As Object)
+        Using context = CreateContext()
+            context.Update(entity)
+            context.SaveChanges()
+        End Using
+    End Sub
 #End Region
 End Class

@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>Pages of one document in a print queue (Pages a range such as "1-3"), and their fee.</summary>
     Public Class PrintQueueItemEntity
         Public Property PrintQueueItemId As Integer
         Public Property PrintQueueId As Integer

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>A print queue as listed: who, where, how many items and their total fee.</summary>
     Public Class PrintQueue
         Public Property PrintQueueId As Integer
         Public Property UserId As Integer

@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace POCO
-    ''' <summary>A dashboard that a user may open.</summary>
     Public Class UserDashboard
         Public Property DashboardId As Long
         Public Property Name As String

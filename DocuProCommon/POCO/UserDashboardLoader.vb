@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>What a screen needs to load one placed widget.</summary>
     Public Class UserDashboardLoader
         Public Property UserDashboardWidgetId As Long
         Public Property DashboardId As Long

@@ -15,19 +15,15 @@ ALTER TABLE print_queue_items
     ADD COLUMN IF NOT EXISTS page_count integer NOT NULL DEFAULT 0,
     ADD COLUMN IF NOT EXISTS copies integer NOT NULL DEFAULT 1,
     ADD COLUMN IF NOT EXISTS fee numeric(12,2) NOT NULL DEFAULT 0;
-
--- The public printing fees are the fee items of the fee structure that the public printing
--- department (option) gives the public printing instrument (option); a fee item's formula uses
--- the fee input PAGES.
+-- Public printing fees: the fee items (formulas of the fee input PAGES) of the fee structure that
+-- the public printing department gives the public printing instrument.
 CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
 ALTER TABLE department_instruments
     ADD COLUMN IF NOT EXISTS department_id integer,
     ADD COLUMN IF NOT EXISTS instrument_id integer,
     ADD COLUMN IF NOT EXISTS fee_structure_id integer;
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
-ALTER TABLE fee_items
-    ADD COLUMN IF NOT EXISTS fee_structure_id integer,
-    ADD COLUMN IF NOT EXISTS formula text;
+ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer, ADD COLUMN IF NOT EXISTS formula text;
 
 CREATE TABLE dashboards (
     dashboard_id bigserial PRIMARY KEY,
@@ -35,10 +31,7 @@ CREATE TABLE dashboards (
     dashboard_type integer NOT NULL,
     user_id integer
 );
-CREATE TABLE widget_categories (
-    widget_category_id serial PRIMARY KEY,
-    name text NOT NULL
-);
+CREATE TABLE widget_categories (widget_category_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE widgets (
     widget_id serial PRIMARY KEY,
     widget_category_id integer NOT NULL REFERENCES widget_categories,
@@ -52,13 +45,10 @@ CREATE TABLE user_dashboard_widgets (
     user_id integer,
     widget_id integer NOT NULL REFERENCES widgets,
     name text,
-    "row" integer NOT NULL DEFAULT 0,
-    "column" integer NOT NULL DEFAULT 0
+    "row" integer NOT NULL,
+    "column" integer NOT NULL
 );
-
--- Reference data: the widgets there are.
-INSERT INTO widget_categories (widget_category_id, name) VALUES (1, 'Documents'), (2, 'Receipts'), (3, 'Workflow');
-SELECT setval('widget_categories_widget_category_id_seq', 3);
+INSERT INTO widget_categories VALUES (1, 'Documents'), (2, 'Receipts'), (3, 'Workflow');
 INSERT INTO widgets (widget_category_id, name, internal_key, view_security_key_id) VALUES
     (1, 'Recent Documents', 1, NULL),
     (1, 'Restricted Documents', 2, 'view_res'),
