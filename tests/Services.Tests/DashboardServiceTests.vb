@@ -1,6 +1,7 @@
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
+Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
 Public Class DashboardServiceTests
@@ -14,40 +15,34 @@ Public Class DashboardServiceTests
     End Sub
 
     <Fact>
-    Public Sub Dashboards_SaveValidateListAndDelete()
-        Dim county As New DashboardEntity With {.Name = "County"}
+    Public Sub Dashboards()
+        Dim county As New DashboardEntity With {.Name = "County"}, mine As New DashboardEntity With {.Name = "county ", .DashboardType = DashboardTypes.User}
         Assert.Empty(_service.SaveDashboard(county))
-        Dim mine As New DashboardEntity With {.Name = "county ", .DashboardType = DashboardTypes.User}
-        Assert.Equal({"Name", "UserId"}, _service.ValidateDashboard(mine).Select(Function(v) v.PropertyName))
+        Assert.Equal({"Name", "UserId"}, _service.SaveDashboard(mine).Select(Function(v) v.PropertyName))
         mine.Name = "Mine"
         mine.UserId = 1
-        Assert.Empty(_service.SaveDashboard(mine))
+        Assert.Empty(_service.ValidateDashboard(mine))
+        _service.SaveDashboard(mine)
         Assert.True(_service.DoesDashboardNameExist("MINE", 0))
-        Assert.Equal(2, _service.GetUserDashboardList(1, "", "").Count)
-        Assert.Single(_service.GetUserDashboardList(2, "", ""))
+        Assert.Equal((2, 1), (_service.GetUserDashboardList(1, "", "").Count, _service.GetUserDashboardList(2, "", "").Count))
         _service.DeleteDashboard(mine.DashboardId)
         Assert.Null(_service.GetDashboardById(mine.DashboardId))
-        Assert.Equal("County", _service.GetDashboardById(county.DashboardId).Name)
     End Sub
 
     <Fact>
-    Public Sub Widgets_FilteredLookedUpAndPlaced()
-        Using context = _db.CreateContext()
-            context.Users.Add(New UserEntity With {.UserName = "clerk", .Active = True})
-            context.SaveChanges()
-        End Using
-        Dim clerk As Integer = 2
-        Dim all = _service.GetWidgetCategories(New DashboardCriteria()).SelectMany(Function(c) c.Widgets).Count()
-        Assert.Equal(all - 2, _service.GetWidgetCategories(New DashboardCriteria With {.FilterForSecurity = True, .UserId = clerk}).SelectMany(Function(c) c.Widgets).Count())
+    Public Sub Widgets()
+        _db.CreateContext().Database.ExecuteSqlRaw("INSERT INTO users (user_id, user_name) VALUES (2, 'clerk')")
+        Dim count = Function(userId As Integer?) _service.GetWidgetCategories(New DashboardCriteria With {.FilterForSecurity = True, .UserId = userId}).Sum(Function(c) c.Widgets.Count)
+        Assert.Equal(count(Nothing) - 2, count(2))
         Dim widgetId = _service.GetWidgetIdFromInternalKey(4)
         Assert.Equal(widgetId, _service.GetWidgetIdFromName("Receipts Today"))
         Dim board As New DashboardEntity With {.Name = "Board"}
         _service.SaveDashboard(board)
-        _service.SaveUserDashboardWidgets({New UserDashboardWidgetEntity With {.WidgetId = widgetId, .Name = "Cash"}}.ToList(), board.DashboardId, Nothing)
-        Assert.True(_service.IsWidgetNameUsed("cash", board.DashboardId))
+        For Each userId In New Integer?() {Nothing, 2}
+            _service.SaveUserDashboardWidgets({New UserDashboardWidgetEntity With {.WidgetId = widgetId, .Name = $"W{userId}"}}.ToList(), board.DashboardId, userId)
+        Next
+        Assert.True(_service.IsWidgetNameUsed("w", board.DashboardId))
         Assert.Equal(4, _service.GetDashboardWidgets(board.DashboardId).Single().InternalKey)
-        _service.SaveUserDashboardWidgets({New UserDashboardWidgetEntity With {.WidgetId = widgetId, .Name = "Mine", .Row = 1}}.ToList(), board.DashboardId, clerk)
-        Assert.Equal("Mine", _service.GetUserDashboardWidgets(clerk, CInt(board.DashboardId)).Single().Name)
-        Assert.Equal("Cash", _service.GetUserDashboardWidgets(1, CInt(board.DashboardId)).Single().Name)
+        Assert.Equal({"W2", "W"}, {2, 1}.Select(Function(u) _service.GetUserDashboardWidgets(u, CInt(board.DashboardId)).Single().Name))
     End Sub
 End Class

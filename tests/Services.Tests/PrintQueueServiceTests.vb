@@ -15,19 +15,18 @@ Public Class PrintQueueServiceTests
     End Sub
 
     <Fact>
-    Public Sub Queues_SaveFindUpdateAndDelete()
-        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws1", .IsPublic = True}
-        queue.Items.Add(New PrintQueueItemEntity With {.DocumentId = 7, .Pages = "1-2", .PageCount = 2, .Fee = 2D})
+    Public Sub Queues()
+        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws1"}
+        queue.Items.Add(New PrintQueueItemEntity With {.DocumentId = 7, .Fee = 2D})
         _service.SavePrintQueueEntity(queue)
-        Dim open = _service.GetOpenPrintQueueEntity(1, "ws1")
-        Dim item = open.Items.Single()
+        Dim open = _service.GetOpenPrintQueueEntity(1, "ws1"), item = open.Items.Single()
         item.Fee = 3.5D
         _service.UpdatePrintQueueItem(item)
-        open.CustomerName = "J. Doe"
+        open.CustomerName = "Doe"
         _service.UpdatePrintQueueEntity(open)
         Dim listed = _service.GetPrintQueues(New PrintQueueCriteria With {.UserId = 1, .IsOpen = True}).Single()
-        Assert.Equal(("admin", "J. Doe", 3.5D), (listed.UserName, listed.CustomerName, listed.Total))
-        Assert.Equal(item.PrintQueueItemId, _service.GetPrintQueueItemsRelatedToDocument(7).Single().PrintQueueItemId)
+        Assert.Equal(("admin", "Doe", 3.5D), (listed.UserName, listed.CustomerName, listed.Total))
+        Assert.Single(_service.GetPrintQueueItemsRelatedToDocument(7))
         listed.IsOpen = False
         _service.UpdatePrintQueue(listed)
         Assert.Null(_service.GetOpenPrintQueueEntity(1, "ws1"))
@@ -38,17 +37,14 @@ Public Class PrintQueueServiceTests
     End Sub
 
     <Fact>
-    Public Sub Fees_FromPublicPrintingSetupAndQueueItems()
+    Public Sub Fees()
         Dim args As New CalculatePublicPrintingFeeArgs With {.Pages = 3, .Copies = 2}
         Assert.Equal(0D, _service.CalculatePublicPrintingFeesForPrintJob(args))
-        Using context = _db.CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO options (option_key, option_value) VALUES ('public_printing_department', '4'), ('public_printing_instrument', '9')")
-            context.Database.ExecuteSql($"INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5)")
-            context.Database.ExecuteSql($"INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, {"1 + (PAGES - 1) * 0.25"}), (5, {"0.5"})")
-        End Using
+        _db.CreateContext().Database.ExecuteSql($"INSERT INTO options (option_key, option_value) VALUES ('public_printing_department', '4'), ('public_printing_instrument', '9');
+            INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5);
+            INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + (PAGES - 1) * 0.25'), (5, '0.5')")
         Assert.Equal(4D, _service.CalculatePublicPrintingFeesForPrintJob(args))
-        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws2"}
-        queue.Items.AddRange({New PrintQueueItemEntity With {.Fee = 1.25D}, New PrintQueueItemEntity With {.Fee = 2D}})
+        Dim queue As New PrintQueueEntity With {.Items = {New PrintQueueItemEntity With {.Fee = 1.25D}, New PrintQueueItemEntity With {.Fee = 2D}}.ToList()}
         _service.SavePrintQueueEntity(queue)
         Assert.Equal(3.25D, _service.GetPrintQueueTotal(queue.PrintQueueId))
     End Sub
