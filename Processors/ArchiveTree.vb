@@ -27,7 +27,7 @@ Friend Class ArchiveTree
     End Sub
 
 #Region " Items "
-    ''' <summary>Adds a new row (key 0; the key comes back on the entity) or updates a stored one.</summary>
+    ''' <summary>Adds a new row (key 0; the key comes back on the entity) or updates one.</summary>
     Friend Sub Save(entity As Object)
         Using context As New DocuProContext(_connectionString)
             ' Update adds an entity whose generated key is not set yet.
@@ -50,7 +50,6 @@ Friend Class ArchiveTree
         Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {_Both()} WHERE parent_id = {{0}} AND NOT removed", id).Single() > 0
     End Function
 
-    ''' <summary>Sets the column of the item or image with the id.</summary>
     Friend Sub SetValue(id As Integer, column As String, value As Object)
         Dim changed As Integer = _Execute($"UPDATE {_items} SET {column} = {{0}} WHERE {_id} = {{1}}", value, id) +
                                  _Execute($"UPDATE {_images} SET {column} = {{0}} WHERE {_id} = {{1}}", value, id)
@@ -116,7 +115,7 @@ Friend Class ArchiveTree
         Return (folders, images.Where(Function(i) folders.ContainsKey(i.ParentId.Value) AndAlso Not String.IsNullOrWhiteSpace(i.FileName)).ToList())
     End Function
 
-    ''' <summary>Makes the folders and copies each image into its item's folder; returns the files written, relative to the export folder.</summary>
+    ''' <summary>Returns the files written, relative to the export folder.</summary>
     Friend Shared Function Export(selection As (Folders As Dictionary(Of Integer, String), Images As List(Of Row)), resourcePath As String, exportPath As String) As List(Of String)
         For Each folder In selection.Folders.Values
             Directory.CreateDirectory(Path.Combine(exportPath, folder))

@@ -6,10 +6,7 @@ Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Dashboards (named layouts for the county, the public or one user) and the widgets placed on
-''' them. The widgets themselves are reference data.
-''' </summary>
+''' <summary>Dashboards and the widgets placed on them; the widgets are reference data.</summary>
 Partial Public Class DashboardProcessor
     Inherits ProcessorBase
 
@@ -23,7 +20,6 @@ Partial Public Class DashboardProcessor
     End Sub
 #End Region
 #Region " Dashboards "
-    ''' <summary>Validates, then adds (id 0; the id comes back on the entity) or updates the dashboard.</summary>
     Public Function SaveDashboard(ByRef currentDashboard As DashboardEntity) As List(Of ValidationItem)
         Dim items = ValidateDashboard(currentDashboard)
         If items.Count > 0 Then Return items
@@ -46,7 +42,7 @@ Partial Public Class DashboardProcessor
         Return items
     End Function
 
-    ''' <summary>True when a dashboard other than the one to ignore has the name (any case).</summary>
+    ''' <summary>Names match in any case.</summary>
     Public Function DoesDashboardNameExist(dashboardName As String, dashboardIdToIgnore As Integer) As Boolean
         Dim name As String = If(dashboardName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -60,14 +56,14 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>Deletes the dashboard; its placed widgets go with it (ON DELETE CASCADE).</summary>
+    ''' <summary>Its placed widgets go with it (ON DELETE CASCADE).</summary>
     Public Sub DeleteDashboard(dashboardId As Long)
         Using context = CreateContext()
             context.Dashboards.Where(Function(d) d.DashboardId = dashboardId).ExecuteDelete()
         End Using
     End Sub
 
-    ''' <summary>The dashboards the user may open: the county's, the public's and the user's own.</summary>
+    ''' <summary>The county's and the public's dashboards, and the user's own.</summary>
     Public Function GetUserDashboardList(userId As Integer) As List(Of UserDashboard)
         Using context = CreateContext()
             Return context.Dashboards.Where(Function(d) d.DashboardType <> DashboardTypes.User OrElse d.UserId.Value = userId).
@@ -84,7 +80,7 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>True when a widget placed on the dashboard already has the name (any case).</summary>
+    ''' <summary>Names match in any case.</summary>
     Public Function IsWidgetNameUsed(widgetName As String, dashboardId As Long) As Boolean
         Dim name As String = If(widgetName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -92,21 +88,19 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>The widget's id, or 0 when none has the key.</summary>
+    ''' <summary>0 when no widget has the key (or, below, the name).</summary>
     Public Function GetWidgetIdFromInternalKey(internalId As Integer) As Integer
         Using context = CreateContext()
             Return context.Widgets.Where(Function(w) w.InternalKey = internalId).Select(Function(w) w.WidgetId).FirstOrDefault()
         End Using
     End Function
 
-    ''' <summary>The widget's id, or 0 when none has the name.</summary>
     Public Function GetWidgetIdFromName(widgetName As String) As Integer
         Using context = CreateContext()
             Return context.Widgets.Where(Function(w) w.Name = widgetName).Select(Function(w) w.WidgetId).FirstOrDefault()
         End Using
     End Function
 
-    ''' <summary>The dashboard's own layout.</summary>
     Public Function GetDashboardWidgets(dashboardId As Long) As List(Of UserDashboardLoader)
         Return _Loaders(dashboardId, Nothing)
     End Function

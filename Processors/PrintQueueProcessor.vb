@@ -1,5 +1,6 @@
 Imports System.Data
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
@@ -34,7 +35,7 @@ Partial Public Class PrintQueueProcessor
         End Using
     End Function
 
-    ''' <summary>The queues that the criteria's filters select (a filter left Nothing selects all), newest first.</summary>
+    ''' <summary>A filter left Nothing selects all.</summary>
     Public Function GetPrintQueues(criteria As PrintQueueCriteria) As List(Of PrintQueue)
         Using context = CreateContext()
             Return context.PrintQueues.Where(Function(q) (criteria.UserId Is Nothing OrElse q.UserId = criteria.UserId.Value) AndAlso
@@ -102,9 +103,9 @@ Partial Public Class PrintQueueProcessor
 #End Region
 #Region " Fees "
     ''' <summary>
-    ''' The fee items of the fee structure that the public printing department gives the public
-    ''' printing instrument (both options), each formula worked out with PAGES as the pages of one
-    ''' copy, times the copies. With nothing set up the job costs 0.
+    ''' The active fee items of the fee structure that the public printing department gives the
+    ''' public printing instrument (both options), each formula worked out with the fee input P as
+    ''' the pages of one copy (other codes count 0), times the copies. Nothing set up costs 0.
     ''' </summary>
     Public Function CalculatePublicPrintingFeesForPrintJob(args As CalculatePublicPrintingFeeArgs) As Decimal
         Dim utilities As New UtilitiesProcessor(ConnectionString)
@@ -112,9 +113,10 @@ Partial Public Class PrintQueueProcessor
         If Not Integer.TryParse(utilities.GetGlobalOption("public_printing_department"), departmentId) OrElse
            Not Integer.TryParse(utilities.GetGlobalOption("public_printing_instrument"), instrumentId) Then Return 0D
         Using context = CreateContext()
-            Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId} AND f.formula <> ''").ToList()
-            ' DataTable.Compute works out a formula's arithmetic, such as "1 + (PAGES - 1) * 0.5".
-            Dim perCopy As Decimal = formulas.Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(f.Replace("PAGES", args.Pages.ToString(), StringComparison.OrdinalIgnoreCase), Nothing), CultureInfo.InvariantCulture))
+            Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId} AND f.is_active AND f.formula <> ''").ToList()
+            ' DataTable.Compute works out a formula's arithmetic, such as "1 + (P - 1) * 0.5".
+            Dim perCopy As Decimal = formulas.Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(
+                Regex.Replace(f, "[A-Za-z_]\w*", Function(m) If(m.Value.ToUpperInvariant() = "P", args.Pages.ToString(), "0")), Nothing), CultureInfo.InvariantCulture))
             Return Math.Round(perCopy * args.Copies, 2)
         End Using
     End Function
@@ -126,7 +128,6 @@ Partial Public Class PrintQueueProcessor
     End Function
 #End Region
 #Region " Private Methods "
-    ''' <summary>Adds what has no key yet, updates the rest.</summary>
     Private Sub _Save(entity As Object)
         Using context = CreateContext()
             context.Update(entity)

@@ -42,7 +42,7 @@ Public Class PrintQueueServiceTests
         Assert.Equal(0D, _service.CalculatePublicPrintingFeesForPrintJob(args))
         _db.CreateContext().Database.ExecuteSql($"INSERT INTO options (option_key, option_value) VALUES ('public_printing_department', '4'), ('public_printing_instrument', '9');
             INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5);
-            INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + (PAGES - 1) * 0.25'), (5, '0.5')")
+            INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + (P - 1) * 0.25'), (5, '0.5 + X')")
         Assert.Equal(4D, _service.CalculatePublicPrintingFeesForPrintJob(args))
         Dim queue As New PrintQueueEntity With {.Items = {New PrintQueueItemEntity With {.Fee = 1.25D}, New PrintQueueItemEntity With {.Fee = 2D}}.ToList()}
         _service.SavePrintQueueEntity(queue)
