@@ -68,6 +68,7 @@ Friend Class ArchiveTree
 #Region " Image Files "
     ''' <summary>Deletes the images whose column (the id, or parent_id) holds the value: files and rows.</summary>
     Friend Sub DeleteImages(column As String, value As Integer, resourcePath As String)
+        _CheckFolder(resourcePath)
         For Each fileName In _Query(Of String)($"SELECT file_name AS ""Value"" FROM {_images} WHERE {column} = {{0}}", value)
             If Not String.IsNullOrWhiteSpace(fileName) Then File.Delete(Path.Combine(resourcePath, fileName))
         Next
@@ -79,6 +80,7 @@ Friend Class ArchiveTree
     ''' stores the new file name; a file that is missing keeps its old name.
     ''' </summary>
     Friend Sub FixFileNames(parentId As Integer, resourcePath As String)
+        _CheckFolder(resourcePath)
         For Each image In _Rows($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE parent_id = {{0}}", parentId)
             If String.IsNullOrWhiteSpace(image.FileName) Then Continue For
             Dim target As String = Path.Combine(If(Path.GetDirectoryName(image.FileName), String.Empty), _SafeName(image.Name) & Path.GetExtension(image.FileName))
@@ -117,6 +119,7 @@ Friend Class ArchiveTree
 
     ''' <summary>Returns the files written, relative to the export folder.</summary>
     Friend Shared Function Export(selection As (Folders As Dictionary(Of Integer, String), Images As List(Of Row)), resourcePath As String, exportPath As String) As List(Of String)
+        _CheckFolder(resourcePath)
         For Each folder In selection.Folders.Values
             Directory.CreateDirectory(Path.Combine(exportPath, folder))
         Next
@@ -148,6 +151,11 @@ Friend Class ArchiveTree
             Return context.Database.ExecuteSqlRaw(sql, values)
         End Using
     End Function
+
+    ''' <summary>A blank resource path would make the image files relative to the working folder.</summary>
+    Private Shared Sub _CheckFolder(resourcePath As String)
+        If String.IsNullOrWhiteSpace(resourcePath) Then Throw New InvalidOperationException("The resource_path option is not set.")
+    End Sub
 
     Private Shared Function _SafeName(name As String) As String
         Dim invalid As Char() = Path.GetInvalidFileNameChars()
