@@ -1,0 +1,9 @@
+Namespace Arguments
+    ''' <summary>The vault BookVaultId and all under it (Nothing: all), into ExportPath.</summary>
+    Public Class ExportBookVaultArgs
+        Public Property ExportPath As String
+        Public Property BookVaultId As Integer?
+        Public Property IncludeRemoved As Boolean
+        Public Property IncludeRestricted As Boolean
+    End Class
+End Namespace

@@ -1,0 +1,10 @@
+Namespace Entities
+    ''' <summary>A listing of the historical index; ParentId is Nothing at the top.</summary>
+    Public Class HistoricalIndexListingEntity
+        Public Property HistoricalIndexId As Integer
+        Public Property ParentId As Integer?
+        Public Property Name As String
+        Public Property Removed As Boolean
+        Public Property Restricted As Boolean
+    End Class
+End Namespace
