@@ -1,0 +1,9 @@
+Namespace Criteria
+    ''' <summary>Selects liens; each value that is set narrows the selection.</summary>
+    Public Class LienCriteria
+        Public Property TitleId As Integer?
+        Public Property DocumentId As Integer?
+        Public Property LienHolder As String
+        Public Property IncludeReleased As Boolean
+    End Class
+End Namespace

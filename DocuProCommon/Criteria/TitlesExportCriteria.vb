@@ -1,0 +1,9 @@
+Namespace Criteria
+    ''' <summary>Titles issued in the date range (each end optional), written with the delimiter.</summary>
+    Public Class TitlesExportCriteria
+        Public Property FromDate As DateTime?
+        Public Property ToDate As DateTime?
+        Public Property Delimiter As String = "|"
+        Public Property IncludeHeader As Boolean
+    End Class
+End Namespace

@@ -1,0 +1,15 @@
+Namespace POCO
+    ''' <summary>A lien on a title, with the document that recorded it and the one that released it.</summary>
+    Public Class Lien
+        Public Property LienId As Integer
+        Public Property TitleId As Integer
+        Public Property TitleNumber As String
+        Public Property LienHolder As String
+        Public Property LienAmount As Decimal
+        Public Property DocumentId As Integer
+        Public Property DocumentNumber As String
+        Public Property RecordDate As DateTime?
+        Public Property ReleaseDocumentId As Integer?
+        Public Property ReleaseDate As DateTime?
+    End Class
+End Namespace
