@@ -7,12 +7,8 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
-''' <summary>
-''' Vehicle titles: makes, bodies and brand codes, title numbers, liens and their release, the
-''' titles export and the stored VIN check results.
-''' </summary>
+''' <summary>Vehicle titles: makes, brand codes, title numbers, liens, the export and VIN check results.</summary>
 Partial Public Class TitlesProcessor
     Inherits ProcessorBase
 
@@ -26,29 +22,12 @@ Partial Public Class TitlesProcessor
     End Sub
 #End Region
 #Region " Makes "
-    Public Function AddMake(titleMakeEntity As TitleMakeEntity) As List(Of ValidationItem)
-        Using context = CreateContext()
-            Dim items = _ValidateMake(context, titleMakeEntity)
-            If items.Count > 0 Then Return items
-            Dim row As New TitleMakeEntity With {.Code = titleMakeEntity.Code.Trim(), .Name = titleMakeEntity.Name.Trim(), .Active = True}
-            context.TitleMakes.Add(row)
-            context.SaveChanges()
-            titleMakeEntity.TitleMakeId = row.TitleMakeId
-            Return items
-        End Using
+    Public Function AddMake(make As TitleMakeEntity) As List(Of ValidationItem)
+        Return _SaveMake(make, True)
     End Function
 
-    Public Function EditMake(titleMakeEntity As TitleMakeEntity) As List(Of ValidationItem)
-        Using context = CreateContext()
-            Dim items = _ValidateMake(context, titleMakeEntity)
-            Dim row = context.TitleMakes.Find(titleMakeEntity.TitleMakeId)
-            If row Is Nothing Then items.Add(New ValidationItem("TitleMakeId", "The make does not exist."))
-            If items.Count > 0 Then Return items
-            row.Code = titleMakeEntity.Code.Trim()
-            row.Name = titleMakeEntity.Name.Trim()
-            context.SaveChanges()
-            Return items
-        End Using
+    Public Function EditMake(make As TitleMakeEntity) As List(Of ValidationItem)
+        Return _SaveMake(make, False)
     End Function
 
     Public Function GetMakes() As List(Of TitleMakeEntity)
@@ -65,30 +44,27 @@ Partial Public Class TitlesProcessor
         _SetMakesActive(ids, False)
     End Sub
 
-    ''' <summary>True when a title names the make code.</summary>
     Public Function IsTitleMakeCodeInUse(code As String) As Boolean
         Using context = CreateContext()
             Return context.Titles.Any(Function(t) t.MakeCode = code)
         End Using
     End Function
 
-    ''' <summary>Make codes with their names; active makes only unless the criteria ask for all.</summary>
     Public Function GetMakesForSearchControl(criteria As TitlesSearchDropdownCriteria) As List(Of StringValueComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.TitleMakes.AsNoTracking().Where(Function(m) criteria.IncludeInactive OrElse m.Active).
-                OrderBy(Function(m) m.Code).AsEnumerable().Select(Function(m) New StringValueComboBoxItem(m.Code, $"{m.Code} - {m.Name}")).ToList()
-            Return _WithFirstItem(items, criteria)
+            Return _WithFirstItem(context.TitleMakes.Where(Function(m) criteria.IncludeInactive OrElse m.Active).OrderBy(Function(m) m.Code).
+                Select(Function(m) New StringValueComboBoxItem(m.Code, m.Code & " - " & m.Name)).ToList(), criteria)
         End Using
     End Function
 #End Region
-#Region " Title Numbers "
-    ''' <summary>One past the highest numeric title number; formatted as eight digits when asked.</summary>
+#Region " Titles "
+    ''' <summary>One past the highest numeric title number; eight digits when formatted.</summary>
     Public Function GetNextTitleNumber(formatReturnValue As Boolean) As String
-        Dim highest As Long
         Using context = CreateContext()
-            highest = context.Database.SqlQueryRaw(Of Long)("SELECT coalesce(max(title_number::bigint), 0) AS ""Value"" FROM titles WHERE title_number ~ '^[0-9]+$' AND length(title_number) < 19").Single()
+            Dim nextNumber As Long = context.Database.SqlQueryRaw(Of Long)(
+                "SELECT coalesce(max(title_number::bigint), 0) + 1 AS ""Value"" FROM titles WHERE title_number ~ '^[0-9]+$' AND length(title_number) < 19").Single()
+            Return nextNumber.ToString(If(formatReturnValue, "D8", "D"))
         End Using
-        Return If(formatReturnValue, (highest + 1).ToString("D8"), (highest + 1).ToString())
     End Function
 
     Public Function DoesTitleNumberExist(titleNumberToCheck As String, titleIdToIgnore As Integer) As Boolean
@@ -102,119 +78,85 @@ Partial Public Class TitlesProcessor
             context.Titles.Where(Function(t) t.TitleId = titleId).ExecuteUpdate(Sub(s) s.SetProperty(Function(t) t.TitleType, type))
         End Using
     End Sub
-#End Region
-#Region " Liens "
-    Public Function GetLiens(criteria As LienCriteria) As List(Of Lien)
+
+    Public Function ExportTitlesFile(criteria As TitlesExportCriteria) As List(Of String)
+        Dim fromDate As Date = If(criteria.FromDate, Date.MinValue).Date
+        Dim toDate As Date = If(criteria.ToDate, Date.MaxValue.AddDays(-1)).Date.AddDays(1)
         Using context = CreateContext()
-            Dim query = From l In context.TitleLiens.AsNoTracking() Join t In context.Titles On l.TitleId Equals t.TitleId Select l, t.TitleNumber
-            If criteria.TitleId.HasValue Then
-                Dim titleId As Integer = criteria.TitleId.Value
-                query = query.Where(Function(x) x.l.TitleId = titleId)
-            End If
-            If criteria.DocumentId.HasValue Then
-                Dim documentId As Integer = criteria.DocumentId.Value
-                query = query.Where(Function(x) x.l.DocumentId = documentId)
-            End If
-            If Not String.IsNullOrWhiteSpace(criteria.LienHolder) Then
-                Dim holder As String = criteria.LienHolder.Trim().ToLower()
-                query = query.Where(Function(x) x.l.LienHolder.ToLower().Contains(holder))
-            End If
-            If Not criteria.IncludeReleased Then query = query.Where(Function(x) x.l.ReleaseDocumentId Is Nothing)
-            Dim liens = query.OrderBy(Function(x) x.l.TitleLienId).AsEnumerable().Select(Function(x) New Lien With {
-                .LienId = x.l.TitleLienId, .TitleId = x.l.TitleId, .TitleNumber = x.TitleNumber, .LienHolder = x.l.LienHolder,
-                .LienAmount = x.l.LienAmount, .DocumentId = x.l.DocumentId, .ReleaseDocumentId = x.l.ReleaseDocumentId,
-                .ReleaseDate = x.l.ReleaseDate}).ToList()
-            Dim ids As Integer() = liens.Select(Function(l) l.DocumentId).Distinct().ToArray()
-            Dim documents = context.Database.SqlQuery(Of DocumentNumberRow)(
-                $"SELECT document_id, document_number, record_date FROM documents WHERE document_id = ANY({ids})").ToDictionary(Function(d) d.DocumentId)
-            For Each lien In liens
-                Dim document As DocumentNumberRow = Nothing
-                If documents.TryGetValue(lien.DocumentId, document) Then
-                    lien.DocumentNumber = document.DocumentNumber
-                    lien.RecordDate = document.RecordDate
-                End If
-            Next
-            Return liens
+            Return context.Titles.Where(Function(t) t.IssueDate >= fromDate AndAlso t.IssueDate < toDate).OrderBy(Function(t) t.TitleNumber).AsEnumerable().
+                Select(Function(t) String.Join(If(criteria.Delimiter, "|"), t.TitleNumber, t.TitleType, t.Vin, t.VehicleYear, t.MakeCode, t.Model, t.Body,
+                                               t.OwnerName, t.IssueDate?.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))).ToList()
         End Using
     End Function
 
-    ''' <summary>The liens recorded by the document that are not released yet, each with its title.</summary>
-    Public Function GetTitlesWithUnreleasedLiensByDocumentID(documentId As Integer) As List(Of TitleLien)
+    Public Sub UpdateVINReturnCode(titleID As Integer, returnCode As VINTelligenceReturnCodes)
+        Dim checkedDate As DateTime? = Now
         Using context = CreateContext()
-            Return (From l In context.TitleLiens.AsNoTracking() Join t In context.Titles On l.TitleId Equals t.TitleId
-                    Where l.DocumentId = documentId AndAlso l.ReleaseDocumentId Is Nothing
-                    Order By t.TitleNumber, l.TitleLienId
-                    Select New TitleLien With {.TitleId = t.TitleId, .TitleNumber = t.TitleNumber, .VIN = t.Vin, .LienId = l.TitleLienId,
-                                               .LienHolder = l.LienHolder, .LienAmount = l.LienAmount}).ToList()
-        End Using
-    End Function
-
-    ''' <summary>Releases each lien given that is still open, by the termination document, today.</summary>
-    Public Sub TerminateAndReleaseLiens(arguments As LienTerminationArguments)
-        Dim lienIds As List(Of Integer) = arguments.Liens.Select(Function(l) l.LienId).ToList()
-        Dim terminationId As Integer = arguments.TerminationDocumentId.Value
-        Using context = CreateContext()
-            context.TitleLiens.Where(Function(l) lienIds.Contains(l.TitleLienId) AndAlso l.ReleaseDocumentId Is Nothing).
-                ExecuteUpdate(Sub(s) s.SetProperty(Function(l) l.ReleaseDocumentId, CType(terminationId, Integer?)).
-                                       SetProperty(Function(l) l.ReleaseDate, CType(Today, DateTime?)))
+            context.Titles.Where(Function(t) t.TitleId = titleID).
+                ExecuteUpdate(Sub(s) s.SetProperty(Function(t) t.VinReturnCode, CInt(returnCode)).SetProperty(Function(t) t.VinCheckedDate, checkedDate))
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Replaces the tags [LIEN_HOLDER], [LIEN_AMOUNT], [DOCUMENT_NUMBER] and [RECORD_DATE], in any
-    ''' case, by the values given.
-    ''' </summary>
-    Public Function ReplaceLienTags(stringToFormat As String, lienHolder As String, lienAmount As Decimal, documentNumber As String, recordDate As DateTime) As String
-        If String.IsNullOrEmpty(stringToFormat) Then Return String.Empty
-        Return stringToFormat.
-            Replace("[LIEN_HOLDER]", If(lienHolder, String.Empty), StringComparison.OrdinalIgnoreCase).
-            Replace("[LIEN_AMOUNT]", lienAmount.ToString("#,##0.00", CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase).
-            Replace("[DOCUMENT_NUMBER]", If(documentNumber, String.Empty), StringComparison.OrdinalIgnoreCase).
-            Replace("[RECORD_DATE]", recordDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture), StringComparison.OrdinalIgnoreCase)
-    End Function
-#End Region
-#Region " Export "
-    ''' <summary>
-    ''' One line per title issued in the range, by title number: number, type, VIN, year, make, model,
-    ''' body, brand codes (comma separated), owner, issue date and the count of open liens.
-    ''' </summary>
-    Public Function ExportTitlesFile(criteria As TitlesExportCriteria) As List(Of String)
-        Dim delimiter As String = If(String.IsNullOrEmpty(criteria.Delimiter), "|", criteria.Delimiter)
-        Dim lines As New List(Of String)
-        If criteria.IncludeHeader Then
-            lines.Add(String.Join(delimiter, {"TitleNumber", "TitleType", "VIN", "Year", "Make", "Model", "Body", "Brands", "Owner", "IssueDate", "OpenLiens"}))
-        End If
+    Public Function GetVINtelligenceInfo(titleID As Integer) As VINtelligenceVINValidationInfo
         Using context = CreateContext()
-            Dim titles = context.Titles.AsNoTracking()
-            If criteria.FromDate.HasValue Then
-                Dim fromDate As DateTime = criteria.FromDate.Value.Date
-                titles = titles.Where(Function(t) t.IssueDate >= fromDate)
-            End If
-            If criteria.ToDate.HasValue Then
-                Dim toDate As DateTime = criteria.ToDate.Value.Date.AddDays(1)
-                titles = titles.Where(Function(t) t.IssueDate < toDate)
-            End If
-            Dim rows = titles.OrderBy(Function(t) t.TitleNumber).ToList()
-            Dim ids = rows.Select(Function(t) t.TitleId).ToList()
-            Dim brands = (From b In context.TitleBrands Join c In context.BrandCodes On b.BrandCodeId Equals c.BrandCodeId
-                          Where ids.Contains(b.TitleId) Select b.TitleId, c.Code).ToList().ToLookup(Function(b) b.TitleId, Function(b) b.Code)
-            Dim openLiens = context.TitleLiens.Where(Function(l) ids.Contains(l.TitleId) AndAlso l.ReleaseDocumentId Is Nothing).
-                GroupBy(Function(l) l.TitleId).Select(Function(g) New With {g.Key, .Count = g.Count()}).ToDictionary(Function(g) g.Key, Function(g) g.Count)
-            For Each t In rows
-                lines.Add(String.Join(delimiter, {t.TitleNumber, t.TitleType, t.Vin, t.VehicleYear?.ToString(), t.MakeCode, t.Model, t.Body,
-                                                  String.Join(",", brands(t.TitleId).Order()), t.OwnerName,
-                                                  t.IssueDate?.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture),
-                                                  openLiens.GetValueOrDefault(t.TitleId).ToString()}))
-            Next
+            Return context.Titles.Where(Function(t) t.TitleId = titleID).Select(Function(t) New VINtelligenceVINValidationInfo With {
+                .TitleId = t.TitleId, .VIN = t.Vin, .ReturnCode = CType(t.VinReturnCode, VINTelligenceReturnCodes), .CheckedDate = t.VinCheckedDate}).FirstOrDefault()
         End Using
-        Return lines
+    End Function
+
+    Public Sub AddEventLog(args As TitleEventLogArgs)
+        Call New UtilitiesProcessor(ConnectionString).AddEventLog(New EventLogArgs With {
+            .Title = args.Title, .Details = args.Details, .ItemId = args.TitleId, .ItemType = EventItemTypes.Title, .UserId = args.UserId})
+    End Sub
+#End Region
+#Region " Liens "
+    ''' <summary>Open liens (all when asked) by title, recording document and holder.</summary>
+    Public Function GetLiens(criteria As LienCriteria) As List(Of Lien)
+        Dim holder As String = If(criteria.LienHolder, String.Empty).Trim().ToLower()
+        Using context = CreateContext()
+            Return (From l In context.TitleLiens Join t In context.Titles On l.TitleId Equals t.TitleId
+                    Where l.TitleId = If(criteria.TitleId, l.TitleId) AndAlso l.DocumentId = If(criteria.DocumentId, l.DocumentId) AndAlso
+                          l.LienHolder.ToLower().Contains(holder) AndAlso (criteria.IncludeReleased OrElse l.ReleaseDocumentId Is Nothing)
+                    Order By l.TitleLienId
+                    Select New Lien With {.LienId = l.TitleLienId, .TitleId = l.TitleId, .TitleNumber = t.TitleNumber, .LienHolder = l.LienHolder,
+                        .LienAmount = l.LienAmount, .DocumentId = l.DocumentId, .ReleaseDocumentId = l.ReleaseDocumentId, .ReleaseDate = l.ReleaseDate}).ToList()
+        End Using
+    End Function
+
+    ''' <summary>The open liens that the document recorded, each with its title.</summary>
+    Public Function GetTitlesWithUnreleasedLiensByDocumentID(documentId As Integer) As List(Of TitleLien)
+        Using context = CreateContext()
+            Return (From l In context.TitleLiens Join t In context.Titles On l.TitleId Equals t.TitleId
+                    Where l.DocumentId = documentId AndAlso l.ReleaseDocumentId Is Nothing Order By t.TitleNumber, l.TitleLienId
+                    Select New TitleLien With {.TitleId = t.TitleId, .TitleNumber = t.TitleNumber, .VIN = t.Vin, .LienId = l.TitleLienId, .LienHolder = l.LienHolder}).ToList()
+        End Using
+    End Function
+
+    ''' <summary>Releases each given lien that is still open by the termination document, today.</summary>
+    Public Sub TerminateAndReleaseLiens(arguments As LienTerminationArguments)
+        Dim lienIds = arguments.Liens.Select(Function(l) l.LienId).ToList()
+        Dim release As Integer? = arguments.TerminationDocumentId
+        Dim releaseDate As DateTime? = Today
+        Using context = CreateContext()
+            context.TitleLiens.Where(Function(l) lienIds.Contains(l.TitleLienId) AndAlso l.ReleaseDocumentId Is Nothing).
+                ExecuteUpdate(Sub(s) s.SetProperty(Function(l) l.ReleaseDocumentId, release).SetProperty(Function(l) l.ReleaseDate, releaseDate))
+        End Using
+    End Sub
+
+    ''' <summary>Replaces [LIEN_HOLDER], [LIEN_AMOUNT], [DOCUMENT_NUMBER] and [RECORD_DATE], in any case.</summary>
+    Public Function ReplaceLienTags(stringToFormat As String, lienHolder As String, lienAmount As Decimal, documentNumber As String, recordDate As DateTime) As String
+        Dim ignoreCase = StringComparison.OrdinalIgnoreCase
+        Return If(stringToFormat, String.Empty).Replace("[LIEN_HOLDER]", lienHolder, ignoreCase).
+            Replace("[LIEN_AMOUNT]", lienAmount.ToString("#,##0.00", CultureInfo.InvariantCulture), ignoreCase).
+            Replace("[DOCUMENT_NUMBER]", documentNumber, ignoreCase).
+            Replace("[RECORD_DATE]", recordDate.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture), ignoreCase)
     End Function
 #End Region
 #Region " Brand Codes And Bodies "
     Public Function GetBrandCodesForSelection(includeBlankFirstEntry As Boolean) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.BrandCodes.AsNoTracking().Where(Function(b) b.Active).OrderBy(Function(b) b.Code).AsEnumerable().
-                Select(Function(b) New StandardComboBoxItem(b.BrandCodeId, $"{b.Code} - {b.Description}")).ToList()
+            Dim items = context.BrandCodes.Where(Function(b) b.Active).OrderBy(Function(b) b.Code).
+                Select(Function(b) New StandardComboBoxItem(b.BrandCodeId, b.Code & " - " & b.Description)).ToList()
             If includeBlankFirstEntry Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
             Return items
         End Using
@@ -222,54 +164,38 @@ Partial Public Class TitlesProcessor
 
     Public Function IsBrandCodeInUse(codeId As Integer) As Boolean
         Using context = CreateContext()
-            Return context.TitleBrands.Any(Function(b) b.BrandCodeId = codeId)
+            Return context.Titles.Any(Function(t) t.BrandCodeId = codeId)
         End Using
     End Function
 
     Public Function GetBodiesForSearchControl(criteria As TitlesSearchDropdownCriteria) As List(Of StringValueComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.TitleBodies.AsNoTracking().OrderBy(Function(b) b.Code).AsEnumerable().
-                Select(Function(b) New StringValueComboBoxItem(b.Code, $"{b.Code} - {b.Description}")).ToList()
-            Return _WithFirstItem(items, criteria)
+            Return _WithFirstItem(context.Titles.Where(Function(t) t.Body <> "").Select(Function(t) t.Body).Distinct().OrderBy(Function(b) b).
+                Select(Function(b) New StringValueComboBoxItem(b, b)).ToList(), criteria)
         End Using
     End Function
-#End Region
-#Region " VIN Checks "
-    Public Sub UpdateVINReturnCode(titleID As Integer, returnCode As VINTelligenceReturnCodes)
-        Using context = CreateContext()
-            context.Titles.Where(Function(t) t.TitleId = titleID).
-                ExecuteUpdate(Sub(s) s.SetProperty(Function(t) t.VinReturnCode, CInt(returnCode)).SetProperty(Function(t) t.VinCheckedDate, CType(Now, DateTime?)))
-        End Using
-    End Sub
-
-    ''' <summary>The check result stored on the title, or Nothing when there is no such title.</summary>
-    Public Function GetVINtelligenceInfo(titleID As Integer) As VINtelligenceVINValidationInfo
-        Using context = CreateContext()
-            Dim title = context.Titles.AsNoTracking().FirstOrDefault(Function(t) t.TitleId = titleID)
-            If title Is Nothing Then Return Nothing
-            Return New VINtelligenceVINValidationInfo With {.TitleId = title.TitleId, .VIN = title.Vin,
-                .ReturnCode = CType(title.VinReturnCode, VINTelligenceReturnCodes), .CheckedDate = title.VinCheckedDate}
-        End Using
-    End Function
-#End Region
-#Region " Event Log "
-    Public Sub AddEventLog(args As TitleEventLogArgs)
-        Call New UtilitiesProcessor(ConnectionString).AddEventLog(New EventLogArgs With {
-            .Title = args.Title, .Details = args.Details, .ItemId = args.TitleId, .ItemType = EventItemTypes.Title, .UserId = args.UserId})
-    End Sub
 #End Region
 #Region " Private Methods "
-    Private Shared Function _ValidateMake(context As DocuProContext, make As TitleMakeEntity) As List(Of ValidationItem)
+    ''' <summary>Code and name are required, and the code (in any case) must not be another make's.</summary>
+    Private Function _SaveMake(make As TitleMakeEntity, isNew As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(make.Code) Then items.Add(New ValidationItem("Code", "A code is required."))
-        If String.IsNullOrWhiteSpace(make.Name) Then items.Add(New ValidationItem("Name", "A name is required."))
-        If items.Count = 0 Then
-            Dim code As String = make.Code.Trim().ToUpper()
-            Dim id As Integer = make.TitleMakeId
-            If context.TitleMakes.Any(Function(m) m.Code.ToUpper() = code AndAlso m.TitleMakeId <> id) Then
-                items.Add(New ValidationItem("Code", $"The code {make.Code.Trim()} is taken by another make."))
+        If String.IsNullOrWhiteSpace(make.Code) Then items.Add(New ValidationItem("Code", "Required."))
+        If String.IsNullOrWhiteSpace(make.Name) Then items.Add(New ValidationItem("Name", "Required."))
+        If items.Count > 0 Then Return items
+        Using context = CreateContext()
+            Dim code As String = make.Code.Trim()
+            If context.TitleMakes.Any(Function(m) m.Code.ToUpper() = code.ToUpper() AndAlso (isNew OrElse m.TitleMakeId <> make.TitleMakeId)) Then
+                items.Add(New ValidationItem("Code", "Taken by another make."))
             End If
-        End If
+            Dim row = If(isNew, New TitleMakeEntity, context.TitleMakes.Find(make.TitleMakeId))
+            If row Is Nothing Then items.Add(New ValidationItem("TitleMakeId", "No such make."))
+            If items.Count > 0 Then Return items
+            If isNew Then context.TitleMakes.Add(row)
+            row.Code = code
+            row.Name = make.Name.Trim()
+            context.SaveChanges()
+            make.TitleMakeId = row.TitleMakeId
+        End Using
         Return items
     End Function
 
@@ -280,7 +206,7 @@ Partial Public Class TitlesProcessor
     End Sub
 
     Private Shared Function _WithFirstItem(items As List(Of StringValueComboBoxItem), criteria As TitlesSearchDropdownCriteria) As List(Of StringValueComboBoxItem)
-        If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StringValueComboBoxItem(String.Empty, If(criteria.AdditionalFirstItemText, String.Empty)))
+        If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StringValueComboBoxItem(String.Empty, criteria.AdditionalFirstItemText))
         Return items
     End Function
 #End Region

@@ -1,5 +1,4 @@
 Namespace Criteria
-    ''' <summary>Selects liens; each value that is set narrows the selection.</summary>
     Public Class LienCriteria
         Public Property TitleId As Integer?
         Public Property DocumentId As Integer?

@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A vehicle make that titles name by its code.</summary>
     Public Class TitleMakeEntity
         Public Property TitleMakeId As Integer
         Public Property Code As String

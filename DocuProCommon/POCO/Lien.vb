@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>A lien on a title, with the document that recorded it and the one that released it.</summary>
     Public Class Lien
         Public Property LienId As Integer
         Public Property TitleId As Integer
@@ -7,8 +6,6 @@ Namespace POCO
         Public Property LienHolder As String
         Public Property LienAmount As Decimal
         Public Property DocumentId As Integer
-        Public Property DocumentNumber As String
-        Public Property RecordDate As DateTime?
         Public Property ReleaseDocumentId As Integer?
         Public Property ReleaseDate As DateTime?
     End Class

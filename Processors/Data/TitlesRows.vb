@@ -9,16 +9,11 @@ Namespace Data
         Public Property MakeCode As String
         Public Property Model As String
         Public Property Body As String
+        Public Property BrandCodeId As Integer?
         Public Property OwnerName As String
         Public Property IssueDate As DateTime?
         Public Property VinReturnCode As Integer
         Public Property VinCheckedDate As DateTime?
-    End Class
-
-    Public Class TitleBody
-        Public Property TitleBodyId As Integer
-        Public Property Code As String
-        Public Property Description As String
     End Class
 
     Public Class BrandCode
@@ -26,11 +21,6 @@ Namespace Data
         Public Property Code As String
         Public Property Description As String
         Public Property Active As Boolean
-    End Class
-
-    Public Class TitleBrand
-        Public Property TitleId As Integer
-        Public Property BrandCodeId As Integer
     End Class
 
     Public Class TitleLienRecord
@@ -41,12 +31,5 @@ Namespace Data
         Public Property DocumentId As Integer
         Public Property ReleaseDocumentId As Integer?
         Public Property ReleaseDate As DateTime?
-    End Class
-
-    ''' <summary>The number and record date of a document, read by raw SQL.</summary>
-    Public Class DocumentNumberRow
-        Public Property DocumentId As Integer
-        Public Property DocumentNumber As String
-        Public Property RecordDate As DateTime?
     End Class
 End Namespace

@@ -2,7 +2,6 @@ Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
-Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 Imports Xunit
 
@@ -17,19 +16,13 @@ Public Class TitlesServiceTests
         _service = New TitlesService(db.ConnectionString)
     End Sub
 
-    Private Function _AddTitle(number As String, Optional makeCode As String = "FORD", Optional issueDate As Date = #3/1/2024#) As Integer
+    Private Function _AddTitle(number As String, Optional makeCode As String = "FORD", Optional issueDate As Date = #3/1/2024#, Optional brandCodeId As Integer? = Nothing) As Integer
         Using context = _db.CreateContext()
-            Dim title As New Title With {.TitleNumber = number, .TitleType = "ORIG", .Vin = "1FTEX" & number, .VehicleYear = 2019,
-                                         .MakeCode = makeCode, .Model = "F150", .Body = "PK", .OwnerName = "Ann Lee", .IssueDate = issueDate}
+            Dim title As New Title With {.TitleNumber = number, .TitleType = "ORIG", .Vin = "1FTEX" & number, .VehicleYear = 2019, .MakeCode = makeCode,
+                                         .Model = "F150", .Body = "PK", .OwnerName = "Ann Lee", .IssueDate = issueDate, .BrandCodeId = brandCodeId}
             context.Titles.Add(title)
             context.SaveChanges()
             Return title.TitleId
-        End Using
-    End Function
-
-    Private Function _AddDocument(number As String) As Integer
-        Using context = _db.CreateContext()
-            Return context.Database.SqlQuery(Of Integer)($"INSERT INTO documents (document_number, record_date) VALUES ({number}, {#2/1/2024#}) RETURNING document_id AS ""Value""").AsEnumerable().Single()
         End Using
     End Function
 
@@ -61,9 +54,7 @@ Public Class TitlesServiceTests
             utilities.SetOption(New OptionCriteria With {.OptionKey = pair.Item1, .OptionValue = pair.Item2, .UserId = 1})
         Next
         Dim info = _service.GetTitleMakesListFormSettingsInitializationInfo(1)
-        Assert.Equal(600, info.FormSizeHeight)
-        Assert.Equal(800, info.FormSizeWidth)
-        Assert.Equal(0, info.FormLocationXCoordinate)
+        Assert.Equal({600, 800, 0}, {info.FormSizeHeight, info.FormSizeWidth, info.FormLocationXCoordinate})
     End Sub
 
     <Fact>
@@ -82,39 +73,30 @@ Public Class TitlesServiceTests
     <Fact>
     Public Sub Liens_ListFindTerminateAndTags()
         Dim titleId = _AddTitle("2001")
-        Dim lienDoc = _AddDocument("2024-000123")
         Using context = _db.CreateContext()
-            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "First Bank", .LienAmount = 1500.5D, .DocumentId = lienDoc})
-            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "Credit Union", .LienAmount = 99D, .DocumentId = lienDoc + 1000})
+            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "First Bank", .LienAmount = 1500.5D, .DocumentId = 31})
+            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "Credit Union", .LienAmount = 99D, .DocumentId = 32})
             context.SaveChanges()
         End Using
-        Dim liens = _service.GetLiens(New LienCriteria With {.TitleId = titleId, .LienHolder = "bank"})
-        Assert.Equal("2024-000123", liens.Single().DocumentNumber)
-        Assert.Equal(#2/1/2024#, liens.Single().RecordDate.Value)
-        Dim open = _service.GetTitlesWithUnreleasedLiensByDocumentID(lienDoc)
+        Assert.Equal(1500.5D, _service.GetLiens(New LienCriteria With {.TitleId = titleId, .LienHolder = "bank"}).Single().LienAmount)
+        Dim open = _service.GetTitlesWithUnreleasedLiensByDocumentID(31)
         Assert.Equal("2001", open.Single().TitleNumber)
-        Dim termination = _AddDocument("2024-000200")
-        _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open, .TerminationDocumentId = termination})
-        Assert.Empty(_service.GetTitlesWithUnreleasedLiensByDocumentID(lienDoc))
-        Assert.Single(_service.GetLiens(New LienCriteria With {.TitleId = titleId}))
-        Assert.Equal(termination, _service.GetLiens(New LienCriteria With {.DocumentId = lienDoc, .IncludeReleased = True}).Single().ReleaseDocumentId)
+        _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open, .TerminationDocumentId = 40})
+        Assert.Empty(_service.GetTitlesWithUnreleasedLiensByDocumentID(31))
+        Assert.Equal("Credit Union", _service.GetLiens(New LienCriteria With {.TitleId = titleId}).Single().LienHolder)
+        Assert.Equal(40, _service.GetLiens(New LienCriteria With {.DocumentId = 31, .IncludeReleased = True}).Single().ReleaseDocumentId.Value)
         Assert.Throws(Of ArgumentException)(Sub() _service.GetTitlesWithUnreleasedLiensByDocumentID(0))
         Assert.Throws(Of ArgumentNullException)(Sub() _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open}))
-        Assert.Equal("First Bank holds 1,500.50 by doc 2024-000123 of 02/01/2024",
-                     _service.ReplaceLienTags("[LIEN_HOLDER] holds [lien_amount] by doc [DOCUMENT_NUMBER] of [RECORD_DATE]", "First Bank", 1500.5D, "2024-000123", #2/1/2024#))
+        Assert.Equal("First Bank holds 1,500.50 by doc 2024-12 of 02/01/2024",
+                     _service.ReplaceLienTags("[LIEN_HOLDER] holds [lien_amount] by doc [DOCUMENT_NUMBER] of [RECORD_DATE]", "First Bank", 1500.5D, "2024-12", #2/1/2024#))
     End Sub
 
     <Fact>
     Public Sub ExportTitlesFile_LinesForTheDateRange()
-        Dim id = _AddTitle("3001", issueDate:=#5/10/2023#)
+        _AddTitle("3001", issueDate:=#5/10/2023#)
         _AddTitle("3002", issueDate:=#7/1/2023#)
-        Using context = _db.CreateContext()
-            context.TitleBrands.Add(New TitleBrand With {.TitleId = id, .BrandCodeId = context.BrandCodes.Single(Function(b) b.Code = "SAL").BrandCodeId})
-            context.SaveChanges()
-        End Using
-        Dim lines = _service.ExportTitlesFile(New TitlesExportCriteria With {.FromDate = #5/1/2023#, .ToDate = #5/31/2023#, .IncludeHeader = True})
-        Assert.Equal(2, lines.Count)
-        Assert.Equal("3001|ORIG|1FTEX3001|2019|FORD|F150|PK|SAL|Ann Lee|05/10/2023|0", lines(1))
+        Dim lines = _service.ExportTitlesFile(New TitlesExportCriteria With {.FromDate = #5/1/2023#, .ToDate = #5/31/2023#})
+        Assert.Equal("3001|ORIG|1FTEX3001|2019|FORD|F150|PK|Ann Lee|05/10/2023", lines.Single())
     End Sub
 
     <Fact>
@@ -123,13 +105,9 @@ Public Class TitlesServiceTests
         Assert.Equal(String.Empty, brands(0).Display)
         Dim flood = brands.Single(Function(b) b.Display = "FLD - Flood damage")
         Assert.False(_service.IsBrandCodeInUse(flood.Value))
-        Dim id = _AddTitle("4001")
-        Using context = _db.CreateContext()
-            context.TitleBrands.Add(New TitleBrand With {.TitleId = id, .BrandCodeId = flood.Value})
-            context.SaveChanges()
-        End Using
+        _AddTitle("4001", brandCodeId:=flood.Value)
         Assert.True(_service.IsBrandCodeInUse(flood.Value))
-        Assert.Contains(_service.GetBodiesForSearchControl(New TitlesSearchDropdownCriteria()), Function(b) b.Value = "PK" AndAlso b.Display = "PK - Pickup")
+        Assert.Contains(_service.GetBodiesForSearchControl(New TitlesSearchDropdownCriteria()), Function(b) b.Value = "PK")
     End Sub
 
     <Fact>
@@ -139,14 +117,13 @@ Public Class TitlesServiceTests
         _service.UpdateVINReturnCode(id, VINTelligenceReturnCodes.InvalidCheckDigit)
         Dim info = _service.GetVINtelligenceInfo(id)
         Assert.Equal(VINTelligenceReturnCodes.InvalidCheckDigit, info.ReturnCode)
-        Assert.False(info.IsValid)
         Assert.NotNull(info.CheckedDate)
         Assert.Null(_service.GetVINtelligenceInfo(-1))
     End Sub
 
     <Fact>
     Public Sub EventLog_EntryIsStoredForTheTitle()
-        _service.AddEventLog(New TitleEventLogArgs With {.TitleId = 77, .Title = "Lien released", .Details = "doc 5", .UserId = 1})
+        _service.AddEventLog(New TitleEventLogArgs With {.TitleId = 77, .Title = "Lien released", .UserId = 1})
         Using context = _db.CreateContext()
             Assert.Equal("Lien released", context.EventLogs.Single(Function(e) e.ItemId = 77 AndAlso e.ItemType = EventItemTypes.Title).Title)
         End Using
