@@ -50,7 +50,7 @@ Public Class UtilitiesServiceTests
         Assert.Contains("CREATE TABLE public.options", File.ReadAllText(dump))
         Directory.Delete(folder, True)
         _service.RebuildDatabaseIndexes()
-        Assert.False(_service.DoesDatabaseHaveRecordSyncQueueTables())
+        Assert.True(_service.DoesDatabaseHaveRecordSyncQueueTables())
         Assert.InRange(_service.GetServerDateAndTime(), Now.AddMinutes(-5), Now.AddMinutes(5))
     End Sub
 

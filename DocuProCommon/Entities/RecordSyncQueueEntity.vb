@@ -1,0 +1,15 @@
+Imports DocuProCommon.Enums
+
+Namespace Entities
+    ''' <summary>A record queued to be synced to a county's iDoc copy.</summary>
+    Public Class RecordSyncQueueEntity
+        Public Property RecordSyncQueueId As Integer
+        Public Property CountyKey As String
+        Public Property RecordType As SyncRecordTypes
+        Public Property RecordId As Integer
+        Public Property QueuedDate As DateTime
+        Public Property IsChecked As Boolean
+        Public Property CheckedDate As DateTime?
+        Public Property Message As String
+    End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Enums
+    Public Enum MarriageFieldTypes
+        Text
+        DateValue
+        Number
+        Lookup
+    End Enum
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Enums
+    Public Enum MarriageStates
+        None
+        Michigan
+        Indiana
+        Ohio
+    End Enum
+End Namespace

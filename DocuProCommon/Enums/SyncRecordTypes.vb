@@ -1,0 +1,8 @@
+Namespace Enums
+    Public Enum SyncRecordTypes
+        Document
+        Party
+        Legal
+        Image
+    End Enum
+End Namespace

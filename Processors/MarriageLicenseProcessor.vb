@@ -1,0 +1,105 @@
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO.Lookups
+Imports Microsoft.EntityFrameworkCore
+
+''' <summary>Marriage licences: the lookups, each state's fields and the licence number checks.</summary>
+Partial Public Class MarriageLicenseProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Lookups "
+    Public Function GetGenderEntities() As List(Of MarriageGenderEntity)
+        Using context = CreateContext()
+            Return context.MarriageGenders.AsNoTracking().OrderBy(Function(g) g.MarriageGenderId).ToList()
+        End Using
+    End Function
+
+    Public Function GetRaces(onlyRacesWithExportValue As Boolean, includeInactive As Boolean) As List(Of MarriageRaceEntity)
+        Using context = CreateContext()
+            Return context.MarriageRaces.AsNoTracking().Where(Function(r) (includeInactive OrElse r.Active) AndAlso (Not onlyRacesWithExportValue OrElse r.ExportValue IsNot Nothing)).
+                OrderBy(Function(r) r.Description).ToList()
+        End Using
+    End Function
+
+    Public Function GetRaceExportValue(raceID As Integer) As Integer?
+        Using context = CreateContext()
+            Return context.MarriageRaces.Where(Function(r) r.MarriageRaceId = raceID).Select(Function(r) r.ExportValue).FirstOrDefault()
+        End Using
+    End Function
+
+    ''' <summary>By description (any case) when one is given, else by id; Nothing when none matches.</summary>
+    Public Function GetMarriageRaceEntity(criteria As MarriageRaceCriteria) As MarriageRaceEntity
+        Dim description As String = If(criteria.RaceDescription, String.Empty).Trim().ToLower()
+        Dim id As Integer = criteria.MarriageRaceId.GetValueOrDefault()
+        Using context = CreateContext()
+            Return context.MarriageRaces.AsNoTracking().FirstOrDefault(Function(r) If(description = "", r.MarriageRaceId = id, r.Description.ToLower() = description))
+        End Using
+    End Function
+
+    Public Function GetMarriageEndReasonEntity(criteria As MarriageEndReasonCriteria) As MarriageEndReasonEntity
+        Dim description As String = If(criteria.EndReasonDescription, String.Empty).Trim().ToLower()
+        Dim id As Integer = criteria.EndReasonId.GetValueOrDefault()
+        Using context = CreateContext()
+            Return context.MarriageEndReasons.AsNoTracking().FirstOrDefault(Function(r) If(description = "", r.MarriageEndReasonId = id, r.Description.ToLower() = description))
+        End Using
+    End Function
+
+    ''' <summary>By abbreviation or description (any case) when one is given, else by id.</summary>
+    Public Function GetMarriageStateEntity(criteria As StateCriteria) As MarriageStateEntity
+        Dim text As String = If(criteria.StateAbbreviation, String.Empty).Trim().ToLower()
+        Dim id As Integer = criteria.StateId.GetValueOrDefault()
+        Using context = CreateContext()
+            Return context.MarriageStates.AsNoTracking().FirstOrDefault(Function(s) If(text = "", s.MarriageStateId = id,
+                                                                                      s.Abbreviation.ToLower() = text OrElse s.Description.ToLower() = text))
+        End Using
+    End Function
+
+    ''' <summary>The state that the abbreviation or name is; None when it is no marriage state.</summary>
+    Public Function GetMarriageStateFromString(stateString As String) As MarriageStates
+        Return CType(If(GetMarriageStateEntity(New StateCriteria With {.StateAbbreviation = stateString})?.MarriageStateId, 0), MarriageStates)
+    End Function
+#End Region
+#Region " Fields "
+    Public Function GetMarriageFieldsForState(marriageState As MarriageStates, context As FieldValidationContexts) As List(Of MarriageStateFieldEntity)
+        Dim all As Boolean = context = FieldValidationContexts.ValidationSettings
+        Using db = CreateContext()
+            Return db.MarriageStateFields.AsNoTracking().Where(Function(f) f.MarriageState = marriageState AndAlso (all OrElse f.IsVisible)).
+                OrderBy(Function(f) f.MarriageStateFieldId).ToList()
+        End Using
+    End Function
+
+    Public Function GetMarriageFieldTypes() As List(Of StandardComboBoxItem)
+        Return [Enum].GetValues(Of MarriageFieldTypes)().Select(Function(t) New StandardComboBoxItem(t, t.ToString())).ToList()
+    End Function
+
+    Public Sub UpdateMarriageLicenseSettings(marriageStateFieldEntities As List(Of MarriageStateFieldEntity))
+        Using context = CreateContext()
+            context.MarriageStateFields.UpdateRange(marriageStateFieldEntities)
+            context.SaveChanges()
+        End Using
+    End Sub
+#End Region
+#Region " Licence Numbers "
+    Public Function IsLicenseNumberUsed(licenseNumberToCheck As String, licenseIdToIgnore As Integer) As Boolean
+        Using context = CreateContext()
+            Return context.MarriageLicenses.Any(Function(l) l.LicenseNumber = licenseNumberToCheck AndAlso l.MarriageLicenseId <> licenseIdToIgnore)
+        End Using
+    End Function
+
+    Public Function IsMasterControlNumberUsed(masterControlNumber As String) As Boolean
+        Using context = CreateContext()
+            Return context.MarriageLicenses.Any(Function(l) l.MasterControlNumber = masterControlNumber)
+        End Using
+    End Function
+#End Region
+End Class

@@ -1,0 +1,82 @@
+Imports DocuProCommon.Arguments
+Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
+Imports Microsoft.EntityFrameworkCore
+
+''' <summary>The queue of records to sync to a county's iDoc copy.</summary>
+Partial Public Class RecordSyncQueueProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Queue "
+    Public Sub AddQueueRecord(args As AddSyncQueueRecordArgs)
+        Using context = CreateContext()
+            context.RecordSyncQueues.Add(New RecordSyncQueueEntity With {.CountyKey = args.CountyKey, .RecordType = args.RecordType, .RecordId = args.RecordId, .QueuedDate = Now})
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Queues each document of the filter that changed since the county's last export and is not
+    ''' queued already, and returns what is queued for the county.
+    ''' </summary>
+    Public Function PopulateRecordSyncQueue(criteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
+        Dim county As String = criteria.CountyKey
+        Dim pattern As String = iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)
+        Using context = CreateContext()
+            Dim lastSync As DateTime = If(context.IDocSyncHistories.Where(Function(h) h.CountyKey = county).Max(Function(h) CType(h.SyncDate, DateTime?)), Date.MinValue)
+            Dim queued = context.RecordSyncQueues.Where(Function(q) q.CountyKey = county AndAlso Not q.IsChecked AndAlso q.RecordType = SyncRecordTypes.Document).Select(Function(q) q.RecordId).ToList()
+            Dim changed = context.Database.SqlQuery(Of Integer)($"SELECT document_id AS ""Value"" FROM documents
+                WHERE coalesce(last_modified_date, record_date) > {lastSync} AND coalesce(document_number, '') LIKE {pattern} ORDER BY document_id").ToList()
+            context.RecordSyncQueues.AddRange(changed.Except(queued).Select(Function(id) New RecordSyncQueueEntity With {
+                .CountyKey = county, .RecordType = SyncRecordTypes.Document, .RecordId = id, .QueuedDate = Now}))
+            context.SaveChanges()
+        End Using
+        Return GetRecordSyncQueueProcessArgs(county, criteria.EnableLogging)
+    End Function
+
+    ''' <summary>The records queued for the county and not checked yet, one for each record.</summary>
+    Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)
+        Using context = CreateContext()
+            Dim rows = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).ToList()
+            Dim args = rows.GroupBy(Function(q) (q.RecordType, q.RecordId)).Select(Function(g) New RecordSyncQueueProcessArgs With {
+                .CountyKey = countyKey, .RecordType = g.Key.RecordType, .RecordId = g.Key.RecordId, .QueueRecordIds = g.Select(Function(q) q.RecordSyncQueueId).ToList()}).ToList()
+            WriteEventLog($"{args.Count} records are queued for {countyKey}.", EventLogEntryType.Information, enableLogging)
+            Return args
+        End Using
+    End Function
+
+    Public Sub MarkItemAsChecked(recordSyncQueueEntity As RecordSyncQueueEntity, queueRecordIds As List(Of Integer), message As String)
+        Dim ids As New List(Of Integer)(If(queueRecordIds, New List(Of Integer)))
+        If recordSyncQueueEntity IsNot Nothing Then ids.Add(recordSyncQueueEntity.RecordSyncQueueId)
+        Dim checkedDate As DateTime? = Now
+        Using context = CreateContext()
+            context.RecordSyncQueues.Where(Function(q) ids.Contains(q.RecordSyncQueueId)).ExecuteUpdate(
+                Sub(s) s.SetProperty(Function(q) q.IsChecked, True).SetProperty(Function(q) q.CheckedDate, checkedDate).SetProperty(Function(q) q.Message, message))
+        End Using
+    End Sub
+
+    Public Sub RemoveRecords(queueRecordIds As List(Of Integer))
+        Using context = CreateContext()
+            context.RecordSyncQueues.Where(Function(q) queueRecordIds.Contains(q.RecordSyncQueueId)).ExecuteDelete()
+        End Using
+    End Sub
+
+    Public Sub DeleteQueueRecord(queueRecord As RecordSyncQueueEntity)
+        RemoveRecords(New List(Of Integer) From {queueRecord.RecordSyncQueueId})
+    End Sub
+
+    Public Sub WriteEventLog(message As String, entryType As EventLogEntryType, isLoggingEnabled As Boolean)
+        EventLogFile.Write("DocuPro Record Sync", message, entryType, isLoggingEnabled)
+    End Sub
+#End Region
+End Class
