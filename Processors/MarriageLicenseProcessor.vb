@@ -37,12 +37,12 @@ Partial Public Class MarriageLicenseProcessor
         End Using
     End Function
 
-    ''' <summary>By description (any case) when one is given, else by id; Nothing when none matches.</summary>
+    ''' <summary>The lookups below go by description (any case) when one is given, else by id.</summary>
     Public Function GetMarriageRaceEntity(criteria As MarriageRaceCriteria) As MarriageRaceEntity
         Dim description As String = If(criteria.RaceDescription, String.Empty).Trim().ToLower()
         Dim id As Integer = criteria.MarriageRaceId.GetValueOrDefault()
         Using context = CreateContext()
-            Return context.MarriageRaces.AsNoTracking().FirstOrDefault(Function(r) If(description = "", r.MarriageRaceId = id, r.Description.ToLower() = description))
+            Return context.MarriageRaces.FirstOrDefault(Function(r) If(description = "", r.MarriageRaceId = id, r.Description.ToLower() = description))
         End Using
     End Function
 
@@ -50,21 +50,20 @@ Partial Public Class MarriageLicenseProcessor
         Dim description As String = If(criteria.EndReasonDescription, String.Empty).Trim().ToLower()
         Dim id As Integer = criteria.EndReasonId.GetValueOrDefault()
         Using context = CreateContext()
-            Return context.MarriageEndReasons.AsNoTracking().FirstOrDefault(Function(r) If(description = "", r.MarriageEndReasonId = id, r.Description.ToLower() = description))
+            Return context.MarriageEndReasons.FirstOrDefault(Function(r) If(description = "", r.MarriageEndReasonId = id, r.Description.ToLower() = description))
         End Using
     End Function
 
-    ''' <summary>By abbreviation or description (any case) when one is given, else by id.</summary>
     Public Function GetMarriageStateEntity(criteria As StateCriteria) As MarriageStateEntity
-        Dim text As String = If(criteria.StateAbbreviation, String.Empty).Trim().ToLower()
+        Dim description As String = If(criteria.StateAbbreviation, String.Empty).Trim().ToLower()
         Dim id As Integer = criteria.StateId.GetValueOrDefault()
         Using context = CreateContext()
-            Return context.MarriageStates.AsNoTracking().FirstOrDefault(Function(s) If(text = "", s.MarriageStateId = id,
-                                                                                      s.Abbreviation.ToLower() = text OrElse s.Description.ToLower() = text))
+            Return context.MarriageStates.FirstOrDefault(Function(s) If(description = "", s.MarriageStateId = id,
+                s.Abbreviation.ToLower() = description OrElse s.Description.ToLower() = description))
         End Using
     End Function
 
-    ''' <summary>The state that the abbreviation or name is; None when it is no marriage state.</summary>
+    ''' <summary>None when the abbreviation or name is no marriage state's.</summary>
     Public Function GetMarriageStateFromString(stateString As String) As MarriageStates
         Return CType(If(GetMarriageStateEntity(New StateCriteria With {.StateAbbreviation = stateString})?.MarriageStateId, 0), MarriageStates)
     End Function

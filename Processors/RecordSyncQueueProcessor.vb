@@ -25,10 +25,7 @@ Partial Public Class RecordSyncQueueProcessor
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Queues each document of the filter that changed since the county's last export and is not
-    ''' queued already, and returns what is queued for the county.
-    ''' </summary>
+    ''' <summary>Queues the filter's documents changed since the county's last export and not queued yet.</summary>
     Public Function PopulateRecordSyncQueue(criteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
         Dim county As String = criteria.CountyKey
         Dim pattern As String = iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)
@@ -44,7 +41,7 @@ Partial Public Class RecordSyncQueueProcessor
         Return GetRecordSyncQueueProcessArgs(county, criteria.EnableLogging)
     End Function
 
-    ''' <summary>The records queued for the county and not checked yet, one for each record.</summary>
+    ''' <summary>The unchecked records queued for the county, one item for each record.</summary>
     Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)
         Using context = CreateContext()
             Dim rows = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).ToList()

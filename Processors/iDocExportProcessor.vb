@@ -22,21 +22,11 @@ Partial Public Class iDocExportProcessor
     End Sub
 #End Region
 #Region " Export "
-    ''' <summary>The filter may hold letters, digits, dashes and the wildcards * and ?; the folder must exist and take files.</summary>
+    ''' <summary>The filter may hold letters, digits, dashes and the wildcards * and ?; the folder must exist.</summary>
     Public Function PerformInitialExportValidation(filter As String, filePath As String) As iDocExportResults
         Dim results As New iDocExportResults
         If Not Regex.IsMatch(If(filter, String.Empty), "^[A-Za-z0-9*?-]*$") Then results.Messages.Add($"The filter ""{filter}"" may hold only letters, digits, dashes, * and ?.")
-        If String.IsNullOrWhiteSpace(filePath) OrElse Not Directory.Exists(filePath) Then
-            results.Messages.Add($"The folder ""{filePath}"" does not exist.")
-        Else
-            Try
-                Dim probe As String = Path.Combine(filePath, Guid.NewGuid().ToString("N"))
-                File.WriteAllText(probe, String.Empty)
-                File.Delete(probe)
-            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-                results.Messages.Add($"The folder ""{filePath}"" takes no files: {ex.Message}")
-            End Try
-        End If
+        If String.IsNullOrWhiteSpace(filePath) OrElse Not Directory.Exists(filePath) Then results.Messages.Add($"The folder ""{filePath}"" does not exist.")
         results.Success = results.Messages.Count = 0
         Return results
     End Function
@@ -47,7 +37,7 @@ Partial Public Class iDocExportProcessor
         WriteEventLog($"iDoc export starting on {Environment.MachineName}.", EventLogEntryType.Information, enabled)
     End Sub
 
-    ''' <summary>Writes the export files when the filter and folder pass, and records the run for the county and customer.</summary>
+    ''' <summary>Writes the files when the filter and folder pass, and records the run.</summary>
     Public Function DoExport(criteria As iDocExportCriteria) As iDocExportResults
         Dim results = PerformInitialExportValidation(criteria.DocumentNumberFilter, criteria.ExportPath)
         If Not results.Success Then Return results

@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Arguments
-    ''' <summary>One record to sync, with the ids of the queue rows that asked for it.</summary>
     Public Class RecordSyncQueueProcessArgs
         Public Property CountyKey As String
         Public Property RecordType As SyncRecordTypes

@@ -1,8 +1,5 @@
 Namespace Criteria
-    ''' <summary>
-    ''' The documents of an iDoc export: recorded in the date range (each end optional) with a number
-    ''' that matches the filter (* and ? wildcards; blank is all). ExportPath is the folder written to.
-    ''' </summary>
+    ''' <summary>Documents recorded in the range (each end optional) whose number fits the filter (* and ?; blank is all).</summary>
     Public Class iDocExportCriteria
         Public Property CountyKey As String
         Public Property CustomerId As Integer?

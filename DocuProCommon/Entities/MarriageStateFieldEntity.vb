@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>A field of a state's marriage licence and how it is checked.</summary>
     Public Class MarriageStateFieldEntity
         Public Property MarriageStateFieldId As Integer
         Public Property MarriageState As MarriageStates

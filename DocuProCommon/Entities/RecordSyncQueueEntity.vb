@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>A record queued to be synced to a county's iDoc copy.</summary>
     Public Class RecordSyncQueueEntity
         Public Property RecordSyncQueueId As Integer
         Public Property CountyKey As String

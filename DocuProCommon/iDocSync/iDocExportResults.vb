@@ -1,5 +1,4 @@
 Namespace iDocSync
-    ''' <summary>What an iDoc export check or run found: whether it may go on, why not, and what it wrote.</summary>
     Public Class iDocExportResults
         Public Property Success As Boolean = True
         Public Property Messages As New List(Of String)

@@ -1,12 +1,7 @@
--- Marriage licences with their lookups and per-state fields; the record sync queue and the iDoc
--- export history. The export reads documents, parties, legals and images.
+-- Marriage licences, their lookups and per-state fields; the record sync queue; the iDoc export
+-- history. The export reads documents, parties, legals and images.
 CREATE TABLE marriage_genders (marriage_gender_id serial PRIMARY KEY, description text NOT NULL);
-CREATE TABLE marriage_races (
-    marriage_race_id serial PRIMARY KEY,
-    description text NOT NULL,
-    export_value integer,
-    active boolean NOT NULL DEFAULT true
-);
+CREATE TABLE marriage_races (marriage_race_id serial PRIMARY KEY, description text NOT NULL, export_value integer, active boolean NOT NULL);
 CREATE TABLE marriage_end_reasons (marriage_end_reason_id serial PRIMARY KEY, description text NOT NULL);
 CREATE TABLE marriage_states (marriage_state_id integer PRIMARY KEY, abbreviation text NOT NULL, description text NOT NULL);
 CREATE TABLE marriage_state_fields (
@@ -14,15 +9,11 @@ CREATE TABLE marriage_state_fields (
     marriage_state integer NOT NULL REFERENCES marriage_states,
     field_name text NOT NULL,
     label text,
-    field_type integer NOT NULL DEFAULT 0,
-    is_required boolean NOT NULL DEFAULT false,
-    is_visible boolean NOT NULL DEFAULT true
+    field_type integer NOT NULL,
+    is_required boolean NOT NULL,
+    is_visible boolean NOT NULL
 );
-CREATE TABLE marriage_licenses (
-    marriage_license_id serial PRIMARY KEY,
-    license_number text NOT NULL,
-    master_control_number text
-);
+CREATE TABLE marriage_licenses (marriage_license_id serial PRIMARY KEY, license_number text NOT NULL, master_control_number text);
 CREATE TABLE record_sync_queues (
     record_sync_queue_id serial PRIMARY KEY,
     county_key text NOT NULL,
@@ -38,7 +29,7 @@ CREATE TABLE i_doc_sync_histories (
     county_key text,
     customer_id integer,
     sync_date timestamp NOT NULL,
-    document_count integer NOT NULL DEFAULT 0
+    document_count integer NOT NULL
 );
 
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
@@ -55,20 +46,14 @@ ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer NOT NULL DEFAULT
     ADD COLUMN IF NOT EXISTS page_number integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS relative_path text,
     ADD COLUMN IF NOT EXISTS file_name text;
 
--- Reference data.
 INSERT INTO marriage_genders (description) VALUES ('Male'), ('Female'), ('Other');
-INSERT INTO marriage_races (description, export_value, active) VALUES
-    ('White', 1, true), ('Black', 2, true), ('American Indian', 3, true), ('Asian', 4, true),
-    ('Other', 8, true), ('Unknown', NULL, true), ('Oriental', 4, false);
+INSERT INTO marriage_races (description, export_value, active) VALUES ('White', 1, true), ('Black', 2, true),
+    ('American Indian', 3, true), ('Asian', 4, true), ('Other', 8, true), ('Unknown', NULL, true), ('Oriental', 4, false);
 INSERT INTO marriage_end_reasons (description) VALUES ('Death'), ('Divorce'), ('Annulment');
-INSERT INTO marriage_states (marriage_state_id, abbreviation, description) VALUES
-    (1, 'MI', 'Michigan'), (2, 'IN', 'Indiana'), (3, 'OH', 'Ohio');
+INSERT INTO marriage_states VALUES (1, 'MI', 'Michigan'), (2, 'IN', 'Indiana'), (3, 'OH', 'Ohio');
+-- The same fields for each state; the office sets which are required or shown.
 INSERT INTO marriage_state_fields (marriage_state, field_name, label, field_type, is_required, is_visible)
-SELECT s.marriage_state_id, f.field_name, f.label, f.field_type, f.is_required, f.is_visible
-FROM marriage_states s CROSS JOIN (VALUES
-    ('LicenseNumber', 'Licence number', 0, true, true),
-    ('ApplicationDate', 'Application date', 1, true, true),
-    ('Party1BirthDate', 'First party birth date', 1, true, true),
-    ('Party1Race', 'First party race', 3, false, true),
-    ('Party2PreviousMarriages', 'Second party previous marriages', 2, false, false)
-) AS f (field_name, label, field_type, is_required, is_visible);
+SELECT marriage_state_id, f.* FROM marriage_states CROSS JOIN (VALUES
+    ('LicenseNumber', 'Licence number', 0, true, true), ('ApplicationDate', 'Application date', 1, true, true),
+    ('Party1BirthDate', 'First party birth date', 1, true, true), ('Party1Race', 'First party race', 3, false, true),
+    ('Party2PreviousMarriages', 'Second party previous marriages', 2, false, false)) AS f;

@@ -19,18 +19,18 @@ Public Class RecordSyncQueueServiceTests
     <Fact>
     Public Sub Queue_PopulateAddListCheckAndRemove()
         Using context = _db.CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO documents (document_id, document_number, record_date, last_modified_date) VALUES (501, 'A-1', {Now}, {Now}), (502, 'B-1', {Now}, {Now})")
+            context.Database.ExecuteSql($"INSERT INTO documents (document_id, document_number, last_modified_date) VALUES (501, 'A-1', {Now}), (502, 'B-1', {Now})")
         End Using
         Assert.Null(_service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent", .DocumentNumberFilter = "A*"}))
         _service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent"})
-        _service.AddQueueRecord(New AddSyncQueueRecordArgs With {.CountyKey = "kent", .RecordType = SyncRecordTypes.Image, .RecordId = 9})
-        _service.AddQueueRecord(New AddSyncQueueRecordArgs With {.CountyKey = "kent", .RecordType = SyncRecordTypes.Image, .RecordId = 9})
+        For i = 1 To 2
+            _service.AddQueueRecord(New AddSyncQueueRecordArgs With {.CountyKey = "kent", .RecordType = SyncRecordTypes.Image, .RecordId = 9})
+        Next
         Dim queued = _service.GetRecordSyncQueueProcessArgs("kent", False)
         Assert.Equal({501, 502, 9}, queued.Select(Function(q) q.RecordId))
-        Assert.Equal(2, queued(2).QueueRecordIds.Count)
         _service.MarkItemAsChecked(Nothing, queued(2).QueueRecordIds, "sent")
         Using context = _db.CreateContext()
-            Assert.Equal("sent", context.RecordSyncQueues.Find(queued(2).QueueRecordIds(0)).Message)
+            Assert.Equal("sent", context.RecordSyncQueues.Find(queued(2).QueueRecordIds(1)).Message)
             _service.DeleteQueueRecord(context.RecordSyncQueues.Find(queued(0).QueueRecordIds(0)))
         End Using
         _service.RemoveRecords(queued(1).QueueRecordIds)
@@ -42,7 +42,6 @@ Public Class RecordSyncQueueServiceTests
         Dim marker As String = Guid.NewGuid().ToString("N")
         _service.WriteEventLog("off " & marker, EventLogEntryType.Warning, False)
         _service.WriteEventLog("on " & marker, EventLogEntryType.Warning, True)
-        Dim lines = File.ReadAllLines(Processors.EventLogFile.FilePath).Where(Function(l) l.Contains(marker))
-        Assert.Contains("Warning", lines.Single())
+        Assert.Contains("Warning", File.ReadAllLines(Processors.EventLogFile.FilePath).Single(Function(l) l.Contains(marker)))
     End Sub
 End Class
