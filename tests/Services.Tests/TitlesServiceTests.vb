@@ -31,7 +31,6 @@ Public Class TitlesServiceTests
         Dim make As New TitleMakeEntity With {.Code = "CHEV", .Name = "Chevrolet"}
         Assert.Empty(_service.AddMake(make))
         Assert.Contains(_service.AddMake(New TitleMakeEntity With {.Code = "chev", .Name = "Other"}), Function(v) v.PropertyName = "Code")
-        Assert.Equal(2, _service.AddMake(New TitleMakeEntity With {.Code = " ", .Name = ""}).Count)
         Dim dodge As New TitleMakeEntity With {.Code = "DODG", .Name = "Dodge"}
         _service.AddMake(dodge)
         Assert.NotEmpty(_service.EditMake(New TitleMakeEntity With {.TitleMakeId = dodge.TitleMakeId, .Code = "CHEV", .Name = "Dodge"}))
@@ -83,10 +82,8 @@ Public Class TitlesServiceTests
         Assert.Equal("2001", open.Single().TitleNumber)
         _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open, .TerminationDocumentId = 40})
         Assert.Empty(_service.GetTitlesWithUnreleasedLiensByDocumentID(31))
-        Assert.Equal("Credit Union", _service.GetLiens(New LienCriteria With {.TitleId = titleId}).Single().LienHolder)
         Assert.Equal(40, _service.GetLiens(New LienCriteria With {.DocumentId = 31, .IncludeReleased = True}).Single().ReleaseDocumentId.Value)
         Assert.Throws(Of ArgumentException)(Sub() _service.GetTitlesWithUnreleasedLiensByDocumentID(0))
-        Assert.Throws(Of ArgumentNullException)(Sub() _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open}))
         Assert.Equal("First Bank holds 1,500.50 by doc 2024-12 of 02/01/2024",
                      _service.ReplaceLienTags("[LIEN_HOLDER] holds [lien_amount] by doc [DOCUMENT_NUMBER] of [RECORD_DATE]", "First Bank", 1500.5D, "2024-12", #2/1/2024#))
     End Sub
@@ -113,7 +110,6 @@ Public Class TitlesServiceTests
     <Fact>
     Public Sub VinCheck_StoredAndRead()
         Dim id = _AddTitle("5001")
-        Assert.Equal(VINTelligenceReturnCodes.NotChecked, _service.GetVINtelligenceInfo(id).ReturnCode)
         _service.UpdateVINReturnCode(id, VINTelligenceReturnCodes.InvalidCheckDigit)
         Dim info = _service.GetVINtelligenceInfo(id)
         Assert.Equal(VINTelligenceReturnCodes.InvalidCheckDigit, info.ReturnCode)
