@@ -1,0 +1,12 @@
+Namespace Criteria
+    ''' <summary>Documents recorded in the range (each end optional) whose number fits the filter (* and ?; blank is all).</summary>
+    Public Class iDocExportCriteria
+        Public Property CountyKey As String
+        Public Property CustomerId As Integer?
+        Public Property FromDate As DateTime?
+        Public Property ToDate As DateTime?
+        Public Property DocumentNumberFilter As String
+        Public Property ExportPath As String
+        Public Property EnableLogging As Boolean
+    End Class
+End Namespace

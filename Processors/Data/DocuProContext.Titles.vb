@@ -1,0 +1,16 @@
+Imports DocuProCommon.Entities
+Imports Microsoft.EntityFrameworkCore
+
+Namespace Data
+Partial Public Class DocuProContext
+    Public Property TitleMakes As DbSet(Of TitleMakeEntity)
+    Public Property BrandCodes As DbSet(Of BrandCode)
+    Public Property Titles As DbSet(Of Title)
+    Public Property TitleLiens As DbSet(Of TitleLienRecord)
+
+    Private Sub _ConfigureTitles(modelBuilder As ModelBuilder)
+        modelBuilder.Entity(Of TitleMakeEntity)().HasKey(Function(x) x.TitleMakeId)
+        modelBuilder.Entity(Of TitleLienRecord)().HasKey(Function(x) x.TitleLienId)
+    End Sub
+End Class
+End Namespace
