@@ -10,6 +10,11 @@ Namespace Criteria
             Me.OptionKey = optionKey
         End Sub
 
+        Public Sub New(optionKey As String, userId As Integer?)
+            Me.OptionKey = optionKey
+            Me.UserId = userId
+        End Sub
+
         Public Property OptionKey As String
         Public Property OptionValue As String
         Public Property UserId As Integer?

@@ -1,0 +1,11 @@
+Namespace Entities
+    ''' <summary>
+    ''' One fee of a fee structure.
+    ''' </summary>
+    Public Class FeeItemEntity
+        Public Property FeeItemId As Integer
+        Public Property FeeStructureId As Integer
+        Public Property Description As String
+        Public Property Amount As Decimal
+    End Class
+End Namespace

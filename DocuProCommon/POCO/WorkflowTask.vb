@@ -1,0 +1,11 @@
+Namespace POCO
+    ''' <summary>
+    ''' One step of a workflow schema; its pending documents form its queue.
+    ''' </summary>
+    Public Class WorkflowTask
+        Public Property WorkflowTaskId As Integer
+        Public Property WorkflowSchemaId As Integer
+        Public Property Name As String
+        Public Property Sequence As Integer
+    End Class
+End Namespace

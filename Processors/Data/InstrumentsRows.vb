@@ -1,0 +1,13 @@
+' Stored rows of the instrument and workflow jobs that only the processors see.
+Namespace Data
+    Public Class WorkflowTaskUser
+        Public Property WorkflowTaskId As Integer
+        Public Property UserId As Integer
+    End Class
+
+    Public Class WorkflowTaskOption
+        Public Property WorkflowTaskId As Integer
+        Public Property OptionKey As String
+        Public Property OptionValue As String
+    End Class
+End Namespace
