@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Text.RegularExpressions
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Core
@@ -43,11 +44,13 @@ Partial Public Class InstrumentProcessor
             Dim row As InstrumentEntity
             If instrument.InstrumentId = 0 Then
                 row = New InstrumentEntity
+                ' Values are copied before the add, so that the key the add generates is kept.
+                context.Entry(row).CurrentValues.SetValues(instrument)
                 context.Instruments.Add(row)
             Else
                 row = context.Instruments.Include(Function(i) i.InstrumentGroups).Single(Function(i) i.InstrumentId = instrument.InstrumentId)
+                context.Entry(row).CurrentValues.SetValues(instrument)
             End If
-            context.Entry(row).CurrentValues.SetValues(instrument)
             If args.InstrumentGroupIds IsNot Nothing Then
                 Dim groupIds = args.InstrumentGroupIds
                 row.InstrumentGroups = context.InstrumentGroups.Where(Function(g) groupIds.Contains(g.InstrumentGroupId)).ToList()
@@ -206,27 +209,24 @@ Partial Public Class InstrumentProcessor
     ''' </summary>
     Public Function ImportInstruments(fileFullPath As String) As InstrumentImportResult
         Dim result As New InstrumentImportResult
-        Using parser As New TextFieldParser(fileFullPath) With {.TextFieldType = FieldType.Delimited, .TrimWhiteSpace = True}
-            parser.SetDelimiters(",")
-            Using context = CreateContext()
-                While Not parser.EndOfData
-                    Dim lineNumber As Long = parser.LineNumber
-                    Dim fields As String() = parser.ReadFields()
-                    If fields Is Nothing OrElse fields.All(Function(f) f.Length = 0) Then Continue While
-                    If lineNumber = 1 AndAlso String.Equals(fields(0), "Code", StringComparison.OrdinalIgnoreCase) Then Continue While
-                    Dim code As String = fields(0)
-                    Dim name As String = If(fields.Length > 1, fields(1), String.Empty)
-                    Dim items = _ValidateInstrument(context, 0, name, code, False, Nothing)
-                    If items.Count > 0 Then
-                        result.RefusedInstruments.Add($"Line {lineNumber}: {String.Join(" ", items.Select(Function(i) i.Message))}")
-                        Continue While
-                    End If
-                    context.Instruments.Add(New InstrumentEntity With {.Code = code, .Name = name, .Active = True, .IsDocumentType = True})
-                    ' Saved line by line, so a later line with the same code is refused as taken.
-                    context.SaveChanges()
-                    result.AddedInstruments.Add(name)
-                End While
-            End Using
+        Dim lines As String() = File.ReadAllLines(fileFullPath)
+        Using context = CreateContext()
+            For index As Integer = 0 To lines.Length - 1
+                Dim fields As String() = _ReadFields(lines(index))
+                If fields.All(Function(f) f.Length = 0) Then Continue For
+                If index = 0 AndAlso String.Equals(fields(0), "Code", StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim code As String = fields(0)
+                Dim name As String = If(fields.Length > 1, fields(1), String.Empty)
+                Dim items = _ValidateInstrument(context, 0, name, code, False, Nothing)
+                If items.Count > 0 Then
+                    result.RefusedInstruments.Add($"Line {index + 1}: {String.Join(" ", items.Select(Function(i) i.Message))}")
+                    Continue For
+                End If
+                context.Instruments.Add(New InstrumentEntity With {.Code = code, .Name = name, .Active = True, .IsDocumentType = True})
+                ' Saved line by line, so a later line with the same code is refused as taken.
+                context.SaveChanges()
+                result.AddedInstruments.Add(name)
+            Next
         End Using
         Return result
     End Function
@@ -341,6 +341,14 @@ Partial Public Class InstrumentProcessor
     End Function
 #End Region
 #Region " Private Methods "
+    ''' <summary>The fields of one comma-separated line, quotes honoured and blanks trimmed.</summary>
+    Private Shared Function _ReadFields(line As String) As String()
+        Using parser As New TextFieldParser(New StringReader(line)) With {.TextFieldType = FieldType.Delimited, .TrimWhiteSpace = True}
+            parser.SetDelimiters(",")
+            Return If(parser.ReadFields(), Array.Empty(Of String)())
+        End Using
+    End Function
+
     Private Function _ValidateInstrument(context As DocuProContext, instrumentId As Integer, name As String, code As String, useAutoBook As Boolean, bookTypeId As Integer?) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         If String.IsNullOrWhiteSpace(name) Then items.Add(New ValidationItem("Name", "The instrument needs a name."))
