@@ -1,6 +1,4 @@
-''' <summary>
-''' Class header only, so that other areas' members compile here; the owner's file replaces it.
-''' </summary>
+' Header only, for other areas' members; the owner's file replaces it.
 Partial Public Class DepartmentProcessor
     Inherits ProcessorBase
 

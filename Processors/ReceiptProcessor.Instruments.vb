@@ -1,19 +1,19 @@
+Imports Microsoft.EntityFrameworkCore
 Imports DocuProCommon.POCO.Lookups
 
-' Members of the receipt processor that the instrument screens call.
 Partial Public Class ReceiptProcessor
     Public Function GetCustomFieldGroupsForDropDown(includeAdditionalItemFirst As Boolean, additionalItemText As String) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.QueryComboBoxItems($"SELECT custom_field_group_id AS value, name AS display FROM custom_field_groups ORDER BY name")
-            If includeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(additionalItemText, String.Empty)))
+            Dim items = context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT custom_field_group_id AS value, name AS display FROM custom_field_groups ORDER BY name").ToList()
+            If includeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(additionalItemText, "")))
             Return items
         End Using
     End Function
 
     Public Function GetFeeStructuresForDropDown(includeAdditionalItemFirst As Boolean, additionalItemText As String) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.QueryComboBoxItems($"SELECT fee_structure_id AS value, name AS display FROM fee_structures ORDER BY name")
-            If includeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(additionalItemText, String.Empty)))
+            Dim items = context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT fee_structure_id AS value, name AS display FROM fee_structures ORDER BY name").ToList()
+            If includeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(additionalItemText, "")))
             Return items
         End Using
     End Function

@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO.Lookups
 
-' Members of the reports processor that the instrument screens call.
 Partial Public Class ReportsProcessor
     Public Function GetReportDefinitionComboBoxItemsByReportType(reportType As ReportTypes) As List(Of StandardComboBoxItem)
         Using context = CreateContext()

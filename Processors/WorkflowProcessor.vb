@@ -1,14 +1,15 @@
 Imports DocuProCommon.Core
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
+Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
 ''' <summary>
-''' The workflow: schemas and their tasks, the queue of documents waiting at each task, who may work
-''' a task, task options, and the auto-index confidences.
+''' The workflow: schemas, their tasks, the queue of documents waiting at each task, who may work a
+''' task, task options, and the auto-index confidences.
 ''' </summary>
 Partial Public Class WorkflowProcessor
     Inherits ProcessorBase
@@ -25,33 +26,24 @@ Partial Public Class WorkflowProcessor
 #Region " Tasks And Queues "
     Public Function GetWorkflowTasks(criteria As WorkflowTaskCriteria) As List(Of WorkflowTask)
         Using context = CreateContext()
-            Dim query = context.WorkflowTasks.AsNoTracking()
-            If criteria.WorkflowSchemaId.HasValue Then
-                Dim schemaId As Integer = criteria.WorkflowSchemaId.Value
-                query = query.Where(Function(t) t.WorkflowSchemaId = schemaId)
-            End If
-            If criteria.UserId.HasValue Then
-                Dim userId As Integer = criteria.UserId.Value
-                query = query.Where(Function(t) context.WorkflowTaskUsers.Any(Function(u) u.WorkflowTaskId = t.WorkflowTaskId AndAlso u.UserId = userId))
-            End If
-            Return query.OrderBy(Function(t) t.WorkflowSchemaId).ThenBy(Function(t) t.Sequence).ThenBy(Function(t) t.WorkflowTaskId).ToList()
+            Dim schemaId As Integer = criteria.WorkflowSchemaId.GetValueOrDefault()
+            Return context.WorkflowTasks.Where(Function(t) schemaId = 0 OrElse t.WorkflowSchemaId = schemaId).
+                OrderBy(Function(t) t.WorkflowSchemaId).ThenBy(Function(t) t.Sequence).ToList()
         End Using
     End Function
 
-    ''' <summary>How many documents wait in the queue.</summary>
     Public Function GetPendingTaskCount(criteria As PendingWorkflowTasksCriteria) As Integer
         Using context = CreateContext()
-            Return _PendingStates(context, criteria).Count()
+            Return context.DocumentWorkflowStates.Count(Function(s) s.WorkflowTaskId = criteria.WorkflowTaskId)
         End Using
     End Function
 
-    ''' <summary>The document that has waited longest in the queue and that nobody has checked out; 0 when there is none.</summary>
+    ''' <summary>The document that has waited longest in the queue and that nobody has checked out; 0 when none.</summary>
     Public Function GetFirstAvailableDocumentIdForQueue(taskCriteria As PendingWorkflowTasksCriteria, checkoutCriteria As DocumentCheckoutCriteria) As Integer
         Using context = CreateContext()
-            Dim itemType As Integer = checkoutCriteria.ItemType
             ' The checkouts table belongs to the checkout jobs; it is read here by its columns alone.
-            Dim checkedOut = context.Database.SqlQuery(Of Integer)($"SELECT item_id AS ""Value"" FROM checkouts WHERE item_type = {itemType}")
-            Return _PendingStates(context, taskCriteria).Where(Function(s) Not checkedOut.Contains(s.DocumentId)).
+            Dim checkedOut = context.Database.SqlQuery(Of Integer)($"SELECT item_id AS ""Value"" FROM checkouts WHERE item_type = {checkoutCriteria.ItemType}")
+            Return context.DocumentWorkflowStates.Where(Function(s) s.WorkflowTaskId = taskCriteria.WorkflowTaskId AndAlso Not checkedOut.Contains(s.DocumentId)).
                 OrderBy(Function(s) s.EnteredOn).ThenBy(Function(s) s.DocumentId).Select(Function(s) s.DocumentId).FirstOrDefault()
         End Using
     End Function
@@ -63,23 +55,17 @@ Partial Public Class WorkflowProcessor
     End Function
 #End Region
 #Region " A Document In The Workflow "
-    ''' <summary>The task the document waits at; Nothing when it is not in the workflow.</summary>
+    ''' <summary>Where the document waits; Nothing when it is not in the workflow.</summary>
     Public Function GetDocumentCurrentState(documentId As Integer) As DocumentWorkflowState
         Using context = CreateContext()
-            Dim state = context.DocumentWorkflowStates.AsNoTracking().FirstOrDefault(Function(s) s.DocumentId = documentId)
-            If state IsNot Nothing Then state.TaskName = context.WorkflowTasks.Where(Function(t) t.WorkflowTaskId = state.WorkflowTaskId).Select(Function(t) t.Name).FirstOrDefault()
-            Return state
+            Return context.DocumentWorkflowStates.AsNoTracking().FirstOrDefault(Function(s) s.DocumentId = documentId)
         End Using
     End Function
 
-    ''' <summary>Why the document (its id and its number, for the message) can't be taken out of the workflow.</summary>
+    ''' <summary>Why the document (its id, and its number for the message) can't leave the workflow.</summary>
     Public Function GetWorkFlowRemovalValidationItems(documentIds As Tuple(Of Integer, String)) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
-        Using context = CreateContext()
-            If Not context.DocumentWorkflowStates.Any(Function(s) s.DocumentId = documentIds.Item1) Then
-                items.Add(New ValidationItem("DocumentId", $"Document {documentIds.Item2} is not in the workflow."))
-            End If
-        End Using
+        If GetDocumentCurrentState(documentIds.Item1) Is Nothing Then items.Add(New ValidationItem("DocumentId", $"Document {documentIds.Item2} is not in the workflow."))
         Return items
     End Function
 
@@ -92,23 +78,19 @@ Partial Public Class WorkflowProcessor
 #Region " Schemas "
     Public Function GetSchemasForDropDown(criteria As WorkflowSchemaCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim query = context.WorkflowSchemas.AsQueryable()
-            If criteria.WorkflowTaskTypeFilter.HasValue Then
-                Dim taskType = criteria.WorkflowTaskTypeFilter.Value
-                query = query.Where(Function(s) s.WorkflowTaskType = taskType)
-            End If
-            Dim items = query.OrderBy(Function(s) s.Name).Select(Function(s) New StandardComboBoxItem With {.Value = s.WorkflowSchemaId, .Display = s.Name}).ToList()
-            If criteria.AddBlankItem Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
+            Dim taskType = criteria.WorkflowTaskTypeFilter.GetValueOrDefault()
+            Dim items = context.WorkflowSchemas.Where(Function(s) taskType = WorkflowTaskTypes.None OrElse s.WorkflowTaskType = taskType).OrderBy(Function(s) s.Name).
+                Select(Function(s) New StandardComboBoxItem With {.Value = s.WorkflowSchemaId, .Display = s.Name}).ToList()
+            If criteria.AddBlankItem Then items.Insert(0, New StandardComboBoxItem(0, ""))
             Return items
         End Using
     End Function
 
-    ''' <summary>The eRecording schema that the instrument uses; Nothing when it has none.</summary>
+    ''' <summary>The eRecording schema that the instrument uses, or Nothing.</summary>
     Public Function GetWorkflowSchemaEntityByInstrument(instrumentID As Integer) As WorkflowSchemaEntity
         Using context = CreateContext()
-            Dim schemaId = context.Instruments.Where(Function(i) i.InstrumentId = instrumentID).Select(Function(i) i.ERecordingWorkflowSchemaId).FirstOrDefault()
-            If Not schemaId.HasValue Then Return Nothing
-            Return context.WorkflowSchemas.AsNoTracking().FirstOrDefault(Function(s) s.WorkflowSchemaId = schemaId.Value)
+            Dim ids = context.Instruments.Where(Function(i) i.InstrumentId = instrumentID).Select(Function(i) i.ERecordingWorkflowSchemaId)
+            Return context.WorkflowSchemas.AsNoTracking().FirstOrDefault(Function(s) ids.Contains(s.WorkflowSchemaId))
         End Using
     End Function
 #End Region
@@ -125,31 +107,17 @@ Partial Public Class WorkflowProcessor
         End Using
     End Sub
 
-    ''' <summary>The task's value for the key; empty when it has none.</summary>
+    ''' <summary>The task's value for the key; empty when unset.</summary>
     Public Function GetTaskOptionValue(optionKey As String, taskId As Integer) As String
         Using context = CreateContext()
-            Return If(context.WorkflowTaskOptions.Find(taskId, optionKey)?.OptionValue, String.Empty)
+            Return If(context.WorkflowTaskOptions.Find(taskId, optionKey)?.OptionValue, "")
         End Using
     End Function
 
     Public Function GetAutoIndexConfidences() As List(Of AutoIndexConfidence)
         Using context = CreateContext()
-            Return context.AutoIndexConfidences.AsNoTracking().OrderBy(Function(c) c.FieldName).ToList()
+            Return context.AutoIndexConfidences.OrderBy(Function(c) c.FieldName).ToList()
         End Using
-    End Function
-#End Region
-#Region " Private Methods "
-    Private Shared Function _PendingStates(context As DocuProContext, criteria As PendingWorkflowTasksCriteria) As IQueryable(Of DocumentWorkflowState)
-        Dim query = context.DocumentWorkflowStates.AsNoTracking()
-        If criteria.WorkflowTaskId.HasValue Then
-            Dim taskId As Integer = criteria.WorkflowTaskId.Value
-            query = query.Where(Function(s) s.WorkflowTaskId = taskId)
-        End If
-        If criteria.WorkflowSchemaId.HasValue Then
-            Dim schemaId As Integer = criteria.WorkflowSchemaId.Value
-            query = query.Where(Function(s) context.WorkflowTasks.Any(Function(t) t.WorkflowTaskId = s.WorkflowTaskId AndAlso t.WorkflowSchemaId = schemaId))
-        End If
-        Return query
     End Function
 #End Region
 End Class

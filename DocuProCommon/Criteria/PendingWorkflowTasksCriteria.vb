@@ -1,9 +1,6 @@
 Namespace Criteria
-    ''' <summary>
-    ''' Selects the documents waiting in a queue: at one task, or anywhere in one schema.
-    ''' </summary>
+    ''' <summary>A queue: the documents waiting at one task.</summary>
     Public Class PendingWorkflowTasksCriteria
-        Public Property WorkflowTaskId As Integer?
-        Public Property WorkflowSchemaId As Integer?
+        Public Property WorkflowTaskId As Integer
     End Class
 End Namespace

@@ -1,7 +1,4 @@
 Namespace Entities
-    ''' <summary>
-    ''' One fee of a fee structure.
-    ''' </summary>
     Public Class FeeItemEntity
         Public Property FeeItemId As Integer
         Public Property FeeStructureId As Integer

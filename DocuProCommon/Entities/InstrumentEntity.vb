@@ -1,8 +1,5 @@
 Namespace Entities
-    ''' <summary>
-    ''' An instrument type (deed, mortgage, lien ...): its code, the tabs its entry screen shows, and
-    ''' the book type, workflow schemas and custom field group it uses.
-    ''' </summary>
+    ''' <summary>An instrument type (deed, mortgage, lien ...).</summary>
     Public Class InstrumentEntity
         Public Property InstrumentId As Integer
         Public Property Name As String
@@ -18,12 +15,10 @@ Namespace Entities
         Public Property ShowAssessorTab As Boolean
         Public Property ShowCollateralTab As Boolean
         Public Property BookTypeId As Integer?
-        ''' <summary>Documents of this type take their book from the book type.</summary>
         Public Property UseAutoBook As Boolean
         Public Property WorkflowSchemaId As Integer?
         Public Property ERecordingWorkflowSchemaId As Integer?
         Public Property CustomFieldGroupId As Integer?
-        ''' <summary>Filled only when asked for.</summary>
         Public Property InstrumentGroups As New List(Of InstrumentGroupEntity)
     End Class
 End Namespace

@@ -1,11 +1,8 @@
 Namespace POCO
-    ''' <summary>
-    ''' An instrument and the item (book type, custom field group ...) it uses.
-    ''' </summary>
+    ''' <summary>An instrument and the item (book type, custom field group) it uses.</summary>
     Public Class AssociatedInstrument
         Public Property InstrumentId As Integer
         Public Property InstrumentName As String
         Public Property AssociatedId As Integer
-        Public Property AssociatedName As String
     End Class
 End Namespace

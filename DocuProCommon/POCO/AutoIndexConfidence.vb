@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' The least confidence, in percent, at which an automatically read field is taken without review.
-    ''' </summary>
+    ''' <summary>The least confidence (percent) at which a field read by auto-index needs no review.</summary>
     Public Class AutoIndexConfidence
         Public Property AutoIndexConfidenceId As Integer
         Public Property FieldName As String

@@ -1,9 +1,7 @@
 Imports DocuProCommon.Enums
 
 Namespace POCO
-    ''' <summary>
-    ''' The report definition an instrument type prints for one report type.
-    ''' </summary>
+    ''' <summary>The report definition an instrument type prints for a report type.</summary>
     Public Class InstrumentForm
         Public Property InstrumentFormId As Integer
         Public Property InstrumentId As Integer

@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' One row of the instrument list screen, where these fields are edited in place.
-    ''' </summary>
+    ''' <summary>A row of the instrument list screen, edited in place.</summary>
     Public Class InstrumentListItem
         Public Property InstrumentId As Integer
         Public Property Name As String

@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' One step of a workflow schema; its pending documents form its queue.
-    ''' </summary>
+    ''' <summary>A step of a workflow schema; the documents waiting at it are its queue.</summary>
     Public Class WorkflowTask
         Public Property WorkflowTaskId As Integer
         Public Property WorkflowSchemaId As Integer

@@ -1,6 +1,5 @@
 Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
-Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 Namespace Data
@@ -19,15 +18,6 @@ Partial Public Class DocuProContext
     Public Property DocumentWorkflowStates As DbSet(Of DocumentWorkflowState)
     Public Property AutoIndexConfidences As DbSet(Of AutoIndexConfidence)
 #End Region
-#Region " Friend Methods "
-    ''' <summary>
-    ''' Drop-down items from a query over a table that another area maps, so this area needs no
-    ''' type of its own for it. The query names its two columns "Value" and "Display".
-    ''' </summary>
-    Friend Function QueryComboBoxItems(sql As FormattableString) As List(Of StandardComboBoxItem)
-        Return Database.SqlQuery(Of StandardComboBoxItem)(sql).ToList()
-    End Function
-#End Region
 #Region " Area Hooks "
     Private Sub _ConfigureInstruments(modelBuilder As ModelBuilder)
         modelBuilder.Entity(Of InstrumentEntity)().HasKey(Function(x) x.InstrumentId)
@@ -37,14 +27,13 @@ Partial Public Class DocuProContext
                 Function(r) r.HasOne(Of InstrumentGroupEntity)().WithMany().HasForeignKey("instrument_group_id"),
                 Function(l) l.HasOne(Of InstrumentEntity)().WithMany().HasForeignKey("instrument_id"))
         modelBuilder.Entity(Of DepartmentInstrument)().HasKey(Function(x) New With {x.DepartmentId, x.InstrumentId})
-        modelBuilder.Entity(Of DepartmentInstrument)().Ignore(Function(x) x.DepartmentName).Ignore(Function(x) x.InstrumentName)
+        modelBuilder.Entity(Of DepartmentInstrument)().Ignore(Function(x) x.DepartmentName)
         modelBuilder.Entity(Of FeeItemEntity)().HasKey(Function(x) x.FeeItemId)
         modelBuilder.Entity(Of WorkflowSchemaEntity)().HasKey(Function(x) x.WorkflowSchemaId)
         modelBuilder.Entity(Of WorkflowTaskUser)().HasKey(Function(x) New With {x.WorkflowTaskId, x.UserId})
         modelBuilder.Entity(Of WorkflowTaskOption)().HasKey(Function(x) New With {x.WorkflowTaskId, x.OptionKey})
         modelBuilder.Entity(Of DocumentWorkflowState)().HasKey(Function(x) x.DocumentId)
         modelBuilder.Entity(Of DocumentWorkflowState)().Property(Function(x) x.DocumentId).ValueGeneratedNever()
-        modelBuilder.Entity(Of DocumentWorkflowState)().Ignore(Function(x) x.TaskName)
     End Sub
 #End Region
 End Class

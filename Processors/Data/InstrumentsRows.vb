@@ -1,4 +1,3 @@
-' Stored rows of the instrument and workflow jobs that only the processors see.
 Namespace Data
     Public Class WorkflowTaskUser
         Public Property WorkflowTaskId As Integer

@@ -18,8 +18,7 @@ ALTER TABLE instruments
     ADD COLUMN IF NOT EXISTS workflow_schema_id integer,
     ADD COLUMN IF NOT EXISTS e_recording_workflow_schema_id integer,
     ADD COLUMN IF NOT EXISTS custom_field_group_id integer;
-
--- Shared tables that these jobs read.
+-- Tables of other areas that these jobs read, in the form that composes in any order.
 CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
 ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
@@ -29,57 +28,40 @@ ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS fee_structures (fee_structure_id serial PRIMARY KEY);
 ALTER TABLE fee_structures ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
-ALTER TABLE fee_items
-    ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS description text,
-    ADD COLUMN IF NOT EXISTS amount numeric(12,2) NOT NULL DEFAULT 0;
+ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
+    ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS amount numeric(12,2) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer NOT NULL DEFAULT 0;
--- Written by other areas (custom fields, checkouts, department fees) and read here; the same
--- composable form keeps the scripts working in any merge order.
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS checkouts (checkout_id serial PRIMARY KEY);
 ALTER TABLE checkouts ADD COLUMN IF NOT EXISTS item_id integer, ADD COLUMN IF NOT EXISTS item_type integer;
-CREATE TABLE IF NOT EXISTS department_instruments (department_id integer NOT NULL, instrument_id integer NOT NULL, PRIMARY KEY (department_id, instrument_id));
+CREATE TABLE IF NOT EXISTS department_instruments (department_id integer, instrument_id integer, PRIMARY KEY (department_id, instrument_id));
 ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0;
 
-CREATE TABLE instrument_groups (
-    instrument_group_id serial PRIMARY KEY,
-    name text NOT NULL
-);
+CREATE TABLE instrument_groups (instrument_group_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE instrument_group_instruments (
-    instrument_group_id integer NOT NULL REFERENCES instrument_groups ON DELETE CASCADE,
-    instrument_id integer NOT NULL,
+    instrument_group_id integer REFERENCES instrument_groups ON DELETE CASCADE,
+    instrument_id integer,
     PRIMARY KEY (instrument_group_id, instrument_id)
 );
 CREATE TABLE instrument_forms (
     instrument_form_id serial PRIMARY KEY,
     instrument_id integer NOT NULL,
     report_type integer NOT NULL,
-    report_definition_id integer NOT NULL,
-    UNIQUE (instrument_id, report_type)
+    report_definition_id integer NOT NULL
 );
-
-CREATE TABLE workflow_schemas (
-    workflow_schema_id serial PRIMARY KEY,
-    name text NOT NULL,
-    workflow_task_type integer NOT NULL
-);
+CREATE TABLE workflow_schemas (workflow_schema_id serial PRIMARY KEY, name text NOT NULL, workflow_task_type integer NOT NULL);
 CREATE TABLE workflow_tasks (
     workflow_task_id serial PRIMARY KEY,
     workflow_schema_id integer NOT NULL REFERENCES workflow_schemas,
     name text NOT NULL,
-    sequence integer NOT NULL DEFAULT 0
+    sequence integer NOT NULL
 );
-CREATE TABLE workflow_task_users (
-    workflow_task_id integer NOT NULL REFERENCES workflow_tasks ON DELETE CASCADE,
-    user_id integer NOT NULL,
-    PRIMARY KEY (workflow_task_id, user_id)
-);
+CREATE TABLE workflow_task_users (workflow_task_id integer REFERENCES workflow_tasks, user_id integer, PRIMARY KEY (workflow_task_id, user_id));
 CREATE TABLE workflow_task_options (
-    workflow_task_id integer NOT NULL REFERENCES workflow_tasks ON DELETE CASCADE,
-    option_key text NOT NULL,
+    workflow_task_id integer REFERENCES workflow_tasks,
+    option_key text,
     option_value text,
     PRIMARY KEY (workflow_task_id, option_key)
 );
@@ -88,16 +70,6 @@ CREATE TABLE document_workflow_states (
     workflow_task_id integer NOT NULL REFERENCES workflow_tasks,
     entered_on timestamp NOT NULL DEFAULT localtimestamp
 );
-CREATE TABLE auto_index_confidences (
-    auto_index_confidence_id serial PRIMARY KEY,
-    field_name text NOT NULL UNIQUE,
-    confidence integer NOT NULL
-);
-
--- Reference data.
+CREATE TABLE auto_index_confidences (auto_index_confidence_id serial PRIMARY KEY, field_name text NOT NULL, confidence integer NOT NULL);
 INSERT INTO auto_index_confidences (field_name, confidence) VALUES
-    ('Grantor', 90),
-    ('Grantee', 90),
-    ('Instrument Date', 85),
-    ('Consideration', 85),
-    ('Legal Description', 80);
+    ('Grantor', 90), ('Grantee', 90), ('Instrument Date', 85), ('Consideration', 85), ('Legal Description', 80);

@@ -2,9 +2,6 @@ Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 
 Namespace OptionsForms.InitializationInfo
-    ''' <summary>
-    ''' Everything the screen that edits one instrument type needs.
-    ''' </summary>
     Public Class InstrumentOptionsInitializationInfo
         Public Property CPLRenewalFormatOptions As List(Of StandardComboBoxItem)
         Public Property SelectedCPLRenewalFormat As Integer
