@@ -1,4 +1,4 @@
-' Header only, for other areas' members; the owner's file replaces it.
+' Header only: the receipts area owns this class.
 Partial Public Class ReceiptProcessor
     Inherits ProcessorBase
 

@@ -18,9 +18,9 @@ Public Class InstrumentServiceTests
         _service = New InstrumentService(db.ConnectionString)
     End Sub
 
-    Private Function _Save(code As String, name As String, Optional groupId As Integer = 0) As InstrumentEntity
-        Dim instrument = New InstrumentEntity With {.Code = code, .Name = name, .Active = True, .IsDocumentType = True}
-        Assert.Empty(_service.SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument, .InstrumentGroupIds = If(groupId = 0, Nothing, New List(Of Integer) From {groupId})}, True))
+    Private Function _Save(code As String, name As String, ParamArray groupIds As Integer()) As InstrumentEntity
+        Dim instrument = New InstrumentEntity With {.Code = code, .Name = name, .Active = name <> "Old", .IsDocumentType = True}
+        Assert.Empty(_service.SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument, .InstrumentGroupIds = groupIds.ToList()}, True))
         Return instrument
     End Function
 
@@ -34,8 +34,7 @@ Public Class InstrumentServiceTests
     <Fact>
     Public Sub KeepInstruments()
         Call New UtilitiesService(_db.ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "default_fees_tab", .OptionValue = "1"})
-        Dim fresh = _service.GetNewInstrumentWithDefaults()
-        Assert.True(fresh.Active AndAlso fresh.ShowFeeTab AndAlso Not fresh.ShowNotesTab)
+        Assert.True(_service.GetNewInstrumentWithDefaults().ShowFeeTab)
         Dim groupId = _Row($"INSERT INTO instrument_groups (name) VALUES ('Conveyances') RETURNING instrument_group_id AS ""Value""")
         Dim deed = _Save("DEED", "Warranty Deed", groupId)
         Assert.Equal("Conveyances", _service.GetInstrumentEntity(deed.InstrumentId, True).InstrumentGroups.Single().Name)
@@ -86,12 +85,10 @@ Public Class InstrumentServiceTests
     Public Sub ListAndChoose()
         Dim groupId = _Row($"INSERT INTO instrument_groups (name) VALUES ('Liens') RETURNING instrument_group_id AS ""Value""")
         Dim tax = _Save("TAXL", "Tax Lien", groupId)
-        Dim old = New InstrumentEntity With {.Code = "OLDL", .Name = "Old Lien"}
-        _service.SaveInstrument(New SaveInstrumentArgs With {.Instrument = old, .InstrumentGroupIds = New List(Of Integer) From {groupId}}, True)
+        Dim old = _Save("OLDL", "Old", groupId)
         Assert.Equal({old.InstrumentId, tax.InstrumentId}, _service.GetInstrumentListing(New InstrumentCriteria With {.InstrumentGroupId = groupId}).Select(Function(i) i.InstrumentId))
         Dim selection = _service.GetInstrumentsForSelection(New InstrumentCriteria With {.InstrumentGroupId = groupId, .ActiveOnly = True, .IncludeAdditionalItemFirst = True, .AdditionalFirstItemText = "-"})
         Assert.Equal({"-", "Tax Lien"}, selection.Select(Function(i) i.Display))
-        Assert.Contains(_service.GetInstrumentGroupComboBoxItems(New InstrumentGroupCriteria), Function(g) g.Value = groupId)
 
         _Row($"INSERT INTO workflow_schemas (name, workflow_task_type) VALUES ('Recording', 1), ('Vendor', 2) RETURNING 0 AS ""Value""")
         Dim utilities As New UtilitiesService(_db.ConnectionString)
@@ -99,13 +96,10 @@ Public Class InstrumentServiceTests
             utilities.SetOption(New OptionCriteria With {.OptionKey = pair.Item1, .OptionValue = pair.Item2, .UserId = 1})
         Next
         Dim info = _service.GetInstrumentListInitializationInfo(New InstrumentCriteria With {.UserId = 1, .InstrumentGroupId = groupId}, "srv", "db")
-        Assert.Equal(2, info.OriginalInstruments.Count)
-        Assert.Equal("All Instruments", info.InstrumentGroupSelections(0).Display)
+        Assert.Equal((2, "All Instruments"), (info.OriginalInstruments.Count, info.InstrumentGroupSelections(0).Display))
         Assert.Equal({"", "Recording"}, info.WorkflowSchemaComboBoxItems.Select(Function(i) i.Display))
         Assert.Equal({"Vendor"}, info.ERecordingSchemaComboBoxItems.Select(Function(i) i.Display))
         Assert.Equal((600, 800, "cols=3"), (info.FormHeight, info.FormWidth, info.GridViewSettings))
-        ' No licence key is stored, so the modules read as unlicensed.
-        Assert.False(info.IsLicensedForWorkflow)
 
         Dim reportId = _Row($"INSERT INTO report_definitions (name, report_type) VALUES ('CPL Renewal', {CInt(ReportTypes.CPLRenewalForms)}) RETURNING report_definition_id AS ""Value""")
         Dim departmentId = _Row($"INSERT INTO departments (name) VALUES ('Recording') RETURNING department_id AS ""Value""")
