@@ -42,7 +42,7 @@ Partial Public Class WorkflowProcessor
     Public Function GetFirstAvailableDocumentIdForQueue(taskCriteria As PendingWorkflowTasksCriteria, checkoutCriteria As DocumentCheckoutCriteria) As Integer
         Using context = CreateContext()
             ' The checkouts table belongs to the checkout jobs; it is read here by its columns alone.
-            Dim checkedOut = context.Database.SqlQuery(Of Integer)($"SELECT item_id AS ""Value"" FROM checkouts WHERE item_type = {checkoutCriteria.ItemType}")
+            Dim checkedOut = context.Database.SqlQuery(Of Integer)($"SELECT item_id AS ""Value"" FROM checkouts WHERE item_type = {checkoutCriteria.ItemType} AND item_id IS NOT NULL")
             Return context.DocumentWorkflowStates.Where(Function(s) s.WorkflowTaskId = taskCriteria.WorkflowTaskId AndAlso Not checkedOut.Contains(s.DocumentId)).
                 OrderBy(Function(s) s.EnteredOn).ThenBy(Function(s) s.DocumentId).Select(Function(s) s.DocumentId).FirstOrDefault()
         End Using
