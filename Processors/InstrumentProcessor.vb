@@ -203,14 +203,14 @@ Partial Public Class InstrumentProcessor
     ''' <summary>The instruments to which the department gives the fee structure.</summary>
     Public Function GetFeeStructureDepartmentInstruments(feeStructureId As Integer, departmentId As Integer) As List(Of DepartmentInstrument)
         Using context = CreateContext()
-            Return context.DepartmentInstruments.AsNoTracking().Where(Function(d) d.FeeStructureId = feeStructureId AndAlso d.DepartmentId = departmentId).
+            Return context.DepartmentInstruments.AsNoTracking().Where(Function(d) d.FeeStructureId.Value = feeStructureId AndAlso d.DepartmentId = departmentId).
                 OrderBy(Function(d) d.InstrumentId).ToList()
         End Using
     End Function
 
     Public Sub UpdateDepartmentInstrumentFeeStructureId(departmentId As Integer, instrumentId As Integer, feeStructureId As Integer)
         Using context = CreateContext()
-            Dim row = context.DepartmentInstruments.Find(departmentId, instrumentId)
+            Dim row = context.DepartmentInstruments.FirstOrDefault(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId)
             If row Is Nothing Then
                 row = New DepartmentInstrument With {.DepartmentId = departmentId, .InstrumentId = instrumentId}
                 context.DepartmentInstruments.Add(row)
@@ -313,7 +313,7 @@ Partial Public Class InstrumentProcessor
     End Function
 
     Private Shared Function _FeeItems(context As DocuProContext, instrumentId As Integer, departmentId As Integer) As IQueryable(Of FeeItemEntity)
-        Dim structureIds = context.DepartmentInstruments.Where(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId).Select(Function(d) d.FeeStructureId)
+        Dim structureIds = context.DepartmentInstruments.Where(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId AndAlso d.FeeStructureId IsNot Nothing).Select(Function(d) d.FeeStructureId.Value)
         Return context.FeeItems.AsNoTracking().Where(Function(f) structureIds.Contains(f.FeeStructureId))
     End Function
 

@@ -1,9 +1,9 @@
 Namespace POCO
-    ''' <summary>The fee structure (0 for none) that a department gives an instrument.</summary>
+    ' The fee structure that a department gives an instrument.
     Public Class DepartmentInstrument
+        Public Property DepartmentInstrumentId As Integer
         Public Property DepartmentId As Integer
         Public Property InstrumentId As Integer
-        Public Property FeeStructureId As Integer
-        Public Property DepartmentName As String
+        Public Property FeeStructureId As Integer?
     End Class
 End Namespace

@@ -26,8 +26,6 @@ Partial Public Class DocuProContext
             UsingEntity(Of Dictionary(Of String, Object))("instrument_group_instruments",
                 Function(r) r.HasOne(Of InstrumentGroupEntity)().WithMany().HasForeignKey("instrument_group_id"),
                 Function(l) l.HasOne(Of InstrumentEntity)().WithMany().HasForeignKey("instrument_id"))
-        modelBuilder.Entity(Of DepartmentInstrument)().HasKey(Function(x) New With {x.DepartmentId, x.InstrumentId})
-        modelBuilder.Entity(Of DepartmentInstrument)().Ignore(Function(x) x.DepartmentName)
         modelBuilder.Entity(Of FeeItemEntity)().HasKey(Function(x) x.FeeItemId)
         modelBuilder.Entity(Of WorkflowSchemaEntity)().HasKey(Function(x) x.WorkflowSchemaId)
         modelBuilder.Entity(Of WorkflowTaskUser)().HasKey(Function(x) New With {x.WorkflowTaskId, x.UserId})

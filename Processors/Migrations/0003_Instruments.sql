@@ -36,8 +36,9 @@ CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRI
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS checkouts (checkout_id serial PRIMARY KEY);
 ALTER TABLE checkouts ADD COLUMN IF NOT EXISTS item_id integer, ADD COLUMN IF NOT EXISTS item_type integer;
-CREATE TABLE IF NOT EXISTS department_instruments (department_id integer, instrument_id integer, PRIMARY KEY (department_id, instrument_id));
-ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
+ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS department_id integer,
+    ADD COLUMN IF NOT EXISTS instrument_id integer, ADD COLUMN IF NOT EXISTS fee_structure_id integer;
 
 CREATE TABLE instrument_groups (instrument_group_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE instrument_group_instruments (

@@ -9,7 +9,7 @@ Namespace OptionsForms.InitializationInfo
         Public Property SelectedBusinessRegistrationRenewalFormat As Integer
         Public Property BusinessRegistrationFormFormatOptions As List(Of StandardComboBoxItem)
         Public Property SelectedBusinessRegistrationFormFormat As Integer
-        Public Property DepartmentGridData As List(Of DepartmentInstrument)
+        Public Property DepartmentGridData As List(Of DepartmentInstrumentGridItem)
         Public Property FeeStructuresComboboxItems As List(Of StandardComboBoxItem)
         Public Property InstrumentGroupComboBoxItems As List(Of StandardComboBoxItem)
         Public Property BookTypeComboBoxItems As List(Of StandardComboBoxItem)
