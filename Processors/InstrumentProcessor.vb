@@ -239,10 +239,11 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    Public Function GetReportDefinitionsForInstrumentType(instrumentTypeId As Integer) As List(Of ReportDefinition)
+    ''' <summary>Read by their columns: the reports area maps the table.</summary>
+    Public Function GetReportDefinitionsForInstrumentType(instrumentTypeId As Integer) As List(Of DocuProCommon.POCO.ReportDefinition)
         Using context = CreateContext()
-            Dim ids = context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentTypeId).Select(Function(f) f.ReportDefinitionId)
-            Return context.ReportDefinitions.AsNoTracking().Where(Function(r) ids.Contains(r.ReportDefinitionId)).OrderBy(Function(r) r.Name).ToList()
+            Return context.Database.SqlQuery(Of DocuProCommon.POCO.ReportDefinition)($"SELECT r.report_definition_id, r.name, coalesce(r.report_type, 0) AS report_type
+                FROM report_definitions r JOIN instrument_forms f USING (report_definition_id) WHERE f.instrument_id = {instrumentTypeId} ORDER BY r.name").ToList()
         End Using
     End Function
 
@@ -312,9 +313,10 @@ Partial Public Class InstrumentProcessor
             (groupId = 0 OrElse i.InstrumentGroups.Any(Function(g) g.InstrumentGroupId = groupId))).OrderBy(Function(i) i.Name)
     End Function
 
+    ''' <summary>Read by their columns: the receipts area maps the table.</summary>
     Private Shared Function _FeeItems(context As DocuProContext, instrumentId As Integer, departmentId As Integer) As IQueryable(Of FeeItemEntity)
-        Dim structureIds = context.DepartmentInstruments.Where(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId AndAlso d.FeeStructureId IsNot Nothing).Select(Function(d) d.FeeStructureId.Value)
-        Return context.FeeItems.AsNoTracking().Where(Function(f) structureIds.Contains(f.FeeStructureId))
+        Return context.Database.SqlQuery(Of FeeItemEntity)($"SELECT fee_item_id, fee_structure_id, description, formula FROM fee_items WHERE fee_structure_id IN
+            (SELECT fee_structure_id FROM department_instruments WHERE department_id = {departmentId} AND instrument_id = {instrumentId})")
     End Function
 
 #End Region

@@ -9,8 +9,6 @@ Partial Public Class DocuProContext
     Public Property InstrumentGroups As DbSet(Of InstrumentGroupEntity)
     Public Property InstrumentForms As DbSet(Of InstrumentForm)
     Public Property DepartmentInstruments As DbSet(Of DepartmentInstrument)
-    Public Property FeeItems As DbSet(Of FeeItemEntity)
-    Public Property ReportDefinitions As DbSet(Of ReportDefinition)
     Public Property WorkflowSchemas As DbSet(Of WorkflowSchemaEntity)
     Public Property WorkflowTasks As DbSet(Of WorkflowTask)
     Public Property WorkflowTaskUsers As DbSet(Of WorkflowTaskUser)
@@ -26,7 +24,6 @@ Partial Public Class DocuProContext
             UsingEntity(Of Dictionary(Of String, Object))("instrument_group_instruments",
                 Function(r) r.HasOne(Of InstrumentGroupEntity)().WithMany().HasForeignKey("instrument_group_id"),
                 Function(l) l.HasOne(Of InstrumentEntity)().WithMany().HasForeignKey("instrument_id"))
-        modelBuilder.Entity(Of FeeItemEntity)().HasKey(Function(x) x.FeeItemId)
         modelBuilder.Entity(Of WorkflowSchemaEntity)().HasKey(Function(x) x.WorkflowSchemaId)
         modelBuilder.Entity(Of WorkflowTaskUser)().HasKey(Function(x) New With {x.WorkflowTaskId, x.UserId})
         modelBuilder.Entity(Of WorkflowTaskOption)().HasKey(Function(x) New With {x.WorkflowTaskId, x.OptionKey})

@@ -22,16 +22,17 @@ ALTER TABLE instruments
 CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
 ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
-ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS instrument_id integer;
+ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer NOT NULL DEFAULT 0,
+    ADD COLUMN IF NOT EXISTS instrument_id integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
 ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS fee_structures (fee_structure_id serial PRIMARY KEY);
 ALTER TABLE fee_structures ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
 ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS amount numeric(12,2) NOT NULL DEFAULT 0;
+    ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS formula text;
 CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
-ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer NOT NULL DEFAULT 0;
+ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer;
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS checkouts (checkout_id serial PRIMARY KEY);

@@ -126,11 +126,11 @@ Public Class InstrumentServiceTests
     <Fact>
     Public Sub FeesPerDepartment()
         Dim deed = _Save("FDEED", "Fee Deed")
-        _Row($"INSERT INTO fee_items (fee_structure_id, amount) VALUES (41, 10), (41, 2.5) RETURNING 0 AS ""Value""")
+        _Row($"INSERT INTO fee_items (fee_structure_id, description) VALUES (41, 'First page'), (41, 'Each page after') RETURNING 0 AS ""Value""")
         Assert.False(_service.DoesInstrumentHaveFeeItemsForDepartment(deed.InstrumentId, 3))
         _service.UpdateDepartmentInstrumentFeeStructureId(3, deed.InstrumentId, 41)
         Assert.True(_service.DoesInstrumentHaveFeeItemsForDepartment(deed.InstrumentId, 3))
-        Assert.Equal({10D, 2.5D}, _service.GetFeeItemsForDepartmentAndInstrument(deed.InstrumentId, 3).Select(Function(f) f.Amount))
+        Assert.Equal({"First page", "Each page after"}, _service.GetFeeItemsForDepartmentAndInstrument(deed.InstrumentId, 3).Select(Function(f) f.Description))
         Assert.Equal(deed.InstrumentId, _service.GetFeeStructureDepartmentInstruments(41, 3).Single().InstrumentId)
         _service.UpdateDepartmentInstrumentFeeStructureId(3, deed.InstrumentId, 42)
         Assert.Empty(_service.GetFeeStructureDepartmentInstruments(41, 3))
