@@ -146,9 +146,10 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
+    ''' <summary>The active instruments, to choose from.</summary>
     Public Function GetInstrumentsForSelection(criteria As InstrumentCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = _Filter(context, criteria).Select(Function(i) New StandardComboBoxItem With {.Value = i.InstrumentId, .Display = i.Name}).ToList()
+            Dim items = _Filter(context, criteria).Where(Function(i) i.Active).Select(Function(i) New StandardComboBoxItem With {.Value = i.InstrumentId, .Display = i.Name}).ToList()
             If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.AdditionalFirstItemText, "")))
             Return items
         End Using
@@ -309,8 +310,7 @@ Partial Public Class InstrumentProcessor
 
     Private Shared Function _Filter(context As DocuProContext, criteria As InstrumentCriteria) As IQueryable(Of InstrumentEntity)
         Dim groupId As Integer = criteria.InstrumentGroupId.GetValueOrDefault()
-        Return context.Instruments.Where(Function(i) (i.Active OrElse Not criteria.ActiveOnly) AndAlso
-            (groupId = 0 OrElse i.InstrumentGroups.Any(Function(g) g.InstrumentGroupId = groupId))).OrderBy(Function(i) i.Name)
+        Return context.Instruments.Where(Function(i) groupId = 0 OrElse i.InstrumentGroups.Any(Function(g) g.InstrumentGroupId = groupId)).OrderBy(Function(i) i.Name)
     End Function
 
     ''' <summary>Read by their columns: the receipts area maps the table.</summary>

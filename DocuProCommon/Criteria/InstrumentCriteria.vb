@@ -4,8 +4,7 @@ Namespace Criteria
         Public Property UserId As Integer?
         ''' <summary>Only this group's members; none or 0 is all.</summary>
         Public Property InstrumentGroupId As Integer?
-        Public Property ActiveOnly As Boolean
         Public Property IncludeAdditionalItemFirst As Boolean
-        Public Property AdditionalFirstItemText As String
+        Public Property AdditionalFirstItemText As String = String.Empty
     End Class
 End Namespace

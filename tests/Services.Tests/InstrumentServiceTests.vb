@@ -87,7 +87,7 @@ Public Class InstrumentServiceTests
         Dim tax = _Save("TAXL", "Tax Lien", groupId)
         Dim old = _Save("OLDL", "Old", groupId)
         Assert.Equal({old.InstrumentId, tax.InstrumentId}, _service.GetInstrumentListing(New InstrumentCriteria With {.InstrumentGroupId = groupId}).Select(Function(i) i.InstrumentId))
-        Dim selection = _service.GetInstrumentsForSelection(New InstrumentCriteria With {.InstrumentGroupId = groupId, .ActiveOnly = True, .IncludeAdditionalItemFirst = True, .AdditionalFirstItemText = "-"})
+        Dim selection = _service.GetInstrumentsForSelection(New InstrumentCriteria With {.InstrumentGroupId = groupId, .IncludeAdditionalItemFirst = True, .AdditionalFirstItemText = "-"})
         Assert.Equal({"-", "Tax Lien"}, selection.Select(Function(i) i.Display))
 
         _Row($"INSERT INTO workflow_schemas (name, workflow_task_type) VALUES ('Recording', 1), ('Vendor', 2) RETURNING 0 AS ""Value""")
