@@ -31,7 +31,7 @@ Public Class WorkflowServiceTests
         End Using
     End Function
 
-    ''' <summary>Puts the documents in the task's queue, the first having waited longest.</summary>
+    ''' <summary>Puts the documents in the task's queue, the first having waited longest, and gives user 1 the task.</summary>
     Private Sub _Enqueue(taskId As Integer, ParamArray documentIds As Integer())
         Using context = _db.CreateContext()
             For index As Integer = 0 To documentIds.Length - 1
