@@ -7,7 +7,6 @@ Partial Public Class DocuProContext
 #Region " Document Sets "
     Public Property Documents As DbSet(Of DocumentEntity)
     Public Property DocumentInstruments As DbSet(Of DocumentInstrumentEntity)
-    Public Property Instruments As DbSet(Of InstrumentEntity)
     Public Property RelatedDocuments As DbSet(Of RelatedDocumentEntity)
     Public Property Images As DbSet(Of ImageEntity)
     Public Property ImageTypes As DbSet(Of ImageTypeEntity)
@@ -24,7 +23,6 @@ Partial Public Class DocuProContext
         modelBuilder.Entity(Of DocumentEntity)().Ignore(Function(x) x.DocumentInstruments)
         modelBuilder.Entity(Of DocumentInstrumentEntity)().HasKey(Function(x) x.DocumentInstrumentId)
         modelBuilder.Entity(Of DocumentInstrumentEntity)().Ignore(Function(x) x.Instrument)
-        modelBuilder.Entity(Of InstrumentEntity)().HasKey(Function(x) x.InstrumentId)
         modelBuilder.Entity(Of RelatedDocumentEntity)().HasKey(Function(x) x.RelatedDocumentId)
         modelBuilder.Entity(Of ImageEntity)().HasKey(Function(x) x.ImageId)
         modelBuilder.Entity(Of ImageTypeEntity)().HasKey(Function(x) x.ImageTypeId)

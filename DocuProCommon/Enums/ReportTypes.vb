@@ -1,0 +1,8 @@
+Namespace Enums
+    Public Enum ReportTypes
+        None
+        CPLRenewalForms
+        BusinessRegistrationRenewalForms
+        BusinessRegistrationForms
+    End Enum
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Enums
+    Public Enum WorkflowTaskTypes
+        None
+        DocumentRecording
+        eRecording
+    End Enum
+End Namespace

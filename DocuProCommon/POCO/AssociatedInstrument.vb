@@ -1,0 +1,8 @@
+Namespace POCO
+    ''' <summary>An instrument and the item (book type, custom field group) it uses.</summary>
+    Public Class AssociatedInstrument
+        Public Property InstrumentId As Integer
+        Public Property InstrumentName As String
+        Public Property AssociatedId As Integer
+    End Class
+End Namespace

@@ -1,0 +1,9 @@
+Namespace POCO
+    ''' <summary>A step of a workflow schema; the documents waiting at it are its queue.</summary>
+    Public Class WorkflowTask
+        Public Property WorkflowTaskId As Integer
+        Public Property WorkflowSchemaId As Integer
+        Public Property Name As String
+        Public Property Sequence As Integer
+    End Class
+End Namespace
