@@ -19,7 +19,7 @@ Imports Processors.Data
 ''' parsing, secrets, lookups of states and zip codes, export profiles, the event log, and the
 ''' licence check.
 ''' </summary>
-Public Class UtilitiesProcessor
+Partial Public Class UtilitiesProcessor
     Inherits ProcessorBase
 
 #Region " Constructor(s) "

@@ -1,0 +1,5 @@
+Namespace Criteria
+    Public Class BookTypeCriteria
+        Public Property IncludeBlankEntry As Boolean
+    End Class
+End Namespace

@@ -1,0 +1,11 @@
+Imports DocuProCommon.Enums
+
+Namespace Reports.Criteria
+    Public Class IndexReportCriteria
+        Public Property StartDate As Date?
+        Public Property EndDate As Date?
+        Public Property PartyType As PartyTypes?
+        ''' <summary>Names that start with this, when set.</summary>
+        Public Property Name As String
+    End Class
+End Namespace

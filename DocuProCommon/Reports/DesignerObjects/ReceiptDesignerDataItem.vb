@@ -1,0 +1,12 @@
+Namespace Reports.DesignerObjects
+    ''' <summary>A receipt with its items, as the receipt layout prints it.</summary>
+    Public Class ReceiptDesignerDataItem
+        Public Property ReceiptId As Integer
+        Public Property ReceiptNumber As String
+        Public Property ReceiptDate As Date?
+        Public Property CustomerName As String
+        Public Property UserName As String
+        Public Property Total As Decimal
+        Public Property Items As New List(Of ReceiptDesignerLineItem)
+    End Class
+End Namespace

@@ -1,0 +1,10 @@
+Namespace Reports.POCO
+    ''' <summary>A recorded document whose legals the auto-indexer wrote, in part or all.</summary>
+    Public Class AutoIndexDocument
+        Public Property DocumentId As Integer
+        Public Property DocumentNumber As String
+        Public Property RecordedDate As Date?
+        Public Property LegalCount As Integer
+        Public Property AutoIndexedLegalCount As Integer
+    End Class
+End Namespace

@@ -1,0 +1,16 @@
+Namespace Reports.POCO
+    ''' <summary>A stored concealed pistol licence, for its renewal notice.</summary>
+    Public Class CPLRenewalReportItem
+        Public Property CplId As Integer
+        Public Property LicenseNumber As String
+        Public Property FirstName As String
+        Public Property MiddleName As String
+        Public Property LastName As String
+        Public Property Address As String
+        Public Property City As String
+        Public Property State As String
+        Public Property ZipCode As String
+        Public Property IssueDate As Date?
+        Public Property ExpirationDate As Date?
+    End Class
+End Namespace

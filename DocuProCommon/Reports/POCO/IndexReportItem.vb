@@ -1,0 +1,15 @@
+Imports DocuProCommon.Enums
+
+Namespace Reports.POCO
+    ''' <summary>One party of one document, as the index lists it.</summary>
+    Public Class IndexReportItem
+        Public Property Name As String
+        Public Property PartyType As PartyTypes
+        Public Property DocumentId As Integer
+        Public Property DocumentNumber As String
+        Public Property RecordedDate As Date?
+        Public Property Book As String
+        Public Property Page As String
+        Public Property Instruments As String
+    End Class
+End Namespace

@@ -1,0 +1,25 @@
+Imports DocuProCommon.POCO.Lookups
+
+''' <summary>Reference data for death records.</summary>
+Partial Public Class DeathRecordsProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Death Records "
+    ''' <summary>The marital statuses in the order the script put them in.</summary>
+    Public Function GetMaritalStatusTypes() As List(Of StandardComboBoxItem)
+        Using context = CreateContext()
+            Return context.MaritalStatusTypes.OrderBy(Function(m) m.MaritalStatusTypeId).
+                Select(Function(m) New StandardComboBoxItem With {.Value = m.MaritalStatusTypeId, .Display = m.Name}).ToList()
+        End Using
+    End Function
+#End Region
+End Class

@@ -1,0 +1,14 @@
+' Header only: the instruments area owns this class.
+Partial Public Class InstrumentProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+End Class

@@ -1,0 +1,14 @@
+' Header only: the documents area owns this class.
+Partial Public Class RelatedDocumentProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+End Class
