@@ -69,7 +69,7 @@ Partial Public Class ReportsProcessor
     ''' <summary>The parties of the documents recorded in the range, by name ("LAST, FIRST MIDDLE").</summary>
     Public Function GetIndexReportData(criteria As IndexReportCriteria) As IndexReportData
         Dim startDate As Date? = criteria.StartDate?.Date, endDate As Date? = criteria.EndDate?.Date.AddDays(1)
-        Dim partyType As Integer? = If(criteria.PartyType.HasValue, CInt(criteria.PartyType.Value), Nothing)
+        Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
         Dim namePrefix As String = If(String.IsNullOrWhiteSpace(criteria.Name), Nothing, criteria.Name.Trim() & "%")
         Dim rows As List(Of IndexPartyRow)
         Using context = CreateContext()
