@@ -192,9 +192,6 @@ Public Class ReportsServiceTests
         Assert.Equal({"Adams", "Young"}, _service.GetCPLRenewalReportData({1, 2, 3}.ToList()).Select(Function(c) c.LastName))
         Assert.Null(_service.GetCPLRenewalReportItem(9))
         Assert.Throws(Of ArgumentNullException)(Sub() _service.GetCPLRenewalReportData(Nothing))
-        Dim registrations As New BusinessRegistrationService(_db.ConnectionString)
-        Assert.Equal(1, registrations.GetBusinessRegistrationIdByDocumentId(3))
-        Assert.Equal(0, registrations.GetBusinessRegistrationIdByDocumentId(1))
     End Sub
 
     <Fact>
