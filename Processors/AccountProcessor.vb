@@ -1,8 +1,7 @@
-' Header only: the receipts area owns this class.
+' Class header only: the owning area's file replaces this one.
 Partial Public Class AccountProcessor
     Inherits ProcessorBase
 
-#Region " Constructor(s) "
     Public Sub New()
         MyBase.New()
     End Sub
@@ -10,5 +9,4 @@ Partial Public Class AccountProcessor
     Public Sub New(connectionString As String)
         MyBase.New(connectionString)
     End Sub
-#End Region
 End Class

@@ -1,4 +1,3 @@
-''' <summary>Business registrations (assumed names) filed by a recorded document.</summary>
 Partial Public Class BusinessRegistrationProcessor
     Inherits ProcessorBase
 
@@ -11,13 +10,10 @@ Partial Public Class BusinessRegistrationProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Business Registrations "
-    ''' <summary>The registration the document filed; 0 when it filed none.</summary>
+    ''' <summary>The registration the document filed; 0 when none.</summary>
     Public Function GetBusinessRegistrationIdByDocumentId(documentId As Integer) As Integer
         Using context = CreateContext()
-            Return context.BusinessRegistrations.Where(Function(b) b.DocumentId = documentId).OrderBy(Function(b) b.BusinessRegistrationId).
-                Select(Function(b) b.BusinessRegistrationId).FirstOrDefault()
+            Return context.BusinessRegistrations.Where(Function(b) b.DocumentId = documentId).Min(Function(b) CType(b.BusinessRegistrationId, Integer?)).GetValueOrDefault()
         End Using
     End Function
-#End Region
 End Class

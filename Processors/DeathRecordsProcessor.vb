@@ -1,6 +1,5 @@
 Imports DocuProCommon.POCO.Lookups
 
-''' <summary>Reference data for death records.</summary>
 Partial Public Class DeathRecordsProcessor
     Inherits ProcessorBase
 
@@ -13,13 +12,9 @@ Partial Public Class DeathRecordsProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Death Records "
-    ''' <summary>The marital statuses in the order the script put them in.</summary>
     Public Function GetMaritalStatusTypes() As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Return context.MaritalStatusTypes.OrderBy(Function(m) m.MaritalStatusTypeId).
-                Select(Function(m) New StandardComboBoxItem With {.Value = m.MaritalStatusTypeId, .Display = m.Name}).ToList()
+            Return context.MaritalStatusTypes.OrderBy(Function(m) m.MaritalStatusTypeId).Select(Function(m) New StandardComboBoxItem With {.Value = m.MaritalStatusTypeId, .Display = m.Name}).ToList()
         End Using
     End Function
-#End Region
 End Class

@@ -1,8 +1,7 @@
-' Header only: the users area owns this class.
+' Class header only: the owning area's file replaces this one.
 Partial Public Class DepartmentProcessor
     Inherits ProcessorBase
 
-#Region " Constructor(s) "
     Public Sub New()
         MyBase.New()
     End Sub
@@ -10,5 +9,4 @@ Partial Public Class DepartmentProcessor
     Public Sub New(connectionString As String)
         MyBase.New(connectionString)
     End Sub
-#End Region
 End Class

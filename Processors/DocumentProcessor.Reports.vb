@@ -3,8 +3,7 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 Partial Public Class DocumentProcessor
-#Region " Labels And Book Types "
-    ''' <summary>The office's word for a book (option book_label), "Book" when unset.</summary>
+    ''' <summary>The office's word for a book (option book_label), "Book" when unset; the same for pages and volume/certificate.</summary>
     Public Function GetBookLabel() As String
         Return _Label("book_label", "Book")
     End Function
@@ -19,15 +18,14 @@ Partial Public Class DocumentProcessor
 
     Public Function GetBookTypeComboBoxItems(criteria As BookTypeCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT book_type_id AS value, coalesce(name, '') AS display FROM book_types ORDER BY name").ToList()
-            If criteria IsNot Nothing AndAlso criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
+            Dim items = context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT book_type_id AS value, name AS display FROM book_types ORDER BY name").ToList()
+            If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
             Return items
         End Using
     End Function
 
     Private Function _Label(optionKey As String, fallback As String) As String
         Dim value As String = New UtilitiesProcessor(ConnectionString).GetGlobalOption(optionKey)
-        Return If(String.IsNullOrWhiteSpace(value), fallback, value)
+        Return If(value = "", fallback, value)
     End Function
-#End Region
 End Class

@@ -2,12 +2,10 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 Partial Public Class UtilitiesProcessor
-#Region " Classes "
     ''' <summary>The document classes by name.</summary>
     Public Function GetClassComboBoxItems() As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Return context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT class_id AS value, coalesce(name, '') AS display FROM classes ORDER BY name").ToList()
+            Return context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT class_id AS value, name AS display FROM classes ORDER BY name").ToList()
         End Using
     End Function
-#End Region
 End Class

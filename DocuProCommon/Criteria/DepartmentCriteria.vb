@@ -1,6 +1,8 @@
 Namespace Criteria
     Public Class DepartmentCriteria
-        ''' <summary>Only the departments this user belongs to, when set.</summary>
         Public Property UserId As Integer?
+        Public Property DepartmentIDFilters As List(Of Integer)
+        Public Property IncludeAdditionalItemFirst As Boolean
+        Public Property AdditionalFirstItemText As String = String.Empty
     End Class
 End Namespace

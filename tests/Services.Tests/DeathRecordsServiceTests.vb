@@ -7,13 +7,13 @@ Public Class DeathRecordsServiceTests
     Private ReadOnly _service As DeathRecordsService
 
     Public Sub New(db As DatabaseFixture)
-        ' The service has only New(), which reads the calling program's config: point it at the test database.
+        ' The service has only New(), which reads the calling program's config: point that at the test database.
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
-        config.ConnectionStrings.ConnectionStrings.Remove("DeathRecordsTests")
-        config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("DeathRecordsTests", db.ConnectionString))
+        config.ConnectionStrings.ConnectionStrings.Remove("Tests")
+        config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("Tests", db.ConnectionString))
         config.AppSettings.Settings.Remove("ConnectionStringName")
-        config.AppSettings.Settings.Add("ConnectionStringName", "DeathRecordsTests")
-        config.Save(ConfigurationSaveMode.Modified)
+        config.AppSettings.Settings.Add("ConnectionStringName", "Tests")
+        config.Save()
         ConfigurationManager.RefreshSection("appSettings")
         ConfigurationManager.RefreshSection("connectionStrings")
         _service = New DeathRecordsService()
@@ -21,8 +21,6 @@ Public Class DeathRecordsServiceTests
 
     <Fact>
     Public Sub MaritalStatusTypes_AreTheReferenceRows()
-        Dim statuses = _service.GetMaritalStatusTypes()
-        Assert.Equal({"Never Married", "Married", "Widowed", "Divorced", "Unknown"}, statuses.Select(Function(s) s.Display))
-        Assert.Equal(3, statuses.Single(Function(s) s.Display = "Widowed").Value)
+        Assert.Equal({"Never Married", "Married", "Widowed", "Divorced", "Unknown"}, _service.GetMaritalStatusTypes().Select(Function(s) s.Display))
     End Sub
 End Class

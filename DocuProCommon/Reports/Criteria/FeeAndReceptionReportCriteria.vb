@@ -1,12 +1,10 @@
 Namespace Reports.Criteria
-    ''' <summary>Which recorded documents the fee and reception report lists, and what it shows with them.</summary>
     Public Class FeeAndReceptionReportCriteria(Of T)
         Public Property StartDate As Date?
         Public Property EndDate As Date?
         Public Property CustomerId As Integer?
         Public Property DepartmentId As Integer?
         Public Property BookTypeId As Integer?
-        Public Property InstrumentId As Integer?
         Public Property ShowAccountBreakdown As Boolean
         Public Property ShowAddresses As Boolean
         Public Property ShowAllParties As Boolean

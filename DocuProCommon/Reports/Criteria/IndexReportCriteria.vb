@@ -5,7 +5,6 @@ Namespace Reports.Criteria
         Public Property StartDate As Date?
         Public Property EndDate As Date?
         Public Property PartyType As PartyTypes?
-        ''' <summary>Names that start with this, when set.</summary>
         Public Property Name As String
     End Class
 End Namespace

@@ -1,5 +1,6 @@
+Imports System.ComponentModel.DataAnnotations.Schema
+
 Namespace Reports.DesignerObjects
-    ''' <summary>A receipt with its items, as the receipt layout prints it.</summary>
     Public Class ReceiptDesignerDataItem
         Public Property ReceiptId As Integer
         Public Property ReceiptNumber As String
@@ -7,6 +8,7 @@ Namespace Reports.DesignerObjects
         Public Property CustomerName As String
         Public Property UserName As String
         Public Property Total As Decimal
+        <NotMapped>
         Public Property Items As New List(Of ReceiptDesignerLineItem)
     End Class
 End Namespace

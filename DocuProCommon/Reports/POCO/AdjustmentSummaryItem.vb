@@ -1,5 +1,4 @@
 Namespace Reports.POCO
-    ''' <summary>The adjustments of one account, totalled.</summary>
     Public Class AdjustmentSummaryItem
         Public Property AccountName As String
         Public Property Amount As Decimal

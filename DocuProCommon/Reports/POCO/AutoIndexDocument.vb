@@ -1,5 +1,4 @@
 Namespace Reports.POCO
-    ''' <summary>A recorded document whose legals the auto-indexer wrote, in part or all.</summary>
     Public Class AutoIndexDocument
         Public Property DocumentId As Integer
         Public Property DocumentNumber As String

@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Reports.POCO
-    ''' <summary>A stored birth or death record.</summary>
     Public Class BirthDeathRecordsData
         Public Property BirthDeathRecordId As Integer
         Public Property RecordType As BirthDeathRecordTypes

@@ -1,14 +1,10 @@
 Namespace Reports.POCO
-    ''' <summary>A stored business registration (an assumed name filing).</summary>
     Public Class BusinessRegistrationReportItem
         Public Property BusinessRegistrationId As Integer
         Public Property DocumentId As Integer?
         Public Property BusinessName As String
         Public Property OwnerName As String
         Public Property Address As String
-        Public Property City As String
-        Public Property State As String
-        Public Property ZipCode As String
         Public Property RegistrationDate As Date?
         Public Property ExpirationDate As Date?
     End Class

@@ -1,5 +1,4 @@
 Namespace Reports.POCO
-    ''' <summary>A stored concealed pistol licence, for its renewal notice.</summary>
     Public Class CPLRenewalReportItem
         Public Property CplId As Integer
         Public Property LicenseNumber As String
@@ -7,9 +6,6 @@ Namespace Reports.POCO
         Public Property MiddleName As String
         Public Property LastName As String
         Public Property Address As String
-        Public Property City As String
-        Public Property State As String
-        Public Property ZipCode As String
         Public Property IssueDate As Date?
         Public Property ExpirationDate As Date?
     End Class

@@ -2,7 +2,7 @@ Imports DocuProCommon.POCO
 
 Namespace Reports.POCO
     Public Class FeeAndReceptionReportData
-        Public Property Documents As New List(Of FeeAndReceptionReportDocument)
+        Public Property Documents As New List(Of FeeAndReceptionReportIntermediateItem)
         Public Property RevenueAccountsBreakdown As New List(Of RevenueAccountBreakdown)
         Public Property Grantors As New List(Of FeeAndReceptionReportParty)
         Public Property Grantees As New List(Of FeeAndReceptionReportParty)

@@ -1,5 +1,5 @@
 Namespace Reports.POCO
-    ''' <summary>One instrument of one document as read for the fee and reception report.</summary>
+    ''' <summary>One recorded document of the fee and reception report, its instruments comma separated.</summary>
     Public Class FeeAndReceptionReportIntermediateItem
         Public Property DocumentId As Integer
         Public Property DocumentNumber As String
@@ -9,8 +9,7 @@ Namespace Reports.POCO
         Public Property NumberOfPages As Integer?
         Public Property CustomerName As String
         Public Property DepartmentName As String
-        Public Property BookTypeName As String
-        Public Property InstrumentName As String
+        Public Property Instruments As String
         Public Property Fees As Decimal
     End Class
 End Namespace

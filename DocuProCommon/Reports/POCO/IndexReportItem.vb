@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Reports.POCO
-    ''' <summary>One party of one document, as the index lists it.</summary>
     Public Class IndexReportItem
         Public Property Name As String
         Public Property PartyType As PartyTypes

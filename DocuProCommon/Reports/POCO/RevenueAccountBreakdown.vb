@@ -1,5 +1,4 @@
 Namespace Reports.POCO
-    ''' <summary>What one document paid into one revenue account.</summary>
     Public Class RevenueAccountBreakdown
         Public Property DocumentId As Integer
         Public Property AccountId As Integer
