@@ -7,10 +7,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' The data behind the reports. Other areas' tables are read through SQL of its own; date ranges
-''' take whole days, an unset end open.
-''' </summary>
+''' <summary>The data behind the reports. Other areas' tables are read through SQL of its own.</summary>
 Partial Public Class ReportsProcessor
     Inherits ProcessorBase
 
@@ -25,15 +22,14 @@ Partial Public Class ReportsProcessor
 #End Region
 #Region " Fee And Reception "
     Public Function GetFeeAndReceptionReportDocuments(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of FeeAndReceptionReportIntermediateItem)
-        Dim startDate As Date? = criteria.StartDate?.Date, endDate As Date? = criteria.EndDate?.Date.AddDays(1)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim customerId = criteria.CustomerId, departmentId = criteria.DepartmentId, bookTypeId = criteria.BookTypeId
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of FeeAndReceptionReportIntermediateItem)($"
-SELECT d.document_id, d.document_number, d.recorded_date, d.book, d.page, d.number_of_pages, c.name AS customer_name, dep.name AS department_name,
- (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
+SELECT d.document_id, d.document_number, d.recorded_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
  coalesce((SELECT sum(ri.amount) FROM receipt_items ri WHERE ri.document_id = d.document_id), 0) AS fees
-FROM documents d LEFT JOIN customers c USING (customer_id) LEFT JOIN departments dep USING (department_id)
-WHERE d.recorded_date >= coalesce({startDate}::timestamp, '-infinity') AND d.recorded_date < coalesce({endDate}::timestamp, 'infinity')
+FROM documents d LEFT JOIN customers c USING (customer_id)
+WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
  AND ({customerId}::integer IS NULL OR d.customer_id = {customerId}) AND ({departmentId}::integer IS NULL OR d.department_id = {departmentId})
  AND ({bookTypeId}::integer IS NULL OR d.book_type_id = {bookTypeId})
 ORDER BY d.recorded_date, d.document_number").ToList()
@@ -58,25 +54,24 @@ ORDER BY d.recorded_date, d.document_number").ToList()
         Dim ids As Integer() = documentIds.ToArray()
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of FeeAndReceptionReportInstrumentSummary)($"
-SELECT i.instrument_id, i.name AS instrument_name, count(*)::int AS document_count, coalesce(sum(d.number_of_pages), 0)::int AS page_count
+SELECT i.name AS instrument_name, count(*)::int AS document_count, coalesce(sum(d.number_of_pages), 0)::int AS page_count
 FROM document_instruments di JOIN instruments i USING (instrument_id) JOIN documents d USING (document_id)
-WHERE di.document_id = ANY({ids}) GROUP BY i.instrument_id, i.name ORDER BY i.name").ToList()
+WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name").ToList()
         End Using
     End Function
 #End Region
 #Region " Index "
     ''' <summary>The parties of the documents recorded in the range, "LAST, FIRST MIDDLE", by name.</summary>
     Public Function GetIndexReportData(criteria As IndexReportCriteria) As IndexReportData
-        Dim startDate As Date? = criteria.StartDate?.Date, endDate As Date? = criteria.EndDate?.Date.AddDays(1)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
         Dim prefix As String = If(criteria.Name, "").Trim() & "%"
         Using context = CreateContext()
             Return New IndexReportData With {.Items = context.Database.SqlQuery(Of IndexReportItem)($"
 SELECT concat_ws(', ', nullif(trim(p.last_name), ''), nullif(trim(concat_ws(' ', p.first_name, p.middle_name)), '')) AS name, p.party_type,
- d.document_id, d.document_number, d.recorded_date, d.book, d.page,
- (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
+ d.document_number, d.recorded_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
 FROM parties p JOIN documents d USING (document_id)
-WHERE d.recorded_date >= coalesce({startDate}::timestamp, '-infinity') AND d.recorded_date < coalesce({endDate}::timestamp, 'infinity')
+WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
  AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {prefix}
 ORDER BY upper(p.last_name), upper(p.first_name), d.recorded_date").ToList()}
         End Using
@@ -91,8 +86,8 @@ SELECT r.receipt_id, r.receipt_number, r.receipt_date, c.name AS customer_name, 
 FROM receipts r LEFT JOIN customers c USING (customer_id) LEFT JOIN users u USING (user_id) WHERE r.receipt_id = {receiptId}").ToList().SingleOrDefault()
             If receipt Is Nothing Then Return Nothing
             receipt.Items = context.Database.SqlQuery(Of ReceiptDesignerLineItem)($"
-SELECT ri.description, d.document_number, a.name AS account_name, coalesce(ri.amount, 0) AS amount
-FROM receipt_items ri LEFT JOIN documents d USING (document_id) LEFT JOIN accounts a USING (account_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id").ToList()
+SELECT ri.description, d.document_number, coalesce(ri.amount, 0) AS amount
+FROM receipt_items ri LEFT JOIN documents d USING (document_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id").ToList()
             receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
             Return receipt
         End Using
@@ -106,13 +101,12 @@ FROM receipt_items ri LEFT JOIN documents d USING (document_id) LEFT JOIN accoun
     End Function
 
     Public Function GetReceiptAdjustmentReportItems(criteria As AdjustmentReportCriteria) As List(Of AdjustmentReportItem)
-        Dim startDate As Date? = criteria.StartDate?.Date, endDate As Date? = criteria.EndDate?.Date.AddDays(1), userId = criteria.UserId
+        Dim range = _Range(criteria.StartDate, criteria.EndDate), userId = criteria.UserId
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of AdjustmentReportItem)($"
-SELECT a.adjustment_id, a.adjustment_transaction_id, r.receipt_number, acc.name AS account_name, a.amount, a.adjustment_date,
- coalesce(u.full_name, u.user_name) AS user_name, a.affects_cash, a.reason
-FROM adjustments a LEFT JOIN receipts r USING (receipt_id) LEFT JOIN accounts acc USING (account_id) LEFT JOIN users u ON u.user_id = a.user_id
-WHERE a.adjustment_date >= coalesce({startDate}::timestamp, '-infinity') AND a.adjustment_date < coalesce({endDate}::timestamp, 'infinity')
+SELECT a.adjustment_transaction_id, r.receipt_number, acc.name AS account_name, a.amount, a.adjustment_date, a.affects_cash, a.reason
+FROM adjustments a LEFT JOIN receipts r USING (receipt_id) LEFT JOIN accounts acc USING (account_id)
+WHERE a.adjustment_date >= {range.Start} AND a.adjustment_date < {range.Until}
  AND ({userId}::integer IS NULL OR a.user_id = {userId}) ORDER BY a.adjustment_date, a.adjustment_id").ToList()
         End Using
     End Function
@@ -129,13 +123,13 @@ WHERE a.adjustment_transaction_id = ANY({ids}) AND a.affects_cash = coalesce({af
 
     ''' <summary>The range's receipt items totalled by revenue account; pages and instruments count each document paid for once.</summary>
     Public Function GetRevenueSummaryReportData(criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As List(Of RevenueSummaryReportItem)
-        Dim startDate As Date = criteria.StartDate.Date, endDate As Date = criteria.EndDate.Date.AddDays(1)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Using context = CreateContext()
             Dim rows = context.Database.SqlQuery(Of RevenueItemRow)($"
 SELECT a.account_id, a.name AS account_name, ri.amount, ri.document_id, coalesce(d.number_of_pages, 0) AS pages,
  (SELECT count(*)::int FROM document_instruments di WHERE di.document_id = ri.document_id) AS instruments
 FROM receipt_items ri JOIN receipts r USING (receipt_id) JOIN accounts a USING (account_id) LEFT JOIN documents d ON d.document_id = ri.document_id
-WHERE a.is_revenue AND r.receipt_date >= {startDate} AND r.receipt_date < {endDate}").ToList()
+WHERE a.is_revenue AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}").ToList()
             Return rows.GroupBy(Function(r) r.AccountId).Select(Function(g) _RevenueItem(g.ToList(), criteria)).OrderBy(Function(i) i.AccountName).ToList()
         End Using
     End Function
@@ -191,14 +185,12 @@ WHERE a.is_revenue AND r.receipt_date >= {startDate} AND r.receipt_date < {endDa
 #End Region
 #Region " Birth And Death Records "
     Public Function GetBirthDeathRecords(criteria As BirthDeathRecordsReportCriteria) As List(Of BirthDeathRecordsData)
-        Dim startDate As Date? = criteria.StartDate?.Date, endDate As Date? = criteria.EndDate?.Date.AddDays(1), recordType = criteria.RecordType
+        Dim range = _Range(criteria.StartDate, criteria.EndDate), recordType = criteria.RecordType
         Dim lastName As String = If(criteria.LastName, "").Trim().ToUpper()
         Using context = CreateContext()
             Dim query = context.BirthDeathRecords.Where(Function(r) r.LastName.ToUpper().StartsWith(lastName))
             If recordType.HasValue Then query = query.Where(Function(r) r.RecordType = recordType.Value)
-            If startDate.HasValue Then query = query.Where(Function(r) r.EventDate >= startDate.Value)
-            If endDate.HasValue Then query = query.Where(Function(r) r.EventDate < endDate.Value)
-            Return query.OrderBy(Function(r) r.LastName).ThenBy(Function(r) r.FirstName).ToList()
+            Return query.Where(Function(r) r.EventDate >= range.Start).Where(Function(r) r.EventDate < range.Until).OrderBy(Function(r) r.LastName).ThenBy(Function(r) r.FirstName).ToList()
         End Using
     End Function
 
@@ -222,11 +214,11 @@ WHERE a.is_revenue AND r.receipt_date >= {startDate} AND r.receipt_date < {endDa
 #Region " Auto-Index Audit "
     ''' <summary>The documents recorded in the range that have at least one legal the auto-indexer wrote.</summary>
     Public Function GetAutoIndexDocumentsByRange(criteria As AutoIndexAuditReportCriteria) As List(Of AutoIndexDocument)
-        Dim startDate As Date = criteria.StartDate.Date, endDate As Date = criteria.EndDate.Date.AddDays(1)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of AutoIndexDocument)($"
 SELECT d.document_id, d.document_number, d.recorded_date, count(*)::int AS legal_count, count(l.auto_index_item_id)::int AS auto_indexed_legal_count
-FROM documents d JOIN legals l USING (document_id) WHERE d.recorded_date >= {startDate} AND d.recorded_date < {endDate}
+FROM documents d JOIN legals l USING (document_id) WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
 GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorded_date, d.document_number").ToList()
         End Using
     End Function
@@ -239,13 +231,18 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorde
     End Function
 
     Public Function GetRecordedDocumentCount(criteria As AutoIndexAuditReportCriteria) As Integer
-        Dim startDate As Date = criteria.StartDate.Date, endDate As Date = criteria.EndDate.Date.AddDays(1)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Using context = CreateContext()
-            Return context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE recorded_date >= {startDate} AND recorded_date < {endDate}").ToList().Single()
+            Return context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE recorded_date >= {range.Start} AND recorded_date < {range.Until}").ToList().Single()
         End Using
     End Function
 #End Region
 #Region " Private Methods "
+    ''' <summary>Whole days from the start through the end; an unset end is open.</summary>
+    Private Shared Function _Range(startDate As Date?, endDate As Date?) As (Start As Date, Until As Date)
+        Return (If(startDate?.Date, Date.MinValue), If(endDate?.Date.AddDays(1), Date.MaxValue))
+    End Function
+
     Private Shared Function _RevenueItem(rows As List(Of RevenueItemRow), criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As RevenueSummaryReportItem
         Dim documents = rows.Where(Function(r) r.DocumentId.HasValue).GroupBy(Function(r) r.DocumentId).Select(Function(d) d.First()).ToList()
         Dim item As New RevenueSummaryReportItem With {.AccountId = rows(0).AccountId, .AccountName = rows(0).AccountName, .Amount = rows.Sum(Function(r) r.Amount)}

@@ -4,14 +4,14 @@ CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMA
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer,
     ADD COLUMN IF NOT EXISTS layout_data text, ADD COLUMN IF NOT EXISTS parent_report_definition_id integer;
 CREATE TABLE business_registrations (business_registration_id serial PRIMARY KEY, document_id integer, business_name text NOT NULL,
-    owner_name text, address text, registration_date timestamp, expiration_date timestamp);
-CREATE TABLE concealed_pistol_licenses (cpl_id serial PRIMARY KEY, license_number text NOT NULL, first_name text, middle_name text,
-    last_name text, address text, issue_date timestamp, expiration_date timestamp);
+    owner_name text, address text, expiration_date timestamp);
+CREATE TABLE concealed_pistol_licenses (cpl_id serial PRIMARY KEY, license_number text NOT NULL, first_name text, last_name text,
+    address text, expiration_date timestamp);
 CREATE TABLE marital_status_types (marital_status_type_id serial PRIMARY KEY, name text NOT NULL);
 INSERT INTO marital_status_types (name) VALUES ('Never Married'), ('Married'), ('Widowed'), ('Divorced'), ('Unknown');
 -- record_type: 1 birth, 2 death.
 CREATE TABLE birth_death_records (birth_death_record_id serial PRIMARY KEY, record_type integer NOT NULL, document_number text NOT NULL,
-    last_name text, first_name text, middle_name text, event_date timestamp, place text, sex text, age integer,
+    last_name text, first_name text, event_date timestamp, place text, sex text, age integer,
     marital_status_type_id integer REFERENCES marital_status_types, spouse_name text, cause text);
 
 CREATE TABLE IF NOT EXISTS classes (class_id serial PRIMARY KEY);
@@ -22,8 +22,8 @@ CREATE TABLE IF NOT EXISTS related_documents (related_document_id serial PRIMARY
 ALTER TABLE related_documents ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS related_to_document_id integer;
 CREATE TABLE IF NOT EXISTS adjustments (adjustment_id serial PRIMARY KEY);
 ALTER TABLE adjustments ADD COLUMN IF NOT EXISTS adjustment_transaction_id text, ADD COLUMN IF NOT EXISTS receipt_id integer,
-    ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS amount numeric(12,2), ADD COLUMN IF NOT EXISTS adjustment_date timestamp,
-    ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS affects_cash boolean NOT NULL DEFAULT true, ADD COLUMN IF NOT EXISTS reason text;
+    ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS amount numeric(12,2), ADD COLUMN IF NOT EXISTS adjustment_date timestamp, ADD COLUMN IF NOT EXISTS user_id integer,
+    ADD COLUMN IF NOT EXISTS affects_cash boolean NOT NULL DEFAULT true, ADD COLUMN IF NOT EXISTS reason text;
 ALTER TABLE users ADD COLUMN IF NOT EXISTS track_prints boolean NOT NULL DEFAULT false;
 CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
 ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
@@ -35,8 +35,7 @@ CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
 ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
 ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS recorded_date timestamp,
-    ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS book text, ADD COLUMN IF NOT EXISTS page text,
-    ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer, ADD COLUMN IF NOT EXISTS customer_id integer;
+    ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer, ADD COLUMN IF NOT EXISTS customer_id integer;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
 ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS instrument_id integer;
 ALTER TABLE parties ADD COLUMN IF NOT EXISTS address text;

@@ -1,12 +1,10 @@
 Namespace Reports.POCO
     Public Class AdjustmentReportItem
-        Public Property AdjustmentId As Integer
         Public Property AdjustmentTransactionId As String
         Public Property ReceiptNumber As String
         Public Property AccountName As String
         Public Property Amount As Decimal
         Public Property AdjustmentDate As Date?
-        Public Property UserName As String
         Public Property AffectsCash As Boolean
         Public Property Reason As String
     End Class

@@ -7,7 +7,6 @@ Namespace Reports.POCO
         Public Property DocumentNumber As String
         Public Property LastName As String
         Public Property FirstName As String
-        Public Property MiddleName As String
         Public Property EventDate As Date?
         Public Property Place As String
         Public Property Sex As String

@@ -5,7 +5,6 @@ Namespace Reports.POCO
         Public Property BusinessName As String
         Public Property OwnerName As String
         Public Property Address As String
-        Public Property RegistrationDate As Date?
         Public Property ExpirationDate As Date?
     End Class
 End Namespace

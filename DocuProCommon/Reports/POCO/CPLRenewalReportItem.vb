@@ -3,10 +3,8 @@ Namespace Reports.POCO
         Public Property CplId As Integer
         Public Property LicenseNumber As String
         Public Property FirstName As String
-        Public Property MiddleName As String
         Public Property LastName As String
         Public Property Address As String
-        Public Property IssueDate As Date?
         Public Property ExpirationDate As Date?
     End Class
 End Namespace

@@ -1,6 +1,5 @@
 Namespace Reports.POCO
     Public Class FeeAndReceptionReportInstrumentSummary
-        Public Property InstrumentId As Integer
         Public Property InstrumentName As String
         Public Property DocumentCount As Integer
         Public Property PageCount As Integer

@@ -4,11 +4,8 @@ Namespace Reports.POCO
         Public Property DocumentId As Integer
         Public Property DocumentNumber As String
         Public Property RecordedDate As Date?
-        Public Property Book As String
-        Public Property Page As String
         Public Property NumberOfPages As Integer?
         Public Property CustomerName As String
-        Public Property DepartmentName As String
         Public Property Instruments As String
         Public Property Fees As Decimal
     End Class

@@ -4,11 +4,8 @@ Namespace Reports.POCO
     Public Class IndexReportItem
         Public Property Name As String
         Public Property PartyType As PartyTypes
-        Public Property DocumentId As Integer
         Public Property DocumentNumber As String
         Public Property RecordedDate As Date?
-        Public Property Book As String
-        Public Property Page As String
         Public Property Instruments As String
     End Class
 End Namespace
