@@ -24,16 +24,14 @@ Partial Public Class ReportsProcessor
     Public Function GetFeeAndReceptionReportDocuments(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of FeeAndReceptionReportIntermediateItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim customerId = criteria.CustomerId, departmentId = criteria.DepartmentId, bookTypeId = criteria.BookTypeId
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of FeeAndReceptionReportIntermediateItem)($"
+        Return _Query(Of FeeAndReceptionReportIntermediateItem)($"
 SELECT d.document_id, d.document_number, d.recorded_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
  coalesce((SELECT sum(ri.amount) FROM receipt_items ri WHERE ri.document_id = d.document_id), 0) AS fees
 FROM documents d LEFT JOIN customers c USING (customer_id)
 WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
  AND ({customerId}::integer IS NULL OR d.customer_id = {customerId}) AND ({departmentId}::integer IS NULL OR d.department_id = {departmentId})
  AND ({bookTypeId}::integer IS NULL OR d.book_type_id = {bookTypeId})
-ORDER BY d.recorded_date, d.document_number").ToList()
-        End Using
+ORDER BY d.recorded_date, d.document_number")
     End Function
 
     Public Function GetFeeAndReceptionReportDocumentIds(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of Integer)
@@ -44,20 +42,16 @@ ORDER BY d.recorded_date, d.document_number").ToList()
     Public Function GetFeeAndReceptioniReportParties(criteria As PartyCriteria) As List(Of FeeAndReceptionReportParty)
         Dim parties = New PartyProcessor(ConnectionString).GetPartiesByDocumentId(criteria)
         Dim ids As Integer() = parties.Select(Function(p) p.PartyId).ToArray()
-        Using context = CreateContext()
-            Dim addresses = context.Database.SqlQuery(Of IdTextRow)($"SELECT party_id AS id, address AS text FROM parties WHERE party_id = ANY({ids})").ToDictionary(Function(r) r.Id, Function(r) r.Text)
-            Return parties.Select(Function(p) New FeeAndReceptionReportParty With {.DocumentId = p.DocumentId, .PartyType = p.PartyType, .IsPrimary = p.IsPrimary, .Name = p.Name, .Address = addresses(p.PartyId)}).ToList()
-        End Using
+        Dim addresses = _Query(Of IdTextRow)($"SELECT party_id AS id, address AS text FROM parties WHERE party_id = ANY({ids})").ToDictionary(Function(r) r.Id, Function(r) r.Text)
+        Return parties.Select(Function(p) New FeeAndReceptionReportParty With {.DocumentId = p.DocumentId, .PartyType = p.PartyType, .IsPrimary = p.IsPrimary, .Name = p.Name, .Address = addresses(p.PartyId)}).ToList()
     End Function
 
     Public Function GetFeeAndReceptionReportInstrumentSummaries(documentIds As List(Of Integer)) As List(Of FeeAndReceptionReportInstrumentSummary)
         Dim ids As Integer() = documentIds.ToArray()
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of FeeAndReceptionReportInstrumentSummary)($"
+        Return _Query(Of FeeAndReceptionReportInstrumentSummary)($"
 SELECT i.name AS instrument_name, count(*)::int AS document_count, coalesce(sum(d.number_of_pages), 0)::int AS page_count
 FROM document_instruments di JOIN instruments i USING (instrument_id) JOIN documents d USING (document_id)
-WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name").ToList()
-        End Using
+WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name")
     End Function
 #End Region
 #Region " Index "
@@ -66,72 +60,62 @@ WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name").ToList()
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
         Dim prefix As String = If(criteria.Name, "").Trim() & "%"
-        Using context = CreateContext()
-            Return New IndexReportData With {.Items = context.Database.SqlQuery(Of IndexReportItem)($"
+        Return New IndexReportData With {.Items = _Query(Of IndexReportItem)($"
 SELECT concat_ws(', ', nullif(trim(p.last_name), ''), nullif(trim(concat_ws(' ', p.first_name, p.middle_name)), '')) AS name, p.party_type,
  d.document_number, d.recorded_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
 FROM parties p JOIN documents d USING (document_id)
 WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
  AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {prefix}
-ORDER BY upper(p.last_name), upper(p.first_name), d.recorded_date").ToList()}
-        End Using
+ORDER BY upper(p.last_name), upper(p.first_name), d.recorded_date")}
     End Function
 #End Region
 #Region " Receipts And Adjustments "
     ''' <summary>The receipt with its items; Nothing when there is none.</summary>
     Public Function GetReceiptReportData(receiptId As Integer) As ReceiptDesignerDataItem
-        Using context = CreateContext()
-            Dim receipt = context.Database.SqlQuery(Of ReceiptDesignerDataItem)($"
+        Dim receipt = _Query(Of ReceiptDesignerDataItem)($"
 SELECT r.receipt_id, r.receipt_number, r.receipt_date, c.name AS customer_name, coalesce(u.full_name, u.user_name) AS user_name, 0::numeric AS total
-FROM receipts r LEFT JOIN customers c USING (customer_id) LEFT JOIN users u USING (user_id) WHERE r.receipt_id = {receiptId}").ToList().SingleOrDefault()
-            If receipt Is Nothing Then Return Nothing
-            receipt.Items = context.Database.SqlQuery(Of ReceiptDesignerLineItem)($"
+FROM receipts r LEFT JOIN customers c USING (customer_id) LEFT JOIN users u USING (user_id) WHERE r.receipt_id = {receiptId}").SingleOrDefault()
+        If receipt Is Nothing Then Return Nothing
+        receipt.Items = _Query(Of ReceiptDesignerLineItem)($"
 SELECT ri.description, d.document_number, coalesce(ri.amount, 0) AS amount
-FROM receipt_items ri LEFT JOIN documents d USING (document_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id").ToList()
-            receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
-            Return receipt
-        End Using
+FROM receipt_items ri LEFT JOIN documents d USING (document_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id")
+        receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
+        Return receipt
     End Function
 
     Public Function GetReceiptReportDataByReceiptNumber(receiptNumber As String) As ReceiptDesignerDataItem
-        Using context = CreateContext()
-            Dim found = context.Database.SqlQuery(Of IdTextRow)($"SELECT receipt_id AS id, receipt_number AS text FROM receipts WHERE receipt_number = {receiptNumber}").ToList()
-            Return If(found.Count = 0, Nothing, GetReceiptReportData(found(0).Id))
-        End Using
+        Dim found = _Query(Of Integer)($"SELECT receipt_id AS value FROM receipts WHERE receipt_number = {receiptNumber}")
+        Return If(found.Count = 0, Nothing, GetReceiptReportData(found(0)))
     End Function
 
     Public Function GetReceiptAdjustmentReportItems(criteria As AdjustmentReportCriteria) As List(Of AdjustmentReportItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate), userId = criteria.UserId
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of AdjustmentReportItem)($"
+        Return _Query(Of AdjustmentReportItem)($"
 SELECT a.adjustment_transaction_id, r.receipt_number, acc.name AS account_name, a.amount, a.adjustment_date, a.affects_cash, a.reason
 FROM adjustments a LEFT JOIN receipts r USING (receipt_id) LEFT JOIN accounts acc USING (account_id)
 WHERE a.adjustment_date >= {range.Start} AND a.adjustment_date < {range.Until}
- AND ({userId}::integer IS NULL OR a.user_id = {userId}) ORDER BY a.adjustment_date, a.adjustment_id").ToList()
-        End Using
+ AND ({userId}::integer IS NULL OR a.user_id = {userId}) ORDER BY a.adjustment_date, a.adjustment_id")
     End Function
 
     ''' <summary>The transactions' adjustments totalled by account; with affectsCash, only those that do (or don't) affect cash.</summary>
     Public Function GetReceiptAdjustmentSummaryItems(adjustmentTransactionIds As List(Of String), affectsCash As Boolean?) As List(Of AdjustmentSummaryItem)
         Dim ids As String() = adjustmentTransactionIds.ToArray()
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of AdjustmentSummaryItem)($"
+        Return _Query(Of AdjustmentSummaryItem)($"
 SELECT acc.name AS account_name, sum(a.amount) AS amount, count(*)::int AS adjustment_count FROM adjustments a LEFT JOIN accounts acc USING (account_id)
-WHERE a.adjustment_transaction_id = ANY({ids}) AND a.affects_cash = coalesce({affectsCash}::boolean, a.affects_cash) GROUP BY acc.name ORDER BY 1").ToList()
-        End Using
+WHERE a.adjustment_transaction_id = ANY({ids}) AND a.affects_cash = coalesce({affectsCash}::boolean, a.affects_cash) GROUP BY acc.name ORDER BY 1")
     End Function
 
     ''' <summary>The range's receipt items totalled by revenue account; pages and instruments count each document paid for once.</summary>
     Public Function GetRevenueSummaryReportData(criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As List(Of RevenueSummaryReportItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Using context = CreateContext()
-            Dim rows = context.Database.SqlQuery(Of RevenueItemRow)($"
-SELECT a.account_id, a.name AS account_name, ri.amount, ri.document_id, coalesce(d.number_of_pages, 0) AS pages,
- (SELECT count(*)::int FROM document_instruments di WHERE di.document_id = ri.document_id) AS instruments
-FROM receipt_items ri JOIN receipts r USING (receipt_id) JOIN accounts a USING (account_id) LEFT JOIN documents d ON d.document_id = ri.document_id
-WHERE a.is_revenue AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}").ToList()
-            Return rows.GroupBy(Function(r) r.AccountId).Select(Function(g) _RevenueItem(g.ToList(), criteria)).OrderBy(Function(i) i.AccountName).ToList()
-        End Using
+        Dim pages As Boolean = criteria.ShowNumberOfPages, instruments As Boolean = criteria.ShowNumberOfInstruments
+        Return _Query(Of RevenueSummaryReportItem)($"
+WITH items AS (SELECT ri.account_id, ri.amount, ri.document_id FROM receipt_items ri JOIN receipts r USING (receipt_id) WHERE r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}),
+ docs AS (SELECT DISTINCT account_id, document_id FROM items)
+SELECT a.account_id, a.name AS account_name, (SELECT sum(amount) FROM items WHERE account_id = a.account_id) AS amount,
+ CASE WHEN {pages} THEN (SELECT coalesce(sum(d.number_of_pages), 0)::int FROM docs JOIN documents d USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_pages,
+ CASE WHEN {instruments} THEN (SELECT count(*)::int FROM docs JOIN document_instruments USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_instruments
+FROM accounts a WHERE a.is_revenue AND a.account_id IN (SELECT account_id FROM items) ORDER BY a.name")
     End Function
 #End Region
 #Region " Report Definitions "
@@ -215,40 +199,32 @@ WHERE a.is_revenue AND r.receipt_date >= {range.Start} AND r.receipt_date < {ran
     ''' <summary>The documents recorded in the range that have at least one legal the auto-indexer wrote.</summary>
     Public Function GetAutoIndexDocumentsByRange(criteria As AutoIndexAuditReportCriteria) As List(Of AutoIndexDocument)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of AutoIndexDocument)($"
+        Return _Query(Of AutoIndexDocument)($"
 SELECT d.document_id, d.document_number, d.recorded_date, count(*)::int AS legal_count, count(l.auto_index_item_id)::int AS auto_indexed_legal_count
 FROM documents d JOIN legals l USING (document_id) WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
-GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorded_date, d.document_number").ToList()
-        End Using
+GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorded_date, d.document_number")
     End Function
 
     ''' <summary>For each legal of the document, in order, the auto-index item it came from (Nothing when keyed by hand).</summary>
     Public Function GetAutoIndexedLegalItemIds(documentId As Long) As List(Of Integer?)
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of Integer?)($"SELECT auto_index_item_id AS value FROM legals WHERE document_id = {documentId} ORDER BY sort_order, legal_id").ToList()
-        End Using
+        Return _Query(Of Integer?)($"SELECT auto_index_item_id AS value FROM legals WHERE document_id = {documentId} ORDER BY sort_order, legal_id")
     End Function
 
     Public Function GetRecordedDocumentCount(criteria As AutoIndexAuditReportCriteria) As Integer
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Using context = CreateContext()
-            Return context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE recorded_date >= {range.Start} AND recorded_date < {range.Until}").ToList().Single()
-        End Using
+        Return _Query(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE recorded_date >= {range.Start} AND recorded_date < {range.Until}").Single()
     End Function
 #End Region
 #Region " Private Methods "
+    Private Function _Query(Of T)(sql As FormattableString) As List(Of T)
+        Using context = CreateContext()
+            Return context.Database.SqlQuery(Of T)(sql).ToList()
+        End Using
+    End Function
+
     ''' <summary>Whole days from the start through the end; an unset end is open.</summary>
     Private Shared Function _Range(startDate As Date?, endDate As Date?) As (Start As Date, Until As Date)
         Return (If(startDate?.Date, Date.MinValue), If(endDate?.Date.AddDays(1), Date.MaxValue))
-    End Function
-
-    Private Shared Function _RevenueItem(rows As List(Of RevenueItemRow), criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As RevenueSummaryReportItem
-        Dim documents = rows.Where(Function(r) r.DocumentId.HasValue).GroupBy(Function(r) r.DocumentId).Select(Function(d) d.First()).ToList()
-        Dim item As New RevenueSummaryReportItem With {.AccountId = rows(0).AccountId, .AccountName = rows(0).AccountName, .Amount = rows.Sum(Function(r) r.Amount)}
-        If criteria.ShowNumberOfPages Then item.NumberOfPages = documents.Sum(Function(r) r.Pages)
-        If criteria.ShowNumberOfInstruments Then item.NumberOfInstruments = documents.Sum(Function(r) r.Instruments)
-        Return item
     End Function
 
     Private Function _ReportDefinition(reportDefinitionId As Integer) As ReportDefinition

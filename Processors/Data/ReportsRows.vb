@@ -19,14 +19,4 @@ Namespace Data
         Public Property Id As Integer
         Public Property Text As String
     End Class
-
-    ''' <summary>A receipt item paid into a revenue account, with its document's pages and instruments.</summary>
-    Public Class RevenueItemRow
-        Public Property AccountId As Integer
-        Public Property AccountName As String
-        Public Property Amount As Decimal
-        Public Property DocumentId As Integer?
-        Public Property Pages As Integer
-        Public Property Instruments As Integer
-    End Class
 End Namespace
