@@ -1,5 +1,6 @@
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports DocuProCommon.Reports.Criteria
 Imports DocuProCommon.Reports.DesignerObjects
@@ -38,12 +39,8 @@ ORDER BY d.recorded_date, d.document_number")
         Return GetFeeAndReceptionReportDocuments(criteria).Select(Function(d) d.DocumentId).ToList()
     End Function
 
-    ''' <summary>The parties as PartyProcessor names them, with their addresses.</summary>
-    Public Function GetFeeAndReceptioniReportParties(criteria As PartyCriteria) As List(Of FeeAndReceptionReportParty)
-        Dim parties = New PartyProcessor(ConnectionString).GetPartiesByDocumentId(criteria)
-        Dim ids As Integer() = parties.Select(Function(p) p.PartyId).ToArray()
-        Dim addresses = _Query(Of IdTextRow)($"SELECT party_id AS id, address AS text FROM parties WHERE party_id = ANY({ids})").ToDictionary(Function(r) r.Id, Function(r) r.Text)
-        Return parties.Select(Function(p) New FeeAndReceptionReportParty With {.DocumentId = p.DocumentId, .PartyType = p.PartyType, .IsPrimary = p.IsPrimary, .Name = p.Name, .Address = addresses(p.PartyId)}).ToList()
+    Public Function GetFeeAndReceptioniReportParties(criteria As PartyCriteria) As List(Of Party)
+        Return New PartyProcessor(ConnectionString).GetPartiesByDocumentId(criteria)
     End Function
 
     Public Function GetFeeAndReceptionReportInstrumentSummaries(documentIds As List(Of Integer)) As List(Of FeeAndReceptionReportInstrumentSummary)

@@ -11,6 +11,7 @@ Namespace POCO
         Public Property MiddleName As String
         Public Property IsPrimary As Boolean
         Public Property SortOrder As Integer
+        Public Property Address As String
         ''' <summary>Not stored: "JOHN A SMITH", or transposed "SMITH, JOHN A".</summary>
         Public Property Name As String
     End Class

@@ -14,9 +14,4 @@ Namespace Data
         Public Property MaritalStatusTypeId As Integer
         Public Property Name As String
     End Class
-
-    Public Class IdTextRow
-        Public Property Id As Integer
-        Public Property Text As String
-    End Class
 End Namespace

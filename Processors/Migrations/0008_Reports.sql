@@ -1,5 +1,6 @@
 -- Reports: report definitions, business registrations, pistol licences, birth and death records;
--- and the columns of other areas' tables that the reports read.
+-- and the columns of other areas' tables that the reports read (documents, receipts, parties and
+-- legals come from the scripts before this one).
 CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer,
     ADD COLUMN IF NOT EXISTS layout_data text, ADD COLUMN IF NOT EXISTS parent_report_definition_id integer;
@@ -29,13 +30,12 @@ CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
 ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS user_departments (user_department_id serial PRIMARY KEY);
 ALTER TABLE user_departments ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS department_id integer;
-CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
-ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
 ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
+ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
 ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS recorded_date timestamp,
-    ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer, ADD COLUMN IF NOT EXISTS customer_id integer;
+    ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
 ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS instrument_id integer;
 ALTER TABLE parties ADD COLUMN IF NOT EXISTS address text;
@@ -43,9 +43,8 @@ ALTER TABLE parties ADD COLUMN IF NOT EXISTS address text;
 ALTER TABLE legals ADD COLUMN IF NOT EXISTS auto_index_item_id integer;
 CREATE TABLE IF NOT EXISTS accounts (account_id serial PRIMARY KEY);
 ALTER TABLE accounts ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS is_revenue boolean NOT NULL DEFAULT true;
-CREATE TABLE IF NOT EXISTS receipts (receipt_id serial PRIMARY KEY);
 ALTER TABLE receipts ADD COLUMN IF NOT EXISTS receipt_number text, ADD COLUMN IF NOT EXISTS receipt_date timestamp,
-    ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS customer_id integer;
+    ADD COLUMN IF NOT EXISTS user_id integer;
 CREATE TABLE IF NOT EXISTS receipt_items (receipt_item_id serial PRIMARY KEY);
 ALTER TABLE receipt_items ADD COLUMN IF NOT EXISTS receipt_id integer, ADD COLUMN IF NOT EXISTS document_id integer,
     ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS amount numeric(12,2);
