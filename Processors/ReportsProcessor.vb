@@ -116,7 +116,6 @@ FROM accounts a WHERE a.is_revenue AND a.account_id IN (SELECT account_id FROM i
     End Function
 #End Region
 #Region " Report Definitions "
-    ''' <summary>The type's top-level definitions, by name.</summary>
     Public Function GetReportDefinitionComboBoxItemsByReportType(reportType As ReportTypes) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Return context.ReportDefinitions.Where(Function(r) r.ReportType = reportType AndAlso r.ParentReportDefinitionId Is Nothing).OrderBy(Function(r) r.Name).

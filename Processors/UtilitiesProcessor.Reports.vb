@@ -2,7 +2,6 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 Partial Public Class UtilitiesProcessor
-    ''' <summary>The document classes by name.</summary>
     Public Function GetClassComboBoxItems() As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT class_id AS value, name AS display FROM classes ORDER BY name").ToList()

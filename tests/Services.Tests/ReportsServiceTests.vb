@@ -64,7 +64,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Assert.Equal("1 Deed Tax 100.00|1 Recording 30.00|2 Recording 20.00", _J(data.RevenueAccountsBreakdown, Function(b) $"{b.DocumentId} {b.AccountName} {b.Amount}"))
         Assert.Equal("John A Smith 1 Main St|Jane Doe ", _J(data.PrimaryGrantors, Function(p) $"{p.Name} {p.Address}"))
         Assert.Equal(3, data.Legals.Count)
-        Assert.Equal("R-1", data.RelatedToDocuments.Single().RelatedDocumentNumber)
+        Assert.Equal("R-1 R-2", $"{data.RelatedToDocuments.Single().RelatedDocumentNumber} {data.RelatedFromDocuments.Single().RelatedDocumentNumber}")
         criteria.BookTypeId = 2 : criteria.ShowAllParties = True : criteria.ShowAddresses = False : criteria.TransposeFirstAndLastName = True
         Assert.Equal({2}, _service.GetFeeAndReceptionReportDocumentIds(criteria))
         Assert.Equal("Doe, Jane", _service.GetFeeAndReceptionReportData(criteria).Grantors.Single().Name)
