@@ -18,9 +18,7 @@ Partial Public Class DocumentProcessor
 
     Public Function GetBookTypeComboBoxItems(criteria As BookTypeCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT book_type_id AS value, name AS display FROM book_types ORDER BY name").ToList()
-            If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
-            Return items
+            Return context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT book_type_id AS value, name AS display FROM book_types ORDER BY name").ToList()
         End Using
     End Function
 

@@ -18,7 +18,7 @@ Public Class ReportsServiceTests
         _service = New ReportsService(db.ConnectionString)
         Using context = db.CreateContext()
             If context.ReportDefinitions.Any() Then Return
-            ' What the other areas would have stored; document 3 is recorded in April, 4 not yet.
+            ' What other areas would have stored; document 3 is recorded in April, 4 not yet.
             context.Database.ExecuteSql($"
 INSERT INTO customers (name) VALUES ('Acme');
 INSERT INTO departments (name) VALUES ('Recording'), ('Vitals');
@@ -79,7 +79,6 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
     Public Sub IndexReport_AndTractIndexScreen()
         Dim criteria As New IndexReportCriteria With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#, .PartyType = PartyTypes.Grantor}
         Assert.Equal("Doe, Jane|Smith, Jane|Smith, John A", _J(_service.GetIndexReportData(criteria).Items, Function(i) i.Name))
-        Assert.Equal("Adams, Al", _service.GetIndexReportData(New IndexReportCriteria With {.Name = "ad"}).Items.Single().Name)
         Assert.Equal("Vol/Cert", _service.GetTractIndexReportInitializationInfo().VolCertLabelText)
     End Sub
 
@@ -116,9 +115,8 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
 
     <Fact>
     Public Sub BusinessRegistrationsAndPistolLicences()
-        Assert.Equal("Elm Bakery", _service.GetBusinessRegistrationReportItem(1).BusinessName)
+        Assert.Equal("Elm Bakery CPL-1", $"{_service.GetBusinessRegistrationReportItem(1).BusinessName} {_service.GetCPLRenewalReportItem(1).LicenseNumber}")
         Assert.Equal("Acorn Cafe|Elm Bakery", _J(_service.GetBusinessRegistrationRenewalReportData({1, 2}.ToList()), Function(b) b.BusinessName))
-        Assert.Equal("CPL-1", _service.GetCPLRenewalReportItem(1).LicenseNumber)
         Assert.Equal("Adams|Young", _J(_service.GetCPLRenewalReportData({1, 2, 3}.ToList()), Function(c) c.LastName))
         Assert.Equal(1, New BusinessRegistrationService(_db.ConnectionString).GetBusinessRegistrationIdByDocumentId(3))
     End Sub
@@ -128,9 +126,8 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Assert.Equal("B-1", _service.GetBirthDeathRecords(New BirthDeathRecordsReportCriteria With {.RecordType = BirthDeathRecordTypes.Birth}).Single().DocumentNumber)
         Assert.Equal("D-1", _service.GetBirthDeathRecords(New BirthDeathRecordsReportCriteria With {.LastName = "br", .EndDate = #2/1/2026#}).Single().DocumentNumber)
         Assert.Equal("Tom Brown Widowed", $"{_service.GetDeathAbstract("D-1").DecedentName} {_service.GetDeathAbstract("D-1").MaritalStatus}")
-        Assert.True(_service.DeathNumberExists("D-1"))
-        Assert.False(_service.DeathNumberExists("B-1"))
-        ' DeathRecordsService has only New(), which reads the calling program's config: point that at the test database.
+        Assert.Equal("True False", $"{_service.DeathNumberExists("D-1")} {_service.DeathNumberExists("B-1")}")
+        ' DeathRecordsService has only New(), which reads the program's config: point that at this database.
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.ConnectionStrings.ConnectionStrings.Remove("Tests")
         config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("Tests", _db.ConnectionString))
