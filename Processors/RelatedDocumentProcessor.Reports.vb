@@ -8,7 +8,7 @@ Partial Public Class RelatedDocumentProcessor
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of RelatedDocumentReportItem)($"
 SELECT rd.document_id, d.document_id AS related_document_id, d.document_number AS related_document_number
-FROM related_documents rd JOIN documents d ON d.document_id = rd.related_to_document_id WHERE rd.document_id = ANY({ids}) ORDER BY 1, 3").ToList()
+FROM related_documents rd JOIN documents d ON d.document_id = rd.related_id WHERE rd.document_id = ANY({ids}) ORDER BY 1, 3").ToList()
         End Using
     End Function
 
@@ -17,8 +17,8 @@ FROM related_documents rd JOIN documents d ON d.document_id = rd.related_to_docu
         Dim ids As Integer() = documentIds.ToArray()
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of RelatedDocumentReportItem)($"
-SELECT rd.related_to_document_id AS document_id, d.document_id AS related_document_id, d.document_number AS related_document_number
-FROM related_documents rd JOIN documents d ON d.document_id = rd.document_id WHERE rd.related_to_document_id = ANY({ids}) ORDER BY 1, 3").ToList()
+SELECT rd.related_id AS document_id, d.document_id AS related_document_id, d.document_number AS related_document_number
+FROM related_documents rd JOIN documents d ON d.document_id = rd.document_id WHERE rd.related_id = ANY({ids}) ORDER BY 1, 3").ToList()
         End Using
     End Function
 End Class

@@ -24,15 +24,14 @@ Partial Public Class ReportsProcessor
 #Region " Fee And Reception "
     Public Function GetFeeAndReceptionReportDocuments(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of FeeAndReceptionReportIntermediateItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Dim customerId = criteria.CustomerId, departmentId = criteria.DepartmentId, bookTypeId = criteria.BookTypeId
+        Dim customerId = criteria.CustomerId, departmentId = criteria.DepartmentId
         Return _Query(Of FeeAndReceptionReportIntermediateItem)($"
-SELECT d.document_id, d.document_number, d.recorded_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
+SELECT d.document_id, d.document_number, d.record_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
  coalesce((SELECT sum(ri.amount) FROM receipt_items ri WHERE ri.document_id = d.document_id), 0) AS fees
 FROM documents d LEFT JOIN customers c USING (customer_id)
-WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
+WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
  AND ({customerId}::integer IS NULL OR d.customer_id = {customerId}) AND ({departmentId}::integer IS NULL OR d.department_id = {departmentId})
- AND ({bookTypeId}::integer IS NULL OR d.book_type_id = {bookTypeId})
-ORDER BY d.recorded_date, d.document_number")
+ORDER BY d.record_date, d.document_number")
     End Function
 
     Public Function GetFeeAndReceptionReportDocumentIds(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of Integer)
@@ -59,11 +58,11 @@ WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name")
         Dim prefix As String = If(criteria.Name, "").Trim() & "%"
         Return New IndexReportData With {.Items = _Query(Of IndexReportItem)($"
 SELECT concat_ws(', ', nullif(trim(p.last_name), ''), nullif(trim(concat_ws(' ', p.first_name, p.middle_name)), '')) AS name, p.party_type,
- d.document_number, d.recorded_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
+ d.document_number, d.record_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
 FROM parties p JOIN documents d USING (document_id)
-WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
+WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
  AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {prefix}
-ORDER BY upper(p.last_name), upper(p.first_name), d.recorded_date")}
+ORDER BY upper(p.last_name), upper(p.first_name), d.record_date")}
     End Function
 #End Region
 #Region " Receipts And Adjustments "
@@ -196,9 +195,9 @@ FROM accounts a WHERE a.is_revenue AND a.account_id IN (SELECT account_id FROM i
     Public Function GetAutoIndexDocumentsByRange(criteria As AutoIndexAuditReportCriteria) As List(Of AutoIndexDocument)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Return _Query(Of AutoIndexDocument)($"
-SELECT d.document_id, d.document_number, d.recorded_date, count(*)::int AS legal_count, count(l.auto_index_item_id)::int AS auto_indexed_legal_count
-FROM documents d JOIN legals l USING (document_id) WHERE d.recorded_date >= {range.Start} AND d.recorded_date < {range.Until}
-GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorded_date, d.document_number")
+SELECT d.document_id, d.document_number, d.record_date, count(*)::int AS legal_count, count(l.auto_index_item_id)::int AS auto_indexed_legal_count
+FROM documents d JOIN legals l USING (document_id) WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
+GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_date, d.document_number")
     End Function
 
     ''' <summary>For each legal of the document, in order, the auto-index item it came from (Nothing when keyed by hand).</summary>
@@ -208,7 +207,7 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.recorde
 
     Public Function GetRecordedDocumentCount(criteria As AutoIndexAuditReportCriteria) As Integer
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Return _Query(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE recorded_date >= {range.Start} AND recorded_date < {range.Until}").Single()
+        Return _Query(Of Integer)($"SELECT count(*)::int AS value FROM documents WHERE record_date >= {range.Start} AND record_date < {range.Until}").Single()
     End Function
 #End Region
 #Region " Private Methods "

@@ -1,9 +1,8 @@
 Namespace Enums
     Public Enum ReportTypes
-        FeeAndReception = 1
-        Receipt = 2
-        Index = 3
-        RevenueSummary = 4
-        Adjustment = 5
+        None
+        CPLRenewalForms
+        BusinessRegistrationRenewalForms
+        BusinessRegistrationForms
     End Enum
 End Namespace

@@ -15,12 +15,12 @@ CREATE TABLE birth_death_records (birth_death_record_id serial PRIMARY KEY, reco
     last_name text, first_name text, event_date timestamp, place text, sex text, age integer,
     marital_status_type_id integer REFERENCES marital_status_types, spouse_name text, cause text);
 
-CREATE TABLE IF NOT EXISTS classes (class_id serial PRIMARY KEY);
-ALTER TABLE classes ADD COLUMN IF NOT EXISTS name text;
+CREATE TABLE IF NOT EXISTS document_classes (document_class_id serial PRIMARY KEY);
+ALTER TABLE document_classes ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS instrument_groups (instrument_group_id serial PRIMARY KEY);
 ALTER TABLE instrument_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS related_documents (related_document_id serial PRIMARY KEY);
-ALTER TABLE related_documents ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS related_to_document_id integer;
+ALTER TABLE related_documents ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS related_id integer;
 CREATE TABLE IF NOT EXISTS adjustments (adjustment_id serial PRIMARY KEY);
 ALTER TABLE adjustments ADD COLUMN IF NOT EXISTS adjustment_transaction_id text, ADD COLUMN IF NOT EXISTS receipt_id integer,
     ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS amount numeric(12,2), ADD COLUMN IF NOT EXISTS adjustment_date timestamp, ADD COLUMN IF NOT EXISTS user_id integer,
@@ -34,8 +34,8 @@ CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
 ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
 ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
-ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS recorded_date timestamp,
-    ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer;
+ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS record_date timestamp,
+    ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
 ALTER TABLE document_instruments ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS instrument_id integer;
 ALTER TABLE parties ADD COLUMN IF NOT EXISTS address text;

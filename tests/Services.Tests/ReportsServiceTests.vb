@@ -25,20 +25,21 @@ INSERT INTO departments (name) VALUES ('Recording'), ('Vitals');
 INSERT INTO user_departments (user_id, department_id) VALUES (1, 1);
 INSERT INTO book_types (name) VALUES ('Deeds'), ('Liens');
 INSERT INTO instruments (name) VALUES ('Deed'), ('Mortgage');
-INSERT INTO documents (document_number, recorded_date, book_type_id, number_of_pages, customer_id) VALUES
+INSERT INTO documents (document_number, record_date, department_id, number_of_pages, customer_id) VALUES
  ('R-1', '2026-03-02 10:00', 1, 3, 1), ('R-2', '2026-03-31 16:00', 2, 2, 1), ('R-3', '2026-04-10', 1, 1, NULL), ('P-4', NULL, 1, 1, 1);
+INSERT INTO document_classes (document_id, name) VALUES (1, 'Real Estate'), (2, 'Real Estate');
 INSERT INTO document_instruments (document_id, instrument_id) VALUES (1, 1), (1, 2), (2, 2), (3, 1);
 INSERT INTO parties (document_id, party_type, last_name, first_name, middle_name, is_primary, address) VALUES
  (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (1, 1, 'Smith', 'Jane', NULL, false, NULL), (2, 1, 'Doe', 'Jane', NULL, true, NULL), (3, 1, 'Adams', 'Al', NULL, true, NULL);
 INSERT INTO legals (document_id, sort_order, auto_index_item_id) VALUES (1, 1, 77), (1, 2, NULL), (2, 1, NULL);
-INSERT INTO related_documents (document_id, related_to_document_id) VALUES (2, 1);
+INSERT INTO related_documents (document_id, related_id) VALUES (2, 1);
 INSERT INTO accounts (name, is_revenue) VALUES ('Recording', true), ('Deed Tax', true), ('Escrow', false);
 INSERT INTO receipts (receipt_number, receipt_date, user_id, customer_id) VALUES ('26-1', '2026-03-02 10:05', 1, 1);
 INSERT INTO receipt_items (receipt_id, document_id, account_id, amount) VALUES (1, 1, 1, 30), (1, 1, 2, 100), (1, 2, 1, 20), (1, NULL, 3, 5);
 INSERT INTO adjustments (adjustment_transaction_id, account_id, amount, adjustment_date, affects_cash, reason) VALUES
  ('T1', 1, -10, '2026-03-05', true, 'Over'), ('T1', 2, -5, '2026-03-05', false, 'Tax'), ('T2', 1, 2, '2026-04-01', true, 'Short');
 INSERT INTO report_definitions (name, report_type, layout_data, parent_report_definition_id) VALUES
- ('Standard', 1, '<l/>', NULL), ('Legals', 1, '<sub/>', 1), ('Receipt', 2, '<r/>', NULL), ('Annual', 1, '<a/>', NULL);
+ ('Standard', 1, '<l/>', NULL), ('Page 2', 1, '<sub/>', 1), ('Notice', 2, '<r/>', NULL), ('Annual', 1, '<a/>', NULL);
 INSERT INTO business_registrations (business_name, document_id) VALUES ('Elm Bakery', 3), ('Acorn Cafe', NULL);
 INSERT INTO concealed_pistol_licenses (license_number, last_name) VALUES ('CPL-1', 'Young'), ('CPL-2', 'Adams');
 INSERT INTO birth_death_records (record_type, document_number, last_name, first_name, event_date, marital_status_type_id) VALUES
@@ -65,14 +66,14 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Assert.Equal("John A Smith 1 Main St|Jane Doe ", _J(data.PrimaryGrantors, Function(p) $"{p.Name} {p.Address}"))
         Assert.Equal(3, data.Legals.Count)
         Assert.Equal("R-1 R-2", $"{data.RelatedToDocuments.Single().RelatedDocumentNumber} {data.RelatedFromDocuments.Single().RelatedDocumentNumber}")
-        criteria.BookTypeId = 2 : criteria.ShowAllParties = True : criteria.ShowAddresses = False : criteria.TransposeFirstAndLastName = True
+        criteria.DepartmentId = 2 : criteria.ShowAllParties = True : criteria.ShowAddresses = False : criteria.TransposeFirstAndLastName = True
         Assert.Equal({2}, _service.GetFeeAndReceptionReportDocumentIds(criteria))
         Assert.Equal("Doe, Jane", _service.GetFeeAndReceptionReportData(criteria).Grantors.Single().Name)
         Assert.Equal("Deed 1 3|Mortgage 2 5", _J(_service.GetFeeAndReceptionReportInstrumentSummaries({1, 2}.ToList()), Function(s) $"{s.InstrumentName} {s.DocumentCount} {s.PageCount}"))
         _SetOption("book_label", "Liber")
         Dim info = CType(_service.GetFeeAndReceptionReportFormInitializationInfo(1, "srv", "db"), FeeAndReceptionReportFormInitializationInfo)
         Assert.Equal("Liber Page True False", $"{info.BookLabel} {info.PageLabel} {info.AuthorizedToViewRestrictedDocuments} {info.IsLicensedForExtendedFieldsModule}")
-        Assert.Equal("Deeds|Liens|Acme|Recording", _J(info.BookTypes.Concat(info.Classes).Concat(info.Customers).Concat(info.Departments).Concat(info.InstrumentTypes), Function(i) i.Display))
+        Assert.Equal("Deeds|Liens|Real Estate|Acme|Recording", _J(info.BookTypes.Concat(info.Classes).Concat(info.Customers).Concat(info.Departments).Concat(info.InstrumentTypes), Function(i) i.Display))
     End Sub
 
     <Fact>
@@ -107,8 +108,8 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
 
     <Fact>
     Public Sub ReportDefinitions_ReadAndRemoveSubdefinitions()
-        Assert.Equal("Annual|Standard", _J(_service.GetReportDefinitionComboBoxItemsByReportType(ReportTypes.FeeAndReception), Function(i) i.Display))
-        Assert.Equal("<sub/> Receipt Receipt", $"{_service.GetReportLayoutData(2)} {_service.GetReportName(3)} {_service.GetReportTypeForReportDefinition(3)}")
+        Assert.Equal("Annual|Standard", _J(_service.GetReportDefinitionComboBoxItemsByReportType(ReportTypes.CPLRenewalForms), Function(i) i.Display))
+        Assert.Equal("<sub/> Notice BusinessRegistrationRenewalForms", $"{_service.GetReportLayoutData(2)} {_service.GetReportName(3)} {_service.GetReportTypeForReportDefinition(3)}")
         _service.RemoveSubdefinitionRecordsForReport({1, 2}.ToList())
         Assert.Throws(Of ArgumentException)(Sub() _service.GetReportName(2))
     End Sub

@@ -4,7 +4,6 @@ Namespace Reports.Criteria
         Public Property EndDate As Date?
         Public Property CustomerId As Integer?
         Public Property DepartmentId As Integer?
-        Public Property BookTypeId As Integer?
         Public Property ShowAccountBreakdown As Boolean
         Public Property ShowAddresses As Boolean
         Public Property ShowAllParties As Boolean

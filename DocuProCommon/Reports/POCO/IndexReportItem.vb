@@ -5,7 +5,7 @@ Namespace Reports.POCO
         Public Property Name As String
         Public Property PartyType As PartyTypes
         Public Property DocumentNumber As String
-        Public Property RecordedDate As Date?
+        Public Property RecordDate As Date?
         Public Property Instruments As String
     End Class
 End Namespace
