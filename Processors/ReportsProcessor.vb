@@ -222,7 +222,7 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_
         Return (If(startDate?.Date, Date.MinValue), If(endDate?.Date.AddDays(1), Date.MaxValue))
     End Function
 
-    Private Function _ReportDefinition(reportDefinitionId As Integer) As ReportDefinition
+    Private Function _ReportDefinition(reportDefinitionId As Integer) As ReportDefinitionRow
         Using context = CreateContext()
             Dim definition = context.ReportDefinitions.Find(reportDefinitionId)
             If definition Is Nothing Then Throw New ArgumentException($"No report definition has id {reportDefinitionId}.", NameOf(reportDefinitionId))

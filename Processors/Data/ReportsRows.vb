@@ -2,7 +2,7 @@ Imports DocuProCommon.Enums
 
 Namespace Data
     ''' <summary>A report layout; a sub-definition points at its parent.</summary>
-    Public Class ReportDefinition
+    Public Class ReportDefinitionRow
         Public Property ReportDefinitionId As Integer
         Public Property Name As String
         Public Property ReportType As ReportTypes
