@@ -51,7 +51,6 @@ WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name")
     End Function
 #End Region
 #Region " Index "
-    ''' <summary>The parties of the documents recorded in the range, "LAST, FIRST MIDDLE", by name.</summary>
     Public Function GetIndexReportData(criteria As IndexReportCriteria) As IndexReportData
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
@@ -93,7 +92,6 @@ WHERE a.adjustment_date >= {range.Start} AND a.adjustment_date < {range.Until}
  AND ({userId}::integer IS NULL OR a.user_id = {userId}) ORDER BY a.adjustment_date, a.adjustment_id")
     End Function
 
-    ''' <summary>The transactions' adjustments totalled by account; with affectsCash, only those that do (or don't) affect cash.</summary>
     Public Function GetReceiptAdjustmentSummaryItems(adjustmentTransactionIds As List(Of String), affectsCash As Boolean?) As List(Of AdjustmentSummaryItem)
         Dim ids As String() = adjustmentTransactionIds.ToArray()
         Return _Query(Of AdjustmentSummaryItem)($"
@@ -101,7 +99,6 @@ SELECT acc.name AS account_name, sum(a.amount) AS amount, count(*)::int AS adjus
 WHERE a.adjustment_transaction_id = ANY({ids}) AND a.affects_cash = coalesce({affectsCash}::boolean, a.affects_cash) GROUP BY acc.name ORDER BY 1")
     End Function
 
-    ''' <summary>The range's receipt items totalled by revenue account; pages and instruments count each document paid for once.</summary>
     Public Function GetRevenueSummaryReportData(criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As List(Of RevenueSummaryReportItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim pages As Boolean = criteria.ShowNumberOfPages, instruments As Boolean = criteria.ShowNumberOfInstruments
@@ -164,12 +161,10 @@ FROM accounts a WHERE a.is_revenue AND a.account_id IN (SELECT account_id FROM i
 #End Region
 #Region " Birth And Death Records "
     Public Function GetBirthDeathRecords(criteria As BirthDeathRecordsReportCriteria) As List(Of BirthDeathRecordsData)
-        Dim range = _Range(criteria.StartDate, criteria.EndDate), recordType = criteria.RecordType
-        Dim lastName As String = If(criteria.LastName, "").Trim().ToUpper()
+        Dim range = _Range(criteria.StartDate, criteria.EndDate), recordType As Integer = If(criteria.RecordType, 0), lastName As String = If(criteria.LastName, "").Trim().ToUpper()
         Using context = CreateContext()
-            Dim query = context.BirthDeathRecords.Where(Function(r) r.LastName.ToUpper().StartsWith(lastName))
-            If recordType.HasValue Then query = query.Where(Function(r) r.RecordType = recordType.Value)
-            Return query.Where(Function(r) r.EventDate >= range.Start).Where(Function(r) r.EventDate < range.Until).OrderBy(Function(r) r.LastName).ThenBy(Function(r) r.FirstName).ToList()
+            Return context.BirthDeathRecords.Where(Function(r) (recordType = 0 OrElse CInt(r.RecordType) = recordType) AndAlso r.LastName.ToUpper().StartsWith(lastName) AndAlso
+                r.EventDate.Value >= range.Start AndAlso r.EventDate.Value < range.Until).OrderBy(Function(r) r.LastName).ThenBy(Function(r) r.FirstName).ToList()
         End Using
     End Function
 
@@ -217,7 +212,6 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_
         End Using
     End Function
 
-    ''' <summary>Whole days from the start through the end; an unset end is open.</summary>
     Private Shared Function _Range(startDate As Date?, endDate As Date?) As (Start As Date, Until As Date)
         Return (If(startDate?.Date, Date.MinValue), If(endDate?.Date.AddDays(1), Date.MaxValue))
     End Function
