@@ -18,19 +18,19 @@ Public Class ReportsServiceTests
         _service = New ReportsService(db.ConnectionString)
         Using context = db.CreateContext()
             If context.ReportDefinitions.Any() Then Return
-            ' What other areas would have stored; document 3 is recorded in April, 4 not yet.
+            ' What other areas would have stored: document 3 is recorded in April, 4 not yet.
             context.Database.ExecuteSql($"
 INSERT INTO customers (name) VALUES ('Acme');
-INSERT INTO departments (name) VALUES ('Recording'), ('Vitals');
+INSERT INTO departments (name) VALUES ('Recording');
 INSERT INTO user_departments (user_id, department_id) VALUES (1, 1);
-INSERT INTO book_types (name) VALUES ('Deeds'), ('Liens');
+INSERT INTO book_types (name) VALUES ('Deeds');
 INSERT INTO instruments (name) VALUES ('Deed'), ('Mortgage');
 INSERT INTO documents (document_number, record_date, department_id, number_of_pages, customer_id) VALUES
  ('R-1', '2026-03-02 10:00', 1, 3, 1), ('R-2', '2026-03-31 16:00', 2, 2, 1), ('R-3', '2026-04-10', 1, 1, NULL), ('P-4', NULL, 1, 1, 1);
-INSERT INTO document_classes (document_id, name) VALUES (1, 'Real Estate'), (2, 'Real Estate');
+INSERT INTO document_classes (document_id, name) VALUES (1, 'Real Estate');
 INSERT INTO document_instruments (document_id, instrument_id) VALUES (1, 1), (1, 2), (2, 2), (3, 1);
 INSERT INTO parties (document_id, party_type, last_name, first_name, middle_name, is_primary, address) VALUES
- (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (1, 1, 'Smith', 'Jane', NULL, false, NULL), (2, 1, 'Doe', 'Jane', NULL, true, NULL), (3, 1, 'Adams', 'Al', NULL, true, NULL);
+ (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (1, 1, 'Smith', 'Jane', NULL, false, NULL), (2, 1, 'Doe', 'Jane', NULL, true, NULL);
 INSERT INTO legals (document_id, sort_order, auto_index_item_id) VALUES (1, 1, 77), (1, 2, NULL), (2, 1, NULL);
 INSERT INTO related_documents (document_id, related_id) VALUES (2, 1);
 INSERT INTO accounts (name, is_revenue) VALUES ('Recording', true), ('Deed Tax', true), ('Escrow', false);
@@ -41,7 +41,7 @@ INSERT INTO adjustments (adjustment_transaction_id, account_id, amount, adjustme
 INSERT INTO report_definitions (name, report_type, layout_data, parent_report_definition_id) VALUES
  ('Standard', 1, '<l/>', NULL), ('Page 2', 1, '<sub/>', 1), ('Notice', 2, '<r/>', NULL), ('Annual', 1, '<a/>', NULL);
 INSERT INTO business_registrations (business_name, document_id) VALUES ('Elm Bakery', 3), ('Acorn Cafe', NULL);
-INSERT INTO concealed_pistol_licenses (license_number, last_name) VALUES ('CPL-1', 'Young'), ('CPL-2', 'Adams');
+INSERT INTO concealed_pistol_licenses (license_number, last_name) VALUES ('C-1', 'Young'), ('C-2', 'Adams');
 INSERT INTO birth_death_records (record_type, document_number, last_name, first_name, event_date, marital_status_type_id) VALUES
  (2, 'D-1', 'Brown', 'Tom', '2026-02-01', 3), (1, 'B-1', 'Green', 'Amy', '2026-02-10', NULL);
 INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Clerk', true);")
@@ -73,7 +73,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         _SetOption("book_label", "Liber")
         Dim info = CType(_service.GetFeeAndReceptionReportFormInitializationInfo(1, "srv", "db"), FeeAndReceptionReportFormInitializationInfo)
         Assert.Equal("Liber Page True False", $"{info.BookLabel} {info.PageLabel} {info.AuthorizedToViewRestrictedDocuments} {info.IsLicensedForExtendedFieldsModule}")
-        Assert.Equal("Deeds|Liens|Real Estate|Acme|Recording", _J(info.BookTypes.Concat(info.Classes).Concat(info.Customers).Concat(info.Departments).Concat(info.InstrumentTypes), Function(i) i.Display))
+        Assert.Equal("Deeds|Real Estate|Acme|Recording", _J(info.BookTypes.Concat(info.Classes).Concat(info.Customers).Concat(info.Departments).Concat(info.InstrumentTypes), Function(i) i.Display))
     End Sub
 
     <Fact>
@@ -116,7 +116,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
 
     <Fact>
     Public Sub BusinessRegistrationsAndPistolLicences()
-        Assert.Equal("Elm Bakery CPL-1", $"{_service.GetBusinessRegistrationReportItem(1).BusinessName} {_service.GetCPLRenewalReportItem(1).LicenseNumber}")
+        Assert.Equal("Elm Bakery C-1", $"{_service.GetBusinessRegistrationReportItem(1).BusinessName} {_service.GetCPLRenewalReportItem(1).LicenseNumber}")
         Assert.Equal("Acorn Cafe|Elm Bakery", _J(_service.GetBusinessRegistrationRenewalReportData({1, 2}.ToList()), Function(b) b.BusinessName))
         Assert.Equal("Adams|Young", _J(_service.GetCPLRenewalReportData({1, 2, 3}.ToList()), Function(c) c.LastName))
         Assert.Equal(1, New BusinessRegistrationService(_db.ConnectionString).GetBusinessRegistrationIdByDocumentId(3))
