@@ -17,23 +17,14 @@ CREATE TABLE birth_death_records (birth_death_record_id serial PRIMARY KEY, reco
 
 CREATE TABLE IF NOT EXISTS document_classes (document_class_id serial PRIMARY KEY);
 ALTER TABLE document_classes ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS instrument_groups (instrument_group_id serial PRIMARY KEY);
-ALTER TABLE instrument_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS related_documents (related_document_id serial PRIMARY KEY);
 ALTER TABLE related_documents ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS related_id integer;
 CREATE TABLE IF NOT EXISTS adjustments (adjustment_id serial PRIMARY KEY);
 ALTER TABLE adjustments ADD COLUMN IF NOT EXISTS adjustment_transaction_id text, ADD COLUMN IF NOT EXISTS receipt_id integer,
     ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS amount numeric(12,2), ADD COLUMN IF NOT EXISTS adjustment_date timestamp, ADD COLUMN IF NOT EXISTS user_id integer,
     ADD COLUMN IF NOT EXISTS affects_cash boolean NOT NULL DEFAULT true, ADD COLUMN IF NOT EXISTS reason text;
-ALTER TABLE users ADD COLUMN IF NOT EXISTS track_prints boolean NOT NULL DEFAULT false;
-CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
-ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS user_departments (user_department_id serial PRIMARY KEY);
-ALTER TABLE user_departments ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS department_id integer;
 CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
 ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
-ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
 ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS record_date timestamp,
     ADD COLUMN IF NOT EXISTS number_of_pages integer, ADD COLUMN IF NOT EXISTS department_id integer;
 CREATE TABLE IF NOT EXISTS document_instruments (document_instrument_id serial PRIMARY KEY);
@@ -48,3 +39,13 @@ ALTER TABLE receipts ADD COLUMN IF NOT EXISTS receipt_number text, ADD COLUMN IF
 CREATE TABLE IF NOT EXISTS receipt_items (receipt_item_id serial PRIMARY KEY);
 ALTER TABLE receipt_items ADD COLUMN IF NOT EXISTS receipt_id integer, ADD COLUMN IF NOT EXISTS document_id integer,
     ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS amount numeric(12,2);
+-- Read only by the users, documents and instruments areas' members that this branch stands in for.
+ALTER TABLE users ADD COLUMN IF NOT EXISTS track_prints boolean NOT NULL DEFAULT false;
+CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
+ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
+CREATE TABLE IF NOT EXISTS user_departments (user_department_id serial PRIMARY KEY);
+ALTER TABLE user_departments ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS department_id integer;
+CREATE TABLE IF NOT EXISTS book_types (book_type_id serial PRIMARY KEY);
+ALTER TABLE book_types ADD COLUMN IF NOT EXISTS name text;
+CREATE TABLE IF NOT EXISTS instrument_groups (instrument_group_id serial PRIMARY KEY);
+ALTER TABLE instrument_groups ADD COLUMN IF NOT EXISTS name text;
