@@ -2,13 +2,9 @@ Imports System.IO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' What the historical index and the book vault share. Each is a tree: a table of named items
-''' (parent_id empty at the top) and a table of their images, whose files lie under the
-''' resource_path folder. Both tables draw their ids from the sequence "(id column)_seq", so an id
-''' names one row of either. Table and column names are the processors' constants; values go in as
-''' parameters.
-''' </summary>
+' What the historical index and the book vault share: a tree of named items (parent_id empty at
+' the top) and their images, whose files lie under resource_path. Both tables draw their ids from
+' "(id column)_seq", so an id names one row of either. Values go in as parameters.
 Friend Class ArchiveTree
     Friend Class Row
         Public Property Id As Integer
@@ -27,7 +23,6 @@ Friend Class ArchiveTree
     End Sub
 
 #Region " Items "
-    ''' <summary>Adds a new row (key 0; the key comes back on the entity) or updates one.</summary>
     Friend Sub Save(entity As Object)
         Using context As New DocuProContext(_connectionString)
             ' Update adds an entity whose generated key is not set yet.
@@ -40,7 +35,7 @@ Friend Class ArchiveTree
         Return _Query(Of Integer?)($"SELECT parent_id AS ""Value"" FROM {_Both()} WHERE id = {{0}}", id).FirstOrDefault()
     End Function
 
-    ''' <summary>True when another item or image under the same parent has the name (any case).</summary>
+    ' Another item or image under the same parent with the name, in any case.
     Friend Function IsNameUsed(parentId As Integer?, id As Integer, name As String) As Boolean
         Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {_Both()} WHERE coalesce(parent_id, 0) = {{0}} AND id <> {{1}} AND lower(name) = lower(trim({{2}}))",
                                   parentId.GetValueOrDefault(), id, If(name, String.Empty)).Single() > 0
@@ -60,13 +55,13 @@ Friend Class ArchiveTree
         Return _Query(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {If(images, _images, _items)}").Single()
     End Function
 
-    ''' <summary>Empties both tables (rows only; the files stay) and starts the ids again at 1.</summary>
+    ' Rows only; the files stay.
     Friend Sub Truncate()
         _Execute($"TRUNCATE {_items}, {_images}; ALTER SEQUENCE {_id}_seq RESTART")
     End Sub
 #End Region
 #Region " Image Files "
-    ''' <summary>Deletes the images whose column (the id, or parent_id) holds the value: files and rows.</summary>
+    ' The images whose column (the id, or parent_id) holds the value: files and rows.
     Friend Sub DeleteImages(column As String, value As Integer, resourcePath As String)
         _CheckFolder(resourcePath)
         For Each fileName In _Query(Of String)($"SELECT file_name AS ""Value"" FROM {_images} WHERE {column} = {{0}}", value)
@@ -75,13 +70,10 @@ Friend Class ArchiveTree
         _Execute($"DELETE FROM {_images} WHERE {column} = {{0}}", value)
     End Sub
 
-    ''' <summary>
-    ''' Renames each image file under the item to its image's name (same folder and extension) and
-    ''' stores the new file name; a file that is missing keeps its old name.
-    ''' </summary>
+    ' Same folder and extension; a file that is missing keeps its old name.
     Friend Sub FixFileNames(parentId As Integer, resourcePath As String)
         _CheckFolder(resourcePath)
-        For Each image In _Rows($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE parent_id = {{0}}", parentId)
+        For Each image In _Query(Of Row)($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE parent_id = {{0}}", parentId)
             If String.IsNullOrWhiteSpace(image.FileName) Then Continue For
             Dim target As String = Path.Combine(If(Path.GetDirectoryName(image.FileName), String.Empty), _SafeName(image.Name) & Path.GetExtension(image.FileName))
             Dim source As String = Path.Combine(resourcePath, image.FileName)
@@ -92,32 +84,25 @@ Friend Class ArchiveTree
     End Sub
 #End Region
 #Region " Export "
-    ''' <summary>
-    ''' The export folder of each item in the branch under rootId (the top items when Nothing),
-    ''' relative to the export folder, and the images in those items. Removed and restricted rows
-    ''' stay out, with their branches, unless included.
-    ''' </summary>
+    ' The folder of each item in the branch under rootId (all when Nothing), relative to the export
+    ' folder, and their images. Removed and restricted rows stay out, with their branches, unless included.
     Friend Function SelectForExport(rootId As Integer?, includeRemoved As Boolean, includeRestricted As Boolean) As (Folders As Dictionary(Of Integer, String), Images As List(Of Row))
         Dim filter As String = "({0} OR NOT removed) AND ({1} OR NOT restricted)"
-        Dim items = _Rows($"SELECT {_id} AS id, parent_id, name, NULL::text AS file_name FROM {_items} WHERE {filter}", includeRemoved, includeRestricted)
+        Dim items = _Query(Of Row)($"SELECT {_id} AS id, parent_id, name, NULL::text AS file_name FROM {_items} WHERE {filter}", includeRemoved, includeRestricted)
         Dim children = items.ToLookup(Function(i) i.ParentId.GetValueOrDefault())
         Dim folders As New Dictionary(Of Integer, String)
-        Dim pending As New Queue(Of (Id As Integer, Folder As String))
+        Dim add As Action(Of Row, String) = Sub(item, parentFolder)
+            folders(item.Id) = Path.Combine(parentFolder, _SafeName(item.Name))
+            For Each child In children(item.Id) : add(child, folders(item.Id)) : Next
+        End Sub
         For Each top In If(rootId.HasValue, items.Where(Function(i) i.Id = rootId.Value), children(0))
-            pending.Enqueue((top.Id, _SafeName(top.Name)))
+            add(top, String.Empty)
         Next
-        While pending.Count > 0
-            Dim current = pending.Dequeue()
-            folders(current.Id) = current.Folder
-            For Each child In children(current.Id)
-                pending.Enqueue((child.Id, Path.Combine(current.Folder, _SafeName(child.Name))))
-            Next
-        End While
-        Dim images = _Rows($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE {filter} ORDER BY page_number", includeRemoved, includeRestricted)
+        Dim images = _Query(Of Row)($"SELECT {_id} AS id, parent_id, name, file_name FROM {_images} WHERE {filter} ORDER BY page_number", includeRemoved, includeRestricted)
         Return (folders, images.Where(Function(i) folders.ContainsKey(i.ParentId.Value) AndAlso Not String.IsNullOrWhiteSpace(i.FileName)).ToList())
     End Function
 
-    ''' <summary>Returns the files written, relative to the export folder.</summary>
+    ' Returns the files written, relative to the export folder.
     Friend Shared Function Export(selection As (Folders As Dictionary(Of Integer, String), Images As List(Of Row)), resourcePath As String, exportPath As String) As List(Of String)
         _CheckFolder(resourcePath)
         For Each folder In selection.Folders.Values
@@ -142,17 +127,13 @@ Friend Class ArchiveTree
         End Using
     End Function
 
-    Private Function _Rows(sql As String, ParamArray values As Object()) As List(Of Row)
-        Return _Query(Of Row)(sql, values)
-    End Function
-
     Private Function _Execute(sql As String, ParamArray values As Object()) As Integer
         Using context As New DocuProContext(_connectionString)
             Return context.Database.ExecuteSqlRaw(sql, values)
         End Using
     End Function
 
-    ''' <summary>A blank resource path would make the image files relative to the working folder.</summary>
+    ' A blank resource path would make the image files relative to the working folder.
     Private Shared Sub _CheckFolder(resourcePath As String)
         If String.IsNullOrWhiteSpace(resourcePath) Then Throw New InvalidOperationException("The resource_path option is not set.")
     End Sub

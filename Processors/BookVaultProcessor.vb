@@ -16,7 +16,6 @@ Partial Public Class BookVaultProcessor
     End Sub
 #End Region
 #Region " Private Class Members "
-    ' Set after the base constructor, so it sees the connection string.
     Private ReadOnly _tree As New ArchiveTree(ConnectionString, "book_vaults", "book_vault_images", "book_vault_id")
 #End Region
 #Region " Items "
@@ -36,7 +35,7 @@ Partial Public Class BookVaultProcessor
         Return _tree.IsNameUsed(parentId, bookVaultId, nameToCheck)
     End Function
 
-    ''' <summary>True when a vault or image directly under the vault is not removed.</summary>
+    ' A vault or image directly under the vault that is not removed.
     Public Function HasActiveChildren(bookVaultId As Integer) As Boolean
         Return _tree.HasActiveChildren(bookVaultId)
     End Function
@@ -70,7 +69,6 @@ Partial Public Class BookVaultProcessor
         _tree.DeleteImages("parent_id", criteria.BookVaultId, resourcePath)
     End Sub
 
-    ''' <summary>How many vaults and images the export would write.</summary>
     Public Function GetExportMax(args As ExportBookVaultArgs) As Integer
         Dim selection = _tree.SelectForExport(args.BookVaultId, args.IncludeRemoved, args.IncludeRestricted)
         Return selection.Folders.Count + selection.Images.Count

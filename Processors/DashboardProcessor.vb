@@ -6,7 +6,6 @@ Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>Dashboards and the widgets placed on them; the widgets are reference data.</summary>
 Partial Public Class DashboardProcessor
     Inherits ProcessorBase
 
@@ -30,7 +29,6 @@ Partial Public Class DashboardProcessor
         Return items
     End Function
 
-    ''' <summary>A dashboard needs a name that no other has; a user's dashboard needs its user.</summary>
     Public Function ValidateDashboard(currentDashboard As DashboardEntity) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         If String.IsNullOrWhiteSpace(currentDashboard.Name) OrElse DoesDashboardNameExist(currentDashboard.Name, CInt(currentDashboard.DashboardId)) Then
@@ -42,7 +40,6 @@ Partial Public Class DashboardProcessor
         Return items
     End Function
 
-    ''' <summary>Names match in any case.</summary>
     Public Function DoesDashboardNameExist(dashboardName As String, dashboardIdToIgnore As Integer) As Boolean
         Dim name As String = If(dashboardName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -56,14 +53,13 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>Its placed widgets go with it (ON DELETE CASCADE).</summary>
+    ' Its placed widgets go with it (ON DELETE CASCADE).
     Public Sub DeleteDashboard(dashboardId As Long)
         Using context = CreateContext()
             context.Dashboards.Where(Function(d) d.DashboardId = dashboardId).ExecuteDelete()
         End Using
     End Sub
 
-    ''' <summary>The county's and the public's dashboards, and the user's own.</summary>
     Public Function GetUserDashboardList(userId As Integer) As List(Of UserDashboard)
         Using context = CreateContext()
             Return context.Dashboards.Where(Function(d) d.DashboardType <> DashboardTypes.User OrElse d.UserId.Value = userId).
@@ -73,14 +69,13 @@ Partial Public Class DashboardProcessor
     End Function
 #End Region
 #Region " Widgets "
-    ''' <summary>Every category with its widgets; the service filters them by the user's rights.</summary>
+    ' The service filters them by the user's rights.
     Public Function GetWidgetCategories(criteria As DashboardCriteria) As List(Of WidgetCategory)
         Using context = CreateContext()
             Return context.WidgetCategories.Include(Function(c) c.Widgets).AsNoTracking().OrderBy(Function(c) c.Name).ToList()
         End Using
     End Function
 
-    ''' <summary>Names match in any case.</summary>
     Public Function IsWidgetNameUsed(widgetName As String, dashboardId As Long) As Boolean
         Dim name As String = If(widgetName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -88,7 +83,7 @@ Partial Public Class DashboardProcessor
         End Using
     End Function
 
-    ''' <summary>0 when no widget has the key (or, below, the name).</summary>
+    ' 0 when no widget has the key (or, below, the name).
     Public Function GetWidgetIdFromInternalKey(internalId As Integer) As Integer
         Using context = CreateContext()
             Return context.Widgets.Where(Function(w) w.InternalKey = internalId).Select(Function(w) w.WidgetId).FirstOrDefault()
@@ -105,13 +100,13 @@ Partial Public Class DashboardProcessor
         Return _Loaders(dashboardId, Nothing)
     End Function
 
-    ''' <summary>The user's layout of the dashboard, or the dashboard's own while the user has none.</summary>
+    ' The dashboard's own layout while the user has none.
     Public Function GetUserDashboardWidgets(userId As Integer, dashboardId As Integer) As List(Of UserDashboardLoader)
         Dim loaders = _Loaders(dashboardId, userId)
         Return If(loaders.Count > 0, loaders, _Loaders(dashboardId, Nothing))
     End Function
 
-    ''' <summary>The widgets become the dashboard's layout for the user (Nothing: the dashboard's own).</summary>
+    ' The widgets become the user's layout (Nothing: the dashboard's own).
     Public Sub SaveUserDashboardWidgets(currentUserDashboardWidgets As List(Of UserDashboardWidgetEntity), dashboardId As Long, userId As Integer?)
         Using context = CreateContext()
             context.UserDashboardWidgets.RemoveRange(_Placed(context, dashboardId, userId))
@@ -135,8 +130,7 @@ Partial Public Class DashboardProcessor
         Using context = CreateContext()
             Return (From w In _Placed(context, dashboardId, userId) Join widget In context.Widgets On w.WidgetId Equals widget.WidgetId
                     Order By w.Row, w.Column
-                    Select New UserDashboardLoader With {.UserDashboardWidgetId = w.UserDashboardWidgetId, .DashboardId = w.DashboardId, .WidgetId = w.WidgetId,
-                        .InternalKey = widget.InternalKey, .WidgetName = widget.Name, .Name = w.Name, .Row = w.Row, .Column = w.Column}).ToList()
+                    Select New UserDashboardLoader With {.WidgetId = w.WidgetId, .InternalKey = widget.InternalKey, .Name = w.Name, .Row = w.Row, .Column = w.Column}).ToList()
         End Using
     End Function
 #End Region

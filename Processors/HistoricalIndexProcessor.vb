@@ -78,18 +78,15 @@ Partial Public Class HistoricalIndexProcessor
     End Sub
 #End Region
 #Region " Export "
-    ''' <summary>How many listings and images the export would write.</summary>
     Public Function GetExportMax(args As ExportHistoricalIndexArgs) As Integer
         Dim selection = _tree.SelectForExport(args.HistoricalIndexId, args.IncludeRemoved, args.IncludeRestricted)
         Return selection.Folders.Count + selection.Images.Count
     End Function
 
-    ''' <summary>Exports the selected branch and records what was written in the information file.</summary>
     Public Sub ExportHistoricalIndex(args As ExportHistoricalIndexArgs)
         Dim selection = _tree.SelectForExport(args.HistoricalIndexId, args.IncludeRemoved, args.IncludeRestricted)
         Dim results As New iDocHistoricalIndexExportResults With {.ExportDate = Now, .ListingCount = selection.Folders.Count}
         results.Files = ArchiveTree.Export(selection, New UtilitiesProcessor(ConnectionString).GetGlobalOption("resource_path"), args.ExportPath)
-        results.ImageCount = results.Files.Count
         File.WriteAllText(Path.Combine(args.ExportPath, _exportInformationFileName), JsonSerializer.Serialize(results))
     End Sub
 

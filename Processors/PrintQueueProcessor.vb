@@ -1,5 +1,6 @@
 Imports System.Data
 Imports System.Globalization
+Imports System.Linq.Expressions
 Imports System.Text.RegularExpressions
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
@@ -7,7 +8,6 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>Print queues: the pages a user or a public customer prints at a workstation, with their fees.</summary>
 Partial Public Class PrintQueueProcessor
     Inherits ProcessorBase
 
@@ -21,7 +21,7 @@ Partial Public Class PrintQueueProcessor
     End Sub
 #End Region
 #Region " Print Queues "
-    ''' <summary>The user's newest open queue at the workstation with its items, or Nothing.</summary>
+    ' The newest, with its items.
     Public Function GetOpenPrintQueueEntity(userId As Integer, workstation As String) As PrintQueueEntity
         Using context = CreateContext()
             Return context.PrintQueues.Include(Function(q) q.Items).AsNoTracking().OrderByDescending(Function(q) q.CreatedDate).
@@ -43,19 +43,17 @@ Partial Public Class PrintQueueProcessor
                     (criteria.IsOpen Is Nothing OrElse q.IsOpen = criteria.IsOpen.Value)).
                 OrderByDescending(Function(q) q.CreatedDate).Select(Function(q) New PrintQueue With {
                     .PrintQueueId = q.PrintQueueId, .UserId = q.UserId, .Workstation = q.Workstation, .IsPublic = q.IsPublic,
-                    .UserName = context.Users.Where(Function(u) u.UserId = q.UserId).Select(Function(u) u.UserName).FirstOrDefault(),
-                    .CustomerName = q.CustomerName, .CreatedDate = q.CreatedDate, .IsOpen = q.IsOpen,
-                    .ItemCount = q.Items.Count(), .Total = q.Items.Sum(Function(i) i.Fee)}).ToList()
+                    .CustomerName = q.CustomerName, .CreatedDate = q.CreatedDate, .IsOpen = q.IsOpen}).ToList()
         End Using
     End Function
 
-    ''' <summary>Adds a new queue (id 0, created now) or updates a stored one, with its items.</summary>
+    ' With its items.
     Public Sub SavePrintQueueEntity(printQueueEntity As PrintQueueEntity)
         If printQueueEntity.PrintQueueId = 0 Then printQueueEntity.CreatedDate = Now
         _Save(printQueueEntity)
     End Sub
 
-    ''' <summary>Stores the queue's own fields; its items stay as they are.</summary>
+    ' Its items stay as they are.
     Public Sub UpdatePrintQueueEntity(printItem As PrintQueueEntity)
         Using context = CreateContext()
             context.Entry(printItem).State = EntityState.Modified
@@ -63,7 +61,7 @@ Partial Public Class PrintQueueProcessor
         End Using
     End Sub
 
-    ''' <summary>Stores what a listed queue may change: its customer and whether it is open.</summary>
+    ' What a listed queue may change.
     Public Sub UpdatePrintQueue(printItem As PrintQueue)
         Using context = CreateContext()
             context.PrintQueues.Where(Function(q) q.PrintQueueId = printItem.PrintQueueId).
@@ -80,15 +78,11 @@ Partial Public Class PrintQueueProcessor
 #End Region
 #Region " Print Queue Items "
     Public Function GetPrintQueueItems(printQueueId As Long) As List(Of PrintQueueItemEntity)
-        Using context = CreateContext()
-            Return context.PrintQueueItems.AsNoTracking().Where(Function(i) i.PrintQueueId = printQueueId).OrderBy(Function(i) i.PrintQueueItemId).ToList()
-        End Using
+        Return _Items(Function(i) i.PrintQueueId = printQueueId)
     End Function
 
     Public Function GetPrintQueueItemsRelatedToDocument(documentId As Integer) As List(Of PrintQueueItemEntity)
-        Using context = CreateContext()
-            Return context.PrintQueueItems.AsNoTracking().Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PrintQueueItemId).ToList()
-        End Using
+        Return _Items(Function(i) i.DocumentId = documentId)
     End Function
 
     Public Sub UpdatePrintQueueItem(printQueueItemEntity As PrintQueueItemEntity)
@@ -102,11 +96,8 @@ Partial Public Class PrintQueueProcessor
     End Sub
 #End Region
 #Region " Fees "
-    ''' <summary>
-    ''' The active fee items of the fee structure that the public printing department gives the
-    ''' public printing instrument (both options), each formula worked out with the fee input P as
-    ''' the pages of one copy (other codes count 0), times the copies. Nothing set up costs 0.
-    ''' </summary>
+    ' The active fee items of the fee structure that the public printing department gives the public
+    ' printing instrument (both options), with P the pages of one copy (other codes 0), times the copies.
     Public Function CalculatePublicPrintingFeesForPrintJob(args As CalculatePublicPrintingFeeArgs) As Decimal
         Dim utilities As New UtilitiesProcessor(ConnectionString)
         Dim departmentId, instrumentId As Integer
@@ -128,6 +119,12 @@ Partial Public Class PrintQueueProcessor
     End Function
 #End Region
 #Region " Private Methods "
+    Private Function _Items(filter As Expression(Of Func(Of PrintQueueItemEntity, Boolean))) As List(Of PrintQueueItemEntity)
+        Using context = CreateContext()
+            Return context.PrintQueueItems.AsNoTracking().Where(filter).OrderBy(Function(i) i.PrintQueueItemId).ToList()
+        End Using
+    End Function
+
     Private Sub _Save(entity As Object)
         Using context = CreateContext()
             context.Update(entity)

@@ -1,5 +1,4 @@
 Namespace Arguments
-    ''' <summary>The vault BookVaultId and all under it (Nothing: all), into ExportPath.</summary>
     Public Class ExportBookVaultArgs
         Public Property ExportPath As String
         Public Property BookVaultId As Integer?

@@ -1,5 +1,4 @@
 Namespace Arguments
-    ''' <summary>The listing HistoricalIndexId and all under it (Nothing: all), into ExportPath.</summary>
     Public Class ExportHistoricalIndexArgs
         Public Property ExportPath As String
         Public Property HistoricalIndexId As Integer?

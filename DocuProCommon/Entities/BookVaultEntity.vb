@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A vault of the book vault; ParentId is Nothing at the top.</summary>
     Public Class BookVaultEntity
         Public Property BookVaultId As Integer
         Public Property ParentId As Integer?

@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A page of the vault ParentId; FileName is relative to resource_path.</summary>
     Public Class BookVaultImageEntity
         Public Property BookVaultId As Integer
         Public Property ParentId As Integer

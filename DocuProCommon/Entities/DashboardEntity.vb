@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>A named layout of widgets for the county, the public, or one user (UserId).</summary>
     Public Class DashboardEntity
         Public Property DashboardId As Long
         Public Property Name As String

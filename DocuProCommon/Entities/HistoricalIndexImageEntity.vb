@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A page of the listing ParentId; FileName is relative to resource_path.</summary>
     Public Class HistoricalIndexImageEntity
         Public Property HistoricalIndexId As Integer
         Public Property ParentId As Integer

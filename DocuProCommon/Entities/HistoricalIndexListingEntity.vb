@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A listing of the historical index; ParentId is Nothing at the top.</summary>
     Public Class HistoricalIndexListingEntity
         Public Property HistoricalIndexId As Integer
         Public Property ParentId As Integer?

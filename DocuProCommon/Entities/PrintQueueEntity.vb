@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>The pages a user, or a public customer (IsPublic), gathers to print at a workstation.</summary>
     Public Class PrintQueueEntity
         Public Property PrintQueueId As Integer
         Public Property UserId As Integer

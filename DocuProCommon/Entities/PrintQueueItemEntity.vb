@@ -4,7 +4,6 @@ Namespace Entities
         Public Property PrintQueueId As Integer
         Public Property DocumentId As Integer
         Public Property Pages As String
-        Public Property PageCount As Integer
         Public Property Copies As Integer = 1
         Public Property Fee As Decimal
     End Class

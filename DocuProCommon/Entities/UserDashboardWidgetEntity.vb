@@ -1,5 +1,5 @@
 Namespace Entities
-    ''' <summary>A widget placed on a dashboard, under a name; for one user, or (UserId Nothing) the dashboard's own layout.</summary>
+    ' UserId Nothing: the dashboard's own layout.
     Public Class UserDashboardWidgetEntity
         Public Property UserDashboardWidgetId As Long
         Public Property DashboardId As Long

@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>A widget that dashboards can show; only holders of ViewSecurityKeyId (a key name) see it, when set.</summary>
     Public Class WidgetEntity
         Public Property WidgetId As Integer
         Public Property WidgetCategoryId As Integer

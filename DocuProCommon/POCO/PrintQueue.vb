@@ -2,13 +2,10 @@ Namespace POCO
     Public Class PrintQueue
         Public Property PrintQueueId As Integer
         Public Property UserId As Integer
-        Public Property UserName As String
         Public Property Workstation As String
         Public Property IsPublic As Boolean
         Public Property CustomerName As String
         Public Property CreatedDate As DateTime
         Public Property IsOpen As Boolean
-        Public Property ItemCount As Integer
-        Public Property Total As Decimal
     End Class
 End Namespace

@@ -1,10 +1,7 @@
 Namespace POCO
     Public Class UserDashboardLoader
-        Public Property UserDashboardWidgetId As Long
-        Public Property DashboardId As Long
         Public Property WidgetId As Integer
         Public Property InternalKey As Integer
-        Public Property WidgetName As String
         Public Property Name As String
         Public Property Row As Integer
         Public Property Column As Integer

@@ -12,19 +12,10 @@ ALTER TABLE print_queue_items
     ADD COLUMN IF NOT EXISTS print_queue_id integer,
     ADD COLUMN IF NOT EXISTS document_id integer,
     ADD COLUMN IF NOT EXISTS pages text,
-    ADD COLUMN IF NOT EXISTS page_count integer NOT NULL DEFAULT 0,
     ADD COLUMN IF NOT EXISTS copies integer NOT NULL DEFAULT 1,
     ADD COLUMN IF NOT EXISTS fee numeric(12,2) NOT NULL DEFAULT 0;
--- Public printing fees: the fee items (formulas of the fee input P, pages) of the fee structure
--- that the public printing department gives the public printing instrument.
-CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
-ALTER TABLE department_instruments
-    ADD COLUMN IF NOT EXISTS department_id integer,
-    ADD COLUMN IF NOT EXISTS instrument_id integer,
-    ADD COLUMN IF NOT EXISTS fee_structure_id integer;
-CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
-ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS formula text, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
+-- Public printing fees read department_instruments and fee_items (0002, 0003); the fee area adds is_active too.
+ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
 
 CREATE TABLE dashboards (
     dashboard_id bigserial PRIMARY KEY,

@@ -1,16 +1,14 @@
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
-Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
 Public Class DashboardServiceTests
     Implements IClassFixture(Of DatabaseFixture)
 
-    Private ReadOnly _db As DatabaseFixture, _service As DashboardService
+    Private ReadOnly _service As DashboardService
 
     Public Sub New(db As DatabaseFixture)
-        _db = db
         _service = New DashboardService(db.ConnectionString)
     End Sub
 
@@ -18,10 +16,9 @@ Public Class DashboardServiceTests
     Public Sub Dashboards()
         Dim county As New DashboardEntity With {.Name = "County"}, mine As New DashboardEntity With {.Name = "county ", .DashboardType = DashboardTypes.User}
         Assert.Empty(_service.SaveDashboard(county))
-        Assert.Equal({"Name", "UserId"}, _service.SaveDashboard(mine).Select(Function(v) v.PropertyName))
+        Assert.Equal({"Name", "UserId"}, _service.ValidateDashboard(mine).Select(Function(v) v.PropertyName))
         mine.Name = "Mine"
         mine.UserId = 1
-        Assert.Empty(_service.ValidateDashboard(mine))
         _service.SaveDashboard(mine)
         Assert.True(_service.DoesDashboardNameExist("MINE", 0))
         Assert.Equal((2, 1), (_service.GetUserDashboardList(1, "", "").Count, _service.GetUserDashboardList(2, "", "").Count))
@@ -31,7 +28,7 @@ Public Class DashboardServiceTests
 
     <Fact>
     Public Sub Widgets()
-        _db.CreateContext().Database.ExecuteSqlRaw("INSERT INTO users (user_id, user_name) VALUES (2, 'clerk')")
+        ' User 2 holds no rights, so the two secured widgets go.
         Dim count = Function(userId As Integer?) _service.GetWidgetCategories(New DashboardCriteria With {.FilterForSecurity = True, .UserId = userId}).Sum(Function(c) c.Widgets.Count)
         Assert.Equal(count(Nothing) - 2, count(2))
         Dim widgetId = _service.GetWidgetIdFromInternalKey(4)

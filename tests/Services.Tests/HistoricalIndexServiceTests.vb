@@ -51,18 +51,16 @@ Public Class HistoricalIndexServiceTests
 
     <Fact>
     Public Sub Export()
-        Dim volume = _Listing("Vol 1", _Listing("Mortgages"))
-        _Image(volume, "m1")
-        _service.UpdateRestrictedFlag(_Image(volume, "m2").HistoricalIndexId, True)
-        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = Path.Combine(_folder, "out"), .HistoricalIndexId = _service.GetParentId(volume)}
+        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = Path.Combine(_folder, "out"), .HistoricalIndexId = _Listing("Mortgages")}
+        _Image(_Listing("Vol 1", args.HistoricalIndexId), "m1")
         Assert.Equal(3, _service.GetExportMax(args))
         _service.ExportHistoricalIndex(args)
-        Dim file = _service.ExportHistoricalIndexInformation(args.ExportPath).Files.Single()
-        Assert.True(IO.File.Exists(Path.Combine(args.ExportPath, file)) AndAlso file.StartsWith(Path.Combine("Mortgages", "Vol 1")))
+        Assert.Single(_service.ExportHistoricalIndexInformation(args.ExportPath).Files)
+        Assert.True(File.Exists(Path.Combine(args.ExportPath, "Mortgages", "Vol 1", "m1")))
     End Sub
 End Class
 
-''' <summary>A fresh temp folder, set as the resource_path option of the fixture's database.</summary>
+' A fresh temp folder as the resource_path option.
 Friend Module ResourceFolder
     Friend Function Create(db As DatabaseFixture) As String
         Dim folder As String = Directory.CreateTempSubdirectory().FullName

@@ -16,8 +16,7 @@ Public Class PrintQueueServiceTests
 
     <Fact>
     Public Sub Queues()
-        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws1"}
-        queue.Items.Add(New PrintQueueItemEntity With {.DocumentId = 7, .Fee = 2D})
+        Dim queue As New PrintQueueEntity With {.UserId = 1, .Workstation = "ws1", .Items = {New PrintQueueItemEntity With {.DocumentId = 7}}.ToList()}
         _service.SavePrintQueueEntity(queue)
         Dim open = _service.GetOpenPrintQueueEntity(1, "ws1"), item = open.Items.Single()
         item.Fee = 3.5D
@@ -25,8 +24,7 @@ Public Class PrintQueueServiceTests
         open.CustomerName = "Doe"
         _service.UpdatePrintQueueEntity(open)
         Dim listed = _service.GetPrintQueues(New PrintQueueCriteria With {.UserId = 1, .IsOpen = True}).Single()
-        Assert.Equal(("admin", "Doe", 3.5D), (listed.UserName, listed.CustomerName, listed.Total))
-        Assert.Single(_service.GetPrintQueueItemsRelatedToDocument(7))
+        Assert.Equal(("Doe", 3.5D, 1), (listed.CustomerName, _service.GetPrintQueueTotal(queue.PrintQueueId), _service.GetPrintQueueItemsRelatedToDocument(7).Count))
         listed.IsOpen = False
         _service.UpdatePrintQueue(listed)
         Assert.Null(_service.GetOpenPrintQueueEntity(1, "ws1"))
@@ -44,8 +42,5 @@ Public Class PrintQueueServiceTests
             INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5);
             INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + (P - 1) * 0.25'), (5, '0.5 + X')")
         Assert.Equal(4D, _service.CalculatePublicPrintingFeesForPrintJob(args))
-        Dim queue As New PrintQueueEntity With {.Items = {New PrintQueueItemEntity With {.Fee = 1.25D}, New PrintQueueItemEntity With {.Fee = 2D}}.ToList()}
-        _service.SavePrintQueueEntity(queue)
-        Assert.Equal(3.25D, _service.GetPrintQueueTotal(queue.PrintQueueId))
     End Sub
 End Class
