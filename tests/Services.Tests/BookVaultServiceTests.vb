@@ -1,6 +1,5 @@
 Imports System.IO
 Imports DocuProCommon.Arguments
-Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports Xunit
 
@@ -22,14 +21,12 @@ Public Class BookVaultServiceTests
 
     <Fact>
     Public Sub Items()
-        Dim image As New BookVaultImageEntity With {.ParentId = _Vault("Vault A"), .Name = "v1"}
+        Dim image As New BookVaultImageEntity With {.ParentId = _Vault("A"), .Name = "v1"}
         _service.SaveImage(image)
-        Assert.Equal(image.ParentId, _service.GetParentId(image.BookVaultId))
         _service.UpdateRemovedFlag(image.BookVaultId, True)
-        _service.UpdateBookVaultItemName(image.ParentId, "Vault B")
+        _service.UpdateBookVaultItemName(image.ParentId, "B")
         _service.UpdateRestrictedFlag(image.ParentId, True)
-        Assert.False(_service.HasActiveChildren(image.ParentId))
-        Assert.True(_service.IsNameUsed(Nothing, 0, "vault b"))
+        Assert.Equal((image.ParentId, False, True), (_service.GetParentId(image.BookVaultId).Value, _service.HasActiveChildren(image.ParentId), _service.IsNameUsed(Nothing, 0, "b")))
         _service.TruncateTables()
         Assert.Equal(0, _service.GetVaultCount() + _service.GetImagesCount())
     End Sub
@@ -43,7 +40,7 @@ Public Class BookVaultServiceTests
         Next
         Assert.Equal(2, _service.GetExportMax(args))
         _service.ExportBookVault(args)
-        _service.DeleteListingImages(New BookVaultCriteria With {.BookVaultId = args.BookVaultId.Value})
+        _service.DeleteListingImages(New DocuProCommon.Criteria.BookVaultCriteria With {.BookVaultId = args.BookVaultId.Value})
         Assert.Equal({"b1"}, Directory.GetFiles(Path.Combine(args.ExportPath, "Books")).Select(AddressOf Path.GetFileName))
         Assert.Empty(Directory.GetFiles(_folder))
     End Sub

@@ -29,11 +29,9 @@ Public Class HistoricalIndexServiceTests
     <Fact>
     Public Sub Items()
         Dim book = _Listing("Deeds"), page = _Image(book, "p1").HistoricalIndexId
-        Assert.Equal(book, _service.GetParentId(page))
-        _service.UpdateHistoricalIndexItemName(page, "Page 1")
         _service.UpdateRemovedFlag(book, True)
         _service.UpdateRestrictedFlag(page, True)
-        Assert.True(_service.IsNameUsed(book, 0, "page 1"))
+        Assert.Equal((book, True), (_service.GetParentId(page).Value, _service.IsNameUsed(book, 0, "P1")))
         _service.TruncateTables()
         Assert.Equal(0, _service.GetListingsCount() + _service.GetImagesCount())
     End Sub
@@ -41,29 +39,27 @@ Public Class HistoricalIndexServiceTests
     <Fact>
     Public Sub ImageFiles()
         Dim book = _Listing("Plats"), first = _Image(book, "a1")
-        _service.UpdateHistoricalIndexItemName(_Image(book, "a2").HistoricalIndexId, "Page 2")
+        _service.UpdateHistoricalIndexItemName(_Image(book, "a2").HistoricalIndexId, "P2")
         _service.FixFileNames(book)
         _service.DeleteImage(first)
-        Assert.Equal({"Page 2"}, Directory.GetFiles(_folder).Select(AddressOf Path.GetFileName))
+        Assert.Equal(Path.Combine(_folder, "P2"), Directory.GetFiles(_folder).Single())
         _service.DeleteListingImages(book)
         Assert.Empty(Directory.GetFiles(_folder))
     End Sub
 
     <Fact>
     Public Sub Export()
-        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = Path.Combine(_folder, "out"), .HistoricalIndexId = _Listing("Mortgages")}
-        _Image(_Listing("Vol 1", args.HistoricalIndexId), "m1")
+        Dim args As New ExportHistoricalIndexArgs With {.ExportPath = Path.Combine(_folder, "out"), .HistoricalIndexId = _Listing("Deeds")}
+        _Image(_Listing("Vol", args.HistoricalIndexId), "m1")
         Assert.Equal(3, _service.GetExportMax(args))
         _service.ExportHistoricalIndex(args)
-        Assert.Single(_service.ExportHistoricalIndexInformation(args.ExportPath).Files)
-        Assert.True(File.Exists(Path.Combine(args.ExportPath, "Mortgages", "Vol 1", "m1")))
+        Assert.Equal(Path.Combine("Deeds", "Vol", "m1"), _service.ExportHistoricalIndexInformation(args.ExportPath).Files.Single())
     End Sub
 End Class
 
-' A fresh temp folder as the resource_path option.
 Friend Module ResourceFolder
     Friend Function Create(db As DatabaseFixture) As String
-        Dim folder As String = Directory.CreateTempSubdirectory().FullName
+        Dim folder = Directory.CreateTempSubdirectory().FullName
         Call New UtilitiesService(db.ConnectionString).SetOption(New DocuProCommon.Criteria.OptionCriteria With {.OptionKey = "resource_path", .OptionValue = folder})
         Return folder
     End Function

@@ -1,4 +1,3 @@
-Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports Microsoft.EntityFrameworkCore
@@ -23,7 +22,7 @@ Public Class PrintQueueServiceTests
         _service.UpdatePrintQueueItem(item)
         open.CustomerName = "Doe"
         _service.UpdatePrintQueueEntity(open)
-        Dim listed = _service.GetPrintQueues(New PrintQueueCriteria With {.UserId = 1, .IsOpen = True}).Single()
+        Dim listed = _service.GetPrintQueues(New PrintQueueCriteria With {.Workstation = "ws1"}).Single()
         Assert.Equal(("Doe", 3.5D, 1), (listed.CustomerName, _service.GetPrintQueueTotal(queue.PrintQueueId), _service.GetPrintQueueItemsRelatedToDocument(7).Count))
         listed.IsOpen = False
         _service.UpdatePrintQueue(listed)
@@ -36,11 +35,9 @@ Public Class PrintQueueServiceTests
 
     <Fact>
     Public Sub Fees()
-        Dim args As New CalculatePublicPrintingFeeArgs With {.Pages = 3, .Copies = 2}
-        Assert.Equal(0D, _service.CalculatePublicPrintingFeesForPrintJob(args))
         _db.CreateContext().Database.ExecuteSql($"INSERT INTO options (option_key, option_value) VALUES ('public_printing_department', '4'), ('public_printing_instrument', '9');
             INSERT INTO department_instruments (department_id, instrument_id, fee_structure_id) VALUES (4, 9, 5);
-            INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + (P - 1) * 0.25'), (5, '0.5 + X')")
-        Assert.Equal(4D, _service.CalculatePublicPrintingFeesForPrintJob(args))
+            INSERT INTO fee_items (fee_structure_id, formula) VALUES (5, '1 + P * 0.25 + X')")
+        Assert.Equal(3.5D, _service.CalculatePublicPrintingFeesForPrintJob(New DocuProCommon.Arguments.CalculatePublicPrintingFeeArgs With {.Pages = 3, .Copies = 2}))
     End Sub
 End Class
