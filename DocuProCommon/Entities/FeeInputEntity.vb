@@ -1,0 +1,12 @@
+Namespace Entities
+    ''' <summary>
+    ''' A fee input with the name of the custom field that fills it.
+    ''' </summary>
+    Public Class FeeInputEntity
+        Public Property FeeInputId As Integer
+        Public Property Code As String
+        Public Property Name As String
+        Public Property CustomFieldId As Integer?
+        Public Property CustomFieldName As String
+    End Class
+End Namespace

@@ -1,0 +1,14 @@
+Imports DocuProCommon.POCO
+
+Namespace Entities
+    ''' <summary>
+    ''' A fee structure with its fee items, as carried between offices.
+    ''' </summary>
+    Public Class FeeStructureEntity
+        Public Property FeeStructureId As Integer
+        Public Property Name As String
+        Public Property Description As String
+        Public Property IsActive As Boolean
+        Public Property FeeItems As New List(Of FeeItem)
+    End Class
+End Namespace

@@ -1,0 +1,11 @@
+Namespace Entities
+    ''' <summary>
+    ''' A fee input value entered for a receipt item.
+    ''' </summary>
+    Public Class ReceiptInputEntity
+        Public Property ReceiptInputId As Integer
+        Public Property ReceiptItemId As Integer
+        Public Property FeeInputCode As String
+        Public Property Value As String
+    End Class
+End Namespace

@@ -1,0 +1,15 @@
+Namespace Entities
+    ''' <summary>
+    ''' One recorded instrument on a receipt, priced by its fee structure's fee items from the inputs entered.
+    ''' </summary>
+    Public Class ReceiptItemEntity
+        Public Property ReceiptItemId As Integer
+        Public Property ReceiptId As Integer
+        Public Property DocumentId As Integer?
+        Public Property InstrumentId As Integer?
+        Public Property FeeStructureId As Integer?
+        Public Property Description As String
+        Public Property Amount As Decimal
+        Public Property Inputs As New List(Of ReceiptInputEntity)
+    End Class
+End Namespace

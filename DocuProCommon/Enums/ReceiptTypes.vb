@@ -1,0 +1,10 @@
+Namespace Enums
+    ''' <summary>
+    ''' The kind of a receipt.
+    ''' </summary>
+    Public Enum ReceiptTypes
+        Standard = 1
+        Adjustment = 2
+        Prepaid = 3
+    End Enum
+End Namespace

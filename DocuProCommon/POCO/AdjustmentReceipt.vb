@@ -1,0 +1,20 @@
+Namespace POCO
+    ''' <summary>
+    ''' An adjustment of a receipt: posts Amount to the adjustment type's account and, with a payment type, pays it back from the cash drawer.
+    ''' </summary>
+    Public Class AdjustmentReceipt
+        Public Property ReceiptId As Integer
+        Public Property ReceiptNumber As String
+        Public Property OriginalReceiptId As Integer
+        Public Property OriginalReceiptNumber As String
+        Public Property ReceiptAdjustmentTypeId As Integer
+        Public Property PaymentTypeId As Integer?
+        Public Property CashDrawerId As Integer?
+        Public Property Amount As Decimal
+        Public Property Reference As String
+        Public Property ReceiptDate As DateTime?
+        Public Property Notes As String
+        Public Property UserId As Integer
+        Public Property IsVoid As Boolean
+    End Class
+End Namespace

@@ -1,0 +1,9 @@
+Namespace POCO
+    Public Class FeeItemAsReceiptItem
+        Public Property ReceiptItemId As Integer
+        Public Property FeeItemId As Integer
+        Public Property Description As String
+        Public Property AccountId As Integer?
+        Public Property Amount As Decimal
+    End Class
+End Namespace

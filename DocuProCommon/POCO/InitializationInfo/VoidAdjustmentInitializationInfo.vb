@@ -1,0 +1,7 @@
+Imports DocuProCommon.POCO
+
+Namespace POCO.InitializationInfo
+    Public Class VoidAdjustmentInitializationInfo
+        Public Property VoidReceipt As AdjustmentReceipt
+    End Class
+End Namespace

@@ -1,0 +1,54 @@
+Imports DocuProCommon.Entities
+Imports Microsoft.EntityFrameworkCore
+
+''' <summary>
+''' Where the documents of a receipt item go back to: one row for each receipt item.
+''' </summary>
+Partial Public Class ReceiptItemReturnToProcessor
+    Inherits ProcessorBase
+
+#Region " Constructor(s) "
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Public Sub New(connectionString As String)
+        MyBase.New(connectionString)
+    End Sub
+#End Region
+#Region " Return-Tos "
+    ''' <summary>Adds the return-to and returns its new id.</summary>
+    Public Function AddReceiptItemReturnTo(returnEntity As ReceiptItemReturnToEntity) As Integer
+        Using context = CreateContext()
+            returnEntity.ReceiptItemReturnToId = 0
+            context.ReceiptItemReturnTos.Add(returnEntity)
+            context.SaveChanges()
+            Return returnEntity.ReceiptItemReturnToId
+        End Using
+    End Function
+
+    Public Function GetByReceiptItemId(receiptItemId As Integer) As ReceiptItemReturnToEntity
+        Using context = CreateContext()
+            Return context.ReceiptItemReturnTos.AsNoTracking().FirstOrDefault(Function(r) r.ReceiptItemId = receiptItemId)
+        End Using
+    End Function
+
+    ''' <summary>Updates the return-to of the entity's receipt item.</summary>
+    Public Sub UpdateReceiptItemReturnTo(returnEntity As ReceiptItemReturnToEntity)
+        Using context = CreateContext()
+            Dim receiptItemId As Integer = returnEntity.ReceiptItemId
+            returnEntity.ReceiptItemReturnToId = context.ReceiptItemReturnTos.Where(Function(r) r.ReceiptItemId = receiptItemId).
+                Select(Function(r) r.ReceiptItemReturnToId).FirstOrDefault()
+            If returnEntity.ReceiptItemReturnToId = 0 Then Throw New InvalidOperationException($"Receipt item {receiptItemId} has no return-to.")
+            context.ReceiptItemReturnTos.Update(returnEntity)
+            context.SaveChanges()
+        End Using
+    End Sub
+
+    Public Sub DeleteReceiptItemReturnTo(receiptItemId As Integer)
+        Using context = CreateContext()
+            context.ReceiptItemReturnTos.Where(Function(r) r.ReceiptItemId = receiptItemId).ExecuteDelete()
+        End Using
+    End Sub
+#End Region
+End Class
