@@ -2,7 +2,6 @@ Namespace Arguments
     Public Class VoidAdjustmentArgs
         Public Property ReceiptId As Integer
         Public Property UserId As Integer
-        Public Property Workstation As String
         Public Property Reason As String
     End Class
 End Namespace

@@ -1,7 +1,4 @@
 Namespace Entities
-    ''' <summary>
-    ''' A fee input with the name of the custom field that fills it.
-    ''' </summary>
     Public Class FeeInputEntity
         Public Property FeeInputId As Integer
         Public Property Code As String

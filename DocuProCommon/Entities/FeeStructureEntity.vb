@@ -1,9 +1,6 @@
 Imports DocuProCommon.POCO
 
 Namespace Entities
-    ''' <summary>
-    ''' A fee structure with its fee items, as carried between offices.
-    ''' </summary>
     Public Class FeeStructureEntity
         Public Property FeeStructureId As Integer
         Public Property Name As String

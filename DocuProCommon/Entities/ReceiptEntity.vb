@@ -1,9 +1,7 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>
-    ''' A receipt with its items (one per recorded instrument) and its transactions (payments and revenue postings).
-    ''' </summary>
+    ''' <summary>A receipt with its items (one per recorded instrument) and its transactions (payments and revenue postings).</summary>
     Public Class ReceiptEntity
         Public Property ReceiptId As Integer
         Public Property ReceiptNumber As String
@@ -17,7 +15,6 @@ Namespace Entities
         Public Property ReceiptAdjustmentTypeId As Integer?
         Public Property Total As Decimal
         Public Property IsVoid As Boolean
-        Public Property Notes As String
         Public Property Items As New List(Of ReceiptItemEntity)
         Public Property Transactions As New List(Of ReceiptTransactionEntity)
     End Class

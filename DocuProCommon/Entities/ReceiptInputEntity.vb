@@ -1,7 +1,4 @@
 Namespace Entities
-    ''' <summary>
-    ''' A fee input value entered for a receipt item.
-    ''' </summary>
     Public Class ReceiptInputEntity
         Public Property ReceiptInputId As Integer
         Public Property ReceiptItemId As Integer

@@ -1,7 +1,4 @@
 Namespace Entities
-    ''' <summary>
-    ''' One recorded instrument on a receipt, priced by its fee structure's fee items from the inputs entered.
-    ''' </summary>
     Public Class ReceiptItemEntity
         Public Property ReceiptItemId As Integer
         Public Property ReceiptId As Integer

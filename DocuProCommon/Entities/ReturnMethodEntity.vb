@@ -1,7 +1,4 @@
 Namespace Entities
-    ''' <summary>
-    ''' How recorded documents of a source go back; PrintReturn says whether a return sheet is printed.
-    ''' </summary>
     Public Class ReturnMethodEntity
         Public Property ReturnMethodId As Integer
         Public Property SourceId As Integer

@@ -1,7 +1,4 @@
 Namespace Enums
-    ''' <summary>
-    ''' The kind of a receipt.
-    ''' </summary>
     Public Enum ReceiptTypes
         Standard = 1
         Adjustment = 2

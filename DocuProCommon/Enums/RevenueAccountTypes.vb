@@ -1,7 +1,4 @@
 Namespace Enums
-    ''' <summary>
-    ''' The accounts a list of accounts holds.
-    ''' </summary>
     Public Enum RevenueAccountTypes
         All = 0
         RevenueAccounts = 1

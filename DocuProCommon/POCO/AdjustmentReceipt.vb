@@ -1,7 +1,5 @@
 Namespace POCO
-    ''' <summary>
-    ''' An adjustment of a receipt: posts Amount to the adjustment type's account and, with a payment type, pays it back from the cash drawer.
-    ''' </summary>
+    ''' <summary>An adjustment of a receipt: posts Amount to the adjustment type's account and, with a payment type, pays it back from the cash drawer.</summary>
     Public Class AdjustmentReceipt
         Public Property ReceiptId As Integer
         Public Property ReceiptNumber As String
@@ -13,8 +11,6 @@ Namespace POCO
         Public Property Amount As Decimal
         Public Property Reference As String
         Public Property ReceiptDate As DateTime?
-        Public Property Notes As String
-        Public Property UserId As Integer
         Public Property IsVoid As Boolean
     End Class
 End Namespace

@@ -3,7 +3,6 @@ Namespace POCO
         Public Property ReceiptItemId As Integer
         Public Property FeeItemId As Integer
         Public Property Description As String
-        Public Property AccountId As Integer?
         Public Property Amount As Decimal
     End Class
 End Namespace

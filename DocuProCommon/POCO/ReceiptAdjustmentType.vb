@@ -1,7 +1,4 @@
 Namespace POCO
-    ''' <summary>
-    ''' A reason to adjust a receipt: the revenue account it posts to, and the refund payment type it pays back by.
-    ''' </summary>
     Public Class ReceiptAdjustmentType
         Public Property ReceiptAdjustmentTypeId As Integer
         Public Property Name As String

@@ -7,7 +7,6 @@ Namespace POCO
         Public Property ReceiptType As ReceiptTypes
         Public Property ReceiptDate As DateTime?
         Public Property UserName As String
-        Public Property Workstation As String
         Public Property Total As Decimal
         Public Property IsVoid As Boolean
     End Class

@@ -3,7 +3,6 @@ Imports DocuProCommon.Enums
 Namespace POCO
     Public Class VoidTransactionInfo
         Public Property ReceiptTransactionId As Integer
-        Public Property ReceiptId As Integer
         Public Property TransactionType As ReceiptTransactionTypes
         Public Property Description As String
         Public Property Amount As Decimal

@@ -20,8 +20,8 @@ Partial Public Class DocuProContext
     Public Property ReceiptAdjustmentTypes As DbSet(Of ReceiptAdjustmentType)
     Public Property CustomFieldGroups As DbSet(Of CustomFieldGroup)
     Public Property CustomFields As DbSet(Of CustomField)
-    Public Property Sources As DbSet(Of SourceEntity)
-    Public Property ReturnMethods As DbSet(Of ReturnMethodEntity)
+    Public Property Sources As DbSet(Of DocumentSource)
+    Public Property ReturnMethods As DbSet(Of DocumentReturnMethod)
     Public Property ReceiptItemReturnTos As DbSet(Of ReceiptItemReturnToEntity)
     Public Property ReportDefinitions As DbSet(Of ReportDefinition)
 #End Region
@@ -37,8 +37,8 @@ Partial Public Class DocuProContext
         modelBuilder.Entity(Of EventLogReceiptDetailsEntity)().HasKey(Function(x) x.EventLogReceiptDetailId)
         modelBuilder.Entity(Of FeeStructure)().HasMany(Function(x) x.FeeItems).WithOne().HasForeignKey(Function(x) x.FeeStructureId)
         modelBuilder.Entity(Of CustomFieldGroup)().HasMany(Function(x) x.Fields).WithOne().HasForeignKey(Function(x) x.CustomFieldGroupId)
-        modelBuilder.Entity(Of SourceEntity)().HasKey(Function(x) x.SourceId)
-        modelBuilder.Entity(Of ReturnMethodEntity)().HasKey(Function(x) x.ReturnMethodId)
+        modelBuilder.Entity(Of DocumentSource)().HasKey(Function(x) x.SourceId)
+        modelBuilder.Entity(Of DocumentReturnMethod)().HasKey(Function(x) x.ReturnMethodId)
         modelBuilder.Entity(Of ReceiptItemReturnToEntity)().HasKey(Function(x) x.ReceiptItemReturnToId)
     End Sub
 End Class

@@ -113,9 +113,9 @@ Public Class ReceiptServiceTests
         Assert.Equal(0, info.FeeInputInputInitializationInfo.CustomFields.First().Value)
         _SaveReceipt(used.FeeStructureId, "2")
         Dim result = _service.DeleteFeeStructure(used.FeeStructureId)
-        Assert.True(result.WasMadeInactive)
+        Assert.True(result.MadeInactive)
         Assert.Contains("inactive", result.Message)
-        Assert.True(_service.DeleteFeeStructure(unused.FeeStructureId).WasDeleted)
+        Assert.True(_service.DeleteFeeStructure(unused.FeeStructureId).Deleted)
         Assert.DoesNotContain(_service.GetFeeStructuresForDropDown(False, Nothing), Function(i) i.Value = used.FeeStructureId)
     End Sub
 
@@ -189,8 +189,8 @@ Public Class ReceiptServiceTests
         Dim receipt = _SaveReceipt(_AddFeeStructure("Drawer use", _AddAccount("Drawer fees")).FeeStructureId, "1")
         receipt.Transactions.Single(Function(t) t.TransactionType = ReceiptTransactionTypes.Payment).CashDrawerId = front.CashDrawerId
         _service.UpdateReceipt(receipt)
-        Assert.True(_service.DeleteCashDrawer(front.CashDrawerId).WasMadeInactive)
-        Assert.True(_service.DeleteCashDrawer(back.CashDrawerId).WasDeleted)
+        Assert.True(_service.DeleteCashDrawer(front.CashDrawerId).MadeInactive)
+        Assert.True(_service.DeleteCashDrawer(back.CashDrawerId).Deleted)
         Assert.Empty(_service.GetCashDrawers(New CashDrawerCriteria()).Where(Function(c) c.Name = "Front"))
         Assert.False(_service.GetCashDrawers(New CashDrawerCriteria With {.IncludeInactive = True}).Single(Function(c) c.Name = "Front").IsActive)
     End Sub
@@ -260,11 +260,11 @@ Public Class ReceiptServiceTests
         Using context = _db.CreateContext()
             context.ReportDefinitions.AddRange(New ReportDefinition With {.Name = "Receipt A", .IsCustomReceipt = True, .IsActive = True},
                                                New ReportDefinition With {.Name = "Receipt old", .IsCustomReceipt = True, .IsActive = False})
-            Dim source As New SourceEntity With {.Name = "Title company"}
+            Dim source As New DocumentSource With {.Name = "Title company"}
             context.Sources.Add(source)
             context.SaveChanges()
-            context.ReturnMethods.AddRange(New ReturnMethodEntity With {.SourceId = source.SourceId, .Name = "Mail", .PrintReturn = True},
-                                           New ReturnMethodEntity With {.SourceId = source.SourceId, .Name = "Pick up"})
+            context.ReturnMethods.AddRange(New DocumentReturnMethod With {.SourceId = source.SourceId, .Name = "Mail", .PrintReturn = True},
+                                           New DocumentReturnMethod With {.SourceId = source.SourceId, .Name = "Pick up"})
             context.CustomFieldGroups.Add(New CustomFieldGroup With {.Name = "Vitals"})
             context.SaveChanges()
         End Using
