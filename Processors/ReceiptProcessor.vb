@@ -51,21 +51,21 @@ Partial Public Class ReceiptProcessor
             Using transaction = context.Database.BeginTransaction()
                 If String.IsNullOrWhiteSpace(receipt.ReceiptNumber) Then receipt.ReceiptNumber = _NextReceiptNumber(context)
                 If Not receipt.ReceiptDate.HasValue Then receipt.ReceiptDate = Now
-                Dim fees As New List(Of (Item As ReceiptItemEntity, Fee As ReceiptItemFee))
                 receipt.Transactions.RemoveAll(Function(t) t.FeeItemId.HasValue)
                 For Each item In receipt.Items
                     item.Inputs.ForEach(Sub(i) i.ReceiptInputId = 0)
+                    item.Fees.ForEach(Sub(f) f.ReceiptItemFeeId = 0)
                     If Not item.FeeStructureId.HasValue Then Continue For
                     Dim structureId As Integer = item.FeeStructureId.Value
                     Dim values = item.Inputs.GroupBy(Function(i) i.FeeInputCode.ToUpperInvariant()).ToDictionary(Function(g) g.Key, Function(g) g.Last().Value)
-                    item.Amount = 0
+                    item.Fees.Clear()
                     For Each feeItem In context.FeeItems.Where(Function(f) f.FeeStructureId = structureId AndAlso f.IsActive).OrderBy(Function(f) f.SortOrder).ToList()
                         Dim amount As Decimal = _EvaluateFormula(feeItem.Formula, values)
-                        item.Amount += amount
-                        fees.Add((item, New ReceiptItemFee With {.FeeItemId = feeItem.FeeItemId, .Amount = amount}))
+                        item.Fees.Add(New FeeItemAsReceiptItem With {.FeeItemId = feeItem.FeeItemId, .Description = feeItem.Description, .Amount = amount})
                         If feeItem.AccountId.HasValue AndAlso amount <> 0 Then receipt.Transactions.Add(New ReceiptTransactionEntity With {
                             .TransactionType = ReceiptTransactionTypes.Revenue, .AccountId = feeItem.AccountId, .FeeItemId = feeItem.FeeItemId, .PoaId = receipt.PoaId, .Amount = amount})
                     Next
+                    item.Amount = item.Fees.Sum(Function(f) f.Amount)
                 Next
                 receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
                 For Each receiptTransaction In receipt.Transactions
@@ -85,11 +85,6 @@ Partial Public Class ReceiptProcessor
                     context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId AndAlso Not transactionIds.Contains(t.ReceiptTransactionId)).ExecuteDelete()
                     context.Receipts.Update(receipt)
                 End If
-                context.SaveChanges()
-                For Each fee In fees
-                    fee.Fee.ReceiptItemId = fee.Item.ReceiptItemId
-                    context.ReceiptItemFees.Add(fee.Fee)
-                Next
                 context.SaveChanges()
                 transaction.Commit()
             End Using
@@ -157,14 +152,9 @@ Partial Public Class ReceiptProcessor
         Return _Read(Function(c) c.ReceiptItems.AsNoTracking().Include(Function(i) i.Inputs).Where(Function(i) i.ReceiptId = receiptId).OrderBy(Function(i) i.ReceiptItemId).ToList())
     End Function
 
-    ''' <summary>Each fee charged on the receipt's items, as a line of its own.</summary>
     Public Function GetFeeItemsToBeViewedAsReceiptLineItems(receiptId As Integer) As List(Of FeeItemAsReceiptItem)
-        Return _Read(Function(c) (From item In c.ReceiptItems Where item.ReceiptId = receiptId
-                                  Join fee In c.ReceiptItemFees On fee.ReceiptItemId Equals item.ReceiptItemId
-                                  Join feeItem In c.FeeItems On feeItem.FeeItemId Equals fee.FeeItemId
-                                  Order By item.ReceiptItemId, feeItem.SortOrder
-                                  Select New FeeItemAsReceiptItem With {.ReceiptItemId = item.ReceiptItemId, .FeeItemId = feeItem.FeeItemId,
-                                      .Description = feeItem.Description, .Amount = fee.Amount}).ToList())
+        Return _Read(Function(c) c.ReceiptItemFees.AsNoTracking().Where(Function(f) c.ReceiptItems.Any(Function(i) i.ReceiptItemId = f.ReceiptItemId AndAlso i.ReceiptId = receiptId)).
+            OrderBy(Function(f) f.ReceiptItemId).ThenBy(Function(f) f.ReceiptItemFeeId).ToList())
     End Function
 
     Public Function GetReceiptReportFeeItems(receiptID As Integer) As List(Of ReceiptFeeItemBreakdown)

@@ -1,3 +1,5 @@
+Imports DocuProCommon.POCO
+
 Namespace Entities
     Public Class ReceiptItemEntity
         Public Property ReceiptItemId As Integer
@@ -8,5 +10,6 @@ Namespace Entities
         Public Property Description As String
         Public Property Amount As Decimal
         Public Property Inputs As New List(Of ReceiptInputEntity)
+        Public Property Fees As New List(Of FeeItemAsReceiptItem)
     End Class
 End Namespace

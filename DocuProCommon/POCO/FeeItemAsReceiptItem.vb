@@ -1,5 +1,7 @@
 Namespace POCO
+    ''' <summary>What one fee item charged on a receipt item, as the receipt shows it.</summary>
     Public Class FeeItemAsReceiptItem
+        Public Property ReceiptItemFeeId As Integer
         Public Property ReceiptItemId As Integer
         Public Property FeeItemId As Integer
         Public Property Description As String

@@ -8,14 +8,6 @@ Namespace Data
         Public Property IsActive As Boolean
     End Class
 
-    ''' <summary>The amount one fee item charged on a receipt item.</summary>
-    Public Class ReceiptItemFee
-        Public Property ReceiptItemFeeId As Integer
-        Public Property ReceiptItemId As Integer
-        Public Property FeeItemId As Integer
-        Public Property Amount As Decimal
-    End Class
-
     Public Class ReportDefinition
         Public Property ReportDefinitionId As Integer
         Public Property Name As String

@@ -37,7 +37,8 @@ ALTER TABLE custom_fields ADD COLUMN IF NOT EXISTS custom_field_group_id integer
 -- Receipt numbers come from this sequence; a deleted receipt may give its number back.
 CREATE SEQUENCE receipt_number_seq;
 CREATE TABLE receipt_inputs (receipt_input_id serial PRIMARY KEY, receipt_item_id integer NOT NULL, fee_input_code text NOT NULL, value text);
-CREATE TABLE receipt_item_fees (receipt_item_fee_id serial PRIMARY KEY, receipt_item_id integer NOT NULL, fee_item_id integer NOT NULL, amount numeric(12,2) NOT NULL);
+CREATE TABLE receipt_item_fees (receipt_item_fee_id serial PRIMARY KEY, receipt_item_id integer NOT NULL, fee_item_id integer NOT NULL, description text,
+    amount numeric(12,2) NOT NULL);
 CREATE TABLE payment_types (payment_type_id serial PRIMARY KEY, name text NOT NULL, is_cash boolean NOT NULL DEFAULT false,
     is_reference_required boolean NOT NULL DEFAULT false, is_refund boolean NOT NULL DEFAULT false, is_active boolean NOT NULL DEFAULT true);
 CREATE TABLE cash_drawers (cash_drawer_id serial PRIMARY KEY, name text NOT NULL, is_active boolean NOT NULL DEFAULT true);
