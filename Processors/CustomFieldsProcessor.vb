@@ -4,8 +4,8 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 ''' <summary>
-''' Custom field groups and their fields: the extra values an office keeps, which fee inputs can
-''' take their values from.
+''' Custom field groups and their fields: extra values an office keeps, which fee inputs can take
+''' their values from.
 ''' </summary>
 Partial Public Class CustomFieldsProcessor
     Inherits ProcessorBase
@@ -23,37 +23,28 @@ Partial Public Class CustomFieldsProcessor
     Private Shared ReadOnly _dataTypes As String() = {"Text", "Number", "Date", "Yes/No"}
 #End Region
 #Region " Custom Fields "
-    ''' <summary>
-    ''' Saves the group with the fields it holds; fields it no longer holds are deleted, unless a
-    ''' fee input uses them.
-    ''' </summary>
+    ''' <summary>Saves the group with its fields; fields it no longer holds are deleted, unless a fee input uses them.</summary>
     Public Function SaveCustomFieldGroup(fieldGroup As CustomFieldGroup, doValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
-            Dim groupId As Integer = fieldGroup.CustomFieldGroupId
+            Dim groupId As Integer = fieldGroup.CustomFieldGroupId, name As String = If(fieldGroup.Name, String.Empty).Trim()
             Dim keptIds = fieldGroup.Fields.Select(Function(f) f.CustomFieldId).ToList()
-            Dim droppedIds = context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId AndAlso groupId <> 0 AndAlso Not keptIds.Contains(f.CustomFieldId)).
-                Select(Function(f) f.CustomFieldId).ToList()
+            Dim droppedIds = context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId AndAlso Not keptIds.Contains(f.CustomFieldId)).Select(Function(f) f.CustomFieldId).ToList()
+            Dim items As New List(Of ValidationItem)
             If doValidation Then
-                Dim items As New List(Of ValidationItem)
-                Dim lowerName As String = If(fieldGroup.Name, String.Empty).Trim().ToLowerInvariant()
-                If lowerName.Length = 0 Then
-                    items.Add(New ValidationItem("Name", "The name is required."))
-                ElseIf context.CustomFieldGroups.Any(Function(g) g.CustomFieldGroupId <> groupId AndAlso g.Name.ToLower() = lowerName) Then
-                    items.Add(New ValidationItem("Name", $"Another custom field group is named {fieldGroup.Name.Trim()}."))
+                If name.Length = 0 OrElse context.CustomFieldGroups.Any(Function(g) g.CustomFieldGroupId <> groupId AndAlso g.Name.ToLower() = name.ToLower()) Then
+                    items.Add(New ValidationItem("Name", "The name is required and must differ from the other groups'."))
                 End If
                 For Each field In fieldGroup.Fields
                     Dim others = fieldGroup.Fields.Where(Function(f) f IsNot field)
                     items.AddRange(ValidateCustomField(field, others.Select(Function(f) f.Name).ToList(), others.Select(Function(f) f.SortOrder).ToList()))
                 Next
-                For Each droppedId In droppedIds
-                    items.AddRange(CanDeleteCustomField(droppedId))
-                Next
+                items.AddRange(droppedIds.SelectMany(Function(id) CanDeleteCustomField(id)))
                 If items.Count > 0 Then Return items
             End If
             context.CustomFields.Where(Function(f) droppedIds.Contains(f.CustomFieldId)).ExecuteDelete()
             If groupId = 0 Then context.CustomFieldGroups.Add(fieldGroup) Else context.CustomFieldGroups.Update(fieldGroup)
             context.SaveChanges()
-            Return New List(Of ValidationItem)
+            Return items
         End Using
     End Function
 
@@ -69,17 +60,15 @@ Partial Public Class CustomFieldsProcessor
     Public Sub DeleteCustomFieldGroup(fieldGroup As CustomFieldGroup)
         Using context = CreateContext()
             Dim groupId As Integer = fieldGroup.CustomFieldGroupId
-            Dim fieldIds = context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId).Select(Function(f) f.CustomFieldId).ToList()
-            For Each feeInput In context.FeeInputs.Where(Function(f) f.CustomFieldId.HasValue AndAlso fieldIds.Contains(f.CustomFieldId.Value)).ToList()
-                feeInput.CustomFieldId = Nothing
-            Next
+            Dim fields = context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId)
+            context.FeeInputs.Where(Function(f) fields.Any(Function(x) x.CustomFieldId = f.CustomFieldId)).ToList().ForEach(Sub(f) f.CustomFieldId = Nothing)
             context.SaveChanges()
-            context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId).ExecuteDelete()
+            fields.ExecuteDelete()
             context.CustomFieldGroups.Where(Function(g) g.CustomFieldGroupId = groupId).ExecuteDelete()
         End Using
     End Sub
 
-    ''' <summary>A custom field that a fee input takes its value from cannot be deleted.</summary>
+    ''' <summary>A field that a fee input takes its value from cannot be deleted.</summary>
     Public Function CanDeleteCustomField(customFieldId As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             Return context.FeeInputs.Where(Function(f) f.CustomFieldId = customFieldId).Select(Function(f) f.Code).ToList().
@@ -90,10 +79,9 @@ Partial Public Class CustomFieldsProcessor
     ''' <summary>A field needs a name and a known data type; its name and sort order differ from the others given.</summary>
     Public Function ValidateCustomField(customField As CustomField, otherFieldsList As List(Of String), otherSortList As List(Of Integer)) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(customField.Name) Then
-            items.Add(New ValidationItem("Name", "The field name is required."))
-        ElseIf otherFieldsList.Any(Function(n) String.Equals(n?.Trim(), customField.Name.Trim(), StringComparison.OrdinalIgnoreCase)) Then
-            items.Add(New ValidationItem("Name", $"Another field is named {customField.Name.Trim()}."))
+        Dim name As String = If(customField.Name, String.Empty).Trim()
+        If name.Length = 0 OrElse otherFieldsList.Any(Function(n) String.Equals(n?.Trim(), name, StringComparison.OrdinalIgnoreCase)) Then
+            items.Add(New ValidationItem("Name", "The field name is required and must differ from the others."))
         End If
         If Not _dataTypes.Contains(customField.DataType) Then items.Add(New ValidationItem("DataType", "The data type is not known."))
         If otherSortList.Contains(customField.SortOrder) Then items.Add(New ValidationItem("SortOrder", $"Another field has the sort order {customField.SortOrder}."))
@@ -101,9 +89,7 @@ Partial Public Class CustomFieldsProcessor
     End Function
 
     Public Function GetFieldDataTypes(includeBlankFirstItem As Boolean) As List(Of StringValueComboBoxItem)
-        Dim items = _dataTypes.Select(Function(t) New StringValueComboBoxItem(t, t)).ToList()
-        If includeBlankFirstItem Then items.Insert(0, New StringValueComboBoxItem(String.Empty, String.Empty))
-        Return items
+        Return If(includeBlankFirstItem, {String.Empty}, {}).Concat(_dataTypes).Select(Function(t) New StringValueComboBoxItem(t, t)).ToList()
     End Function
 #End Region
 End Class

@@ -17,10 +17,8 @@ Partial Public Class ReceiptItemReturnToProcessor
     End Sub
 #End Region
 #Region " Return-Tos "
-    ''' <summary>Adds the return-to and returns its new id.</summary>
     Public Function AddReceiptItemReturnTo(returnEntity As ReceiptItemReturnToEntity) As Integer
         Using context = CreateContext()
-            returnEntity.ReceiptItemReturnToId = 0
             context.ReceiptItemReturnTos.Add(returnEntity)
             context.SaveChanges()
             Return returnEntity.ReceiptItemReturnToId
@@ -33,13 +31,11 @@ Partial Public Class ReceiptItemReturnToProcessor
         End Using
     End Function
 
-    ''' <summary>Updates the return-to of the entity's receipt item.</summary>
+    ''' <summary>Updates the return-to of the entity's receipt item; it fails when that item has none.</summary>
     Public Sub UpdateReceiptItemReturnTo(returnEntity As ReceiptItemReturnToEntity)
         Using context = CreateContext()
-            Dim receiptItemId As Integer = returnEntity.ReceiptItemId
-            returnEntity.ReceiptItemReturnToId = context.ReceiptItemReturnTos.Where(Function(r) r.ReceiptItemId = receiptItemId).
-                Select(Function(r) r.ReceiptItemReturnToId).FirstOrDefault()
-            If returnEntity.ReceiptItemReturnToId = 0 Then Throw New InvalidOperationException($"Receipt item {receiptItemId} has no return-to.")
+            returnEntity.ReceiptItemReturnToId = context.ReceiptItemReturnTos.Where(Function(r) r.ReceiptItemId = returnEntity.ReceiptItemId).
+                Select(Function(r) r.ReceiptItemReturnToId).Single()
             context.ReceiptItemReturnTos.Update(returnEntity)
             context.SaveChanges()
         End Using
