@@ -268,7 +268,7 @@ Partial Public Class ReceiptProcessor
 
     Public Sub UpdateFeeItemActiveStatus(feeItemId As Integer, isActive As Boolean)
         Using context = CreateContext()
-            context.FeeItems.Find(feeItemId).IsActive = isActive
+            context.FeeItems.Single(Function(f) f.FeeItemId = feeItemId).IsActive = isActive
             context.SaveChanges()
         End Using
     End Sub
@@ -435,7 +435,7 @@ Partial Public Class ReceiptProcessor
     Public Function GetAccountsWithAdjustmentsOnlySummary(criteria As TransactionCriteria) As List(Of RevenueAccountAdjustmentReportItem)
         Dim names = _Read(Function(c) c.Accounts.ToDictionary(Function(a) a.AccountId, Function(a) a.Name))
         Return _GetPostings(criteria).GroupBy(Function(p) p.AccountId).Where(Function(g) g.All(Function(p) p.IsAdjustment)).
-            Select(Function(g) New RevenueAccountAdjustmentReportItem With {.AccountId = g.Key, .AccountName = names(g.Key), .AdjustmentTotal = g.Sum(Function(p) p.Amount)}).
+            Select(Function(g) New RevenueAccountAdjustmentReportItem With {.AccountId = g.Key, .AccountName = names.GetValueOrDefault(g.Key), .AdjustmentTotal = g.Sum(Function(p) p.Amount)}).
             OrderBy(Function(i) i.AccountName).ToList()
     End Function
 
@@ -547,10 +547,10 @@ Partial Public Class ReceiptProcessor
     ''' <summary>Revenue postings that are not void, in the criteria's period and of its user.</summary>
     Private Function _GetPostings(criteria As TransactionCriteria) As List(Of (AccountId As Integer, Amount As Decimal, IsAdjustment As Boolean))
         Dim startDate As DateTime = If(criteria.StartDate, DateTime.MinValue), endDate As DateTime = If(criteria.EndDate, DateTime.MaxValue)
-        Dim userId As Integer? = criteria.UserId
+        Dim anyUser As Boolean = Not criteria.UserId.HasValue, userId As Integer = criteria.UserId.GetValueOrDefault()
         Return _Read(Function(c) (From t In c.ReceiptTransactions Join r In c.Receipts On r.ReceiptId Equals t.ReceiptId
                                   Where t.TransactionType = ReceiptTransactionTypes.Revenue AndAlso Not t.IsVoid AndAlso t.AccountId.HasValue AndAlso
-                                      t.TransactionDate >= startDate AndAlso t.TransactionDate <= endDate AndAlso (userId Is Nothing OrElse t.UserId = userId)
+                                      t.TransactionDate >= startDate AndAlso t.TransactionDate <= endDate AndAlso (anyUser OrElse t.UserId = userId)
                                   Select t.AccountId, t.Amount, r.ReceiptType).ToList()).
             Select(Function(x) (x.AccountId.Value, x.Amount, x.ReceiptType = ReceiptTypes.Adjustment)).ToList()
     End Function
