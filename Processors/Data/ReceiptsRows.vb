@@ -2,7 +2,6 @@
 Namespace Data
     Public Class Account
         Public Property AccountId As Integer
-        Public Property AccountNumber As String
         Public Property Name As String
         Public Property AccountType As DocuProCommon.Enums.RevenueAccountTypes
         Public Property IsActive As Boolean

@@ -18,7 +18,7 @@ ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer, ADD COL
 CREATE TABLE IF NOT EXISTS fee_inputs (fee_input_id serial PRIMARY KEY);
 ALTER TABLE fee_inputs ADD COLUMN IF NOT EXISTS code text, ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS custom_field_id integer;
 CREATE TABLE IF NOT EXISTS accounts (account_id serial PRIMARY KEY);
-ALTER TABLE accounts ADD COLUMN IF NOT EXISTS account_number text, ADD COLUMN IF NOT EXISTS name text,
+ALTER TABLE accounts ADD COLUMN IF NOT EXISTS name text,
     ADD COLUMN IF NOT EXISTS account_type integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
 CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
 ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
