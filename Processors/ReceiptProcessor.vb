@@ -69,22 +69,18 @@ Partial Public Class ReceiptProcessor
                 Next
                 receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
                 For Each receiptTransaction In receipt.Transactions
+                    receiptTransaction.ReceiptTransactionId = 0
                     If receiptTransaction.TransactionDate = Nothing Then receiptTransaction.TransactionDate = receipt.ReceiptDate.Value
                     If receiptTransaction.UserId = 0 Then receiptTransaction.UserId = receipt.UserId
                 Next
-                If receipt.ReceiptId = 0 Then
-                    context.Receipts.Add(receipt)
-                Else
-                    ' Rows the receipt no longer holds go; inputs and fees are written anew.
-                    Dim receiptId As Integer = receipt.ReceiptId
-                    Dim itemIds = receipt.Items.Select(Function(i) i.ReceiptItemId).ToList()
-                    Dim transactionIds = receipt.Transactions.Select(Function(t) t.ReceiptTransactionId).ToList()
-                    _DeleteItemRows(context, context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptId AndAlso Not itemIds.Contains(i.ReceiptItemId)).Select(Function(i) i.ReceiptItemId).ToList())
-                    context.ReceiptInputs.Where(Function(i) itemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
-                    context.ReceiptItemFees.Where(Function(f) itemIds.Contains(f.ReceiptItemId)).ExecuteDelete()
-                    context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId AndAlso Not transactionIds.Contains(t.ReceiptTransactionId)).ExecuteDelete()
-                    context.Receipts.Update(receipt)
-                End If
+                ' Items keep their ids (return-tos hang on them); the rest of a saved receipt is written anew.
+                Dim receiptId As Integer = receipt.ReceiptId
+                Dim itemIds = receipt.Items.Select(Function(i) i.ReceiptItemId).ToList()
+                _DeleteItemRows(context, context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptId AndAlso Not itemIds.Contains(i.ReceiptItemId)).Select(Function(i) i.ReceiptItemId).ToList())
+                context.ReceiptInputs.Where(Function(i) itemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
+                context.ReceiptItemFees.Where(Function(f) itemIds.Contains(f.ReceiptItemId)).ExecuteDelete()
+                context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId).ExecuteDelete()
+                context.Receipts.Update(receipt)
                 context.SaveChanges()
                 transaction.Commit()
             End Using
@@ -129,13 +125,10 @@ Partial Public Class ReceiptProcessor
 #End Region
 #Region " Receipt Contents "
     Public Function GetReceiptTransactionsInfo(receiptId As Integer) As List(Of VoidTransactionInfo)
-        Using context = CreateContext()
-            Dim payments = context.PaymentTypes.ToDictionary(Function(p) p.PaymentTypeId, Function(p) p.Name)
-            Dim accounts = context.Accounts.ToDictionary(Function(a) a.AccountId, Function(a) a.Name)
-            Return context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId).OrderBy(Function(t) t.ReceiptTransactionId).AsEnumerable().
-                Select(Function(t) New VoidTransactionInfo With {.ReceiptTransactionId = t.ReceiptTransactionId, .TransactionType = t.TransactionType, .Amount = t.Amount,
-                    .IsVoid = t.IsVoid, .Description = If(t.PaymentTypeId.HasValue, payments(t.PaymentTypeId.Value), accounts.GetValueOrDefault(t.AccountId.GetValueOrDefault()))}).ToList()
-        End Using
+        Return _Read(Function(c) c.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId).OrderBy(Function(t) t.ReceiptTransactionId).Select(Function(t) New VoidTransactionInfo With {
+            .ReceiptTransactionId = t.ReceiptTransactionId, .TransactionType = t.TransactionType, .Amount = t.Amount, .IsVoid = t.IsVoid,
+            .Description = If(c.PaymentTypes.Where(Function(p) p.PaymentTypeId = t.PaymentTypeId).Select(Function(p) p.Name).FirstOrDefault(),
+                              c.Accounts.Where(Function(a) a.AccountId = t.AccountId).Select(Function(a) a.Name).FirstOrDefault())}).ToList())
     End Function
 
     Public Function GetSupportReceiptDetails(receiptId As Long) As SupportReceiptDetailsGridItem
