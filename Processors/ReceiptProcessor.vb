@@ -569,7 +569,7 @@ Partial Public Class ReceiptProcessor
             Try
                 If String.IsNullOrWhiteSpace(feeItem.Formula) Then Throw New SyntaxErrorException()
                 _EvaluateFormula(feeItem.Formula, knownCodes.ToDictionary(Function(c) c, Function(c) "1"))
-            Catch ex As Exception When TypeOf ex Is EvaluateException OrElse TypeOf ex Is SyntaxErrorException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+            Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
                 items.Add(New ValidationItem("Formula", "The formula is missing or cannot be worked out."))
             End Try
         End If
