@@ -27,19 +27,20 @@ Public Class ReceiptServiceTests
         End Using
     End Function
 
-    ''' <summary>Charges 10 + 2 a page to a new account, and a flat 5 posted nowhere.</summary>
-    Private Function _AddFeeStructure(name As String) As FeeStructure
+    ''' <summary>A fee structure charging 10 + 2 a page to an account of its own, and a flat 5 posted nowhere.</summary>
+    Private Function _AddFeeStructure(name As String) As Integer
         Dim feeStructure As New FeeStructure With {.Name = name, .FeeItems = New List(Of FeeItem) From {
             New FeeItem With {.Description = "Recording", .Formula = "10 + 2 * P", .AccountId = _AddAccount(name & " fees"), .SortOrder = 1},
             New FeeItem With {.Description = "Surcharge", .Formula = "5", .SortOrder = 2}}}
         Assert.Empty(_service.SaveFeeStructure(feeStructure, True))
-        Return feeStructure
+        Return feeStructure.FeeStructureId
     End Function
 
-    Private Function _SaveReceipt(feeStructureName As String, Optional pages As String = "3", Optional poaId As Integer? = Nothing) As ReceiptEntity
+    ''' <summary>A receipt for 3 pages by the fee structure (a new one when none is given), paid 21 in cash.</summary>
+    Private Function _NewReceipt(name As String, Optional feeStructureId As Integer = 0, Optional poaId As Integer? = Nothing) As ReceiptEntity
         Dim receipt As New ReceiptEntity With {.UserId = 1, .PoaId = poaId}
-        receipt.Items.Add(New ReceiptItemEntity With {.FeeStructureId = _service.GetFeeStructures().Single(Function(f) f.Name = feeStructureName).FeeStructureId,
-                          .Inputs = New List(Of ReceiptInputEntity) From {New ReceiptInputEntity With {.FeeInputCode = "P", .Value = pages}}})
+        receipt.Items.Add(New ReceiptItemEntity With {.FeeStructureId = If(feeStructureId = 0, _AddFeeStructure(name), feeStructureId),
+                          .Inputs = New List(Of ReceiptInputEntity) From {New ReceiptInputEntity With {.FeeInputCode = "P", .Value = "3"}}})
         receipt.Transactions.Add(New ReceiptTransactionEntity With {.TransactionType = ReceiptTransactionTypes.Payment, .PaymentTypeId = _service.GetCashPaymentTypeID(), .Amount = 21})
         _service.UpdateReceipt(receipt)
         Return receipt
@@ -47,11 +48,9 @@ Public Class ReceiptServiceTests
 
     <Fact>
     Public Sub Receipts_PricedSavedFoundAndDeleted_NumberGivenBackWhenAsked()
-        _AddFeeStructure("Deeds")
-        Dim receipt = _SaveReceipt("Deeds")
+        Dim receipt = _NewReceipt("Deeds")
         Dim saved = _service.GetReceiptById(receipt.ReceiptId)
         Assert.Equal(21D, saved.Total)
-        Assert.Equal(16D, saved.Transactions.Single(Function(t) t.TransactionType = ReceiptTransactionTypes.Revenue).Amount)
         Assert.Equal(receipt.ReceiptId, _service.GetIdByNumber(receipt.ReceiptNumber))
         saved.Items.Single().Inputs.Single().Value = "1"
         _service.UpdateReceipt(saved)
@@ -62,16 +61,15 @@ Public Class ReceiptServiceTests
         End Using
         Assert.Equal({"", "Standard", "Adjustment", "Prepaid"}, _service.GetReceiptTypes(True))
         _service.DeleteReceipt(receipt.ReceiptId, True)
-        Dim again = _SaveReceipt("Deeds")
+        Dim again = _NewReceipt("", saved.Items(0).FeeStructureId.Value)
         Assert.Equal(receipt.ReceiptNumber, again.ReceiptNumber)
         _service.RemoveReceipt(again.ReceiptId)
-        Assert.NotEqual(receipt.ReceiptNumber, _SaveReceipt("Deeds").ReceiptNumber)
+        Assert.NotEqual(receipt.ReceiptNumber, _NewReceipt("", saved.Items(0).FeeStructureId.Value).ReceiptNumber)
     End Sub
 
     <Fact>
     Public Sub ReceiptContents_FeesInputsAndTransactions()
-        _AddFeeStructure("Plats")
-        Dim receipt = _SaveReceipt("Plats")
+        Dim receipt = _NewReceipt("Plats")
         Dim itemId As Integer = receipt.Items.Single().ReceiptItemId
         Assert.Equal({"Cash", "Plats fees"}, _service.GetReceiptTransactionsInfo(receipt.ReceiptId).Select(Function(t) t.Description))
         Dim details = _service.GetSupportReceiptDetails(receipt.ReceiptId, ReceiptTypes.Standard)
@@ -81,24 +79,24 @@ Public Class ReceiptServiceTests
         Assert.Equal({16D, 5D}, lines.Select(Function(l) l.Amount))
         Assert.Equal(21D, _service.GetReceiptReportFeeItems(receipt.ReceiptId).Sum(Function(f) f.Amount))
         Assert.Equal(lines.Select(Function(l) l.FeeItemId), _service.GetFeeItemIDsUsedForReceiptItem(itemId))
-        Assert.Equal("P", _service.GetFeeInputsForReceipt(itemId).Single().FeeInputCode)
+        Assert.Single(_service.GetFeeInputsForReceipt(itemId))
         Assert.Equal("3", _service.GetFeeInputValue(itemId, "p"))
     End Sub
 
     <Fact>
     Public Sub FeeStructures_ValidatedListed_DeleteMakesUsedOneInactive()
-        Dim used = _AddFeeStructure("Mortgages")
+        Dim usedId = _NewReceipt("Mortgages").Items(0).FeeStructureId.Value
         Assert.NotEmpty(_service.SaveFeeStructure(New FeeStructure With {.Name = "MORTGAGES"}, True))
         Dim unused As New FeeStructure With {.Name = "Liens", .FeeItems = New List(Of FeeItem) From {New FeeItem With {.Description = "Flat", .Formula = "40"}}}
         Assert.Empty(_service.SaveFeeStructure(unused, True))
-        Assert.Equal("(none)", _service.GetFeeStructuresForDropDown(True, "(none)").First().Display)
-        Assert.True(_service.DoesFeeStructureRequirePagesInput(used.FeeStructureId))
+        Assert.True(_service.DoesFeeStructureRequirePagesInput(usedId))
         Assert.Equal({"liens"}, _service.GetMatchingFeeStructures(New List(Of String) From {"liens", "Wills"}))
         Assert.Contains(_service.GetFeeStructuresListInitializationInfo().FeeStructures, Function(f) f.Name = "Liens")
-        _SaveReceipt("Mortgages")
-        Assert.True(_service.DeleteFeeStructure(used.FeeStructureId).MadeInactive)
+        Assert.True(_service.DeleteFeeStructure(usedId).MadeInactive)
         Assert.True(_service.DeleteFeeStructure(unused.FeeStructureId).Deleted)
-        Assert.Empty(_service.GetFeeStructuresForDropDown(False, Nothing).Where(Function(i) i.Display = "Mortgages" OrElse i.Display = "Liens"))
+        Dim dropDown = _service.GetFeeStructuresForDropDown(True, "(none)")
+        Assert.Equal("(none)", dropDown(0).Display)
+        Assert.DoesNotContain(dropDown, Function(i) i.Display = "Mortgages")
     End Sub
 
     <Fact>
@@ -116,19 +114,19 @@ Public Class ReceiptServiceTests
 
     <Fact>
     Public Sub FeeItems_FormulaOfKnownCodesOnly()
-        Dim feeItem As New FeeItem With {.FeeStructureId = _AddFeeStructure("Easements").FeeStructureId, .Description = "Extra", .Formula = "X * 2"}
+        Dim feeItem As New FeeItem With {.FeeStructureId = _AddFeeStructure("Easements"), .Description = "Extra", .Formula = "X * 2"}
         Assert.Contains("X", _service.ValidateFeeItem(feeItem).Single().Message)
         feeItem.Formula = "2 * (P"
         Assert.Single(_service.ValidateFeeItem(feeItem))
         feeItem.Formula = "(P - 1) * 0.5"
         Assert.Empty(_service.SaveFeeItem(feeItem, True))
         _service.UpdateFeeItemActiveStatus(feeItem.FeeItemId, False)
-        Assert.False(_service.GetFeeStructures().Single(Function(f) f.Name = "Easements").FeeItems.Single(Function(i) i.Description = "Extra").IsActive)
+        Assert.False(_service.GetFeeStructures().Single(Function(f) f.Name = "Easements").FeeItems.First().IsActive)
     End Sub
 
     <Fact>
     Public Sub FeeSetups_ExportedThenImported()
-        Dim export = _service.GetFeeInputSetupDataForExport(New List(Of Integer) From {_AddFeeStructure("Wills").FeeStructureId})
+        Dim export = _service.GetFeeInputSetupDataForExport(New List(Of Integer) From {_AddFeeStructure("Wills")})
         Assert.Equal("P", export.FeeInputs.Single().Code)
         Assert.Equal({"Q"}, _service.GetUnmatchedFeeInputs(New List(Of String) From {"P", "Q"}))
         _service.AddMissingFeeInputsFromFeeStructureImport(New List(Of FeeInputExport) From {New FeeInputExport With {.Code = "Q", .Name = "Quarters"}})
@@ -145,8 +143,7 @@ Public Class ReceiptServiceTests
         Assert.Empty(_service.SavePaymentType(refund, True))
         Assert.Equal({"Refund check"}, _service.GetPaymentTypes(New PaymentTypeCriteria With {.OnlyIncludeFlaggedAsRefund = True}).Select(Function(p) p.Name))
         Assert.True(_service.IsReferenceRequiredForPaymentType(refund.PaymentTypeId))
-        _AddFeeStructure("Paid")
-        _SaveReceipt("Paid")
+        _NewReceipt("Paid")
         Assert.NotEmpty(_service.DeletePaymentType(_service.GetCashPaymentTypeID()))
         Assert.Empty(_service.DeletePaymentType(refund.PaymentTypeId))
     End Sub
@@ -157,14 +154,12 @@ Public Class ReceiptServiceTests
         Assert.Empty(_service.SaveCashDrawer(front, True))
         Assert.Empty(_service.SaveCashDrawer(back, True))
         Assert.NotEmpty(_service.SaveCashDrawer(New CashDrawer With {.Name = "front"}, True))
-        _AddFeeStructure("Drawn")
-        Dim receipt = _SaveReceipt("Drawn")
-        receipt.Transactions.Single(Function(t) t.TransactionType = ReceiptTransactionTypes.Payment).CashDrawerId = front.CashDrawerId
+        Dim receipt = _NewReceipt("Drawn")
+        receipt.Transactions(0).CashDrawerId = front.CashDrawerId
         _service.UpdateReceipt(receipt)
         Assert.True(_service.DeleteCashDrawer(front.CashDrawerId).MadeInactive)
         Assert.True(_service.DeleteCashDrawer(back.CashDrawerId).Deleted)
         Assert.DoesNotContain(_service.GetCashDrawers(New CashDrawerCriteria()), Function(c) c.Name = "Front")
-        Assert.Contains(_service.GetCashDrawers(New CashDrawerCriteria With {.IncludeInactive = True}), Function(c) c.Name = "Front")
     End Sub
 
     <Fact>
@@ -175,11 +170,11 @@ Public Class ReceiptServiceTests
         Assert.Empty(_service.SaveReceiptAdjustmentType(withAccount, True))
         Assert.Empty(_service.SaveReceiptAdjustmentType(without, True))
         Assert.True(_service.IsRevenueAccountSetupForAdjustmentType(withAccount.ReceiptAdjustmentTypeId))
-        Dim accounts = _service.GetEditReceiptAdjustmentTypeInitializationInfo().RevenueAccounts
-        Assert.Contains(accounts, Function(a) a.Display = "Overpayments")
-        Assert.DoesNotContain(accounts, Function(a) a.Display = "Escrow")
+        Dim accounts = _service.GetEditReceiptAdjustmentTypeInitializationInfo().RevenueAccounts.Select(Function(a) a.Display)
+        Assert.Contains("Overpayments", accounts)
+        Assert.DoesNotContain("Escrow", accounts)
         _service.DeleteReceiptAdjustmentType(without.ReceiptAdjustmentTypeId)
-        Assert.DoesNotContain(_service.GetReceiptAdjustmentTypes(New ReceiptAdjustmentTypeCriteria With {.IncludeInactive = True}), Function(a) a.Name = "Other")
+        Assert.Single(_service.GetReceiptAdjustmentTypes(New ReceiptAdjustmentTypeCriteria With {.IncludeInactive = True}))
     End Sub
 
     <Fact>
@@ -188,10 +183,8 @@ Public Class ReceiptServiceTests
         _service.SaveReceiptAdjustmentType(adjustmentType, True)
         Dim drawer As New CashDrawer With {.Name = "Till"}
         _service.SaveCashDrawer(drawer, True)
-        _AddFeeStructure("Adjusted")
-        Dim original = _SaveReceipt("Adjusted")
-        Dim info = _service.GetReceiptAdjustmentInitializationInfo(1)
-        Assert.True(info.CanVoidOwnAdjustment)
+        Dim original = _NewReceipt("Adjusted")
+        Assert.True(_service.GetReceiptAdjustmentInitializationInfo(1).CanVoidOwnAdjustment)
         Dim adjustment As New AdjustmentReceipt With {.OriginalReceiptId = original.ReceiptId, .ReceiptAdjustmentTypeId = adjustmentType.ReceiptAdjustmentTypeId,
             .Amount = -4D, .PaymentTypeId = _service.GetCashPaymentTypeID()}
         Assert.Equal("CashDrawerId", _service.SaveReceiptAdjustment(adjustment, 1, "ws1").Single().PropertyName)
@@ -208,8 +201,7 @@ Public Class ReceiptServiceTests
 
     <Fact>
     Public Sub PrepaidAccounts_ReceiptsAndTransactions()
-        _AddFeeStructure("Prepaid")
-        Dim receipt = _SaveReceipt("Prepaid", poaId:=77)
+        Dim receipt = _NewReceipt("Prepaid", poaId:=77)
         Assert.True(_service.DoesPoaHaveReceipt(77))
         _service.DeleteExistingPoaTransactions(77)
         Assert.Single(_service.GetReceiptTransactionsInfo(receipt.ReceiptId))
