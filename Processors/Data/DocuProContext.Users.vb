@@ -8,7 +8,6 @@ Partial Public Class DocuProContext
     Public Property Departments As DbSet(Of Department)
     Public Property UserDepartments As DbSet(Of UserDepartment)
     Public Property UserEmailAddresses As DbSet(Of EmailAddress)
-    Public Property FeeStructures As DbSet(Of FeeStructure)
     Public Property DepartmentInstruments As DbSet(Of DepartmentInstrument)
     Public Property Checkouts As DbSet(Of CheckOutItem)
     Public Property FieldOptions As DbSet(Of FieldOption)

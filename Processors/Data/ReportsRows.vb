@@ -8,6 +8,8 @@ Namespace Data
         Public Property ReportType As ReportTypes
         Public Property LayoutData As String
         Public Property ParentReportDefinitionId As Integer?
+        Public Property IsCustomReceipt As Boolean
+        Public Property IsActive As Boolean
     End Class
 
     Public Class MaritalStatusType

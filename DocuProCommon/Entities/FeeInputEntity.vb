@@ -1,0 +1,9 @@
+Namespace Entities
+    Public Class FeeInputEntity
+        Public Property FeeInputId As Integer
+        Public Property Code As String
+        Public Property Name As String
+        Public Property CustomFieldId As Integer?
+        Public Property CustomFieldName As String
+    End Class
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Enums
+    Public Enum ReceiptTransactionTypes
+        Payment = 1
+        Revenue = 2
+    End Enum
+End Namespace

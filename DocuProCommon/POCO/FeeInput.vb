@@ -1,0 +1,8 @@
+Namespace POCO
+    Public Class FeeInput
+        Public Property FeeInputId As Integer
+        Public Property Code As String
+        Public Property Name As String
+        Public Property CustomFieldId As Integer?
+    End Class
+End Namespace
