@@ -24,7 +24,6 @@ Partial Public Class DepartmentProcessor
         End Using
     End Function
 
-    ' An id of 0 adds the department, and its new id is set.
     Public Function SaveDepartment(department As Department, doValidation As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
@@ -46,13 +45,9 @@ Partial Public Class DepartmentProcessor
 
     ' Its instruments' fee structures, its users and the public printing option naming it go too.
     Public Function DeleteDepartmentAlongWithOptions(departmentId As Integer) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
-            Dim used As Integer = context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM documents WHERE department_id = {departmentId}").Single()
-            If used > 0 Then
-                items.Add(New ValidationItem("DepartmentId", $"The department can't be deleted: {used} document(s) use it."))
-                Return items
-            End If
+            Dim used As Integer = context.Documents.Count(Function(d) d.DepartmentId = departmentId)
+            If used > 0 Then Return New List(Of ValidationItem) From {New ValidationItem("DepartmentId", $"The department can't be deleted: {used} document(s) use it.")}
             Using transaction = context.Database.BeginTransaction()
                 context.DepartmentInstruments.Where(Function(x) x.DepartmentId = departmentId).ExecuteDelete()
                 context.UserDepartments.Where(Function(x) x.DepartmentId = departmentId).ExecuteDelete()
@@ -61,7 +56,7 @@ Partial Public Class DepartmentProcessor
                 transaction.Commit()
             End Using
         End Using
-        Return items
+        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetDepartmentsList() As List(Of DepartmentListItem)
@@ -105,7 +100,6 @@ Partial Public Class DepartmentProcessor
     End Sub
 #End Region
 #Region " Instruments "
-    ' Nothing when the department gives the instrument none.
     Public Function GetFeeStructureForDepartmentAndInstrument(departmentId As Integer, instrumentId As Integer) As FeeStructure
         Using context = CreateContext()
             Return (From di In context.DepartmentInstruments Join f In context.FeeStructures On di.FeeStructureId Equals f.FeeStructureId

@@ -10,9 +10,7 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' eRecording: vendors, rejection reasons, packages, and the G2G submission and archive folders.
-''' </summary>
+''' <summary>eRecording: vendors, rejection reasons, packages, and the G2G submission and archive folders.</summary>
 Partial Public Class ERecordingProcessor
     Inherits ProcessorBase
 
@@ -24,10 +22,6 @@ Partial Public Class ERecordingProcessor
     Public Sub New(connectionString As String)
         MyBase.New(connectionString)
     End Sub
-#End Region
-#Region " Private Class Members "
-    ' Package statuses (e_packages.status_id): 1 new, 2 pending, 3 recorded, 4 rejected.
-    Private Shared ReadOnly _waitingStatuses As Integer() = {1, 2}
 #End Region
 #Region " Vendors "
     Public Function SaveEVendor(vendor As EVendor, doValidation As Boolean) As List(Of ValidationItem)
@@ -154,7 +148,7 @@ Partial Public Class ERecordingProcessor
         End Using
     End Sub
 
-    ''' <summary>The page numbers the office added, comma separated.</summary>
+    ' The page numbers the office added, comma separated.
     Public Function GetUserAddedPagesForDocument(packageNumber As String, documentSequence As Integer, imageType As eRecordingImageTypes, eVendorId As Integer) As String
         Dim type As Integer = imageType
         Using context = CreateContext()
@@ -166,15 +160,12 @@ Partial Public Class ERecordingProcessor
 
     Public Function GetPendingTaskCount(workflowTaskId As Integer) As Integer
         Using context = CreateContext()
-            Return context.EPackages.Count(Function(p) p.WorkflowTaskId = workflowTaskId AndAlso _waitingStatuses.Contains(p.StatusId))
+            Return context.EPackages.Count(Function(p) p.WorkflowTaskId = workflowTaskId AndAlso p.StatusId <= 2) ' 1 new, 2 pending, 3 recorded, 4 rejected
         End Using
     End Function
 #End Region
 #Region " G2G Files "
-    ''' <summary>
-    ''' Each package: its PRIA XML and the G4 images already archived go to the endpoint, the answer
-    ''' to "(package)_response.xml", the rest into the archive. A failed call leaves it for next time.
-    ''' </summary>
+    ' Each package's PRIA XML and archived G4 images go to the endpoint, the answer to "(package)_response.xml", the rest into the archive.
     Public Sub ProcessG2GERecordingPackages(args As SubmitG2GPriaPackageArgs)
         Directory.CreateDirectory(args.ResponseFolder)
         Dim factory As New ChannelFactory(Of IG2GEndpoint)(args.Binding, args.EndpointAddress)
@@ -200,8 +191,7 @@ Partial Public Class ERecordingProcessor
     Public Sub WriteG2GImagesToResponseFolder(images As List(Of ImageInfo), resourcePath As String, eRecordingResponseFolder As String, instrumentCode As String, vendorCode As String)
         Directory.CreateDirectory(eRecordingResponseFolder)
         For Each image In images
-            Dim source As String = image.FullPath
-            File.Copy(source, Path.Combine(eRecordingResponseFolder, $"{vendorCode}_{instrumentCode}_{image.PageNumber:D4}{Path.GetExtension(source)}"), True)
+            File.Copy(image.FullPath, Path.Combine(eRecordingResponseFolder, $"{vendorCode}_{instrumentCode}_{image.PageNumber:D4}{Path.GetExtension(image.FullPath)}"), True)
         Next
     End Sub
 
@@ -214,7 +204,7 @@ Partial Public Class ERecordingProcessor
     End Sub
 #End Region
 #Region " Private Methods "
-    ''' <summary>The packages of that number, those they resubmitted, and so on back.</summary>
+    ' The packages of that number, those they resubmitted, and so on back.
     Private Function _GetPackageChain(context As DocuProContext, packageNumber As String) As List(Of EPackage)
         Dim chain As New List(Of EPackage), seen As New HashSet(Of String)
         Dim number As String = packageNumber

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports BitMiracle.LibTiff.Classic
-Imports DocuProCommon.POCO
 
 Partial Public Class ImageProcessor
 #Region " ERecording "
@@ -16,10 +15,9 @@ Partial Public Class ImageProcessor
                 read = source.ReadRGBAImageOriented(width, height, raster, Orientation.TOPLEFT)
                 If Not read Then Exit For
                 For Each field In {(TiffTag.IMAGEWIDTH, CObj(width)), (TiffTag.IMAGELENGTH, height), (TiffTag.BITSPERSAMPLE, 1), (TiffTag.COMPRESSION, Compression.CCITTFAX4),
-                        (TiffTag.PHOTOMETRIC, Photometric.MINISWHITE), (TiffTag.ROWSPERSTRIP, height), (TiffTag.SUBFILETYPE, FileType.PAGE)}
+                        (TiffTag.PHOTOMETRIC, Photometric.MINISWHITE), (TiffTag.ROWSPERSTRIP, height)}
                     target.SetField(field.Item1, field.Item2)
                 Next
-                target.SetField(TiffTag.PAGENUMBER, page, source.NumberOfDirectories())
                 For Each tag In {TiffTag.XRESOLUTION, TiffTag.YRESOLUTION, TiffTag.RESOLUTIONUNIT}.Where(Function(t) source.GetField(t) IsNot Nothing)
                     target.SetField(tag, source.GetField(tag)(0).Value)
                 Next
@@ -35,7 +33,7 @@ Partial Public Class ImageProcessor
             Next
         End Using
         If read Then Return g4File
-        If File.Exists(g4File) Then File.Delete(g4File)
+        File.Delete(g4File)
         Return Nothing
     End Function
 #End Region

@@ -2,7 +2,6 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 
 Namespace Arguments
-    ''' <summary>The G2G package folders (one per package), where they and the answers go, and the endpoint.</summary>
     Public Class SubmitG2GPriaPackageArgs
         Public Property SubmissionFolder As String
         Public Property ArchiveFolder As String

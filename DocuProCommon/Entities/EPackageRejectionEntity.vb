@@ -5,6 +5,5 @@ Namespace Entities
         Public Property ERejectionReasonId As Integer
         Public Property RejectedByUserId As Integer
         Public Property RejectionDate As DateTime
-        Public Property Notes As String
     End Class
 End Namespace

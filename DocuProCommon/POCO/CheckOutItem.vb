@@ -4,7 +4,6 @@ Namespace POCO
         Public Property ItemId As Integer
         Public Property ItemType As Integer
         Public Property UserId As Integer
-        ' Looked up, not stored.
         Public Property UserName As String
         Public Property Workstation As String
         Public Property ApplicationId As String

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>A reason the office gives when it rejects an eRecording package.</summary>
     Public Class ERejectionReason
         Public Property ERejectionReasonId As Integer
         Public Property Reason As String

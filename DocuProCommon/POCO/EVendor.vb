@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>An eRecording vendor that sends packages to the office, known by its code.</summary>
     Public Class EVendor
         Public Property EVendorId As Integer
         Public Property Code As String

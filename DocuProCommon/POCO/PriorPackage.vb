@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>One earlier submission in a package's resubmission chain.</summary>
     Public Class PriorPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String

@@ -4,7 +4,6 @@ Imports Microsoft.EntityFrameworkCore
 
 Namespace Data
 Partial Public Class DocuProContext
-#Region " Users Sets "
     Public Property Departments As DbSet(Of Department)
     Public Property UserDepartments As DbSet(Of UserDepartment)
     Public Property UserEmailAddresses As DbSet(Of EmailAddress)
@@ -12,9 +11,7 @@ Partial Public Class DocuProContext
     Public Property DepartmentInstruments As DbSet(Of DepartmentInstrument)
     Public Property Checkouts As DbSet(Of CheckOutItem)
     Public Property FieldOptions As DbSet(Of FieldOption)
-#End Region
     Private Sub _ConfigureUsers(modelBuilder As ModelBuilder)
-        ' The instruments area sets this key too; twice is harmless.
         modelBuilder.Entity(Of CheckOutItem)().Ignore(Function(x) x.UserName).HasKey(Function(x) x.CheckoutId)
     End Sub
 End Class

@@ -3,7 +3,7 @@ Namespace Data
     Public Class EPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String
-        ''' <summary>The package this one resubmits after a rejection.</summary>
+        ' The package this one resubmits after a rejection.
         Public Property PriorPackageNumber As String
         Public Property EVendorId As Integer
         Public Property StatusId As Integer
@@ -11,7 +11,7 @@ Namespace Data
         Public Property ReceivedDate As DateTime
     End Class
 
-    ''' <summary>A page of a package document; UserAdded when the office added it.</summary>
+    ' A page of a package document; UserAdded when the office added it.
     Public Class EPackageImage
         Public Property EPackageImageId As Integer
         Public Property EPackageId As Integer

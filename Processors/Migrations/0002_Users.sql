@@ -11,20 +11,6 @@ ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text,
 CREATE TABLE IF NOT EXISTS user_departments (user_department_id serial PRIMARY KEY);
 ALTER TABLE user_departments ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS department_id integer;
 
-CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
-ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS active boolean NOT NULL DEFAULT true;
-
-CREATE TABLE IF NOT EXISTS fee_structures (fee_structure_id serial PRIMARY KEY);
-ALTER TABLE fee_structures ADD COLUMN IF NOT EXISTS name text;
-
-CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
-ALTER TABLE documents ADD COLUMN IF NOT EXISTS department_id integer;
-
--- Shared with the instruments area.
-CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
-ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS department_id integer,
-    ADD COLUMN IF NOT EXISTS instrument_id integer, ADD COLUMN IF NOT EXISTS fee_structure_id integer;
-
 CREATE TABLE user_email_addresses (
     email_address_id serial PRIMARY KEY,
     user_id integer NOT NULL,

@@ -36,8 +36,7 @@ CREATE TABLE e_package_rejections (
     e_package_id integer NOT NULL REFERENCES e_packages ON DELETE CASCADE,
     e_rejection_reason_id integer NOT NULL REFERENCES e_rejection_reasons,
     rejected_by_user_id integer NOT NULL,
-    rejection_date timestamp NOT NULL,
-    notes text
+    rejection_date timestamp NOT NULL
 );
 
 INSERT INTO standard_e_vendors (code, name) VALUES

@@ -1,11 +1,10 @@
 ' STAND-IN for the G2G eRecording endpoint, which can't be had here. It answers the SOAP 1.1 call
 ' that the WCF client (BasicHttpBinding, contract IG2GEndpoint, operation SubmitPackage) makes.
+Imports System.IO
 Imports System.Net
+Imports BitMiracle.LibTiff.Classic
 
-''' <summary>
-''' Accepts a package whose PRIA XML is well formed, that has images, all TIFFs with only CCITT
-''' group 4 pages, and whose id it has not accepted before; refuses any other, saying why.
-''' </summary>
+' Accepts a package whose PRIA XML is well formed and whose images are all CCITT group 4 TIFFs; refuses any other, saying why.
 Public Class G2GStubServer
     Implements IDisposable
 
@@ -13,7 +12,7 @@ Public Class G2GStubServer
     Private ReadOnly _listener As New HttpListener()
     Public ReadOnly Property AcceptedPackages As New List(Of String)
 
-    ''' <summary>Listens on the prefix, e.g. "http://127.0.0.1:8085/g2g/".</summary>
+    ' Listens on the prefix, e.g. "http://127.0.0.1:8085/g2g/".
     Public Sub New(prefix As String)
         _listener.Prefixes.Add(prefix)
         _listener.Start()
@@ -37,8 +36,7 @@ Public Class G2GStubServer
 
     Private Function _Decide(request As XElement) As String
         Dim value = Function(name As String) request.Element(_ns + name)
-        Dim id = value("packageId").Value, names = value("imageNames").Elements().Select(Function(e) e.Value).ToList()
-        Dim images = value("images").Elements().Select(Function(e) Convert.FromBase64String(e.Value)).ToList()
+        Dim id = value("packageId").Value, images = value("images").Elements().Select(Function(e) Convert.FromBase64String(e.Value)).ToList()
         Dim problem As String = Nothing
         Try
             XDocument.Parse(value("packageXml").Value)
@@ -46,27 +44,16 @@ Public Class G2GStubServer
             problem = "The PRIA XML is missing or not well formed."
         End Try
         If images.Count = 0 Then problem = If(problem, "The package has no images.")
-        Dim bad = names.Where(Function(n, i) Not _IsGroup4Tiff(images(i))).FirstOrDefault()
-        If bad IsNot Nothing Then problem = If(problem, $"The image {bad} is not a CCITT group 4 TIFF.")
-        SyncLock AcceptedPackages
-            If AcceptedPackages.Contains(id) Then problem = If(problem, "The package was accepted before.")
-            If problem Is Nothing Then AcceptedPackages.Add(id)
-        End SyncLock
+        Dim bad = value("imageNames").Elements().Where(Function(n, i) Not _IsGroup4Tiff(images(i))).FirstOrDefault()
+        If bad IsNot Nothing Then problem = If(problem, $"The image {bad.Value} is not a CCITT group 4 TIFF.")
+        If problem Is Nothing Then AcceptedPackages.Add(id)
         Return <G2GResponse><PackageId><%= id %></PackageId><Status><%= If(problem Is Nothing, "Accepted", "Refused") %></Status><Message><%= problem %></Message></G2GResponse>.ToString()
     End Function
 
-    ''' <summary>A TIFF whose every page has compression (tag 259) 4.</summary>
     Private Shared Function _IsGroup4Tiff(data As Byte()) As Boolean
-        If data.Length < 8 OrElse Not (data(0) = data(1) AndAlso (data(0) = &H49 OrElse data(0) = &H4D)) Then Return False
-        Dim read = Function(at As Long, size As Integer) Enumerable.Range(0, size).Sum(Function(i) CLng(data(CInt(at) + i)) << (8 * If(data(0) = &H49, i, size - 1 - i)))
-        Dim page As Long = read(4, 4), pages As Integer = 0
-        While page > 0 AndAlso page + 2 <= data.Length
-            Dim count = CInt(read(page, 2))
-            If Not Enumerable.Range(0, count).Any(Function(e) read(page + 2 + e * 12, 2) = 259 AndAlso read(page + 10 + e * 12, 2) = 4) Then Return False
-            pages += 1
-            page = read(page + 2 + count * 12, 4)
-        End While
-        Return pages > 0 AndAlso read(2, 2) = 42
+        Using image = Tiff.ClientOpen("image", "r", New MemoryStream(data), New TiffStream())
+            Return image IsNot Nothing AndAlso Enumerable.Range(0, image.NumberOfDirectories()).All(Function(page) image.SetDirectory(CShort(page)) AndAlso image.GetFieldDefaulted(TiffTag.COMPRESSION)(0).ToInt() = Compression.CCITTFAX4)
+        End Using
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

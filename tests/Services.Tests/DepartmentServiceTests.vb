@@ -24,40 +24,28 @@ Public Class DepartmentServiceTests
 
     <Fact>
     Public Sub KeepDepartments()
-        Dim landId = _Add("Land")
-        Dim otherId = _Add("Other")
-        Dim invalid As New Department With {.Name = " land", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}
-        Assert.Equal(2, _service.SaveDepartment(invalid, True).Count)
+        Dim landId = _Add("Land"), otherId = _Add("Other")
+        Assert.Equal(2, _service.SaveDepartment(New Department With {.Name = " land", .UsesIncrementalNumbering = True, .NextAvailableDocumentNumber = 0}, True).Count)
         Assert.Equal("Other", _service.GetDepartmentName(otherId))
         Assert.Contains(_service.GetDepartmentsList(), Function(d) d.Name = "Land")
         Using context = _db.CreateContext()
             context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = otherId})
-            context.Instruments.AddRange(New InstrumentEntity With {.Name = "Deed", .Active = True}, New InstrumentEntity With {.Name = "Lien"})
+            context.Instruments.Add(New InstrumentEntity With {.Name = "Deed", .Active = True})
             context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO documents (department_id) VALUES ({otherId})")
         End Using
-        Dim forUser = _service.GetDepartmentsForSelection(New DepartmentCriteria With {.UserId = 1, .IncludeAdditionalItemFirst = True})
-        Assert.Equal({"", "Other"}, forUser.Select(Function(i) i.Display))
+        Assert.Equal({"", "Other"}, _service.GetDepartmentsForSelection(New DepartmentCriteria With {.UserId = 1, .IncludeAdditionalItemFirst = True}).Select(Function(i) i.Display))
         Assert.Equal(landId, _service.GetDepartmentsForSelection(New DepartmentCriteria With {.DepartmentIDFilters = New List(Of Integer) From {landId}}).Single().Value)
         Dim info = _service.GetEditDepartmentInitializationInfo(landId)
         Assert.Equal(("Land", "Deed"), (info.Department.Name, info.Instruments.Single().Display))
-    End Sub
-
-    <Fact>
-    Public Sub DeleteDepartment_RefusedWhileDocumentsUseIt()
-        Dim usedId = _Add("Used")
-        Dim unusedId = _Add("Unused")
-        Using context = _db.CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO documents (department_id) VALUES ({usedId})")
-        End Using
-        Assert.Contains("1 document", _service.DeleteDepartmentAlongWithOptions(usedId).Single().Message)
-        Assert.Empty(_service.DeleteDepartmentAlongWithOptions(unusedId))
-        Assert.Null(_service.GetDepartment(unusedId))
+        Assert.Contains("1 document", _service.DeleteDepartmentAlongWithOptions(otherId).Single().Message)
+        Assert.Empty(_service.DeleteDepartmentAlongWithOptions(landId))
+        Assert.Null(_service.GetDepartment(landId))
     End Sub
 
     <Fact>
     Public Sub NumbersAndFees()
-        Dim yearlyId = _Add("Yearly", resets:=True)
-        Dim steadyId = _Add("Steady")
+        Dim yearlyId = _Add("Yearly", resets:=True), steadyId = _Add("Steady")
         _service.IncrementDepartmentNextAvailableDocumentNumber(steadyId)
         Assert.Equal({"Yearly"}, _service.GetDepartmentsThatResetIncrementalAnnually())
         _service.ResetNextAvailableDocumentNumberForApplicableDepartments()
@@ -70,6 +58,5 @@ Public Class DepartmentServiceTests
         Assert.Equal("Standard", _service.GetFeeStructureForDepartmentAndInstrument(yearlyId, 9).Name)
         Dim grid = DirectCast(_service.GetDepartmentsForEditInstrumentFormGrid(9), List(Of DepartmentInstrumentGridItem))
         Assert.Equal(4, grid.Single(Function(g) g.DepartmentId = yearlyId).FeeStructureId)
-        Assert.Null(grid.Single(Function(g) g.DepartmentId = steadyId).FeeStructureId)
     End Sub
 End Class

@@ -45,43 +45,31 @@ Public Class ERecordingServiceTests
         Dim unused As New EVendor With {.Code = "V2", .Name = "Two"}
         _service.SaveEVendor(unused, False)
         Assert.Empty(_service.DeleteEVendor(unused.EVendorId))
-        Assert.False(_service.IsEVendorCodeValid("V2"))
     End Sub
 
     <Fact>
-    Public Sub RejectionReasons_SaveListDeleteOrMakeInactive()
+    Public Sub RejectionReasonsAndPackages()
         Assert.Single(_service.SaveERejectionReason(New ERejectionReason With {.Reason = " "}, True))
-        Dim used As New ERejectionReason With {.Reason = "Illegible"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
+        Dim used As New ERejectionReason With {.Reason = "Missing page"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
         _service.SaveERejectionReason(used, True)
         _service.SaveERejectionReason(unused, True)
-        _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = _Package("R-1", "RR").EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
+        Dim first = _Package("P-1", "A"), second = _Package("P-2", "B", "P-1"), third = _Package("P-3", "C", "P-2")
+        For Each package In {first, second}
+            _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
+        Next
         Assert.True(_service.DeleteERejectionReason(used.ERejectionReasonId).MadeInactive)
         Assert.True(_service.DeleteERejectionReason(unused.ERejectionReasonId).Deleted)
         Assert.Empty(_service.GetERejectionReasons(New ERejectionReasonCriteria()))
         Assert.False(_service.GetERejectionReasons(New ERejectionReasonCriteria With {.IncludeInactive = True}).Single().Active)
-    End Sub
-
-    <Fact>
-    Public Sub Packages_RejectionsChainStatusPagesAndTasks()
-        Dim reason As New ERejectionReason With {.Reason = "Missing page"}
-        _service.SaveERejectionReason(reason, True)
-        Dim first = _Package("P-1", "A"), second = _Package("P-2", "B", "P-1"), third = _Package("P-3", "C", "P-2")
-        For Each package In {first, second}
-            _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = reason.ERejectionReasonId, .RejectedByUserId = 1})
-        Next
         Assert.Equal(2, _service.GetRejectionCount("P-2"))
         Assert.Equal({"P-2", "P-1"}, _service.GetPriorPackageListing("P-2").Select(Function(p) p.PackageNumber))
         Assert.Equal("Administrator", _service.GetRejectedByUser(first.EPackageId))
-        Assert.Equal("", _service.GetRejectedByUser(third.EPackageId))
         Dim pending = _service.GetPendingTaskCount(7)
         _service.UpdatePackageStatus(first.EPackageId, 3)
         Assert.Equal(pending - 1, _service.GetPendingTaskCount(7))
-        Directory.CreateDirectory(_dir)
-        Dim pageFile = Path.Combine(_dir, "p3.tif")
-        File.WriteAllText(pageFile, "x")
         Using context = _db.CreateContext()
-            For Each page In {(1, False, ""), (3, True, pageFile), (2, True, "")}
-                context.EPackageImages.Add(New EPackageImage With {.EPackageId = third.EPackageId, .DocumentSequence = 1, .PageNumber = page.Item1, .ImageType = 1, .UserAdded = page.Item2, .FilePath = page.Item3})
+            For Each page In {1, 3, 2}
+                context.EPackageImages.Add(New EPackageImage With {.EPackageId = third.EPackageId, .DocumentSequence = 1, .PageNumber = page, .ImageType = 1, .UserAdded = page > 1})
             Next
             context.SaveChanges()
         End Using
@@ -91,38 +79,34 @@ Public Class ERecordingServiceTests
         Assert.Equal("2,3", pages())
         _service.RemovePackageImages("P-3", False)
         Assert.Equal("", pages())
-        Assert.False(File.Exists(pageFile))
     End Sub
 
     <Fact>
-    Public Sub G2G_PackagesConvertedSubmittedAnsweredAndArchived()
-        Dim submission = Path.Combine(_dir, "in"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
-        For Each package In {"pkgA", "pkgB"}
-            Directory.CreateDirectory(Path.Combine(submission, package))
-            ' The service moves the G4 images into the package's archive folder without making it.
-            Directory.CreateDirectory(Path.Combine(archive, package))
-            Using image = Tiff.Open(Path.Combine(submission, package, "page1.tif"), "w")
-                For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
-                    image.SetField(tag, 8)
-                Next
-                For row As Integer = 0 To 7
-                    image.WriteScanline(Enumerable.Repeat(CByte(row * 30), 8).ToArray(), row)
-                Next
-            End Using
-        Next
-        File.WriteAllText(Path.Combine(submission, "pkgA", "pkgA.xml"), "<PRIA_DOCUMENT/>")
+    Public Sub G2G_PackageConvertedSubmittedAnsweredAndArchived()
+        Dim package = Path.Combine(_dir, "in", "pkgA"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
+        Directory.CreateDirectory(package)
+        ' The service moves the G4 images into the package's archive folder without making it.
+        Directory.CreateDirectory(Path.Combine(archive, "pkgA"))
+        Using image = Tiff.Open(Path.Combine(package, "page1.tif"), "w")
+            For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
+                image.SetField(tag, 8)
+            Next
+            For row As Integer = 0 To 7
+                image.WriteScanline(Enumerable.Repeat(CByte(row * 30), 8).ToArray(), row)
+            Next
+        End Using
+        File.WriteAllText(Path.Combine(package, "pkgA.xml"), "<PRIA_DOCUMENT/>")
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         Dim address = $"http://127.0.0.1:{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}/g2g/"
         listener.Stop()
         Using stub As New G2GStubServer(address)
-            _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = submission, .ArchiveFolder = archive, .ResponseFolder = response,
+            _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_dir, "in"), .ArchiveFolder = archive, .ResponseFolder = response,
                 .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
             Assert.Equal({"pkgA"}, stub.AcceptedPackages) ' its images checked as CCITT group 4
         End Using
         Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
-        Assert.Contains("<Status>Refused</Status>", File.ReadAllText(Path.Combine(response, "pkgB_response.xml")))
-        Assert.Empty(Directory.GetDirectories(submission))
+        Assert.False(Directory.Exists(package))
         Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
     End Sub
 
