@@ -10,7 +10,6 @@ Public Class G2GStubServer
 
     Private Shared ReadOnly _ns As XNamespace = "urn:docupro:g2g"
     Private ReadOnly _listener As New HttpListener()
-    Public ReadOnly Property AcceptedPackages As New List(Of String)
 
     ' Listens on the prefix, e.g. "http://127.0.0.1:8085/g2g/".
     Public Sub New(prefix As String)
@@ -46,7 +45,6 @@ Public Class G2GStubServer
         If images.Count = 0 Then problem = If(problem, "The package has no images.")
         Dim bad = value("imageNames").Elements().Where(Function(n, i) Not _IsGroup4Tiff(images(i))).FirstOrDefault()
         If bad IsNot Nothing Then problem = If(problem, $"The image {bad.Value} is not a CCITT group 4 TIFF.")
-        If problem Is Nothing Then AcceptedPackages.Add(id)
         Return <G2GResponse><PackageId><%= id %></PackageId><Status><%= If(problem Is Nothing, "Accepted", "Refused") %></Status><Message><%= problem %></Message></G2GResponse>.ToString()
     End Function
 

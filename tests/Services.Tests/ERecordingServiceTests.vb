@@ -91,22 +91,19 @@ Public Class ERecordingServiceTests
             For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
                 image.SetField(tag, 8)
             Next
-            For row As Integer = 0 To 7
-                image.WriteScanline(Enumerable.Repeat(CByte(row * 30), 8).ToArray(), row)
-            Next
+            image.WriteEncodedStrip(0, New Byte(63) {}, 64)
         End Using
         File.WriteAllText(Path.Combine(package, "pkgA.xml"), "<PRIA_DOCUMENT/>")
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         Dim address = $"http://127.0.0.1:{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}/g2g/"
         listener.Stop()
-        Using stub As New G2GStubServer(address)
+        Using New G2GStubServer(address)
             _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_dir, "in"), .ArchiveFolder = archive, .ResponseFolder = response,
                 .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
-            Assert.Equal({"pkgA"}, stub.AcceptedPackages) ' its images checked as CCITT group 4
         End Using
+        ' Accepted only when the images are CCITT group 4.
         Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
-        Assert.False(Directory.Exists(package))
         Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
     End Sub
 

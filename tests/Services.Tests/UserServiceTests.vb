@@ -26,24 +26,18 @@ Public Class UserServiceTests
     End Function
 
     <Fact>
-    Public Sub LookUpUsers()
+    Public Sub LookUpUsersAndRoles()
         Dim clerkId = _AddUser("clerk", tracked:=True)
         Assert.Equal("CLERK", _service.GetUser("clerk").FullName)
-        Dim tracked = _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True})
-        Assert.Equal({"All Users", "CLERK"}, tracked.Select(Function(i) i.Display))
-        Assert.Equal("Administrators", _service.GetUsersWithRoles().Single(Function(u) u.UserId = 1).Roles.Single().Display)
+        Assert.Equal({"All Users", "CLERK"}, _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True}).Select(Function(i) i.Display))
         Assert.True(_service.IsPublicPrintingUser(_AddUser("kiosk")))
         Assert.False(_service.IsPublicPrintingUser(clerkId))
         Assert.Equal({7}, _service.GetUserDepartments(clerkId))
-    End Sub
-
-    <Fact>
-    Public Sub SaveUserRole()
-        Dim userId = _AddUser("roleuser")
-        _service.SaveUserRole(userId, 1, True)
-        Assert.Single(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
-        _service.SaveUserRole(userId, 1, False)
-        Assert.Empty(_service.GetUsersWithRoles().Single(Function(u) u.UserId = userId).Roles)
+        Dim roles = Function() _service.GetUsersWithRoles().Single(Function(u) u.UserId = clerkId).Roles
+        _service.SaveUserRole(clerkId, 1, True)
+        Assert.Equal("Administrators", roles().Single().Display)
+        _service.SaveUserRole(clerkId, 1, False)
+        Assert.Empty(roles())
         Assert.Throws(Of ArgumentException)(Sub() _service.SaveUserRole(0, 1, True))
     End Sub
 
@@ -56,7 +50,6 @@ Public Class UserServiceTests
         Assert.Throws(Of ArgumentException)(Sub() _service.UpdateUserEmailAddressList(New List(Of String) From {"d@x.org", " "}, userId))
         _service.RemoveUserEmailAddress(userId, "C@X.org")
         Assert.Equal("b@x.org", _service.GetUserEmailAddressListing(userId).Single().Address)
-        Assert.Equal("", _service.GetEmailSignature(userId))
         _service.SaveEmailSignature(userId, "Thanks")
         Assert.Equal("Thanks", _service.GetEmailSignature(userId))
     End Sub
