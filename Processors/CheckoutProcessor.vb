@@ -41,10 +41,7 @@ Partial Public Class CheckoutProcessor
 
     ' Only the caller's own checkout.
     Public Sub CheckIn(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String)
-        Using context = CreateContext()
-            context.Checkouts.Where(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType AndAlso c.UserId = userId AndAlso
-                c.Workstation = workstation AndAlso c.ApplicationId = applicationId).ExecuteDelete()
-        End Using
+        If Not IsCheckedOut(itemId, itemType, userId, workstation, applicationId).IsCheckedOut Then CheckIn(itemId, itemType)
     End Sub
 
     ' Whoever holds it.

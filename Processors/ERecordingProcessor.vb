@@ -8,7 +8,6 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>eRecording: vendors, rejection reasons, packages, and the G2G submission and archive folders.</summary>
 Partial Public Class ERecordingProcessor
@@ -27,11 +26,11 @@ Partial Public Class ERecordingProcessor
     Public Function SaveEVendor(vendor As EVendor, doValidation As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
-            Dim code As String = If(vendor.Code, "").Trim(), id As Integer = vendor.EVendorId
+            Dim code As String = If(vendor.Code, "").Trim()
             If doValidation Then
                 If code = "" Then items.Add(New ValidationItem("Code", "The vendor code is required."))
                 If String.IsNullOrWhiteSpace(vendor.Name) Then items.Add(New ValidationItem("Name", "The vendor name is required."))
-                If context.EVendors.Any(Function(v) v.Code.ToUpper() = code.ToUpper() AndAlso v.EVendorId <> id) Then items.Add(New ValidationItem("Code", $"The vendor code {code} is taken."))
+                If context.EVendors.Any(Function(v) v.Code.ToUpper() = code.ToUpper() AndAlso v.EVendorId <> vendor.EVendorId) Then items.Add(New ValidationItem("Code", $"The vendor code {code} is taken."))
                 If items.Count > 0 Then Return items
             End If
             vendor.Code = code
@@ -112,14 +111,14 @@ Partial Public Class ERecordingProcessor
 
     Public Function GetRejectionCount(priorPackageNumber As String) As Integer
         Using context = CreateContext()
-            Dim ids = _GetPackageChain(context, priorPackageNumber).Select(Function(p) p.EPackageId).ToList()
-            Return context.EPackageRejections.Count(Function(r) ids.Contains(r.EPackageId))
+            Return (From r In context.EPackageRejections Join p In context.EPackages On r.EPackageId Equals p.EPackageId Where p.PackageNumber = priorPackageNumber Select r).Count()
         End Using
     End Function
 
+    ' A package rejected and sent again keeps its number: its submissions, newest first.
     Public Function GetPriorPackageListing(priorPackageNumber As String) As List(Of PriorPackage)
         Using context = CreateContext()
-            Return _GetPackageChain(context, priorPackageNumber).OrderByDescending(Function(p) p.ReceivedDate).
+            Return context.EPackages.Where(Function(p) p.PackageNumber = priorPackageNumber).OrderByDescending(Function(p) p.ReceivedDate).
                 Select(Function(p) New PriorPackage With {.EPackageId = p.EPackageId, .PackageNumber = p.PackageNumber, .ReceivedDate = p.ReceivedDate, .StatusId = p.StatusId}).ToList()
         End Using
     End Function
@@ -202,19 +201,5 @@ Partial Public Class ERecordingProcessor
             Next
         Next
     End Sub
-#End Region
-#Region " Private Methods "
-    ' The packages of that number, those they resubmitted, and so on back.
-    Private Function _GetPackageChain(context As DocuProContext, packageNumber As String) As List(Of EPackage)
-        Dim chain As New List(Of EPackage), seen As New HashSet(Of String)
-        Dim number As String = packageNumber
-        While number IsNot Nothing AndAlso seen.Add(number)
-            Dim current As String = number
-            Dim packages = context.EPackages.Where(Function(p) p.PackageNumber = current).ToList()
-            chain.AddRange(packages)
-            number = packages.Select(Function(p) p.PriorPackageNumber).FirstOrDefault(Function(n) n IsNot Nothing)
-        End While
-        Return chain
-    End Function
 #End Region
 End Class

@@ -1,6 +1,6 @@
 Imports System.ServiceModel
 
-''' <summary>The G2G endpoint's contract: a package (PRIA XML, G4 images) in, the answer (XML) out.</summary>
+' The G2G endpoint's contract: a package (PRIA XML, G4 images) in, the answer (XML) out.
 <ServiceContract(Namespace:="urn:docupro:g2g")>
 Public Interface IG2GEndpoint
     <OperationContract>

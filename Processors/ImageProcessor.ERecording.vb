@@ -3,7 +3,7 @@ Imports BitMiracle.LibTiff.Classic
 
 Partial Public Class ImageProcessor
 #Region " ERecording "
-    ''' <summary>Every page again in black and white, CCITT group 4, as "(name)_g4(ext)" beside the file; Nothing for no TIFF.</summary>
+    ' Every page in black and white, CCITT group 4, as "(name)_g4(ext)" beside the file; Nothing for no TIFF.
     Public Function ConvertTifToG4(tifFile As String) As String
         Dim g4File As String = Path.ChangeExtension(tifFile, Nothing) & "_g4" & Path.GetExtension(tifFile)
         Dim read As Boolean = False

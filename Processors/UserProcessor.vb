@@ -74,14 +74,11 @@ Partial Public Class UserProcessor
         End Using
     End Function
 
-    ' The list becomes the user's addresses, case aside.
+    ' The list becomes the user's addresses.
     Public Sub UpdateUserEmailAddressList(usedAddresses As List(Of String), userId As Integer)
-        Dim wanted = usedAddresses.Select(Function(a) a.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
         Using context = CreateContext()
-            Dim existing = context.UserEmailAddresses.Where(Function(e) e.UserId = userId).ToList()
-            context.UserEmailAddresses.RemoveRange(existing.Where(Function(e) Not wanted.Contains(e.Address, StringComparer.OrdinalIgnoreCase)))
-            context.UserEmailAddresses.AddRange(wanted.Where(Function(a) Not existing.Any(Function(e) String.Equals(e.Address, a, StringComparison.OrdinalIgnoreCase))).
-                Select(Function(a) New EmailAddress With {.UserId = userId, .Address = a}))
+            context.UserEmailAddresses.RemoveRange(context.UserEmailAddresses.Where(Function(e) e.UserId = userId))
+            context.UserEmailAddresses.AddRange(usedAddresses.Select(Function(a) a.Trim()).Distinct(StringComparer.OrdinalIgnoreCase).Select(Function(a) New EmailAddress With {.UserId = userId, .Address = a}))
             context.SaveChanges()
         End Using
     End Sub

@@ -1,5 +1,4 @@
 Namespace POCO
-    ' Whether someone else holds the item, and if so who, where and in which application.
     Public Class CheckoutResponse
         Public Property IsCheckedOut As Boolean
         Public Property UserName As String

@@ -1,10 +1,7 @@
-' eRecording rows that only the processors see.
 Namespace Data
     Public Class EPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String
-        ' The package this one resubmits after a rejection.
-        Public Property PriorPackageNumber As String
         Public Property EVendorId As Integer
         Public Property StatusId As Integer
         Public Property WorkflowTaskId As Integer?

@@ -1,4 +1,3 @@
-' Rows of the users area that no service passes.
 Namespace Data
     Public Class UserDepartment
         Public Property UserDepartmentId As Integer

@@ -16,7 +16,6 @@ CREATE TABLE e_rejection_reasons (
 CREATE TABLE e_packages (
     e_package_id serial PRIMARY KEY,
     package_number text NOT NULL,
-    prior_package_number text,
     e_vendor_id integer NOT NULL REFERENCES e_vendors,
     status_id integer NOT NULL DEFAULT 1,
     workflow_task_id integer,
@@ -24,7 +23,7 @@ CREATE TABLE e_packages (
 );
 CREATE TABLE e_package_images (
     e_package_image_id serial PRIMARY KEY,
-    e_package_id integer NOT NULL REFERENCES e_packages ON DELETE CASCADE,
+    e_package_id integer NOT NULL REFERENCES e_packages,
     document_sequence integer NOT NULL,
     page_number integer NOT NULL,
     image_type integer NOT NULL,
@@ -33,7 +32,7 @@ CREATE TABLE e_package_images (
 );
 CREATE TABLE e_package_rejections (
     e_package_rejection_id serial PRIMARY KEY,
-    e_package_id integer NOT NULL REFERENCES e_packages ON DELETE CASCADE,
+    e_package_id integer NOT NULL REFERENCES e_packages,
     e_rejection_reason_id integer NOT NULL REFERENCES e_rejection_reasons,
     rejected_by_user_id integer NOT NULL,
     rejection_date timestamp NOT NULL

@@ -54,6 +54,15 @@ Public Class G2GStubServer
         End Using
     End Function
 
+    ' dotnet run --project stubs/G2GEndpoint -- [port]: serves http://127.0.0.1:port/g2g/ until Ctrl+C.
+    Public Shared Sub Main(args As String())
+        Dim prefix As String = $"http://127.0.0.1:{If(args.Length > 0, args(0), "8085")}/g2g/"
+        Using New G2GStubServer(prefix)
+            Console.WriteLine($"G2G stand-in listening on {prefix}")
+            Threading.Thread.Sleep(Threading.Timeout.Infinite)
+        End Using
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _listener.Close()
     End Sub

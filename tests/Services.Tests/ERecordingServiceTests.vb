@@ -22,10 +22,10 @@ Public Class ERecordingServiceTests
         _service = New ERecordingService(db.ConnectionString)
     End Sub
 
-    Private Function _Package(number As String, code As String, Optional prior As String = Nothing) As EPackage
+    Private Function _Package(number As String, code As String) As EPackage
         Dim vendor As New EVendor With {.Code = code, .Name = code & " Vendor"}
         _service.SaveEVendor(vendor, True)
-        Dim package As New EPackage With {.PackageNumber = number, .PriorPackageNumber = prior, .EVendorId = vendor.EVendorId, .StatusId = 1, .WorkflowTaskId = 7, .ReceivedDate = Now}
+        Dim package As New EPackage With {.PackageNumber = number, .EVendorId = vendor.EVendorId, .StatusId = 1, .WorkflowTaskId = 7, .ReceivedDate = Now}
         Using context = _db.CreateContext()
             context.EPackages.Add(package)
             context.SaveChanges()
@@ -34,35 +34,30 @@ Public Class ERecordingServiceTests
     End Function
 
     <Fact>
-    Public Sub Vendors_SaveValidateListDelete()
-        Dim vendorId = _Package("VP-1", "V1").EVendorId
-        Assert.Equal({"Name", "Code"}, _service.SaveEVendor(New EVendor With {.Code = "v1"}, True).Select(Function(p) p.PropertyName))
-        Assert.Contains(_service.GetEVendorList(), Function(v) v.Name = "V1 Vendor")
-        Assert.Equal("V1 Vendor", _service.GetEVendorName("V1"))
-        Assert.True(_service.IsEVendorCodeValid("V1"))
+    Public Sub VendorsRejectionReasonsAndPackages()
+        Dim first = _Package("P-1", "A"), second = _Package("P-1", "B"), third = _Package("P-3", "C")
+        Assert.Equal({"Name", "Code"}, _service.SaveEVendor(New EVendor With {.Code = "a"}, True).Select(Function(p) p.PropertyName))
+        Assert.Contains(_service.GetEVendorList(), Function(v) v.Name = "A Vendor")
+        Assert.Equal("A Vendor", _service.GetEVendorName("A"))
+        Assert.True(_service.IsEVendorCodeValid("A"))
         Assert.Contains(_service.GetStandardEVendorList(), Function(i) i.Value = "SIMP")
-        Assert.Single(_service.DeleteEVendor(vendorId))
+        Assert.Single(_service.DeleteEVendor(first.EVendorId))
         Dim unused As New EVendor With {.Code = "V2", .Name = "Two"}
         _service.SaveEVendor(unused, False)
         Assert.Empty(_service.DeleteEVendor(unused.EVendorId))
-    End Sub
-
-    <Fact>
-    Public Sub RejectionReasonsAndPackages()
         Assert.Single(_service.SaveERejectionReason(New ERejectionReason With {.Reason = " "}, True))
-        Dim used As New ERejectionReason With {.Reason = "Missing page"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
+        Dim used As New ERejectionReason With {.Reason = "Missing page"}, unusedReason As New ERejectionReason With {.Reason = "Wrong county"}
         _service.SaveERejectionReason(used, True)
-        _service.SaveERejectionReason(unused, True)
-        Dim first = _Package("P-1", "A"), second = _Package("P-2", "B", "P-1"), third = _Package("P-3", "C", "P-2")
+        _service.SaveERejectionReason(unusedReason, True)
         For Each package In {first, second}
             _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
         Next
         Assert.True(_service.DeleteERejectionReason(used.ERejectionReasonId).MadeInactive)
-        Assert.True(_service.DeleteERejectionReason(unused.ERejectionReasonId).Deleted)
+        Assert.True(_service.DeleteERejectionReason(unusedReason.ERejectionReasonId).Deleted)
         Assert.Empty(_service.GetERejectionReasons(New ERejectionReasonCriteria()))
         Assert.False(_service.GetERejectionReasons(New ERejectionReasonCriteria With {.IncludeInactive = True}).Single().Active)
-        Assert.Equal(2, _service.GetRejectionCount("P-2"))
-        Assert.Equal({"P-2", "P-1"}, _service.GetPriorPackageListing("P-2").Select(Function(p) p.PackageNumber))
+        Assert.Equal(2, _service.GetRejectionCount("P-1"))
+        Assert.Equal({second.EPackageId, first.EPackageId}, _service.GetPriorPackageListing("P-1").Select(Function(p) p.EPackageId))
         Assert.Equal("Administrator", _service.GetRejectedByUser(first.EPackageId))
         Dim pending = _service.GetPendingTaskCount(7)
         _service.UpdatePackageStatus(first.EPackageId, 3)
@@ -102,19 +97,16 @@ Public Class ERecordingServiceTests
             _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_dir, "in"), .ArchiveFolder = archive, .ResponseFolder = response,
                 .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
         End Using
-        ' Accepted only when the images are CCITT group 4.
+        ' Accepted: the images are group 4.
         Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
         Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
     End Sub
 
     <Fact>
     Public Sub WriteG2GImages_CopiedFromResourcePathNamedForVendorAndInstrument()
-        Directory.CreateDirectory(Path.Combine(_dir, "2026"))
-        File.WriteAllText(Path.Combine(_dir, "2026", "d1p1.tif"), "page one")
-        Dim utilities As New UtilitiesService(_db.ConnectionString)
-        utilities.SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = _dir})
-        utilities.SetOption(New OptionCriteria With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "out")})
+        File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.Combine(_dir, "2026")).FullName, "d1p1.tif"), "page one")
         Using context = _db.CreateContext()
+            context.Options.AddRange(New DocuProOption With {.OptionKey = "resource_path", .OptionValue = _dir}, New DocuProOption With {.OptionKey = "er_g2g_response_folder", .OptionValue = Path.Combine(_dir, "out")})
             context.Images.Add(New ImageEntity With {.DocumentId = 41, .PageNumber = 1, .RelativePath = "2026", .FileName = "d1p1.tif"})
             context.SaveChanges()
         End Using

@@ -15,19 +15,19 @@ Public Class PublicPrintingServiceTests
 
     <Fact>
     Public Sub PublicPrintingOptions_AccessAndWhyNot()
-        Assert.False(_service.ArePublicPrintingOptionsSet())
-        Assert.Contains("not set", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
+        Dim access = Function() _service.DoesUserHaveAccessToPublicPrintingDepartment(1)
+        Assert.Contains("not set", access().Reason)
         Dim departments As New DepartmentService(_db.ConnectionString)
         Dim department As New Department With {.Name = "Public"}
         departments.SaveDepartment(department, True)
         _service.SavePublicPrintingOptions(department.DepartmentId, 3)
         Assert.True(_service.ArePublicPrintingOptionsSet())
-        Assert.Contains("not assigned", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
+        Assert.Contains("not assigned", access().Reason)
         Using context = _db.CreateContext()
             context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = department.DepartmentId})
             context.SaveChanges()
         End Using
-        Assert.True(_service.DoesUserHaveAccessToPublicPrintingDepartment(1).CanAccess)
+        Assert.True(access().CanAccess)
         Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
         Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
         Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))

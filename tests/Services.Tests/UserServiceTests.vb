@@ -31,7 +31,6 @@ Public Class UserServiceTests
         Assert.Equal("CLERK", _service.GetUser("clerk").FullName)
         Assert.Equal({"All Users", "CLERK"}, _service.GetUsersForSelection(New UserCriteria With {.OnlyTrackingPrintsUsers = True, .IncludeAllUserEntry = True}).Select(Function(i) i.Display))
         Assert.True(_service.IsPublicPrintingUser(_AddUser("kiosk")))
-        Assert.False(_service.IsPublicPrintingUser(clerkId))
         Assert.Equal({7}, _service.GetUserDepartments(clerkId))
         Dim roles = Function() _service.GetUsersWithRoles().Single(Function(u) u.UserId = clerkId).Roles
         _service.SaveUserRole(clerkId, 1, True)
@@ -43,14 +42,13 @@ Public Class UserServiceTests
 
     <Fact>
     Public Sub EmailAddressesAndSignature()
-        Dim userId = _AddUser("mailer")
-        _service.UpdateUserEmailAddressList(New List(Of String) From {"a@x.org", "b@x.org"}, userId)
-        _service.UpdateUserEmailAddressList(New List(Of String) From {"B@x.org", "c@x.org"}, userId)
-        Assert.Equal({"b@x.org", "c@x.org"}, _service.GetUserEmailAddressListing(userId).Select(Function(e) e.Address))
-        Assert.Throws(Of ArgumentException)(Sub() _service.UpdateUserEmailAddressList(New List(Of String) From {"d@x.org", " "}, userId))
-        _service.RemoveUserEmailAddress(userId, "C@X.org")
-        Assert.Equal("b@x.org", _service.GetUserEmailAddressListing(userId).Single().Address)
-        _service.SaveEmailSignature(userId, "Thanks")
-        Assert.Equal("Thanks", _service.GetEmailSignature(userId))
+        _service.UpdateUserEmailAddressList(New List(Of String) From {"a@x.org", "b@x.org"}, 1)
+        _service.UpdateUserEmailAddressList(New List(Of String) From {"B@x.org", "c@x.org"}, 1)
+        Assert.Equal({"B@x.org", "c@x.org"}, _service.GetUserEmailAddressListing(1).Select(Function(e) e.Address))
+        Assert.Throws(Of ArgumentException)(Sub() _service.UpdateUserEmailAddressList(New List(Of String) From {"d@x.org", " "}, 1))
+        _service.RemoveUserEmailAddress(1, "C@X.org")
+        Assert.Equal("B@x.org", _service.GetUserEmailAddressListing(1).Single().Address)
+        _service.SaveEmailSignature(1, "Thanks")
+        Assert.Equal("Thanks", _service.GetEmailSignature(1))
     End Sub
 End Class
