@@ -61,8 +61,7 @@ Partial Public Class DepartmentProcessor
 
     Public Function GetDepartmentsList() As List(Of DepartmentListItem)
         Using context = CreateContext()
-            Return context.Departments.OrderBy(Function(d) d.Name).Select(Function(d) New DepartmentListItem With {
-                .DepartmentId = d.DepartmentId, .Name = d.Name, .NextAvailableDocumentNumber = d.NextAvailableDocumentNumber}).ToList()
+            Return context.Departments.OrderBy(Function(d) d.Name).Select(Function(d) New DepartmentListItem With {.DepartmentId = d.DepartmentId, .Name = d.Name}).ToList()
         End Using
     End Function
 
@@ -70,7 +69,6 @@ Partial Public Class DepartmentProcessor
         Return If(GetDepartment(departmentId)?.Name, "")
     End Function
 
-    ' The user's departments when a user is given, those of the id filters when given, else all.
     Public Function GetDepartmentsForSelection(criteria As DepartmentCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim query = context.Departments.AsQueryable()

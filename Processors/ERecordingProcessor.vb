@@ -149,10 +149,9 @@ Partial Public Class ERecordingProcessor
 
     ' The page numbers the office added, comma separated.
     Public Function GetUserAddedPagesForDocument(packageNumber As String, documentSequence As Integer, imageType As eRecordingImageTypes, eVendorId As Integer) As String
-        Dim type As Integer = imageType
         Using context = CreateContext()
             Return String.Join(",", (From i In context.EPackageImages Join p In context.EPackages On i.EPackageId Equals p.EPackageId
-                                     Where p.PackageNumber = packageNumber AndAlso p.EVendorId = eVendorId AndAlso i.DocumentSequence = documentSequence AndAlso i.ImageType = type AndAlso i.UserAdded
+                                     Where p.PackageNumber = packageNumber AndAlso p.EVendorId = eVendorId AndAlso i.DocumentSequence = documentSequence AndAlso i.ImageType = CInt(imageType) AndAlso i.UserAdded
                                      Order By i.PageNumber Select i.PageNumber).ToList())
         End Using
     End Function
@@ -164,7 +163,6 @@ Partial Public Class ERecordingProcessor
     End Function
 #End Region
 #Region " G2G Files "
-    ' Each package's PRIA XML and archived G4 images go to the endpoint, the answer to "(package)_response.xml", the rest into the archive.
     Public Sub ProcessG2GERecordingPackages(args As SubmitG2GPriaPackageArgs)
         Directory.CreateDirectory(args.ResponseFolder)
         Dim factory As New ChannelFactory(Of IG2GEndpoint)(args.Binding, args.EndpointAddress)

@@ -6,7 +6,7 @@ Partial Public Class ImageProcessor
     ' Every page in black and white, CCITT group 4, as "(name)_g4(ext)" beside the file; Nothing for no TIFF.
     Public Function ConvertTifToG4(tifFile As String) As String
         Dim g4File As String = Path.ChangeExtension(tifFile, Nothing) & "_g4" & Path.GetExtension(tifFile)
-        Dim read As Boolean = False
+        Dim read As Boolean
         Using source = Tiff.Open(tifFile, "r"), target = If(source Is Nothing, Nothing, Tiff.Open(g4File, "w"))
             For page As Short = 0 To If(source?.NumberOfDirectories(), 0S) - 1S
                 source.SetDirectory(page)

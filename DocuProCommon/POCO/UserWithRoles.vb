@@ -1,5 +1,4 @@
 Namespace POCO
-    ' Roles: value is the role id, display its name.
     Public Class UserWithRoles
         Public Property UserId As Integer
         Public Property UserName As String

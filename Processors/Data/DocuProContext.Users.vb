@@ -1,4 +1,3 @@
-Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 

@@ -8,7 +8,6 @@ Namespace Data
         Public Property ReceivedDate As DateTime
     End Class
 
-    ' A page of a package document; UserAdded when the office added it.
     Public Class EPackageImage
         Public Property EPackageImageId As Integer
         Public Property EPackageId As Integer

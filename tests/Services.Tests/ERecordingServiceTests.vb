@@ -15,7 +15,7 @@ Public Class ERecordingServiceTests
 
     Private ReadOnly _db As DatabaseFixture
     Private ReadOnly _service As ERecordingService
-    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "erec_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
 
     Public Sub New(db As DatabaseFixture)
         _db = db
@@ -42,18 +42,18 @@ Public Class ERecordingServiceTests
         Assert.True(_service.IsEVendorCodeValid("A"))
         Assert.Contains(_service.GetStandardEVendorList(), Function(i) i.Value = "SIMP")
         Assert.Single(_service.DeleteEVendor(first.EVendorId))
-        Dim unused As New EVendor With {.Code = "V2", .Name = "Two"}
-        _service.SaveEVendor(unused, False)
-        Assert.Empty(_service.DeleteEVendor(unused.EVendorId))
+        Dim spare As New EVendor With {.Code = "V2", .Name = "Two"}
+        _service.SaveEVendor(spare, False)
+        Assert.Empty(_service.DeleteEVendor(spare.EVendorId))
         Assert.Single(_service.SaveERejectionReason(New ERejectionReason With {.Reason = " "}, True))
-        Dim used As New ERejectionReason With {.Reason = "Missing page"}, unusedReason As New ERejectionReason With {.Reason = "Wrong county"}
+        Dim used As New ERejectionReason With {.Reason = "Missing page"}, unused As New ERejectionReason With {.Reason = "Wrong county"}
         _service.SaveERejectionReason(used, True)
-        _service.SaveERejectionReason(unusedReason, True)
+        _service.SaveERejectionReason(unused, True)
         For Each package In {first, second}
             _service.AddEPackageRejection(New EPackageRejectionEntity With {.EPackageId = package.EPackageId, .ERejectionReasonId = used.ERejectionReasonId, .RejectedByUserId = 1})
         Next
         Assert.True(_service.DeleteERejectionReason(used.ERejectionReasonId).MadeInactive)
-        Assert.True(_service.DeleteERejectionReason(unusedReason.ERejectionReasonId).Deleted)
+        Assert.True(_service.DeleteERejectionReason(unused.ERejectionReasonId).Deleted)
         Assert.Empty(_service.GetERejectionReasons(New ERejectionReasonCriteria()))
         Assert.False(_service.GetERejectionReasons(New ERejectionReasonCriteria With {.IncludeInactive = True}).Single().Active)
         Assert.Equal(2, _service.GetRejectionCount("P-1"))
@@ -80,7 +80,7 @@ Public Class ERecordingServiceTests
     Public Sub G2G_PackageConvertedSubmittedAnsweredAndArchived()
         Dim package = Path.Combine(_dir, "in", "pkgA"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
         Directory.CreateDirectory(package)
-        ' The service moves the G4 images into the package's archive folder without making it.
+        ' The service moves the G4 images into this folder without making it.
         Directory.CreateDirectory(Path.Combine(archive, "pkgA"))
         Using image = Tiff.Open(Path.Combine(package, "page1.tif"), "w")
             For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}

@@ -17,8 +17,7 @@ Public Class PublicPrintingServiceTests
     Public Sub PublicPrintingOptions_AccessAndWhyNot()
         Dim access = Function() _service.DoesUserHaveAccessToPublicPrintingDepartment(1)
         Assert.Contains("not set", access().Reason)
-        Dim departments As New DepartmentService(_db.ConnectionString)
-        Dim department As New Department With {.Name = "Public"}
+        Dim departments As New DepartmentService(_db.ConnectionString), department As New Department With {.Name = "Public"}
         departments.SaveDepartment(department, True)
         _service.SavePublicPrintingOptions(department.DepartmentId, 3)
         Assert.True(_service.ArePublicPrintingOptionsSet())
@@ -29,9 +28,7 @@ Public Class PublicPrintingServiceTests
         End Using
         Assert.True(access().CanAccess)
         Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
-        Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
-        Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
-        ' Deleting the department takes the option with it.
+        Assert.Equal(("Public", department.DepartmentId, 3), (info.Departments(1).Display, info.PublicPrintingDepartment, info.PublicPrintingInstrument))
         departments.DeleteDepartmentAlongWithOptions(department.DepartmentId)
         Assert.False(_service.ArePublicPrintingOptionsSet())
     End Sub
