@@ -8,11 +8,8 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
-''' <summary>
-''' eRecording: vendors, rejection reasons, packages, and the G2G submission and archive folders.
-''' </summary>
+''' <summary>eRecording: vendors, rejection reasons, packages, and the G2G submission and archive folders.</summary>
 Partial Public Class ERecordingProcessor
     Inherits ProcessorBase
 
@@ -25,19 +22,15 @@ Partial Public Class ERecordingProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Private Class Members "
-    ' Package statuses (e_packages.status_id): 1 new, 2 pending, 3 recorded, 4 rejected.
-    Private Shared ReadOnly _waitingStatuses As Integer() = {1, 2}
-#End Region
 #Region " Vendors "
     Public Function SaveEVendor(vendor As EVendor, doValidation As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
-            Dim code As String = If(vendor.Code, "").Trim(), id As Integer = vendor.EVendorId
+            Dim code As String = If(vendor.Code, "").Trim()
             If doValidation Then
                 If code = "" Then items.Add(New ValidationItem("Code", "The vendor code is required."))
                 If String.IsNullOrWhiteSpace(vendor.Name) Then items.Add(New ValidationItem("Name", "The vendor name is required."))
-                If context.EVendors.Any(Function(v) v.Code.ToUpper() = code.ToUpper() AndAlso v.EVendorId <> id) Then items.Add(New ValidationItem("Code", $"The vendor code {code} is taken."))
+                If context.EVendors.Any(Function(v) v.Code.ToUpper() = code.ToUpper() AndAlso v.EVendorId <> vendor.EVendorId) Then items.Add(New ValidationItem("Code", $"The vendor code {code} is taken."))
                 If items.Count > 0 Then Return items
             End If
             vendor.Code = code
@@ -118,14 +111,14 @@ Partial Public Class ERecordingProcessor
 
     Public Function GetRejectionCount(priorPackageNumber As String) As Integer
         Using context = CreateContext()
-            Dim ids = _GetPackageChain(context, priorPackageNumber).Select(Function(p) p.EPackageId).ToList()
-            Return context.EPackageRejections.Count(Function(r) ids.Contains(r.EPackageId))
+            Return (From r In context.EPackageRejections Join p In context.EPackages On r.EPackageId Equals p.EPackageId Where p.PackageNumber = priorPackageNumber Select r).Count()
         End Using
     End Function
 
+    ' A package rejected and sent again keeps its number: its submissions, newest first.
     Public Function GetPriorPackageListing(priorPackageNumber As String) As List(Of PriorPackage)
         Using context = CreateContext()
-            Return _GetPackageChain(context, priorPackageNumber).OrderByDescending(Function(p) p.ReceivedDate).
+            Return context.EPackages.Where(Function(p) p.PackageNumber = priorPackageNumber).OrderByDescending(Function(p) p.ReceivedDate).
                 Select(Function(p) New PriorPackage With {.EPackageId = p.EPackageId, .PackageNumber = p.PackageNumber, .ReceivedDate = p.ReceivedDate, .StatusId = p.StatusId}).ToList()
         End Using
     End Function
@@ -154,27 +147,22 @@ Partial Public Class ERecordingProcessor
         End Using
     End Sub
 
-    ''' <summary>The page numbers the office added, comma separated.</summary>
+    ' The page numbers the office added, comma separated.
     Public Function GetUserAddedPagesForDocument(packageNumber As String, documentSequence As Integer, imageType As eRecordingImageTypes, eVendorId As Integer) As String
-        Dim type As Integer = imageType
         Using context = CreateContext()
             Return String.Join(",", (From i In context.EPackageImages Join p In context.EPackages On i.EPackageId Equals p.EPackageId
-                                     Where p.PackageNumber = packageNumber AndAlso p.EVendorId = eVendorId AndAlso i.DocumentSequence = documentSequence AndAlso i.ImageType = type AndAlso i.UserAdded
+                                     Where p.PackageNumber = packageNumber AndAlso p.EVendorId = eVendorId AndAlso i.DocumentSequence = documentSequence AndAlso i.ImageType = CInt(imageType) AndAlso i.UserAdded
                                      Order By i.PageNumber Select i.PageNumber).ToList())
         End Using
     End Function
 
     Public Function GetPendingTaskCount(workflowTaskId As Integer) As Integer
         Using context = CreateContext()
-            Return context.EPackages.Count(Function(p) p.WorkflowTaskId = workflowTaskId AndAlso _waitingStatuses.Contains(p.StatusId))
+            Return context.EPackages.Count(Function(p) p.WorkflowTaskId = workflowTaskId AndAlso p.StatusId <= 2) ' 1 new, 2 pending, 3 recorded, 4 rejected
         End Using
     End Function
 #End Region
 #Region " G2G Files "
-    ''' <summary>
-    ''' Each package: its PRIA XML and the G4 images already archived go to the endpoint, the answer
-    ''' to "(package)_response.xml", the rest into the archive. A failed call leaves it for next time.
-    ''' </summary>
     Public Sub ProcessG2GERecordingPackages(args As SubmitG2GPriaPackageArgs)
         Directory.CreateDirectory(args.ResponseFolder)
         Dim factory As New ChannelFactory(Of IG2GEndpoint)(args.Binding, args.EndpointAddress)
@@ -200,8 +188,7 @@ Partial Public Class ERecordingProcessor
     Public Sub WriteG2GImagesToResponseFolder(images As List(Of ImageInfo), resourcePath As String, eRecordingResponseFolder As String, instrumentCode As String, vendorCode As String)
         Directory.CreateDirectory(eRecordingResponseFolder)
         For Each image In images
-            Dim source As String = image.FullPath
-            File.Copy(source, Path.Combine(eRecordingResponseFolder, $"{vendorCode}_{instrumentCode}_{image.PageNumber:D4}{Path.GetExtension(source)}"), True)
+            File.Copy(image.FullPath, Path.Combine(eRecordingResponseFolder, $"{vendorCode}_{instrumentCode}_{image.PageNumber:D4}{Path.GetExtension(image.FullPath)}"), True)
         Next
     End Sub
 
@@ -212,19 +199,5 @@ Partial Public Class ERecordingProcessor
             Next
         Next
     End Sub
-#End Region
-#Region " Private Methods "
-    ''' <summary>The packages of that number, those they resubmitted, and so on back.</summary>
-    Private Function _GetPackageChain(context As DocuProContext, packageNumber As String) As List(Of EPackage)
-        Dim chain As New List(Of EPackage), seen As New HashSet(Of String)
-        Dim number As String = packageNumber
-        While number IsNot Nothing AndAlso seen.Add(number)
-            Dim current As String = number
-            Dim packages = context.EPackages.Where(Function(p) p.PackageNumber = current).ToList()
-            chain.AddRange(packages)
-            number = packages.Select(Function(p) p.PriorPackageNumber).FirstOrDefault(Function(n) n IsNot Nothing)
-        End While
-        Return chain
-    End Function
 #End Region
 End Class

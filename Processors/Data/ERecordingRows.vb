@@ -1,17 +1,13 @@
-' eRecording rows that only the processors see.
 Namespace Data
     Public Class EPackage
         Public Property EPackageId As Integer
         Public Property PackageNumber As String
-        ''' <summary>The package this one resubmits after a rejection.</summary>
-        Public Property PriorPackageNumber As String
         Public Property EVendorId As Integer
         Public Property StatusId As Integer
         Public Property WorkflowTaskId As Integer?
         Public Property ReceivedDate As DateTime
     End Class
 
-    ''' <summary>A page of a package document; UserAdded when the office added it.</summary>
     Public Class EPackageImage
         Public Property EPackageImageId As Integer
         Public Property EPackageId As Integer

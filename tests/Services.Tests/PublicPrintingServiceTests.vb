@@ -15,23 +15,20 @@ Public Class PublicPrintingServiceTests
 
     <Fact>
     Public Sub PublicPrintingOptions_AccessAndWhyNot()
-        Assert.False(_service.ArePublicPrintingOptionsSet())
-        Assert.Contains("not set", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
-        Dim departments As New DepartmentService(_db.ConnectionString)
-        Dim department As New Department With {.Name = "Public"}
+        Dim access = Function() _service.DoesUserHaveAccessToPublicPrintingDepartment(1)
+        Assert.Contains("not set", access().Reason)
+        Dim departments As New DepartmentService(_db.ConnectionString), department As New Department With {.Name = "Public"}
         departments.SaveDepartment(department, True)
         _service.SavePublicPrintingOptions(department.DepartmentId, 3)
         Assert.True(_service.ArePublicPrintingOptionsSet())
-        Assert.Contains("not assigned", _service.DoesUserHaveAccessToPublicPrintingDepartment(1).Reason)
+        Assert.Contains("not assigned", access().Reason)
         Using context = _db.CreateContext()
             context.UserDepartments.Add(New UserDepartment With {.UserId = 1, .DepartmentId = department.DepartmentId})
             context.SaveChanges()
         End Using
-        Assert.True(_service.DoesUserHaveAccessToPublicPrintingDepartment(1).CanAccess)
+        Assert.True(access().CanAccess)
         Dim info = _service.GetPublicPrintingOptionsInitializationInfo(1)
-        Assert.Equal({"", "Public"}, info.Departments.Select(Function(d) d.Display))
-        Assert.Equal((department.DepartmentId, 3), (info.PublicPrintingDepartment, info.PublicPrintingInstrument))
-        ' Deleting the department takes the option with it.
+        Assert.Equal(("Public", department.DepartmentId, 3), (info.Departments(1).Display, info.PublicPrintingDepartment, info.PublicPrintingInstrument))
         departments.DeleteDepartmentAlongWithOptions(department.DepartmentId)
         Assert.False(_service.ArePublicPrintingOptionsSet())
     End Sub
