@@ -1,11 +1,6 @@
--- Documents: documents with their instruments, images, book types, sources, return methods,
--- related documents, assessor numbers and classes. Shared core tables only add what these jobs need.
-CREATE TABLE IF NOT EXISTS departments (department_id serial PRIMARY KEY);
-ALTER TABLE departments ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS user_departments (user_department_id serial PRIMARY KEY);
-ALTER TABLE user_departments ADD COLUMN IF NOT EXISTS user_id integer, ADD COLUMN IF NOT EXISTS department_id integer;
-CREATE TABLE IF NOT EXISTS instruments (instrument_id serial PRIMARY KEY);
-ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text;
+-- Documents with their instruments, images, book types, sources, return methods, related documents,
+-- assessor numbers and classes. Departments, instruments and instrument groups come from 0002/0003;
+-- parties (0006), legals (0007) and print queues (0012) from their areas' scripts.
 CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
 ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS return_methods (return_method_id serial PRIMARY KEY);
@@ -43,24 +38,10 @@ ALTER TABLE images ADD COLUMN IF NOT EXISTS document_id integer NOT NULL DEFAULT
     ADD COLUMN IF NOT EXISTS file_name text, ADD COLUMN IF NOT EXISTS image_type_id integer,
     ADD COLUMN IF NOT EXISTS is_private boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS last_modified_date timestamp;
-CREATE TABLE IF NOT EXISTS parties (party_id serial PRIMARY KEY);
-ALTER TABLE parties ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS party_type integer,
-    ADD COLUMN IF NOT EXISTS last_name text, ADD COLUMN IF NOT EXISTS first_name text, ADD COLUMN IF NOT EXISTS middle_name text,
-    ADD COLUMN IF NOT EXISTS sort_order integer NOT NULL DEFAULT 0;
-CREATE TABLE IF NOT EXISTS legals (legal_id serial PRIMARY KEY);
-ALTER TABLE legals ADD COLUMN IF NOT EXISTS document_id integer;
 CREATE TABLE IF NOT EXISTS receipts (receipt_id serial PRIMARY KEY);
 ALTER TABLE receipts ADD COLUMN IF NOT EXISTS receipt_number text;
 CREATE TABLE IF NOT EXISTS receipt_items (receipt_item_id serial PRIMARY KEY);
 ALTER TABLE receipt_items ADD COLUMN IF NOT EXISTS receipt_id integer, ADD COLUMN IF NOT EXISTS document_id integer;
--- The print queues belong to the print queue area; only what the document checks read is added.
-CREATE TABLE IF NOT EXISTS print_queues (print_queue_id serial PRIMARY KEY);
-ALTER TABLE print_queues ADD COLUMN IF NOT EXISTS is_public boolean NOT NULL DEFAULT false;
-CREATE TABLE IF NOT EXISTS print_queue_items (print_queue_item_id serial PRIMARY KEY);
-ALTER TABLE print_queue_items ADD COLUMN IF NOT EXISTS print_queue_id integer, ADD COLUMN IF NOT EXISTS document_id integer;
--- Instrument groups belong to the instrument area; the return documents form lists them.
-CREATE TABLE IF NOT EXISTS instrument_groups (instrument_group_id serial PRIMARY KEY);
-ALTER TABLE instrument_groups ADD COLUMN IF NOT EXISTS name text;
 
 CREATE TABLE related_documents (
     related_document_id serial PRIMARY KEY,
