@@ -1,4 +1,3 @@
-Imports System.IO
 Imports DocuProCommon.Core
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
@@ -9,10 +8,7 @@ Imports DocuProCommon.POCO.Results
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Documents and what hangs on them: their instruments, images, book and page, sources and return
-''' methods, book types, assessor numbers, and the searches, figures and exports over them.
-''' </summary>
+''' <summary>Documents and what hangs on them, with the searches, figures and exports over them.</summary>
 Partial Public Class DocumentProcessor
     Inherits ProcessorBase
 
@@ -26,7 +22,6 @@ Partial Public Class DocumentProcessor
     End Sub
 #End Region
 #Region " Record And Keep "
-    ''' <summary>Adds the document, and the document instruments it carries, and sets its new id.</summary>
     Public Sub AddDocumentEntity(newDocument As DocumentEntity)
         Using context = CreateContext()
             context.Documents.Add(newDocument)
@@ -67,7 +62,7 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>The instrument marked primary, else the first by sort order; Nothing when the document has none.</summary>
+    ' The instrument marked primary, else the first by sort order.
     Public Function GetPrimaryDocumentInstrumentEntity(documentID As Integer, includeInstrumentEntity As Boolean) As DocumentInstrumentEntity
         Using context = CreateContext()
             Dim docInstrument = context.DocumentInstruments.Where(Function(i) i.DocumentId = documentID).
@@ -80,9 +75,7 @@ Partial Public Class DocumentProcessor
     End Function
 
     Public Function GetDepartmentID(documentId As Integer) As Integer
-        Using context = CreateContext()
-            Return context.Documents.Where(Function(d) d.DocumentId = documentId).Select(Function(d) d.DepartmentId).FirstOrDefault()
-        End Using
+        Return If(GetDocumentEntity(documentId)?.DepartmentId, 0)
     End Function
 
     Public Function GetDocumentClasses(documentId As Integer) As List(Of DocumentClass)
@@ -123,21 +116,16 @@ Partial Public Class DocumentProcessor
 #End Region
 #Region " Find "
     Public Function DoesDocumentExist(documentId As Integer) As Boolean
-        Using context = CreateContext()
-            Return context.Documents.Any(Function(d) d.DocumentId = documentId)
-        End Using
+        Return GetDocumentEntity(documentId) IsNot Nothing
     End Function
 
-    ''' <summary>True when a document matches every one of the given values that is not blank.</summary>
+    ' True when a document matches every given value that is not blank.
     Public Function DoesDocumentExist(docNumber As String, book As String, page As String, volCert As String) As Boolean
         If {docNumber, book, page, volCert}.All(Function(v) String.IsNullOrWhiteSpace(v)) Then Return False
         Using context = CreateContext()
-            Dim query = context.Documents.AsQueryable()
-            If Not String.IsNullOrWhiteSpace(docNumber) Then query = query.Where(Function(d) d.DocumentNumber = docNumber)
-            If Not String.IsNullOrWhiteSpace(book) Then query = query.Where(Function(d) d.Book = book)
-            If Not String.IsNullOrWhiteSpace(page) Then query = query.Where(Function(d) d.Page = page)
-            If Not String.IsNullOrWhiteSpace(volCert) Then query = query.Where(Function(d) d.VolCert = volCert)
-            Return query.Any()
+            Return context.Documents.Any(Function(d) (String.IsNullOrWhiteSpace(docNumber) OrElse d.DocumentNumber = docNumber) AndAlso
+                (String.IsNullOrWhiteSpace(book) OrElse d.Book = book) AndAlso (String.IsNullOrWhiteSpace(page) OrElse d.Page = page) AndAlso
+                (String.IsNullOrWhiteSpace(volCert) OrElse d.VolCert = volCert))
         End Using
     End Function
 
@@ -163,7 +151,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>The document whose number comes right before the current one (in its department when given); 0 when none.</summary>
     Public Function GetPreviousDocumentIdByDocumentNumber(criteria As PreviousDocumentCriteria) As Integer
         Using context = CreateContext()
             Dim current As String = criteria.CurrentDocumentNumber
@@ -195,14 +182,13 @@ Partial Public Class DocumentProcessor
             Return documents.Select(Function(d) New DocumentsGridDocument With {
                 .DocumentId = d.DocumentId, .DocumentNumber = d.DocumentNumber, .Book = d.Book, .Page = d.Page, .NumberOfPages = d.NumberOfPages,
                 .RecordDate = If(d.RecordDate.HasValue, d.RecordDate.Value.ToString(dateFormat, Globalization.CultureInfo.InvariantCulture), String.Empty),
-                .Instrument = If(instruments.ContainsKey(d.DocumentId), instruments(d.DocumentId), String.Empty)}).ToList()
+                .Instrument = instruments.GetValueOrDefault(d.DocumentId, String.Empty)}).ToList()
         End Using
     End Function
 
     Public Function GetDocumentsByDateDepartment(recordDateStart As Date?, recordDateEnd As Date?, departments As List(Of Integer)) As IEnumerable(Of DocumentDatesAndDepartment)
         Using context = CreateContext()
-            Dim query = _InRange(context.Documents, recordDateStart, recordDateEnd, departments)
-            Return query.OrderBy(Function(d) d.RecordDate).Select(Function(d) New DocumentDatesAndDepartment With {
+            Return _InRange(context.Documents, recordDateStart, recordDateEnd, departments).OrderBy(Function(d) d.RecordDate).Select(Function(d) New DocumentDatesAndDepartment With {
                 .DocumentId = d.DocumentId, .RecordDate = d.RecordDate, .DepartmentId = d.DepartmentId}).ToList()
         End Using
     End Function
@@ -232,7 +218,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>The earliest record date; today when nothing is recorded yet.</summary>
     Public Function GetEarliestDocumentRecordedDate() As Date
         Using context = CreateContext()
             Return If(context.Documents.Min(Function(d) d.RecordDate), Today)
@@ -252,16 +237,13 @@ Partial Public Class DocumentProcessor
                 GroupBy(Function(d) d.SourceId).Select(Function(g) New With {.SourceId = g.Key, .Count = g.Count()}).ToList()
             Dim names = context.Sources.ToDictionary(Function(s) s.SourceId, Function(s) s.Name)
             Return counts.Select(Function(c) New RecordingVolumeBySourceDataPoint With {.DocumentCount = c.Count,
-                .SourceName = If(c.SourceId.HasValue AndAlso names.ContainsKey(c.SourceId.Value), names(c.SourceId.Value), "(None)")}).
+                .SourceName = If(names.GetValueOrDefault(If(c.SourceId, 0)), "(None)")}).
                 OrderBy(Function(p) p.SourceName).ToList()
         End Using
     End Function
 #End Region
 #Region " Export "
-    ''' <summary>
-    ''' The documents that the criteria select; an NDRIN export leaves out documents that have no
-    ''' public image.
-    ''' </summary>
+    ' An NDRIN export leaves out documents that have no public image.
     Public Function GetDocumentsForExport(criteria As DocumentExportCriteria) As List(Of DocumentExportResult)
         Using context = CreateContext()
             Dim query = _InRange(context.Documents, criteria.StartDate, criteria.EndDate, If(criteria.DepartmentId.HasValue, New List(Of Integer) From {criteria.DepartmentId.Value}, Nothing))
@@ -274,12 +256,11 @@ Partial Public Class DocumentProcessor
             Return documents.Where(Function(d) Not criteria.IsForNDRINExport OrElse imageCounts.ContainsKey(d.DocumentId)).
                 Select(Function(d) New DocumentExportResult With {.DocumentId = d.DocumentId, .DocumentNumber = d.DocumentNumber, .RecordDate = d.RecordDate,
                     .Book = d.Book, .Page = d.Page, .NumberOfPages = d.NumberOfPages,
-                    .Instrument = If(instruments.ContainsKey(d.DocumentId), instruments(d.DocumentId), String.Empty),
-                    .ImageCount = If(imageCounts.ContainsKey(d.DocumentId), imageCounts(d.DocumentId), 0)}).ToList()
+                    .Instrument = instruments.GetValueOrDefault(d.DocumentId, String.Empty),
+                    .ImageCount = imageCounts.GetValueOrDefault(d.DocumentId)}).ToList()
         End Using
     End Function
 
-    ''' <summary>The document with its instrument names, grantors, grantees and images; Nothing when it does not exist.</summary>
     Public Function GetDocumentForExtract(documentID As Integer) As DocumentExtract
         Using context = CreateContext()
             Dim document = context.Documents.FirstOrDefault(Function(d) d.DocumentId = documentID)
@@ -293,14 +274,10 @@ Partial Public Class DocumentProcessor
     End Function
 #End Region
 #Region " Related "
-    ''' <summary>Gives the SVQ document (by number) the source of its parent document.</summary>
     Public Sub UpdateSVQSourceFromParentDocument(parentDocumentID As Integer, svqDocumentNumber As String)
         Using context = CreateContext()
             Dim parentSourceId = context.Documents.Where(Function(d) d.DocumentId = parentDocumentID).Select(Function(d) d.SourceId).FirstOrDefault()
-            For Each svq In context.Documents.Where(Function(d) d.DocumentNumber = svqDocumentNumber).ToList()
-                svq.SourceId = parentSourceId
-            Next
-            context.SaveChanges()
+            context.Documents.Where(Function(d) d.DocumentNumber = svqDocumentNumber).ExecuteUpdate(Sub(s) s.SetProperty(Function(d) d.SourceId, parentSourceId))
         End Using
     End Sub
 #End Region
@@ -309,11 +286,7 @@ Partial Public Class DocumentProcessor
         Dim items As New List(Of ValidationItem)
         Using context = CreateContext()
             If doValidation Then
-                If String.IsNullOrWhiteSpace(bookType.Name) Then
-                    items.Add(New ValidationItem(NameOf(bookType.Name), $"A {bookLabel} type name is required."))
-                ElseIf context.BookTypes.Any(Function(b) b.Name = bookType.Name AndAlso b.BookTypeId <> bookType.BookTypeId) Then
-                    items.Add(New ValidationItem(NameOf(bookType.Name), $"The {bookLabel} type {bookType.Name} already exists."))
-                End If
+                items.AddRange(_ValidateName($"{bookLabel} type", bookType.Name, context.BookTypes.Any(Function(b) b.Name = bookType.Name AndAlso b.BookTypeId <> bookType.BookTypeId)))
                 If bookType.AutoBook Then
                     If String.IsNullOrWhiteSpace(bookType.CurrentBook) Then items.Add(New ValidationItem(NameOf(bookType.CurrentBook), $"The current {bookLabel} is required for an automatic {bookLabel}."))
                     If bookType.MaxPages <= 0 Then items.Add(New ValidationItem(NameOf(bookType.MaxPages), $"The pages in a {bookLabel} must be greater than zero."))
@@ -360,11 +333,7 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>
-    ''' Where a document of that many pages goes: at the next available page of the current book, or,
-    ''' when the book rolls automatically and may not run over, at page 1 of the next book once the
-    ''' pages would pass the book's last page.
-    ''' </summary>
+    ' A book that rolls automatically and may not run over goes on at page 1 of the next book.
     Public Function GetBookTypeAutoRollInfo(currentBookNumber As String, currentPageNumber As String, nextAvailablePage As Integer, autoRoll As Boolean, allowOverage As Boolean, maxPages As Integer, pages As Integer, incrementType As IncrementTypes) As AutoRollInfo
         Dim startPage As Integer = If(nextAvailablePage > 0, nextAvailablePage, If(Integer.TryParse(currentPageNumber, Nothing), CInt(currentPageNumber), 1))
         Dim info As New AutoRollInfo With {.BookNumber = currentBookNumber, .PageNumber = startPage.ToString(), .NextAvailablePage = startPage + pages}
@@ -378,15 +347,15 @@ Partial Public Class DocumentProcessor
     End Function
 
     Public Function GetBookLabel() As String
-        Return _Label("book_label", "Book")
+        Return _GlobalOption("book_label", "Book")
     End Function
 
     Public Function GetPageLabel() As String
-        Return _Label("page_label", "Page")
+        Return _GlobalOption("page_label", "Page")
     End Function
 
     Public Function GetVolCertLabel() As String
-        Return _Label("vol_cert_label", "Vol/Cert")
+        Return _GlobalOption("vol_cert_label", "Vol/Cert")
     End Function
 #End Region
 #Region " Sources And Return Methods "
@@ -414,7 +383,7 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>The return methods (of one source, when given, and those of no source), with the leading item asked for.</summary>
+    ' With a source given: that source's return methods and those of no source.
     Public Function GetReturnMethodsForSelection(criteria As ReturnMethodCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim query = context.ReturnMethods.AsQueryable()
@@ -425,10 +394,7 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>
-    ''' The lists become the stored sources and return methods: new ones (id 0) are added, the others
-    ''' updated, and stored ones missing from a list removed.
-    ''' </summary>
+    ' The lists become the stored rows: id 0 is added, others updated, stored rows missing from a list removed.
     Public Sub UpdateSourcesAndReturnMethods(documentSources As List(Of DocumentSource), documentReturnMethods As List(Of DocumentReturnMethod))
         Using context = CreateContext()
             Dim keepSources = documentSources.Select(Function(s) s.SourceId).ToList()
@@ -459,14 +425,14 @@ Partial Public Class DocumentProcessor
 #End Region
 #Region " Images Of Documents "
     Public Function GetDocumentImagesForDocuments(criteria As GetDocumentImagesCriteria) As List(Of DocumentImage)
-        Dim resourcePath As String = _ResourcePath()
+        Dim resourcePath As String = _GlobalOption("resource_path", String.Empty)
         Using context = CreateContext()
             Dim ids = If(criteria.DocumentIds, New List(Of Integer))
             Dim rows = (From i In context.Images Join d In context.Documents On i.DocumentId Equals d.DocumentId
                         Where ids.Contains(i.DocumentId) AndAlso (criteria.IncludePrivateImages OrElse Not i.IsPrivate)
                         Order By d.DocumentNumber, i.PageNumber Select i, d.DocumentNumber).ToList()
             Return rows.Select(Function(r) New DocumentImage With {.DocumentId = r.i.DocumentId, .DocumentNumber = r.DocumentNumber, .ImageId = r.i.ImageId,
-                .PageNumber = r.i.PageNumber, .IsPrivate = r.i.IsPrivate, .FullPath = _FullPath(resourcePath, r.i.RelativePath, r.i.FileName)}).ToList()
+                .PageNumber = r.i.PageNumber, .IsPrivate = r.i.IsPrivate, .FullPath = ImageProcessor.FullPath(resourcePath, r.i)}).ToList()
         End Using
     End Function
 
@@ -476,7 +442,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>True when the documents have images and every one of them is private.</summary>
     Public Function DoDocumentsContainOnlyPrivateImages(documentIds As List(Of Integer)) As Boolean
         Using context = CreateContext()
             Dim images = context.Images.Where(Function(i) documentIds.Contains(i.DocumentId))
@@ -497,7 +462,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>The id of that assessor number on the document; 0 when it has none.</summary>
     Public Function GetAssessorNumberID(assessorNumber As String, documentId As Integer) As Integer
         Using context = CreateContext()
             Return context.AssessorNumbers.Where(Function(a) a.DocumentId = documentId AndAlso a.Number = assessorNumber).Select(Function(a) a.AssessorNumberId).FirstOrDefault()
@@ -505,7 +469,7 @@ Partial Public Class DocumentProcessor
     End Function
 #End Region
 #Region " Where A Document Stands "
-    ''' <summary>The number of the receipt that holds the document; empty when none does.</summary>
+    ' The number of the receipt that holds the document; empty when none does.
     Public Function IsDocumentAssociatedWithReceipt(documentId As Integer) As String
         Using context = CreateContext()
             Return If(context.Database.SqlQuery(Of String)($"SELECT r.receipt_number AS ""Value"" FROM receipt_items i JOIN receipts r ON r.receipt_id = i.receipt_id WHERE i.document_id = {documentId} ORDER BY r.receipt_id").FirstOrDefault(), String.Empty)
@@ -513,9 +477,7 @@ Partial Public Class DocumentProcessor
     End Function
 
     Public Function IsDocumentFlaggedForIDoc(documentId As Integer) As Boolean
-        Using context = CreateContext()
-            Return context.Documents.Any(Function(d) d.DocumentId = documentId AndAlso d.FlaggedForIDoc)
-        End Using
+        Return If(GetDocumentEntity(documentId)?.FlaggedForIDoc, False)
     End Function
 
     Public Function IsDocumentInPublicPrintQueue(documentId As Integer) As Boolean
@@ -538,18 +500,12 @@ Partial Public Class DocumentProcessor
 
     Public Sub ClearReleasedByOnDocuments(documentsToClearReleasedByField As List(Of String))
         Using context = CreateContext()
-            For Each document In context.Documents.Where(Function(d) documentsToClearReleasedByField.Contains(d.DocumentNumber)).ToList()
-                document.ReleasedBy = Nothing
-            Next
-            context.SaveChanges()
+            context.Documents.Where(Function(d) documentsToClearReleasedByField.Contains(d.DocumentNumber)).ExecuteUpdate(Sub(s) s.SetProperty(Function(d) d.ReleasedBy, CStr(Nothing)))
         End Using
     End Sub
 #End Region
 #Region " Resync And Truncate "
-    ''' <summary>
-    ''' The documents recorded in the range; unless only counting, their modified date becomes now so
-    ''' that the next sync takes them again.
-    ''' </summary>
+    ' Unless only counting, the modified date becomes now so that the next sync takes the documents again.
     Public Function ResetModifiedDate(criteria As DocumentResyncCriteria) As DocumentResyncResult
         Using context = CreateContext()
             Dim documents = _InRange(context.Documents, criteria.RecordDateStart, criteria.RecordDateEnd, criteria.DepartmentIds).OrderBy(Function(d) d.DocumentId).ToList()
@@ -562,7 +518,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ''' <summary>Empties the documents and every table of rows that hang on them, and says how many documents went.</summary>
     Public Function TruncateDocumentDataWithChildren() As String
         Using context = CreateContext()
             Dim documentCount As Integer = context.Documents.Count()
@@ -614,7 +569,7 @@ Partial Public Class DocumentProcessor
             Function(g) g.OrderByDescending(Function(r) r.IsPrimary).ThenBy(Function(r) r.SortOrder).First().Name)
     End Function
 
-    ''' <summary>The names of the document's parties of that type, last name first: "SMITH, JOHN A".</summary>
+    ' Last name first: "SMITH, JOHN A".
     Private Shared Function _PartyNames(context As DocuProContext, documentId As Integer, partyType As PartyTypes) As List(Of String)
         Dim typeValue As Integer = partyType
         Return context.Database.SqlQuery(Of String)($"SELECT concat_ws(', ', nullif(last_name, ''), nullif(concat_ws(' ', nullif(first_name, ''), nullif(middle_name, '')), '')) AS ""Value"" FROM parties WHERE document_id = {documentId} AND party_type = {typeValue} ORDER BY sort_order, party_id").ToList()
@@ -626,9 +581,9 @@ Partial Public Class DocumentProcessor
         Return New List(Of ValidationItem)
     End Function
 
-    Private Function _Label(optionKey As String, defaultLabel As String) As String
-        Dim label As String = New UtilitiesProcessor(ConnectionString).GetGlobalOption(optionKey)
-        Return If(String.IsNullOrWhiteSpace(label), defaultLabel, label)
+    Private Function _GlobalOption(optionKey As String, defaultValue As String) As String
+        Dim value As String = New UtilitiesProcessor(ConnectionString).GetGlobalOption(optionKey)
+        Return If(String.IsNullOrWhiteSpace(value), defaultValue, value)
     End Function
 
     Private Shared Function _NextBook(currentBook As String, incrementType As IncrementTypes) As String
@@ -650,14 +605,6 @@ Partial Public Class DocumentProcessor
         If digits = 0 Then Return book & "1"
         Dim number As Long = Long.Parse(book.Substring(book.Length - digits)) + 1
         Return book.Substring(0, book.Length - digits) & number.ToString().PadLeft(digits, "0"c)
-    End Function
-
-    Private Function _ResourcePath() As String
-        Return New UtilitiesProcessor(ConnectionString).GetGlobalOption("resource_path")
-    End Function
-
-    Private Shared Function _FullPath(resourcePath As String, relativePath As String, fileName As String) As String
-        Return Path.Combine(If(resourcePath, String.Empty), If(relativePath, String.Empty), If(fileName, String.Empty))
     End Function
 #End Region
 End Class

@@ -16,10 +16,7 @@ Partial Public Class ExportProcessor
     End Sub
 #End Region
 #Region " Grantor Grantee "
-    ''' <summary>
-    ''' One row for each grantor and grantee of the documents, in document and party order, names last
-    ''' name first ("SMITH, JOHN A"; a business has only a last name).
-    ''' </summary>
+    ' One row per grantor and grantee, in document and party order; names last name first ("SMITH, JOHN A").
     Public Function GetDataForGrantorGranteeCSVExport(documentIds As List(Of Int32)) As List(Of GrantorGranteeExport)
         Dim ids As Integer() = If(documentIds, New List(Of Integer)).ToArray()
         Dim grantor As Integer = PartyTypes.Grantor

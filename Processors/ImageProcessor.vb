@@ -6,10 +6,7 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' The image records of documents (one page each, filed under the resource_path option), and the
-''' conversion of a PDF into one multi-page TIFF.
-''' </summary>
+''' <summary>Image records of documents (one page each, under the resource_path option), and PDF to TIFF.</summary>
 Partial Public Class ImageProcessor
     Inherits ProcessorBase
 
@@ -37,7 +34,7 @@ Partial Public Class ImageProcessor
     Public Function GetImagesByDocumentId(documentId As Integer) As List(Of ImageInfo)
         Dim resourcePath As String = _ResourcePath()
         Return GetImageEntitiesForDocument(documentId).Select(Function(i) New ImageInfo With {.ImageId = i.ImageId, .PageNumber = i.PageNumber,
-            .IsPrivate = i.IsPrivate, .FullPath = _FullPath(resourcePath, i)}).ToList()
+            .IsPrivate = i.IsPrivate, .FullPath = FullPath(resourcePath, i)}).ToList()
     End Function
 
     Public Function GetImageEntitiesForDocument(documentId As Integer) As List(Of ImageEntity)
@@ -49,7 +46,7 @@ Partial Public Class ImageProcessor
     Public Function GetPrintImageInfosForDocument(documentId As Integer) As List(Of PrintImageInfo)
         Dim resourcePath As String = _ResourcePath()
         Return GetImageEntitiesForDocument(documentId).Select(Function(i) New PrintImageInfo With {.PageNumber = i.PageNumber,
-            .IsPrivate = i.IsPrivate, .FullPath = _FullPath(resourcePath, i)}).ToList()
+            .IsPrivate = i.IsPrivate, .FullPath = FullPath(resourcePath, i)}).ToList()
     End Function
 
     Public Sub UpdateImage(currentImage As ImageEntity)
@@ -70,7 +67,6 @@ Partial Public Class ImageProcessor
         _UpdateImages(Function(i) i.DocumentId = documentId AndAlso i.PageNumber = pageNumber, Sub(i) i.LastModifiedDate = Now)
     End Sub
 
-    ''' <summary>The images filed under that relative folder or below it.</summary>
     Public Function GetImagesByPath(path As String) As List(Of PathCorrectionImage)
         Using context = CreateContext()
             Return context.Images.Where(Function(i) i.RelativePath.StartsWith(path)).OrderBy(Function(i) i.DocumentId).ThenBy(Function(i) i.PageNumber).
@@ -85,10 +81,7 @@ Partial Public Class ImageProcessor
     End Function
 #End Region
 #Region " Conversion "
-    ''' <summary>
-    ''' Renders every page of the PDF (PDFium, through Docnet.Core) and writes them, in order, as the
-    ''' pages of one LZW-compressed RGB TIFF (LibTiff.NET); an existing output file is replaced.
-    ''' </summary>
+    ' PDFium (Docnet.Core) renders the pages; LibTiff.NET writes them as one LZW RGB TIFF, replacing any old file.
     Public Sub ConvertPDFToTiff(sourceFilePath As String, outputFilePath As String)
         If Not File.Exists(sourceFilePath) Then Throw New FileNotFoundException("The PDF to convert does not exist.", sourceFilePath)
         Using reader = DocLib.Instance.GetDocReader(sourceFilePath, New PageDimensions(_tiffDpi / 72.0))
@@ -147,7 +140,7 @@ Partial Public Class ImageProcessor
         Return New UtilitiesProcessor(ConnectionString).GetGlobalOption("resource_path")
     End Function
 
-    Private Shared Function _FullPath(resourcePath As String, image As ImageEntity) As String
+    Friend Shared Function FullPath(resourcePath As String, image As ImageEntity) As String
         Return Path.Combine(If(resourcePath, String.Empty), If(image.RelativePath, String.Empty), If(image.FileName, String.Empty))
     End Function
 #End Region
