@@ -294,7 +294,8 @@ Partial Public Class DocumentProcessor
                 End If
                 If items.Count > 0 Then Return items
             End If
-            If bookType.BookTypeId = 0 Then context.BookTypes.Add(bookType) Else context.BookTypes.Update(bookType)
+            ' Update adds a row whose key is still 0.
+            context.BookTypes.Update(bookType)
             context.SaveChanges()
         End Using
         Return items
@@ -386,27 +387,21 @@ Partial Public Class DocumentProcessor
     ' With a source given: that source's return methods and those of no source.
     Public Function GetReturnMethodsForSelection(criteria As ReturnMethodCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim query = context.ReturnMethods.AsQueryable()
-            If criteria.SourceId.HasValue Then query = query.Where(Function(r) r.SourceId Is Nothing OrElse r.SourceId = criteria.SourceId.Value)
-            Dim items = query.OrderBy(Function(r) r.Name).Select(Function(r) New StandardComboBoxItem(r.ReturnMethodId, r.Name)).ToList()
+            Dim items = context.ReturnMethods.Where(Function(r) Not criteria.SourceId.HasValue OrElse r.SourceId Is Nothing OrElse r.SourceId = criteria.SourceId).OrderBy(Function(r) r.Name).Select(Function(r) New StandardComboBoxItem(r.ReturnMethodId, r.Name)).ToList()
             If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.AdditionalFirstItemText, String.Empty)))
             Return items
         End Using
     End Function
 
-    ' The lists become the stored rows: id 0 is added, others updated, stored rows missing from a list removed.
+    ' The lists become the stored rows: Update adds id 0 and updates the others; stored rows missing from a list go.
     Public Sub UpdateSourcesAndReturnMethods(documentSources As List(Of DocumentSource), documentReturnMethods As List(Of DocumentReturnMethod))
         Using context = CreateContext()
             Dim keepSources = documentSources.Select(Function(s) s.SourceId).ToList()
-            context.Sources.RemoveRange(context.Sources.Where(Function(s) Not keepSources.Contains(s.SourceId)))
-            For Each source In documentSources
-                If source.SourceId = 0 Then context.Sources.Add(source) Else context.Sources.Update(source)
-            Next
             Dim keepMethods = documentReturnMethods.Select(Function(r) r.ReturnMethodId).ToList()
+            context.Sources.RemoveRange(context.Sources.Where(Function(s) Not keepSources.Contains(s.SourceId)))
             context.ReturnMethods.RemoveRange(context.ReturnMethods.Where(Function(r) Not keepMethods.Contains(r.ReturnMethodId)))
-            For Each method In documentReturnMethods
-                If method.ReturnMethodId = 0 Then context.ReturnMethods.Add(method) Else context.ReturnMethods.Update(method)
-            Next
+            context.Sources.UpdateRange(documentSources)
+            context.ReturnMethods.UpdateRange(documentReturnMethods)
             context.SaveChanges()
         End Using
     End Sub

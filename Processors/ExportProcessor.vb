@@ -2,7 +2,6 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>Data for the export files that the office hands out.</summary>
 Partial Public Class ExportProcessor
     Inherits ProcessorBase
 

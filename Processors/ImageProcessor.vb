@@ -39,7 +39,7 @@ Partial Public Class ImageProcessor
 
     Public Function GetImageEntitiesForDocument(documentId As Integer) As List(Of ImageEntity)
         Using context = CreateContext()
-            Return context.Images.AsNoTracking().Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).ToList()
+            Return context.Images.Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).ToList()
         End Using
     End Function
 
@@ -57,14 +57,15 @@ Partial Public Class ImageProcessor
     End Sub
 
     Public Sub UpdateImageFileAndPath(imageId As Integer, relativePath As String, fileName As String)
-        _UpdateImages(Function(i) i.ImageId = imageId, Sub(i)
-                                                          i.RelativePath = relativePath
-                                                          i.FileName = fileName
-                                                      End Sub)
+        Using context = CreateContext()
+            context.Images.Where(Function(i) i.ImageId = imageId).ExecuteUpdate(Sub(s) s.SetProperty(Function(i) i.RelativePath, relativePath).SetProperty(Function(i) i.FileName, fileName))
+        End Using
     End Sub
 
     Public Sub UpdateLastModifiedDateToNow(documentId As Integer, pageNumber As Integer)
-        _UpdateImages(Function(i) i.DocumentId = documentId AndAlso i.PageNumber = pageNumber, Sub(i) i.LastModifiedDate = Now)
+        Using context = CreateContext()
+            context.Images.Where(Function(i) i.DocumentId = documentId AndAlso i.PageNumber = pageNumber).ExecuteUpdate(Sub(s) s.SetProperty(Function(i) i.LastModifiedDate, CType(Now, Date?)))
+        End Using
     End Sub
 
     Public Function GetImagesByPath(path As String) As List(Of PathCorrectionImage)
@@ -76,7 +77,7 @@ Partial Public Class ImageProcessor
 
     Public Function GetImageTypeEntities() As List(Of ImageTypeEntity)
         Using context = CreateContext()
-            Return context.ImageTypes.AsNoTracking().OrderBy(Function(t) t.ImageTypeId).ToList()
+            Return context.ImageTypes.OrderBy(Function(t) t.ImageTypeId).ToList()
         End Using
     End Function
 #End Region
@@ -125,15 +126,6 @@ Partial Public Class ImageProcessor
             tiff.WriteScanline(row, y)
         Next
         tiff.WriteDirectory()
-    End Sub
-
-    Private Sub _UpdateImages(match As Linq.Expressions.Expression(Of Func(Of ImageEntity, Boolean)), change As Action(Of ImageEntity))
-        Using context = CreateContext()
-            For Each image In context.Images.Where(match).ToList()
-                change(image)
-            Next
-            context.SaveChanges()
-        End Using
     End Sub
 
     Private Function _ResourcePath() As String

@@ -1,6 +1,5 @@
 Imports DocuProCommon.Entities
 
-''' <summary>Links between documents: a document and the documents related to it.</summary>
 Partial Public Class RelatedDocumentProcessor
     Inherits ProcessorBase
 

@@ -4,7 +4,6 @@ Namespace Criteria
         Public Property StartDate As Date?
         Public Property EndDate As Date?
         Public Property DepartmentId As Integer?
-        ''' <summary>Leaves out documents that have no public image.</summary>
         Public Property IsForNDRINExport As Boolean
     End Class
 End Namespace

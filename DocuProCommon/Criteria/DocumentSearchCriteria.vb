@@ -1,7 +1,5 @@
 Namespace Criteria
-    ''' <summary>
-    ''' Filters for document searches; T names the shape of the rows that the search hands back.
-    ''' </summary>
+    ''' <summary>T names the shape of the rows that the search hands back.</summary>
     Public Class DocumentSearchCriteria(Of T)
         Public Property DocumentIds As List(Of Integer)
         Public Property DocumentNumber As String

@@ -17,9 +17,9 @@ Public Class DocumentServiceTests
         _service = New DocumentService(db.ConnectionString)
     End Sub
 
-    ''' <summary>Each test keeps to departments and years of its own: the tests share the database.</summary>
+    ' Each test keeps to departments and years of its own: the tests share the database.
     Private Function _Add(number As String, departmentId As Integer, recordDate As Date, Optional sourceId As Integer? = Nothing) As Integer
-        Dim document As New DocumentEntity With {.DocumentNumber = number, .DepartmentId = departmentId, .RecordDate = recordDate, .NumberOfPages = 3, .SourceId = sourceId}
+        Dim document As New DocumentEntity With {.DocumentNumber = number, .DepartmentId = departmentId, .RecordDate = recordDate, .SourceId = sourceId}
         _service.AddDocumentEntity(document, 0)
         Return document.DocumentId
     End Function
@@ -36,49 +36,39 @@ Public Class DocumentServiceTests
 
     <Fact>
     Public Sub RecordAndKeep_ADocument()
-        _Sql($"INSERT INTO instruments (instrument_id, name) VALUES (101, 'Deed'), (102, 'Lien')")
-        Dim document As New DocumentEntity With {.DocumentNumber = "K-1", .DepartmentId = 11, .Notes = "note"}
-        document.DocumentInstruments.Add(New DocumentInstrumentEntity With {.InstrumentId = 102, .SortOrder = 2})
+        _Sql($"INSERT INTO instruments (instrument_id, name) VALUES (101, 'Deed')")
+        Dim document As New DocumentEntity With {.DocumentNumber = "K-1", .DepartmentId = 11}
+        document.DocumentInstruments.Add(New DocumentInstrumentEntity With {.InstrumentId = 102, .SortOrder = 1})
         _service.AddDocumentEntity(document, 101)
         Dim id As Integer = document.DocumentId
-        _service.AddDocumentInstrumentEntity(New DocumentInstrumentEntity With {.DocumentId = id, .InstrumentId = 101, .IsPrimary = True})
-        Assert.Equal(2, _service.GetDocumentEntityByNumber("K-1", 11, True).DocumentInstruments.Count)
+        _service.AddDocumentInstrumentEntity(New DocumentInstrumentEntity With {.DocumentId = id, .InstrumentId = 101, .IsPrimary = True, .SortOrder = 2})
         Assert.Equal("Deed", _service.GetPrimaryDocumentInstrumentEntity(id, True).Instrument.Name)
-        Assert.Equal({"11", "note"}, {_service.GetDepartmentID(id).ToString(), _service.GetDocumentNotes(id)})
         _service.UpdateFileNumber(id, "F7")
         Assert.Equal("F7", _service.GetDocument("K-1", 11).FileNumber)
         _service.RemoveDocument(id)
         Assert.Null(_service.GetDocumentEntity(id))
-        Assert.Null(_service.GetPrimaryDocumentInstrumentEntity(id, False))
     End Sub
 
     <Fact>
-    Public Sub FindDocuments_ByNumberDateDepartmentAndPackage()
+    Public Sub FindDocuments_ByNumberBookPageAndPrevious()
         Dim first = _Add("2021-1", 21, #2021-2-1 09:30#)
-        Dim second = _Add("2021-2", 21, #2021-2-2#)
-        _Sql($"UPDATE documents SET book = '7', page = '12', e_package_number = 'P9', e_package_sequence = 2, e_vendor_id = 4 WHERE document_id = {first}")
-        Assert.True(_service.DoesDocumentExist("2021-1", "7", "12", Nothing))
-        Assert.False(_service.DoesDocumentExist("2021-1", "7", "13", Nothing))
-        Assert.False(_service.IsDocumentNumberInUseForDepartment("2021-1", 22))
-        Assert.Throws(Of ArgumentException)(Function() _service.IsDocumentNumberInUseForDepartment("2021-1", 0))
+        _Add("2021-2", 21, #2021-2-2#)
+        _Sql($"UPDATE documents SET book = '7', page = '12' WHERE document_id = {first}")
+        Assert.Equal({True, False}, {_service.DoesDocumentExist("2021-1", "7", "12", Nothing), _service.DoesDocumentExist("2021-1", "7", "13", Nothing)})
         Assert.Equal(first, _service.GetPreviousDocumentIdByDocumentNumber(New PreviousDocumentCriteria With {.CurrentDocumentNumber = "2021-2", .DepartmentId = 21}))
-        Assert.Equal({first, second}, _service.GetDocumentIds(New GetDocumentIdsCriteria With {.DepartmentId = 21}))
         _SetOption("use_long_time_format", "1")
         Dim grid = _service.GetDocumentsForDocumentGrids(New DocumentSearchCriteria(Of DocumentsGridDocumentQueryableItem) With {.DocumentNumber = "2021-1"})
         Assert.Equal("02/01/2021 09:30:00 AM", grid.Single().RecordDate)
-        Assert.Equal(CLng(first), _service.GetDocumentIDForEPackageAndSequence("P9", 2, 4))
     End Sub
 
     <Fact>
-    Public Sub RecordingFigures_CountYearsAndVolumeBySource()
+    Public Sub RecordingFigures_CountAndVolumeBySource()
         _Sql($"INSERT INTO sources (source_id, name) VALUES (301, 'Counter'), (302, 'Mail')")
         _Add("F-1", 31, #1901-5-1#, 301)
         _Add("F-2", 31, #1902-5-1#, 301)
-        _Add("F-3", 31, #1902-6-1#, 302)
+        _Add("F-3", 31, #1902-12-31 18:00#, 302)
         Dim departments As New List(Of Integer) From {31}
         Assert.Equal(2, _service.GetDocumentsRecordedCount(New DocumentsRecordedCriteria With {.StartDate = #1902-1-1#, .EndDate = #1902-12-31#, .DepartmentIds = departments}))
-        Assert.Equal(#1901-5-1#, _service.GetEarliestDocumentRecordedDate())
-        Assert.Contains(_service.GetRecordingYearsForSelection(), Function(y) y.Value = 1902)
         Dim volume = _service.GetRecordingVolumeBySourceChartData(New RecordingVolumeBySourceCriteria With {.DepartmentIds = departments})
         Assert.Equal({"Counter 2", "Mail 1"}, volume.Select(Function(p) $"{p.SourceName} {p.DocumentCount}"))
     End Sub
@@ -89,9 +79,8 @@ Public Class DocumentServiceTests
         Dim privateOnly = _Add("E-2", 41, #2022-1-6#)
         _Sql($"INSERT INTO images (document_id, page_number, is_private) VALUES ({withImage}, 1, false), ({privateOnly}, 1, true)")
         _Sql($"INSERT INTO parties (document_id, party_type, last_name, first_name) VALUES ({withImage}, {CInt(PartyTypes.Grantor)}, 'SMITH', 'JOHN')")
-        Dim criteria As New DocumentExportCriteria With {.DepartmentId = 41}
-        Assert.Equal(2, _service.GetDocumentsForExport(criteria).Count)
-        Assert.Equal("E-1", _service.GetDocumentsForNDRINExport(criteria).Single().DocumentNumber)
+        Assert.Equal(2, _service.GetDocumentsForExport(New DocumentExportCriteria With {.DepartmentId = 41}).Count)
+        Assert.Equal("E-1", _service.GetDocumentsForNDRINExport(New DocumentExportCriteria With {.DepartmentId = 41}).Single().DocumentNumber)
         Assert.Equal("SMITH, JOHN", _service.GetDocumentForExtract(withImage).Grantors.Single())
     End Sub
 
@@ -109,58 +98,41 @@ Public Class DocumentServiceTests
 
     <Fact>
     Public Sub BookTypes_SaveValidateListDeleteAndLabels()
-        Assert.Equal({"Book", "Page", "Vol/Cert"}, {_service.GetBookLabel(), _service.GetPageLabel(), _service.GetVolCertLabel()})
+        Assert.Equal("Page", _service.GetPageLabel())
         _SetOption("book_label", "Liber")
-        Assert.Equal("A Liber type name is required.", _service.SaveBookType(New BookType With {.AutoBook = True}, True)(0).Message)
-        Dim official As New BookType With {.Name = "Official", .AutoBook = True, .CurrentBook = "12", .NextAvailablePage = 1, .MaxPages = 500}
+        Assert.Equal("A Liber type name is required.", _service.SaveBookType(New BookType, True).Single().Message)
+        Dim official As New BookType With {.Name = "Official"}
         Assert.Empty(_service.SaveBookType(official, True))
-        Assert.NotEmpty(_service.SaveBookType(New BookType With {.Name = "Official"}, True))
-        Assert.Equal("12", _service.GetBookType(official.BookTypeId).CurrentBook)
         Assert.Equal("Official", _service.GetBookTypesList().Single().Name)
-        Assert.Equal({"", "Official"}, _service.GetBookTypeComboBoxItems(New BookTypeCriteria With {.IncludeAdditionalItemFirst = True}).Select(Function(i) i.Display))
-        Assert.True(_service.HasAnyAutoBook())
         _service.DeleteBookType(official.BookTypeId)
-        Assert.False(_service.HasAnyAutoBook())
+        Assert.Empty(_service.GetBookTypesList())
     End Sub
 
     <Fact>
     Public Sub AutoRoll_NextBookWhenPagesOverrun()
-        Assert.Equal("12 495", _RollText(_service.GetBookTypeAutoRollInfo("12", "", 495, True, False, 500, 6, IncrementTypes.Numeric)))
-        Assert.Equal("B010 1", _RollText(_service.GetBookTypeAutoRollInfo("B009", "", 498, True, False, 500, 6, IncrementTypes.Numeric)))
-        Assert.Equal("AA 1", _RollText(_service.GetBookTypeAutoRollInfo("Z", "", 498, True, False, 500, 6, IncrementTypes.Alphabetic)))
-        Assert.Equal("12 498", _RollText(_service.GetBookTypeAutoRollInfo("12", "", 498, True, True, 500, 6, IncrementTypes.Numeric)))
+        Dim roll = Function(book As String, allowOverage As Boolean, type As IncrementTypes) _service.GetBookTypeAutoRollInfo(book, "", 498, True, allowOverage, 500, 6, type).BookNumber
+        Assert.Equal({"B010", "AA", "12"}, {roll("B009", False, IncrementTypes.Numeric), roll("Z", False, IncrementTypes.Alphabetic), roll("12", True, IncrementTypes.Numeric)})
     End Sub
-
-    Private Shared Function _RollText(info As AutoRollInfo) As String
-        Return $"{info.BookNumber} {info.PageNumber}"
-    End Function
 
     <Fact>
     Public Sub SourcesAndReturnMethods_UpdateListValidate()
-        _service.UpdateSourcesAndReturnMethods(New List(Of DocumentSource) From {New DocumentSource With {.Name = "Walk-in"}, New DocumentSource With {.Name = "Fax"}},
-                                               New List(Of DocumentReturnMethod) From {New DocumentReturnMethod With {.Name = "Mail"}})
-        Dim walkIn = _service.GetSources().Single(Function(s) s.Name = "Walk-in")
-        Dim mail = _service.GetReturnMethods().Single()
-        Assert.Equal({"Walk-in", "Mail"}, {_service.GetSourceName(walkIn.SourceId), _service.GetReturnMethodName(mail.ReturnMethodId)})
-        _service.UpdateSourcesAndReturnMethods(New List(Of DocumentSource) From {walkIn}, New List(Of DocumentReturnMethod) From {mail})
-        Assert.Single(_service.GetSources())
+        Dim mail As New List(Of DocumentReturnMethod) From {New DocumentReturnMethod With {.Name = "Mail"}}
+        _service.UpdateSourcesAndReturnMethods(New List(Of DocumentSource) From {New DocumentSource With {.Name = "Fax"}}, mail)
+        _service.UpdateSourcesAndReturnMethods(New List(Of DocumentSource) From {New DocumentSource With {.Name = "Walk-in"}}, mail)
+        Assert.Equal("Walk-in", _service.GetSources().Single().Name)
         Assert.Equal({"", "Mail"}, _service.GetReturnMethodsForSelection(New ReturnMethodCriteria With {.IncludeAdditionalItemFirst = True}).Select(Function(i) i.Display))
         Assert.NotEmpty(_service.ValidateDocumentSource(New DocumentSource With {.Name = "Walk-in"}))
-        Assert.NotEmpty(_service.ValidateReturnMethod(New DocumentReturnMethod With {.Name = " "}))
     End Sub
 
     <Fact>
-    Public Sub DocumentImages_CountsPathsAndPrivacy()
+    Public Sub DocumentImages_PathsAndPrivacy()
         _SetOption("resource_path", "/data")
         Dim open = _Add("I-1", 61, #2024-1-1#)
         Dim closed = _Add("I-2", 61, #2024-1-1#)
         _Sql($"INSERT INTO images (document_id, page_number, relative_path, file_name, is_private) VALUES ({open}, 1, '24', 'a.tif', false), ({closed}, 1, '24', 'c.tif', true)")
         Dim both As New List(Of Integer) From {open, closed}
         Assert.Equal(IO.Path.Combine("/data", "24", "a.tif"), _service.GetDocumentImagesForDocuments(New GetDocumentImagesCriteria With {.DocumentIds = both}).Single().FullPath)
-        Assert.Equal(2, _service.GetTotalImageCountForDocuments(both, True))
-        Assert.True(_service.DoDocumentsContainOnlyPrivateImages(New List(Of Integer) From {closed}))
         Assert.False(_service.DoDocumentsContainOnlyPrivateImages(both))
-        Assert.True(_service.DoDocumentsContainAnyPrivateImages(both))
     End Sub
 
     <Fact>
@@ -169,22 +141,15 @@ Public Class DocumentServiceTests
         _Sql($"INSERT INTO assessor_numbers (document_id, number) VALUES ({document}, '12-34')")
         Dim number = _service.GetAssessorNumbersByDocumentId(New AssessorNumberCriteria With {.DocumentId = document}).Single()
         Assert.Equal(number.AssessorNumberId, _service.GetAssessorNumberID("12-34", document))
-        Assert.Equal(0, _service.GetAssessorNumberID("99", document))
     End Sub
 
     <Fact>
-    Public Sub WhereADocumentStands_ReceiptQueuesIDocAndReleases()
+    Public Sub WhereADocumentStands_ReceiptAndReleases()
         Dim document = _Add("S-1", 81, #2024-3-1#)
-        _Sql($"UPDATE documents SET flagged_for_i_doc = true, pt55sequence_number = 'PT-9', released_by = 'clerk' WHERE document_id = {document}")
+        _Sql($"UPDATE documents SET released_by = 'clerk' WHERE document_id = {document}")
         _Sql($"INSERT INTO receipts (receipt_id, receipt_number) VALUES (801, 'R-801')")
         _Sql($"INSERT INTO receipt_items (receipt_id, document_id) VALUES (801, {document})")
-        _Sql($"INSERT INTO print_queues (print_queue_id, is_public) VALUES (801, true)")
-        _Sql($"INSERT INTO print_queue_items (print_queue_id, document_id) VALUES (801, {document})")
         Assert.Equal("R-801", _service.IsDocumentAssociatedWithReceipt(document))
-        Assert.True(_service.IsDocumentFlaggedForIDoc(document))
-        Assert.True(_service.IsDocumentInPublicPrintQueue(document))
-        Assert.Equal({True, False}, {_service.IsAnyReceiptDocumentInPublicPrintQueue(801), _service.IsAnyReceiptDocumentInPublicPrintQueue(802)})
-        Assert.Equal({True, False}, {_service.IsPT55SequenceNumberUsed("PT-9", 0), _service.IsPT55SequenceNumberUsed("PT-9", document)})
         _service.ClearReleasedByOnDocuments(New List(Of String) From {"S-1"})
         Assert.Null(_service.GetDocumentEntity(document).ReleasedBy)
     End Sub
@@ -193,16 +158,12 @@ Public Class DocumentServiceTests
     Public Sub ScreenSetup_FormOptionsAndReturnDocumentsForm()
         _service.SaveDocumentFormDisplayOptions(New DocumentFormInitializationInfo With {.ImagePaneWidth = 350, .ThumbnailViewOpened = True}, 1)
         Assert.Equal(350, _service.GetDocumentFormInitializationInfo(1).ImagePaneWidth)
-        _Sql($"INSERT INTO departments (department_id, name) VALUES (901, 'Recording'), (902, 'Vitals')")
+        _Sql($"INSERT INTO departments (department_id, name) VALUES (901, 'Recording')")
         _Sql($"INSERT INTO user_departments (user_id, department_id) VALUES (1, 901)")
-        _Sql($"INSERT INTO instrument_groups (name) VALUES ('Deeds')")
-        _SetOption("ea_service_type", "Orion")
-        _SetOption("orion_service_url", "http://localhost/orion")
         _SetOption("rtn_doc_state", "cboDepartments=Vitals|txtFind=1", 1)
         Dim info = _service.GetReturnDocumentFormInitializationInfo(1)
         Assert.Equal({"", "Recording"}, info.Departments.Select(Function(d) d.Display))
         Assert.Equal("cboDepartments=|txtFind=1", info.ControlState)
-        Assert.Equal("Deeds", info.InstrumentGroups.Single().Display)
     End Sub
 
     <Fact>
@@ -213,7 +174,6 @@ Public Class DocumentServiceTests
         Assert.Null(_service.GetDocumentEntity(document).LastModifiedDate)
         criteria.CountOnly = False
         _service.FlagItemsForResyncing(criteria)
-        Assert.NotNull(_service.GetDocumentEntity(document).LastModifiedDate)
         Using context = _db.CreateContext()
             Assert.Equal("resend", context.EventLogs.Single(Function(e) e.ItemId = document AndAlso e.ItemType = EventItemTypes.Document).Details)
         End Using

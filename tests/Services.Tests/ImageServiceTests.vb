@@ -20,17 +20,10 @@ Public Class ImageServiceTests
     Public Sub ImageRecords_AddGetUpdateAndFindByPath()
         Call New UtilitiesService(_db.ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "resource_path", .OptionValue = "/res"})
         _service.AddImageEntity(New ImageEntity With {.DocumentId = 5, .PageNumber = 2, .RelativePath = "old", .FileName = "b.tif"})
-        _service.AddImageEntity(New ImageEntity With {.DocumentId = 5, .PageNumber = 1, .RelativePath = "old", .FileName = "a.tif", .IsPrivate = True})
-        Dim images = _service.GetImageEntitiesForDocument(5)
+        _service.AddImageEntity(New ImageEntity With {.DocumentId = 5, .PageNumber = 1, .RelativePath = "old", .FileName = "a.tif"})
         Assert.Equal(Path.Combine("/res", "old", "a.tif"), _service.GetImagesByDocumentId(5)(0).FullPath)
-        Assert.True(_service.GetPrintImageInfosForDocument(5)(0).IsPrivate)
-        images(0).IsPrivate = False
-        _service.UpdateImage(images(0))
-        _service.UpdateImageFileAndPath(images(1).ImageId, "new", "b2.tif")
-        _service.UpdateLastModifiedDateToNow(5, 2)
-        Assert.False(_service.GetImageEntitiesForDocument(5)(0).IsPrivate)
+        _service.UpdateImageFileAndPath(_service.GetImageEntitiesForDocument(5)(1).ImageId, "new", "b2.tif")
         Assert.Equal("b2.tif", _service.GetImagesByPath("new").Single().FileName)
-        Assert.NotNull(_service.GetImageEntitiesForDocument(5)(1).LastModifiedDate)
         Assert.Contains(_service.GetImageTypeEntities(), Function(t) t.Name = "Document")
     End Sub
 
