@@ -62,7 +62,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ' The instrument marked primary, else the first by sort order.
     Public Function GetPrimaryDocumentInstrumentEntity(documentID As Integer, includeInstrumentEntity As Boolean) As DocumentInstrumentEntity
         Using context = CreateContext()
             Dim docInstrument = context.DocumentInstruments.Where(Function(i) i.DocumentId = documentID).
@@ -119,7 +118,6 @@ Partial Public Class DocumentProcessor
         Return GetDocumentEntity(documentId) IsNot Nothing
     End Function
 
-    ' True when a document matches every given value that is not blank.
     Public Function DoesDocumentExist(docNumber As String, book As String, page As String, volCert As String) As Boolean
         If {docNumber, book, page, volCert}.All(Function(v) String.IsNullOrWhiteSpace(v)) Then Return False
         Using context = CreateContext()
@@ -337,14 +335,10 @@ Partial Public Class DocumentProcessor
     ' A book that rolls automatically and may not run over goes on at page 1 of the next book.
     Public Function GetBookTypeAutoRollInfo(currentBookNumber As String, currentPageNumber As String, nextAvailablePage As Integer, autoRoll As Boolean, allowOverage As Boolean, maxPages As Integer, pages As Integer, incrementType As IncrementTypes) As AutoRollInfo
         Dim startPage As Integer = If(nextAvailablePage > 0, nextAvailablePage, If(Integer.TryParse(currentPageNumber, Nothing), CInt(currentPageNumber), 1))
-        Dim info As New AutoRollInfo With {.BookNumber = currentBookNumber, .PageNumber = startPage.ToString(), .NextAvailablePage = startPage + pages}
         If autoRoll AndAlso Not allowOverage AndAlso maxPages > 0 AndAlso startPage + pages - 1 > maxPages Then
-            info.BookNumber = _NextBook(currentBookNumber, incrementType)
-            info.PageNumber = "1"
-            info.NextAvailablePage = 1 + pages
-            info.RolledOver = True
+            Return New AutoRollInfo With {.BookNumber = _NextBook(currentBookNumber, incrementType), .PageNumber = "1", .NextAvailablePage = 1 + pages, .RolledOver = True}
         End If
-        Return info
+        Return New AutoRollInfo With {.BookNumber = currentBookNumber, .PageNumber = startPage.ToString(), .NextAvailablePage = startPage + pages}
     End Function
 
     Public Function GetBookLabel() As String
@@ -384,7 +378,6 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ' With a source given: that source's return methods and those of no source.
     Public Function GetReturnMethodsForSelection(criteria As ReturnMethodCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim items = context.ReturnMethods.Where(Function(r) Not criteria.SourceId.HasValue OrElse r.SourceId Is Nothing OrElse r.SourceId = criteria.SourceId).OrderBy(Function(r) r.Name).Select(Function(r) New StandardComboBoxItem(r.ReturnMethodId, r.Name)).ToList()
@@ -393,7 +386,7 @@ Partial Public Class DocumentProcessor
         End Using
     End Function
 
-    ' The lists become the stored rows: Update adds id 0 and updates the others; stored rows missing from a list go.
+    ' Stored rows missing from a list go; Update adds those with id 0 and updates the rest.
     Public Sub UpdateSourcesAndReturnMethods(documentSources As List(Of DocumentSource), documentReturnMethods As List(Of DocumentReturnMethod))
         Using context = CreateContext()
             Dim keepSources = documentSources.Select(Function(s) s.SourceId).ToList()
@@ -438,16 +431,11 @@ Partial Public Class DocumentProcessor
     End Function
 
     Public Function DoDocumentsContainOnlyPrivateImages(documentIds As List(Of Integer)) As Boolean
-        Using context = CreateContext()
-            Dim images = context.Images.Where(Function(i) documentIds.Contains(i.DocumentId))
-            Return images.Any() AndAlso images.All(Function(i) i.IsPrivate)
-        End Using
+        Return GetTotalImageCountForDocuments(documentIds, True) > 0 AndAlso GetTotalImageCountForDocuments(documentIds, False) = 0
     End Function
 
     Public Function DoDocumentsContainAnyPrivateImages(documentIds As List(Of Integer)) As Boolean
-        Using context = CreateContext()
-            Return context.Images.Any(Function(i) documentIds.Contains(i.DocumentId) AndAlso i.IsPrivate)
-        End Using
+        Return GetTotalImageCountForDocuments(documentIds, True) > GetTotalImageCountForDocuments(documentIds, False)
     End Function
 #End Region
 #Region " Assessor Numbers "

@@ -21,6 +21,6 @@ Namespace Entities
         Public Property Pt55SequenceNumber As String
         Public Property FlaggedForIDoc As Boolean
         Public Property LastModifiedDate As Date?
-        Public Property DocumentInstruments As List(Of DocumentInstrumentEntity) = New List(Of DocumentInstrumentEntity)
+        Public Property DocumentInstruments As New List(Of DocumentInstrumentEntity)
     End Class
 End Namespace

@@ -1,6 +1,5 @@
--- Documents with their instruments, images, book types, sources, return methods, related documents,
--- assessor numbers and classes. Departments, instruments and instrument groups come from 0002/0003;
--- parties (0006), legals (0007) and print queues (0012) from their areas' scripts.
+-- Documents and what hangs on them. Departments, instruments, parties, legals and print queues come
+-- from their own areas' scripts.
 CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
 ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS return_methods (return_method_id serial PRIMARY KEY);

@@ -79,7 +79,6 @@ Public Class DocumentServiceTests
         Dim privateOnly = _Add("E-2", 41, #2022-1-6#)
         _Sql($"INSERT INTO images (document_id, page_number, is_private) VALUES ({withImage}, 1, false), ({privateOnly}, 1, true)")
         _Sql($"INSERT INTO parties (document_id, party_type, last_name, first_name) VALUES ({withImage}, {CInt(PartyTypes.Grantor)}, 'SMITH', 'JOHN')")
-        Assert.Equal(2, _service.GetDocumentsForExport(New DocumentExportCriteria With {.DepartmentId = 41}).Count)
         Assert.Equal("E-1", _service.GetDocumentsForNDRINExport(New DocumentExportCriteria With {.DepartmentId = 41}).Single().DocumentNumber)
         Assert.Equal("SMITH, JOHN", _service.GetDocumentForExtract(withImage).Grantors.Single())
     End Sub

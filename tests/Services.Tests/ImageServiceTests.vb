@@ -35,9 +35,9 @@ Public Class ImageServiceTests
         _service.ConvertPDFToTiff(pdf, tiffPath)
         Using tiff As Tiff = Tiff.Open(tiffPath, "r")
             Assert.Equal(2, tiff.NumberOfDirectories())
-            ' A 2-inch page at 200 dpi; the black square covers its middle, the corner stays white.
+            ' 2 inches at 200 dpi: the black square in the middle, the corner white.
             Dim row(400 * 3 - 1) As Byte
-            For y As Integer = 0 To 200 ' a compressed strip is read row after row
+            For y As Integer = 0 To 200 ' LZW strips are read row after row
                 tiff.ReadScanline(row, y)
             Next
             Assert.Equal({0, 255}, {CInt(row(200 * 3)), CInt(row(5 * 3))})

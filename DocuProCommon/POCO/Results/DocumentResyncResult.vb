@@ -1,6 +1,6 @@
 Namespace POCO.Results
     Public Class DocumentResyncResult
         Public Property Count As Integer
-        Public Property Documents As List(Of Entities.DocumentEntity) = New List(Of Entities.DocumentEntity)
+        Public Property Documents As New List(Of Entities.DocumentEntity)
     End Class
 End Namespace
