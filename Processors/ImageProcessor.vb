@@ -6,10 +6,7 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' The image records of documents (one page each, filed under the resource_path option), and the
-''' conversion of a PDF into one multi-page TIFF.
-''' </summary>
+''' <summary>Image records of documents (one page each, under the resource_path option), and PDF to TIFF.</summary>
 Partial Public Class ImageProcessor
     Inherits ProcessorBase
 
@@ -37,19 +34,19 @@ Partial Public Class ImageProcessor
     Public Function GetImagesByDocumentId(documentId As Integer) As List(Of ImageInfo)
         Dim resourcePath As String = _ResourcePath()
         Return GetImageEntitiesForDocument(documentId).Select(Function(i) New ImageInfo With {.ImageId = i.ImageId, .PageNumber = i.PageNumber,
-            .IsPrivate = i.IsPrivate, .FullPath = _FullPath(resourcePath, i)}).ToList()
+            .IsPrivate = i.IsPrivate, .FullPath = FullPath(resourcePath, i)}).ToList()
     End Function
 
     Public Function GetImageEntitiesForDocument(documentId As Integer) As List(Of ImageEntity)
         Using context = CreateContext()
-            Return context.Images.AsNoTracking().Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).ToList()
+            Return context.Images.Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).ToList()
         End Using
     End Function
 
     Public Function GetPrintImageInfosForDocument(documentId As Integer) As List(Of PrintImageInfo)
         Dim resourcePath As String = _ResourcePath()
         Return GetImageEntitiesForDocument(documentId).Select(Function(i) New PrintImageInfo With {.PageNumber = i.PageNumber,
-            .IsPrivate = i.IsPrivate, .FullPath = _FullPath(resourcePath, i)}).ToList()
+            .IsPrivate = i.IsPrivate, .FullPath = FullPath(resourcePath, i)}).ToList()
     End Function
 
     Public Sub UpdateImage(currentImage As ImageEntity)
@@ -60,17 +57,17 @@ Partial Public Class ImageProcessor
     End Sub
 
     Public Sub UpdateImageFileAndPath(imageId As Integer, relativePath As String, fileName As String)
-        _UpdateImages(Function(i) i.ImageId = imageId, Sub(i)
-                                                          i.RelativePath = relativePath
-                                                          i.FileName = fileName
-                                                      End Sub)
+        Using context = CreateContext()
+            context.Images.Where(Function(i) i.ImageId = imageId).ExecuteUpdate(Sub(s) s.SetProperty(Function(i) i.RelativePath, relativePath).SetProperty(Function(i) i.FileName, fileName))
+        End Using
     End Sub
 
     Public Sub UpdateLastModifiedDateToNow(documentId As Integer, pageNumber As Integer)
-        _UpdateImages(Function(i) i.DocumentId = documentId AndAlso i.PageNumber = pageNumber, Sub(i) i.LastModifiedDate = Now)
+        Using context = CreateContext()
+            context.Images.Where(Function(i) i.DocumentId = documentId AndAlso i.PageNumber = pageNumber).ExecuteUpdate(Sub(s) s.SetProperty(Function(i) i.LastModifiedDate, CType(Now, Date?)))
+        End Using
     End Sub
 
-    ''' <summary>The images filed under that relative folder or below it.</summary>
     Public Function GetImagesByPath(path As String) As List(Of PathCorrectionImage)
         Using context = CreateContext()
             Return context.Images.Where(Function(i) i.RelativePath.StartsWith(path)).OrderBy(Function(i) i.DocumentId).ThenBy(Function(i) i.PageNumber).
@@ -80,15 +77,12 @@ Partial Public Class ImageProcessor
 
     Public Function GetImageTypeEntities() As List(Of ImageTypeEntity)
         Using context = CreateContext()
-            Return context.ImageTypes.AsNoTracking().OrderBy(Function(t) t.ImageTypeId).ToList()
+            Return context.ImageTypes.OrderBy(Function(t) t.ImageTypeId).ToList()
         End Using
     End Function
 #End Region
 #Region " Conversion "
-    ''' <summary>
-    ''' Renders every page of the PDF (PDFium, through Docnet.Core) and writes them, in order, as the
-    ''' pages of one LZW-compressed RGB TIFF (LibTiff.NET); an existing output file is replaced.
-    ''' </summary>
+    ' PDFium (Docnet.Core) renders the pages; LibTiff.NET writes them as one LZW RGB TIFF, replacing any old file.
     Public Sub ConvertPDFToTiff(sourceFilePath As String, outputFilePath As String)
         If Not File.Exists(sourceFilePath) Then Throw New FileNotFoundException("The PDF to convert does not exist.", sourceFilePath)
         Using reader = DocLib.Instance.GetDocReader(sourceFilePath, New PageDimensions(_tiffDpi / 72.0))
@@ -134,20 +128,11 @@ Partial Public Class ImageProcessor
         tiff.WriteDirectory()
     End Sub
 
-    Private Sub _UpdateImages(match As Linq.Expressions.Expression(Of Func(Of ImageEntity, Boolean)), change As Action(Of ImageEntity))
-        Using context = CreateContext()
-            For Each image In context.Images.Where(match).ToList()
-                change(image)
-            Next
-            context.SaveChanges()
-        End Using
-    End Sub
-
     Private Function _ResourcePath() As String
         Return New UtilitiesProcessor(ConnectionString).GetGlobalOption("resource_path")
     End Function
 
-    Private Shared Function _FullPath(resourcePath As String, image As ImageEntity) As String
+    Friend Shared Function FullPath(resourcePath As String, image As ImageEntity) As String
         Return Path.Combine(If(resourcePath, String.Empty), If(image.RelativePath, String.Empty), If(image.FileName, String.Empty))
     End Function
 #End Region
