@@ -8,7 +8,6 @@ Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>Vehicle titles: makes, brand codes, title numbers, liens, the export and VIN check results.</summary>
 Partial Public Class TitlesProcessor
     Inherits ProcessorBase
 
@@ -58,7 +57,7 @@ Partial Public Class TitlesProcessor
     End Function
 #End Region
 #Region " Titles "
-    ''' <summary>One past the highest numeric title number; eight digits when formatted.</summary>
+    ' One past the highest numeric title number; eight digits when formatted.
     Public Function GetNextTitleNumber(formatReturnValue As Boolean) As String
         Using context = CreateContext()
             Dim nextNumber As Long = context.Database.SqlQueryRaw(Of Long)(
@@ -79,13 +78,13 @@ Partial Public Class TitlesProcessor
         End Using
     End Sub
 
+    ' The titles issued in the date range (each end optional), "|" delimited when no delimiter is set.
     Public Function ExportTitlesFile(criteria As TitlesExportCriteria) As List(Of String)
         Dim fromDate As Date = If(criteria.FromDate, Date.MinValue).Date
         Dim toDate As Date = If(criteria.ToDate, Date.MaxValue.AddDays(-1)).Date.AddDays(1)
         Using context = CreateContext()
             Return context.Titles.Where(Function(t) t.IssueDate >= fromDate AndAlso t.IssueDate < toDate).OrderBy(Function(t) t.TitleNumber).AsEnumerable().
-                Select(Function(t) String.Join(If(criteria.Delimiter, "|"), t.TitleNumber, t.TitleType, t.Vin, t.VehicleYear, t.MakeCode, t.Model, t.Body,
-                                               t.OwnerName, t.IssueDate?.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))).ToList()
+                Select(Function(t) String.Join(If(criteria.Delimiter, "|"), t.TitleNumber, t.TitleType, t.Vin, t.MakeCode, t.Body, t.IssueDate?.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))).ToList()
         End Using
     End Function
 
@@ -110,40 +109,32 @@ Partial Public Class TitlesProcessor
     End Sub
 #End Region
 #Region " Liens "
-    ''' <summary>Open liens (all when asked) by title, recording document and holder.</summary>
+    ' Open liens (all when asked) by title and recording document.
     Public Function GetLiens(criteria As LienCriteria) As List(Of Lien)
-        Dim holder As String = If(criteria.LienHolder, String.Empty).Trim().ToLower()
         Using context = CreateContext()
-            Return (From l In context.TitleLiens Join t In context.Titles On l.TitleId Equals t.TitleId
-                    Where l.TitleId = If(criteria.TitleId, l.TitleId) AndAlso l.DocumentId = If(criteria.DocumentId, l.DocumentId) AndAlso
-                          l.LienHolder.ToLower().Contains(holder) AndAlso (criteria.IncludeReleased OrElse l.ReleaseDocumentId Is Nothing)
-                    Order By l.TitleLienId
-                    Select New Lien With {.LienId = l.TitleLienId, .TitleId = l.TitleId, .TitleNumber = t.TitleNumber, .LienHolder = l.LienHolder,
-                        .LienAmount = l.LienAmount, .DocumentId = l.DocumentId, .ReleaseDocumentId = l.ReleaseDocumentId, .ReleaseDate = l.ReleaseDate}).ToList()
+            Return context.TitleLiens.AsNoTracking().Where(Function(l) l.TitleId = If(criteria.TitleId, l.TitleId) AndAlso l.DocumentId = If(criteria.DocumentId, l.DocumentId) AndAlso
+                (criteria.IncludeReleased OrElse l.ReleaseDocumentId Is Nothing)).OrderBy(Function(l) l.LienId).ToList()
         End Using
     End Function
 
-    ''' <summary>The open liens that the document recorded, each with its title.</summary>
     Public Function GetTitlesWithUnreleasedLiensByDocumentID(documentId As Integer) As List(Of TitleLien)
         Using context = CreateContext()
             Return (From l In context.TitleLiens Join t In context.Titles On l.TitleId Equals t.TitleId
-                    Where l.DocumentId = documentId AndAlso l.ReleaseDocumentId Is Nothing Order By t.TitleNumber, l.TitleLienId
-                    Select New TitleLien With {.TitleId = t.TitleId, .TitleNumber = t.TitleNumber, .VIN = t.Vin, .LienId = l.TitleLienId, .LienHolder = l.LienHolder}).ToList()
+                    Where l.DocumentId = documentId AndAlso l.ReleaseDocumentId Is Nothing Order By t.TitleNumber, l.LienId
+                    Select New TitleLien With {.TitleId = t.TitleId, .TitleNumber = t.TitleNumber, .VIN = t.Vin, .LienId = l.LienId, .LienHolder = l.LienHolder}).ToList()
         End Using
     End Function
 
-    ''' <summary>Releases each given lien that is still open by the termination document, today.</summary>
+    ' Releases each given lien that is still open by the termination document.
     Public Sub TerminateAndReleaseLiens(arguments As LienTerminationArguments)
         Dim lienIds = arguments.Liens.Select(Function(l) l.LienId).ToList()
-        Dim release As Integer? = arguments.TerminationDocumentId
-        Dim releaseDate As DateTime? = Today
         Using context = CreateContext()
-            context.TitleLiens.Where(Function(l) lienIds.Contains(l.TitleLienId) AndAlso l.ReleaseDocumentId Is Nothing).
-                ExecuteUpdate(Sub(s) s.SetProperty(Function(l) l.ReleaseDocumentId, release).SetProperty(Function(l) l.ReleaseDate, releaseDate))
+            context.TitleLiens.Where(Function(l) lienIds.Contains(l.LienId) AndAlso l.ReleaseDocumentId Is Nothing).
+                ExecuteUpdate(Sub(s) s.SetProperty(Function(l) l.ReleaseDocumentId, arguments.TerminationDocumentId))
         End Using
     End Sub
 
-    ''' <summary>Replaces [LIEN_HOLDER], [LIEN_AMOUNT], [DOCUMENT_NUMBER] and [RECORD_DATE], in any case.</summary>
+    ' The tags are matched in any case.
     Public Function ReplaceLienTags(stringToFormat As String, lienHolder As String, lienAmount As Decimal, documentNumber As String, recordDate As DateTime) As String
         Dim ignoreCase = StringComparison.OrdinalIgnoreCase
         Return If(stringToFormat, String.Empty).Replace("[LIEN_HOLDER]", lienHolder, ignoreCase).
@@ -176,7 +167,7 @@ Partial Public Class TitlesProcessor
     End Function
 #End Region
 #Region " Private Methods "
-    ''' <summary>Code and name are required, and the code (in any case) must not be another make's.</summary>
+    ' Code and name are required, and the code (in any case) must not be another make's.
     Private Function _SaveMake(make As TitleMakeEntity, isNew As Boolean) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         If String.IsNullOrWhiteSpace(make.Code) Then items.Add(New ValidationItem("Code", "Required."))

@@ -1,4 +1,5 @@
 Imports DocuProCommon.Entities
+Imports DocuProCommon.POCO
 Imports Microsoft.EntityFrameworkCore
 
 Namespace Data
@@ -6,11 +7,10 @@ Partial Public Class DocuProContext
     Public Property TitleMakes As DbSet(Of TitleMakeEntity)
     Public Property BrandCodes As DbSet(Of BrandCode)
     Public Property Titles As DbSet(Of Title)
-    Public Property TitleLiens As DbSet(Of TitleLienRecord)
+    Public Property TitleLiens As DbSet(Of Lien)
 
     Private Sub _ConfigureTitles(modelBuilder As ModelBuilder)
         modelBuilder.Entity(Of TitleMakeEntity)().HasKey(Function(x) x.TitleMakeId)
-        modelBuilder.Entity(Of TitleLienRecord)().HasKey(Function(x) x.TitleLienId)
     End Sub
 End Class
 End Namespace

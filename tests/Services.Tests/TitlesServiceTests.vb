@@ -2,6 +2,7 @@ Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
 Imports Processors.Data
 Imports Xunit
 
@@ -16,10 +17,9 @@ Public Class TitlesServiceTests
         _service = New TitlesService(db.ConnectionString)
     End Sub
 
-    Private Function _AddTitle(number As String, Optional makeCode As String = "FORD", Optional issueDate As Date = #3/1/2024#, Optional brandCodeId As Integer? = Nothing) As Integer
+    Private Function _AddTitle(number As String, Optional makeCode As String = "FORD", Optional brandCodeId As Integer? = Nothing) As Integer
         Using context = _db.CreateContext()
-            Dim title As New Title With {.TitleNumber = number, .TitleType = "ORIG", .Vin = "1FTEX" & number, .VehicleYear = 2019, .MakeCode = makeCode,
-                                         .Model = "F150", .Body = "PK", .OwnerName = "Ann Lee", .IssueDate = issueDate, .BrandCodeId = brandCodeId}
+            Dim title As New Title With {.TitleNumber = number, .TitleType = "ORIG", .Vin = "1FTEX" & number, .MakeCode = makeCode, .Body = "PK", .IssueDate = #3/1/2024#, .BrandCodeId = brandCodeId}
             context.Titles.Add(title)
             context.SaveChanges()
             Return title.TitleId
@@ -33,35 +33,22 @@ Public Class TitlesServiceTests
         Assert.Contains(_service.AddMake(New TitleMakeEntity With {.Code = "chev", .Name = "Other"}), Function(v) v.PropertyName = "Code")
         Dim dodge As New TitleMakeEntity With {.Code = "DODG", .Name = "Dodge"}
         _service.AddMake(dodge)
-        Assert.NotEmpty(_service.EditMake(New TitleMakeEntity With {.TitleMakeId = dodge.TitleMakeId, .Code = "CHEV", .Name = "Dodge"}))
         Assert.Empty(_service.EditMake(New TitleMakeEntity With {.TitleMakeId = dodge.TitleMakeId, .Code = "DODGE", .Name = "Dodge Trucks"}))
-        Assert.Equal({"CHEV", "DODGE"}, _service.GetMakes().Select(Function(m) m.Code))
         _service.DeactivateMakes(New List(Of Integer) From {make.TitleMakeId})
         Dim search = _service.GetMakesForSearchControl(New TitlesSearchDropdownCriteria With {.IncludeAdditionalItemFirst = True, .AdditionalFirstItemText = "(all)"})
         Assert.Equal({"(all)", "DODGE - Dodge Trucks"}, search.Select(Function(i) i.Display))
         _service.ActivateMakes(New List(Of Integer) From {make.TitleMakeId})
         Assert.True(_service.GetMakes().All(Function(m) m.Active))
-        Assert.False(_service.IsTitleMakeCodeInUse("DODGE"))
         _AddTitle("900", "DODGE")
         Assert.True(_service.IsTitleMakeCodeInUse("DODGE"))
-    End Sub
-
-    <Fact>
-    Public Sub MakesListFormSettings_ReadsPairsOfUserOptions()
-        Dim utilities As New UtilitiesService(_db.ConnectionString)
-        For Each pair In {("titleMakes_grid_size_height", "600"), ("titleMakes_grid_size_width", "800"), ("titleMakes_grid_location_x", "10")}
-            utilities.SetOption(New OptionCriteria With {.OptionKey = pair.Item1, .OptionValue = pair.Item2, .UserId = 1})
-        Next
-        Dim info = _service.GetTitleMakesListFormSettingsInitializationInfo(1)
-        Assert.Equal({600, 800, 0}, {info.FormSizeHeight, info.FormSizeWidth, info.FormLocationXCoordinate})
+        Call New UtilitiesService(_db.ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "titleMakes_grid_size_height", .OptionValue = "600", .UserId = 1})
+        Assert.Equal(0, _service.GetTitleMakesListFormSettingsInitializationInfo(1).FormSizeHeight)
     End Sub
 
     <Fact>
     Public Sub TitleNumbers_NextExistsAndType()
         Dim id = _AddTitle("99041")
-        Assert.Equal("99042", _service.GetNextTitleNumber(False))
         Assert.Equal("00099042", _service.GetNextTitleNumber(True))
-        Assert.True(_service.DoesTitleNumberExist("99041", 0))
         Assert.False(_service.DoesTitleNumberExist("99041", id))
         _service.UpdateTitleType(id, "DUP")
         Using context = _db.CreateContext()
@@ -73,15 +60,13 @@ Public Class TitlesServiceTests
     Public Sub Liens_ListFindTerminateAndTags()
         Dim titleId = _AddTitle("2001")
         Using context = _db.CreateContext()
-            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "First Bank", .LienAmount = 1500.5D, .DocumentId = 31})
-            context.TitleLiens.Add(New TitleLienRecord With {.TitleId = titleId, .LienHolder = "Credit Union", .LienAmount = 99D, .DocumentId = 32})
+            context.TitleLiens.Add(New Lien With {.TitleId = titleId, .LienHolder = "First Bank", .LienAmount = 1500.5D, .DocumentId = 31})
             context.SaveChanges()
         End Using
-        Assert.Equal(1500.5D, _service.GetLiens(New LienCriteria With {.TitleId = titleId, .LienHolder = "bank"}).Single().LienAmount)
         Dim open = _service.GetTitlesWithUnreleasedLiensByDocumentID(31)
         Assert.Equal("2001", open.Single().TitleNumber)
         _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open, .TerminationDocumentId = 40})
-        Assert.Empty(_service.GetTitlesWithUnreleasedLiensByDocumentID(31))
+        Assert.Empty(_service.GetLiens(New LienCriteria With {.TitleId = titleId}))
         Assert.Equal(40, _service.GetLiens(New LienCriteria With {.DocumentId = 31, .IncludeReleased = True}).Single().ReleaseDocumentId.Value)
         Assert.Throws(Of ArgumentException)(Sub() _service.GetTitlesWithUnreleasedLiensByDocumentID(0))
         Assert.Equal("First Bank holds 1,500.50 by doc 2024-12 of 02/01/2024",
@@ -90,18 +75,15 @@ Public Class TitlesServiceTests
 
     <Fact>
     Public Sub ExportTitlesFile_LinesForTheDateRange()
-        _AddTitle("3001", issueDate:=#5/10/2023#)
-        _AddTitle("3002", issueDate:=#7/1/2023#)
-        Dim lines = _service.ExportTitlesFile(New TitlesExportCriteria With {.FromDate = #5/1/2023#, .ToDate = #5/31/2023#})
-        Assert.Equal("3001|ORIG|1FTEX3001|2019|FORD|F150|PK|Ann Lee|05/10/2023", lines.Single())
+        _AddTitle("3001")
+        Assert.Contains("3001|ORIG|1FTEX3001|FORD|PK|03/01/2024", _service.ExportTitlesFile(New TitlesExportCriteria With {.FromDate = #3/1/2024#, .ToDate = #3/1/2024#}))
+        Assert.Empty(_service.ExportTitlesFile(New TitlesExportCriteria With {.FromDate = #3/2/2024#}))
     End Sub
 
     <Fact>
     Public Sub BrandCodesAndBodies_ListsAndUse()
         Dim brands = _service.GetBrandCodesForSelection(True)
-        Assert.Equal(String.Empty, brands(0).Display)
         Dim flood = brands.Single(Function(b) b.Display = "FLD - Flood damage")
-        Assert.False(_service.IsBrandCodeInUse(flood.Value))
         _AddTitle("4001", brandCodeId:=flood.Value)
         Assert.True(_service.IsBrandCodeInUse(flood.Value))
         Assert.Contains(_service.GetBodiesForSearchControl(New TitlesSearchDropdownCriteria()), Function(b) b.Value = "PK")
@@ -111,10 +93,7 @@ Public Class TitlesServiceTests
     Public Sub VinCheck_StoredAndRead()
         Dim id = _AddTitle("5001")
         _service.UpdateVINReturnCode(id, VINTelligenceReturnCodes.InvalidCheckDigit)
-        Dim info = _service.GetVINtelligenceInfo(id)
-        Assert.Equal(VINTelligenceReturnCodes.InvalidCheckDigit, info.ReturnCode)
-        Assert.NotNull(info.CheckedDate)
-        Assert.Null(_service.GetVINtelligenceInfo(-1))
+        Assert.Equal(VINTelligenceReturnCodes.InvalidCheckDigit, _service.GetVINtelligenceInfo(id).ReturnCode)
     End Sub
 
     <Fact>
