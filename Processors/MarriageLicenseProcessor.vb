@@ -4,7 +4,6 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>Marriage licences: the lookups, each state's fields and the licence number checks.</summary>
 Partial Public Class MarriageLicenseProcessor
     Inherits ProcessorBase
 
@@ -37,38 +36,36 @@ Partial Public Class MarriageLicenseProcessor
         End Using
     End Function
 
-    ''' <summary>The lookups below go by description (any case) when one is given, else by id.</summary>
+    ' The lookups below go by description (any case) when one is given, else by id.
     Public Function GetMarriageRaceEntity(criteria As MarriageRaceCriteria) As MarriageRaceEntity
-        Dim description As String = If(criteria.RaceDescription, String.Empty).Trim().ToLower()
-        Dim id As Integer = criteria.MarriageRaceId.GetValueOrDefault()
+        Dim description As String = _Lower(criteria.RaceDescription)
         Using context = CreateContext()
-            Return context.MarriageRaces.FirstOrDefault(Function(r) If(description = "", r.MarriageRaceId = id, r.Description.ToLower() = description))
+            Return context.MarriageRaces.FirstOrDefault(Function(r) If(description = "", r.MarriageRaceId = criteria.MarriageRaceId.GetValueOrDefault(), r.Description.ToLower() = description))
         End Using
     End Function
 
     Public Function GetMarriageEndReasonEntity(criteria As MarriageEndReasonCriteria) As MarriageEndReasonEntity
-        Dim description As String = If(criteria.EndReasonDescription, String.Empty).Trim().ToLower()
-        Dim id As Integer = criteria.EndReasonId.GetValueOrDefault()
+        Dim description As String = _Lower(criteria.EndReasonDescription)
         Using context = CreateContext()
-            Return context.MarriageEndReasons.FirstOrDefault(Function(r) If(description = "", r.MarriageEndReasonId = id, r.Description.ToLower() = description))
+            Return context.MarriageEndReasons.FirstOrDefault(Function(r) If(description = "", r.MarriageEndReasonId = criteria.EndReasonId.GetValueOrDefault(), r.Description.ToLower() = description))
         End Using
     End Function
 
     Public Function GetMarriageStateEntity(criteria As StateCriteria) As MarriageStateEntity
-        Dim description As String = If(criteria.StateAbbreviation, String.Empty).Trim().ToLower()
-        Dim id As Integer = criteria.StateId.GetValueOrDefault()
+        Dim description As String = _Lower(criteria.StateAbbreviation)
         Using context = CreateContext()
-            Return context.MarriageStates.FirstOrDefault(Function(s) If(description = "", s.MarriageStateId = id,
+            Return context.MarriageStates.FirstOrDefault(Function(s) If(description = "", s.MarriageStateId = criteria.StateId.GetValueOrDefault(),
                 s.Abbreviation.ToLower() = description OrElse s.Description.ToLower() = description))
         End Using
     End Function
 
-    ''' <summary>None when the abbreviation or name is no marriage state's.</summary>
+    ' None when the abbreviation or name is no marriage state's.
     Public Function GetMarriageStateFromString(stateString As String) As MarriageStates
         Return CType(If(GetMarriageStateEntity(New StateCriteria With {.StateAbbreviation = stateString})?.MarriageStateId, 0), MarriageStates)
     End Function
 #End Region
 #Region " Fields "
+    ' Data entry sees the visible fields; the validation settings see them all.
     Public Function GetMarriageFieldsForState(marriageState As MarriageStates, context As FieldValidationContexts) As List(Of MarriageStateFieldEntity)
         Dim all As Boolean = context = FieldValidationContexts.ValidationSettings
         Using db = CreateContext()
@@ -99,6 +96,11 @@ Partial Public Class MarriageLicenseProcessor
         Using context = CreateContext()
             Return context.MarriageLicenses.Any(Function(l) l.MasterControlNumber = masterControlNumber)
         End Using
+    End Function
+#End Region
+#Region " Private Methods "
+    Private Shared Function _Lower(text As String) As String
+        Return If(text, String.Empty).Trim().ToLower()
     End Function
 #End Region
 End Class

@@ -4,7 +4,7 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>The queue of records to sync to a county's iDoc copy.</summary>
+' The queue of records to sync to a county's iDoc copy.
 Partial Public Class RecordSyncQueueProcessor
     Inherits ProcessorBase
 
@@ -20,13 +20,13 @@ Partial Public Class RecordSyncQueueProcessor
 #Region " Queue "
     Public Sub AddQueueRecord(args As AddSyncQueueRecordArgs)
         Using context = CreateContext()
-            context.RecordSyncQueues.Add(New RecordSyncQueueEntity With {.CountyKey = args.CountyKey, .RecordType = args.RecordType, .RecordId = args.RecordId, .QueuedDate = Now})
+            context.RecordSyncQueues.Add(New RecordSyncQueueEntity With {.CountyKey = args.CountyKey, .RecordType = args.RecordType, .RecordId = args.RecordId})
             context.SaveChanges()
         End Using
     End Sub
 
-    ''' <summary>Queues the filter's documents changed since the county's last export and not queued yet.</summary>
-    Public Function PopulateRecordSyncQueue(criteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
+    ' Queues the filter's documents changed since the county's last export and not queued yet.
+    Public Sub PopulateRecordSyncQueue(criteria As iDocExportCriteria)
         Dim county As String = criteria.CountyKey
         Dim pattern As String = iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)
         Using context = CreateContext()
@@ -34,14 +34,12 @@ Partial Public Class RecordSyncQueueProcessor
             Dim queued = context.RecordSyncQueues.Where(Function(q) q.CountyKey = county AndAlso Not q.IsChecked AndAlso q.RecordType = SyncRecordTypes.Document).Select(Function(q) q.RecordId).ToList()
             Dim changed = context.Database.SqlQuery(Of Integer)($"SELECT document_id AS ""Value"" FROM documents
                 WHERE coalesce(last_modified_date, record_date) > {lastSync} AND coalesce(document_number, '') LIKE {pattern} ORDER BY document_id").ToList()
-            context.RecordSyncQueues.AddRange(changed.Except(queued).Select(Function(id) New RecordSyncQueueEntity With {
-                .CountyKey = county, .RecordType = SyncRecordTypes.Document, .RecordId = id, .QueuedDate = Now}))
+            context.RecordSyncQueues.AddRange(changed.Except(queued).Select(Function(id) New RecordSyncQueueEntity With {.CountyKey = county, .RecordType = SyncRecordTypes.Document, .RecordId = id}))
             context.SaveChanges()
         End Using
-        Return GetRecordSyncQueueProcessArgs(county, criteria.EnableLogging)
-    End Function
+    End Sub
 
-    ''' <summary>The unchecked records queued for the county, one item for each record.</summary>
+    ' The unchecked records queued for the county, one item for each record.
     Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)
         Using context = CreateContext()
             Dim rows = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).ToList()
@@ -55,10 +53,8 @@ Partial Public Class RecordSyncQueueProcessor
     Public Sub MarkItemAsChecked(recordSyncQueueEntity As RecordSyncQueueEntity, queueRecordIds As List(Of Integer), message As String)
         Dim ids As New List(Of Integer)(If(queueRecordIds, New List(Of Integer)))
         If recordSyncQueueEntity IsNot Nothing Then ids.Add(recordSyncQueueEntity.RecordSyncQueueId)
-        Dim checkedDate As DateTime? = Now
         Using context = CreateContext()
-            context.RecordSyncQueues.Where(Function(q) ids.Contains(q.RecordSyncQueueId)).ExecuteUpdate(
-                Sub(s) s.SetProperty(Function(q) q.IsChecked, True).SetProperty(Function(q) q.CheckedDate, checkedDate).SetProperty(Function(q) q.Message, message))
+            context.RecordSyncQueues.Where(Function(q) ids.Contains(q.RecordSyncQueueId)).ExecuteUpdate(Sub(s) s.SetProperty(Function(q) q.IsChecked, True).SetProperty(Function(q) q.Message, message))
         End Using
     End Sub
 

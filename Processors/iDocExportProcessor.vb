@@ -5,10 +5,8 @@ Imports DocuProCommon.iDocSync
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' The iDoc export: the documents that the criteria select, with their parties, legals and images,
-''' written as pipe-delimited files (documents.txt, parties.txt, legals.txt, images.txt) into a folder.
-''' </summary>
+' The iDoc export: the documents that the criteria select, with their parties, legals and images,
+' written as pipe-delimited files (documents.txt, parties.txt, legals.txt, images.txt) into a folder.
 Partial Public Class iDocExportProcessor
     Inherits ProcessorBase
 
@@ -22,7 +20,7 @@ Partial Public Class iDocExportProcessor
     End Sub
 #End Region
 #Region " Export "
-    ''' <summary>The filter may hold letters, digits, dashes and the wildcards * and ?; the folder must exist.</summary>
+    ' The filter may hold letters, digits, dashes and the wildcards * and ?; the folder must exist.
     Public Function PerformInitialExportValidation(filter As String, filePath As String) As iDocExportResults
         Dim results As New iDocExportResults
         If Not Regex.IsMatch(If(filter, String.Empty), "^[A-Za-z0-9*?-]*$") Then results.Messages.Add($"The filter ""{filter}"" may hold only letters, digits, dashes, * and ?.")
@@ -31,34 +29,31 @@ Partial Public Class iDocExportProcessor
         Return results
     End Function
 
-    ''' <summary>Logs the start of an export run, when the idoc_enable_logging option is on.</summary>
+    ' Logs the start of an export run, when the idoc_enable_logging option is on.
     Public Sub PerformInitialExportLogging()
         Dim enabled As Boolean = New UtilitiesProcessor(ConnectionString).GetBooleanOption(New OptionCriteria("idoc_enable_logging"))
         WriteEventLog($"iDoc export starting on {Environment.MachineName}.", EventLogEntryType.Information, enabled)
     End Sub
 
-    ''' <summary>Writes the files when the filter and folder pass, and records the run.</summary>
+    ' Writes the files of the documents recorded in the range (each end optional) whose number fits the filter, and records the run.
     Public Function DoExport(criteria As iDocExportCriteria) As iDocExportResults
         Dim results = PerformInitialExportValidation(criteria.DocumentNumberFilter, criteria.ExportPath)
         If Not results.Success Then Return results
         Dim fromDate As DateTime = If(criteria.FromDate, Date.MinValue).Date
         Dim toDate As DateTime = If(criteria.ToDate, Date.MaxValue.AddDays(-1)).Date.AddDays(1)
         Dim pattern As String = LikePattern(criteria.DocumentNumberFilter)
+        Dim folder As String = criteria.ExportPath
         Using context = CreateContext()
             Dim ids = context.Database.SqlQuery(Of Integer)($"SELECT document_id AS ""Value"" FROM documents
                 WHERE record_date >= {fromDate} AND record_date < {toDate} AND coalesce(document_number, '') LIKE {pattern}").ToArray()
-            results.DocumentCount = _WriteFile(context, criteria.ExportPath, "documents.txt", $"SELECT format('%s|%s|%s', document_id, document_number, to_char(record_date, 'MM/DD/YYYY')) AS ""Value""
-                FROM documents WHERE document_id = ANY({ids}) ORDER BY document_id")
-            results.PartyCount = _WriteFile(context, criteria.ExportPath, "parties.txt", $"SELECT format('%s|%s|%s|%s|%s', document_id, party_type, last_name, first_name, middle_name) AS ""Value""
-                FROM parties WHERE document_id = ANY({ids}) ORDER BY document_id, party_id")
-            results.LegalCount = _WriteFile(context, criteria.ExportPath, "legals.txt", $"SELECT format('%s|%s|%s|%s|%s|%s', document_id, lot, block, section, township, range) AS ""Value""
-                FROM legals WHERE document_id = ANY({ids}) ORDER BY document_id, legal_id")
-            results.ImageCount = _WriteFile(context, criteria.ExportPath, "images.txt", $"SELECT format('%s|%s|%s|%s', document_id, page_number, relative_path, file_name) AS ""Value""
-                FROM images WHERE document_id = ANY({ids}) ORDER BY document_id, page_number")
-            context.IDocSyncHistories.Add(New IDocSyncHistory With {.CountyKey = criteria.CountyKey, .CustomerId = criteria.CustomerId, .SyncDate = Now, .DocumentCount = ids.Length})
+            results.DocumentCount = _WriteFile(context, folder, "documents", "document_id", ids, "document_number", "to_char(record_date, 'MM/DD/YYYY')")
+            results.PartyCount = _WriteFile(context, folder, "parties", "party_id", ids, "party_type", "last_name", "first_name", "middle_name")
+            results.LegalCount = _WriteFile(context, folder, "legals", "legal_id", ids, "lot", "block", "section", "township", "range")
+            results.ImageCount = _WriteFile(context, folder, "images", "page_number", ids, "page_number", "relative_path", "file_name")
+            context.IDocSyncHistories.Add(New IDocSyncHistory With {.CountyKey = criteria.CountyKey, .CustomerId = criteria.CustomerId, .SyncDate = Now})
             context.SaveChanges()
         End Using
-        WriteEventLog($"iDoc export wrote {results.DocumentCount} documents to {criteria.ExportPath}.", EventLogEntryType.Information, criteria.EnableLogging)
+        WriteEventLog($"iDoc export wrote {results.DocumentCount} documents to {folder}.", EventLogEntryType.Information, criteria.EnableLogging)
         Return results
     End Function
 
@@ -72,15 +67,17 @@ Partial Public Class iDocExportProcessor
         EventLogFile.Write("DocuPro iDoc Export", message, entryType, isLoggingEnabled)
     End Sub
 
-    ''' <summary>The LIKE pattern of a document number filter: * is any run, ? one character, blank is all.</summary>
+    ' The LIKE pattern of a document number filter: * is any run, ? one character, blank is all.
     Friend Shared Function LikePattern(filter As String) As String
         Return If(String.IsNullOrWhiteSpace(filter), "%", filter.Trim().Replace("*", "%").Replace("?", "_"))
     End Function
 #End Region
 #Region " Private Methods "
-    Private Shared Function _WriteFile(context As DocuProContext, folder As String, fileName As String, sql As FormattableString) As Integer
-        Dim lines = context.Database.SqlQuery(Of String)(sql).ToList()
-        File.WriteAllLines(Path.Combine(folder, fileName), lines)
+    ' One line for each of the documents' rows in the table: the document id, then the columns. Only the ids are a parameter; the names are fixed.
+    Private Shared Function _WriteFile(context As DocuProContext, folder As String, table As String, orderBy As String, ids As Integer(), ParamArray columns As String()) As Integer
+        Dim lines = context.Database.SqlQueryRaw(Of String)($"SELECT format('%s{String.Concat(columns.Select(Function(c) "|%s"))}', document_id, {String.Join(", ", columns)}) AS ""Value""
+            FROM {table} WHERE document_id = ANY({{0}}) ORDER BY document_id, {orderBy}", ids).ToList()
+        File.WriteAllLines(Path.Combine(folder, table & ".txt"), lines)
         Return lines.Count
     End Function
 #End Region

@@ -1,5 +1,4 @@
 Namespace Criteria
-    ''' <summary>Documents recorded in the range (each end optional) whose number fits the filter (* and ?; blank is all).</summary>
     Public Class iDocExportCriteria
         Public Property CountyKey As String
         Public Property CustomerId As Integer?

@@ -1,5 +1,5 @@
 Namespace Entities
-    ''' <summary>A state with marriage forms of its own; its id is its MarriageStates value.</summary>
+    ' Its id is its MarriageStates value.
     Public Class MarriageStateEntity
         Public Property MarriageStateId As Integer
         Public Property Abbreviation As String

@@ -5,7 +5,6 @@ Namespace Entities
         Public Property MarriageStateFieldId As Integer
         Public Property MarriageState As MarriageStates
         Public Property FieldName As String
-        Public Property Label As String
         Public Property FieldType As MarriageFieldTypes
         Public Property IsRequired As Boolean
         Public Property IsVisible As Boolean

@@ -6,9 +6,7 @@ Namespace Entities
         Public Property CountyKey As String
         Public Property RecordType As SyncRecordTypes
         Public Property RecordId As Integer
-        Public Property QueuedDate As DateTime
         Public Property IsChecked As Boolean
-        Public Property CheckedDate As DateTime?
         Public Property Message As String
     End Class
 End Namespace

@@ -11,6 +11,5 @@ Namespace Data
         Public Property CountyKey As String
         Public Property CustomerId As Integer?
         Public Property SyncDate As DateTime
-        Public Property DocumentCount As Integer
     End Class
 End Namespace

@@ -4,33 +4,12 @@ CREATE TABLE marriage_genders (marriage_gender_id serial PRIMARY KEY, descriptio
 CREATE TABLE marriage_races (marriage_race_id serial PRIMARY KEY, description text NOT NULL, export_value integer, active boolean NOT NULL);
 CREATE TABLE marriage_end_reasons (marriage_end_reason_id serial PRIMARY KEY, description text NOT NULL);
 CREATE TABLE marriage_states (marriage_state_id integer PRIMARY KEY, abbreviation text NOT NULL, description text NOT NULL);
-CREATE TABLE marriage_state_fields (
-    marriage_state_field_id serial PRIMARY KEY,
-    marriage_state integer NOT NULL REFERENCES marriage_states,
-    field_name text NOT NULL,
-    label text,
-    field_type integer NOT NULL,
-    is_required boolean NOT NULL,
-    is_visible boolean NOT NULL
-);
+CREATE TABLE marriage_state_fields (marriage_state_field_id serial PRIMARY KEY, marriage_state integer NOT NULL REFERENCES marriage_states,
+    field_name text NOT NULL, field_type integer NOT NULL, is_required boolean NOT NULL, is_visible boolean NOT NULL);
 CREATE TABLE marriage_licenses (marriage_license_id serial PRIMARY KEY, license_number text NOT NULL, master_control_number text);
-CREATE TABLE record_sync_queues (
-    record_sync_queue_id serial PRIMARY KEY,
-    county_key text NOT NULL,
-    record_type integer NOT NULL,
-    record_id integer NOT NULL,
-    queued_date timestamp NOT NULL,
-    is_checked boolean NOT NULL DEFAULT false,
-    checked_date timestamp,
-    message text
-);
-CREATE TABLE i_doc_sync_histories (
-    i_doc_sync_history_id serial PRIMARY KEY,
-    county_key text,
-    customer_id integer,
-    sync_date timestamp NOT NULL,
-    document_count integer NOT NULL
-);
+CREATE TABLE record_sync_queues (record_sync_queue_id serial PRIMARY KEY, county_key text NOT NULL, record_type integer NOT NULL,
+    record_id integer NOT NULL, is_checked boolean NOT NULL DEFAULT false, message text);
+CREATE TABLE i_doc_sync_histories (i_doc_sync_history_id serial PRIMARY KEY, county_key text, customer_id integer, sync_date timestamp NOT NULL);
 
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
 ALTER TABLE documents ADD COLUMN IF NOT EXISTS document_number text, ADD COLUMN IF NOT EXISTS record_date timestamp,
@@ -52,8 +31,6 @@ INSERT INTO marriage_races (description, export_value, active) VALUES ('White', 
 INSERT INTO marriage_end_reasons (description) VALUES ('Death'), ('Divorce'), ('Annulment');
 INSERT INTO marriage_states VALUES (1, 'MI', 'Michigan'), (2, 'IN', 'Indiana'), (3, 'OH', 'Ohio');
 -- The same fields for each state; the office sets which are required or shown.
-INSERT INTO marriage_state_fields (marriage_state, field_name, label, field_type, is_required, is_visible)
-SELECT marriage_state_id, f.* FROM marriage_states CROSS JOIN (VALUES
-    ('LicenseNumber', 'Licence number', 0, true, true), ('ApplicationDate', 'Application date', 1, true, true),
-    ('Party1BirthDate', 'First party birth date', 1, true, true), ('Party1Race', 'First party race', 3, false, true),
-    ('Party2PreviousMarriages', 'Second party previous marriages', 2, false, false)) AS f;
+INSERT INTO marriage_state_fields (marriage_state, field_name, field_type, is_required, is_visible)
+SELECT marriage_state_id, f.* FROM marriage_states CROSS JOIN (VALUES ('LicenseNumber', 0, true, true), ('ApplicationDate', 1, true, true),
+    ('Party1BirthDate', 1, true, true), ('Party1Race', 3, false, true), ('Party2PreviousMarriages', 2, false, false)) AS f;
