@@ -99,7 +99,7 @@ Partial Public Class TitlesProcessor
     Public Function GetVINtelligenceInfo(titleID As Integer) As VINtelligenceVINValidationInfo
         Using context = CreateContext()
             Return context.Titles.Where(Function(t) t.TitleId = titleID).Select(Function(t) New VINtelligenceVINValidationInfo With {
-                .TitleId = t.TitleId, .VIN = t.Vin, .ReturnCode = CType(t.VinReturnCode, VINTelligenceReturnCodes), .CheckedDate = t.VinCheckedDate}).FirstOrDefault()
+                .VIN = t.Vin, .ReturnCode = CType(t.VinReturnCode, VINTelligenceReturnCodes), .CheckedDate = t.VinCheckedDate}).FirstOrDefault()
         End Using
     End Function
 
@@ -146,7 +146,7 @@ Partial Public Class TitlesProcessor
 #Region " Brand Codes And Bodies "
     Public Function GetBrandCodesForSelection(includeBlankFirstEntry As Boolean) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.BrandCodes.Where(Function(b) b.Active).OrderBy(Function(b) b.Code).
+            Dim items = context.BrandCodes.OrderBy(Function(b) b.Code).
                 Select(Function(b) New StandardComboBoxItem(b.BrandCodeId, b.Code & " - " & b.Description)).ToList()
             If includeBlankFirstEntry Then items.Insert(0, New StandardComboBoxItem(0, String.Empty))
             Return items

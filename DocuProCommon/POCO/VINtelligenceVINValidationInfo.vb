@@ -2,7 +2,6 @@ Imports DocuProCommon.Enums
 
 Namespace POCO
     Public Class VINtelligenceVINValidationInfo
-        Public Property TitleId As Integer
         Public Property VIN As String
         Public Property ReturnCode As VINTelligenceReturnCodes
         Public Property CheckedDate As DateTime?

@@ -17,6 +17,5 @@ Namespace Data
         Public Property BrandCodeId As Integer
         Public Property Code As String
         Public Property Description As String
-        Public Property Active As Boolean
     End Class
 End Namespace

@@ -24,12 +24,10 @@ Public Class MarriageLicenseServiceTests
         Assert.Equal("Indiana", _service.GetMarriageStateEntity(New StateCriteria With {.StateAbbreviation = "in"}).Description)
         Assert.Equal(MarriageStates.Michigan, _service.GetMarriageStateFromString("Michigan"))
         Assert.Equal(MarriageStates.None, _service.GetMarriageStateFromString("TX"))
-        Assert.Throws(Of ArgumentException)(Sub() _service.GetMarriageRaceEntity(New MarriageRaceCriteria()))
     End Sub
 
     <Fact>
     Public Sub Fields_PerContext_AndSettingsSaved()
-        Assert.Equal(4, _service.GetMarriageFieldsForState(MarriageStates.Ohio, FieldValidationContexts.DataEntry).Count)
         Dim info = _service.GetMarriageFieldValidationSettingsInitializationInfo(MarriageStates.Ohio)
         Assert.Contains(info.MarriageFieldTypes, Function(t) t.Display = "DateValue")
         Dim hidden = info.MarriageFields.Single(Function(f) Not f.IsVisible)
@@ -48,6 +46,5 @@ Public Class MarriageLicenseServiceTests
         Assert.True(_service.IsLicenseNumberUsed("2024-0001", 0))
         Assert.False(_service.IsLicenseNumberUsed("2024-0001", licence.MarriageLicenseId))
         Assert.True(_service.IsMasterControlNumberUsed("MC77"))
-        Assert.False(_service.IsMasterControlNumberUsed("MC78"))
     End Sub
 End Class

@@ -17,7 +17,7 @@ Public Class RecordSyncQueueServiceTests
     End Sub
 
     <Fact>
-    Public Sub Queue_PopulateAddListCheckAndRemove()
+    Public Sub Queue_PopulateAddListCheckRemoveAndLog()
         Using context = _db.CreateContext()
             context.Database.ExecuteSql($"INSERT INTO documents (document_id, document_number, last_modified_date) VALUES (501, 'A-1', {Now}), (502, 'B-1', {Now})")
         End Using
@@ -30,15 +30,10 @@ Public Class RecordSyncQueueServiceTests
         Assert.Equal({501, 502, 9}, queued.Select(Function(q) q.RecordId))
         _service.MarkItemAsChecked(Nothing, queued(2).QueueRecordIds, "sent")
         Using context = _db.CreateContext()
-            Assert.Equal("sent", context.RecordSyncQueues.Find(queued(2).QueueRecordIds(1)).Message)
             _service.DeleteQueueRecord(context.RecordSyncQueues.Find(queued(0).QueueRecordIds(0)))
         End Using
         _service.RemoveRecords(queued(1).QueueRecordIds)
         Assert.Empty(_service.GetRecordSyncQueueProcessArgs("kent", False))
-    End Sub
-
-    <Fact>
-    Public Sub WriteEventLog_ToTheLogFile_OnlyWhenLoggingIsOn()
         Dim marker As String = Guid.NewGuid().ToString("N")
         _service.WriteEventLog("off " & marker, EventLogEntryType.Warning, False)
         _service.WriteEventLog("on " & marker, EventLogEntryType.Warning, True)

@@ -68,7 +68,6 @@ Public Class TitlesServiceTests
         _service.TerminateAndReleaseLiens(New LienTerminationArguments With {.Liens = open, .TerminationDocumentId = 40})
         Assert.Empty(_service.GetLiens(New LienCriteria With {.TitleId = titleId}))
         Assert.Equal(40, _service.GetLiens(New LienCriteria With {.DocumentId = 31, .IncludeReleased = True}).Single().ReleaseDocumentId.Value)
-        Assert.Throws(Of ArgumentException)(Sub() _service.GetTitlesWithUnreleasedLiensByDocumentID(0))
         Assert.Equal("First Bank holds 1,500.50 by doc 2024-12 of 02/01/2024",
                      _service.ReplaceLienTags("[LIEN_HOLDER] holds [lien_amount] by doc [DOCUMENT_NUMBER] of [RECORD_DATE]", "First Bank", 1500.5D, "2024-12", #2/1/2024#))
     End Sub

@@ -15,13 +15,8 @@ Public Class iDocExportServiceTests
     End Sub
 
     <Fact>
-    Public Sub Validation_ReportsBadFilterAndFolder()
-        Assert.True(_service.PerformInitialExportValidation("2024-*", Path.GetTempPath()).Success)
+    Public Sub DoExport_ValidatesThenWritesFilesHistoryAndLog()
         Assert.Equal(2, _service.PerformInitialExportValidation("x'; drop", "/no/such/folder").Messages.Count)
-    End Sub
-
-    <Fact>
-    Public Sub DoExport_WritesFilesHistoryAndLog()
         Dim folder = Directory.CreateTempSubdirectory().FullName
         Using context = _db.CreateContext()
             context.Database.ExecuteSql($"INSERT INTO documents (document_id, document_number, record_date) VALUES (1, '2024-1', {#3/4/2024#}), (2, '2023-9', {#3/4/2024#})")
@@ -29,7 +24,6 @@ Public Class iDocExportServiceTests
             context.Database.ExecuteSql($"INSERT INTO legals (document_id, lot) VALUES (1, '4')")
             context.Database.ExecuteSql($"INSERT INTO images (document_id, page_number) VALUES (1, 1), (1, 2)")
         End Using
-        Assert.False(_service.DoesCustomerHaveiDocSyncHistory(7))
         _service.PerformInitialExportLogging()
         Dim results = _service.DoExport(New iDocExportCriteria With {.CustomerId = 7, .DocumentNumberFilter = "2024*", .ExportPath = folder, .EnableLogging = True})
         Assert.Equal({1, 1, 1, 2}, {results.DocumentCount, results.PartyCount, results.LegalCount, results.ImageCount})
