@@ -1,10 +1,8 @@
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
-Imports DocuProCommon.Enums
 Imports Microsoft.EntityFrameworkCore
 
-' The queue of records to sync to a county's iDoc copy.
 Partial Public Class RecordSyncQueueProcessor
     Inherits ProcessorBase
 
@@ -25,17 +23,14 @@ Partial Public Class RecordSyncQueueProcessor
         End Using
     End Sub
 
-    ' Queues the filter's documents changed since the county's last export and not queued yet.
+    ' Queues the filter's documents changed since the county's last export and not queued yet (record type 0 is a document).
     Public Sub PopulateRecordSyncQueue(criteria As iDocExportCriteria)
         Dim county As String = criteria.CountyKey
-        Dim pattern As String = iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)
         Using context = CreateContext()
-            Dim lastSync As DateTime = If(context.IDocSyncHistories.Where(Function(h) h.CountyKey = county).Max(Function(h) CType(h.SyncDate, DateTime?)), Date.MinValue)
-            Dim queued = context.RecordSyncQueues.Where(Function(q) q.CountyKey = county AndAlso Not q.IsChecked AndAlso q.RecordType = SyncRecordTypes.Document).Select(Function(q) q.RecordId).ToList()
-            Dim changed = context.Database.SqlQuery(Of Integer)($"SELECT document_id AS ""Value"" FROM documents
-                WHERE coalesce(last_modified_date, record_date) > {lastSync} AND coalesce(document_number, '') LIKE {pattern} ORDER BY document_id").ToList()
-            context.RecordSyncQueues.AddRange(changed.Except(queued).Select(Function(id) New RecordSyncQueueEntity With {.CountyKey = county, .RecordType = SyncRecordTypes.Document, .RecordId = id}))
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO record_sync_queues (county_key, record_type, record_id) SELECT {county}, 0, document_id FROM documents d
+                WHERE coalesce(last_modified_date, record_date) > coalesce((SELECT max(sync_date) FROM i_doc_sync_histories WHERE county_key = {county}), '-infinity')
+                AND coalesce(document_number, '') LIKE {iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)} AND NOT EXISTS (SELECT 1 FROM record_sync_queues q
+                WHERE q.county_key = {county} AND NOT q.is_checked AND q.record_type = 0 AND q.record_id = d.document_id) ORDER BY document_id")
         End Using
     End Sub
 

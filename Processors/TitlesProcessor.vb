@@ -78,7 +78,7 @@ Partial Public Class TitlesProcessor
         End Using
     End Sub
 
-    ' The titles issued in the date range (each end optional), "|" delimited when no delimiter is set.
+    ' The titles issued in the date range; each end is optional.
     Public Function ExportTitlesFile(criteria As TitlesExportCriteria) As List(Of String)
         Dim fromDate As Date = If(criteria.FromDate, Date.MinValue).Date
         Dim toDate As Date = If(criteria.ToDate, Date.MaxValue.AddDays(-1)).Date.AddDays(1)
@@ -109,7 +109,6 @@ Partial Public Class TitlesProcessor
     End Sub
 #End Region
 #Region " Liens "
-    ' Open liens (all when asked) by title and recording document.
     Public Function GetLiens(criteria As LienCriteria) As List(Of Lien)
         Using context = CreateContext()
             Return context.TitleLiens.AsNoTracking().Where(Function(l) l.TitleId = If(criteria.TitleId, l.TitleId) AndAlso l.DocumentId = If(criteria.DocumentId, l.DocumentId) AndAlso
@@ -125,7 +124,6 @@ Partial Public Class TitlesProcessor
         End Using
     End Function
 
-    ' Releases each given lien that is still open by the termination document.
     Public Sub TerminateAndReleaseLiens(arguments As LienTerminationArguments)
         Dim lienIds = arguments.Liens.Select(Function(l) l.LienId).ToList()
         Using context = CreateContext()

@@ -5,8 +5,6 @@ Imports DocuProCommon.iDocSync
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-' The iDoc export: the documents that the criteria select, with their parties, legals and images,
-' written as pipe-delimited files (documents.txt, parties.txt, legals.txt, images.txt) into a folder.
 Partial Public Class iDocExportProcessor
     Inherits ProcessorBase
 
@@ -20,7 +18,6 @@ Partial Public Class iDocExportProcessor
     End Sub
 #End Region
 #Region " Export "
-    ' The filter may hold letters, digits, dashes and the wildcards * and ?; the folder must exist.
     Public Function PerformInitialExportValidation(filter As String, filePath As String) As iDocExportResults
         Dim results As New iDocExportResults
         If Not Regex.IsMatch(If(filter, String.Empty), "^[A-Za-z0-9*?-]*$") Then results.Messages.Add($"The filter ""{filter}"" may hold only letters, digits, dashes, * and ?.")
@@ -29,13 +26,12 @@ Partial Public Class iDocExportProcessor
         Return results
     End Function
 
-    ' Logs the start of an export run, when the idoc_enable_logging option is on.
     Public Sub PerformInitialExportLogging()
         Dim enabled As Boolean = New UtilitiesProcessor(ConnectionString).GetBooleanOption(New OptionCriteria("idoc_enable_logging"))
         WriteEventLog($"iDoc export starting on {Environment.MachineName}.", EventLogEntryType.Information, enabled)
     End Sub
 
-    ' Writes the files of the documents recorded in the range (each end optional) whose number fits the filter, and records the run.
+    ' Writes a pipe-delimited file for each table of the documents recorded in the range (each end optional) whose number fits the filter.
     Public Function DoExport(criteria As iDocExportCriteria) As iDocExportResults
         Dim results = PerformInitialExportValidation(criteria.DocumentNumberFilter, criteria.ExportPath)
         If Not results.Success Then Return results
@@ -73,7 +69,7 @@ Partial Public Class iDocExportProcessor
     End Function
 #End Region
 #Region " Private Methods "
-    ' One line for each of the documents' rows in the table: the document id, then the columns. Only the ids are a parameter; the names are fixed.
+    ' The document id, then the columns; only the ids are a parameter, the names are fixed.
     Private Shared Function _WriteFile(context As DocuProContext, folder As String, table As String, orderBy As String, ids As Integer(), ParamArray columns As String()) As Integer
         Dim lines = context.Database.SqlQueryRaw(Of String)($"SELECT format('%s{String.Concat(columns.Select(Function(c) "|%s"))}', document_id, {String.Join(", ", columns)}) AS ""Value""
             FROM {table} WHERE document_id = ANY({{0}}) ORDER BY document_id, {orderBy}", ids).ToList()

@@ -13,12 +13,10 @@ Partial Public Class DocuProContext
     Public Property IDocSyncHistories As DbSet(Of IDocSyncHistory)
 
     Private Sub _ConfigureMarriage(modelBuilder As ModelBuilder)
-        modelBuilder.Entity(Of MarriageGenderEntity)().HasKey(Function(x) x.MarriageGenderId)
-        modelBuilder.Entity(Of MarriageRaceEntity)().HasKey(Function(x) x.MarriageRaceId)
-        modelBuilder.Entity(Of MarriageEndReasonEntity)().HasKey(Function(x) x.MarriageEndReasonId)
-        modelBuilder.Entity(Of MarriageStateEntity)().HasKey(Function(x) x.MarriageStateId)
-        modelBuilder.Entity(Of MarriageStateFieldEntity)().HasKey(Function(x) x.MarriageStateFieldId)
-        modelBuilder.Entity(Of RecordSyncQueueEntity)().HasKey(Function(x) x.RecordSyncQueueId)
+        ' Each key is the type's name with Id for Entity: MarriageRaceEntity -> MarriageRaceId.
+        For Each type In {GetType(MarriageGenderEntity), GetType(MarriageRaceEntity), GetType(MarriageEndReasonEntity), GetType(MarriageStateEntity), GetType(MarriageStateFieldEntity), GetType(RecordSyncQueueEntity)}
+            modelBuilder.Entity(type).HasKey(type.Name.Replace("Entity", "Id"))
+        Next
     End Sub
 End Class
 End Namespace

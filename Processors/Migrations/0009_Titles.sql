@@ -1,5 +1,4 @@
--- Titles: vehicles with their makes and brand codes, and the liens that documents record
--- on them and later documents release.
+-- Titles with their makes and brand codes, and the liens that documents record and release.
 CREATE TABLE title_makes (title_make_id serial PRIMARY KEY, code text NOT NULL UNIQUE, name text NOT NULL, active boolean NOT NULL DEFAULT true);
 CREATE TABLE brand_codes (brand_code_id serial PRIMARY KEY, code text NOT NULL UNIQUE, description text NOT NULL);
 CREATE TABLE titles (

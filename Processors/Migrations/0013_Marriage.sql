@@ -1,5 +1,4 @@
--- Marriage licences, their lookups and per-state fields; the record sync queue; the iDoc export
--- history. The export reads documents, parties, legals and images.
+-- Marriage licences, their lookups and per-state fields; the record sync queue; the iDoc export history.
 CREATE TABLE marriage_genders (marriage_gender_id serial PRIMARY KEY, description text NOT NULL);
 CREATE TABLE marriage_races (marriage_race_id serial PRIMARY KEY, description text NOT NULL, export_value integer, active boolean NOT NULL);
 CREATE TABLE marriage_end_reasons (marriage_end_reason_id serial PRIMARY KEY, description text NOT NULL);
