@@ -173,9 +173,7 @@ Partial Public Class TitlesProcessor
         If items.Count > 0 Then Return items
         Using context = CreateContext()
             Dim code As String = make.Code.Trim()
-            If context.TitleMakes.Any(Function(m) m.Code.ToUpper() = code.ToUpper() AndAlso (isNew OrElse m.TitleMakeId <> make.TitleMakeId)) Then
-                items.Add(New ValidationItem("Code", "Taken by another make."))
-            End If
+            If context.TitleMakes.Any(Function(m) m.Code.ToUpper() = code.ToUpper() AndAlso (isNew OrElse m.TitleMakeId <> make.TitleMakeId)) Then items.Add(New ValidationItem("Code", "Taken by another make."))
             Dim row = If(isNew, New TitleMakeEntity, context.TitleMakes.Find(make.TitleMakeId))
             If row Is Nothing Then items.Add(New ValidationItem("TitleMakeId", "No such make."))
             If items.Count > 0 Then Return items
