@@ -37,8 +37,8 @@ Partial Public Class RecordSyncQueueProcessor
     ' The unchecked records queued for the county, one item for each record.
     Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)
         Using context = CreateContext()
-            Dim rows = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).ToList()
-            Dim args = rows.GroupBy(Function(q) (q.RecordType, q.RecordId)).Select(Function(g) New RecordSyncQueueProcessArgs With {
+            Dim args = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).AsEnumerable().
+                GroupBy(Function(q) (q.RecordType, q.RecordId)).Select(Function(g) New RecordSyncQueueProcessArgs With {
                 .CountyKey = countyKey, .RecordType = g.Key.RecordType, .RecordId = g.Key.RecordId, .QueueRecordIds = g.Select(Function(q) q.RecordSyncQueueId).ToList()}).ToList()
             WriteEventLog($"{args.Count} records are queued for {countyKey}.", EventLogEntryType.Information, enableLogging)
             Return args
