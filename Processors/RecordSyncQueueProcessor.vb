@@ -1,10 +1,8 @@
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
-Imports DocuProCommon.Enums
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>The queue of records to sync to a county's iDoc copy.</summary>
 Partial Public Class RecordSyncQueueProcessor
     Inherits ProcessorBase
 
@@ -20,32 +18,27 @@ Partial Public Class RecordSyncQueueProcessor
 #Region " Queue "
     Public Sub AddQueueRecord(args As AddSyncQueueRecordArgs)
         Using context = CreateContext()
-            context.RecordSyncQueues.Add(New RecordSyncQueueEntity With {.CountyKey = args.CountyKey, .RecordType = args.RecordType, .RecordId = args.RecordId, .QueuedDate = Now})
+            context.RecordSyncQueues.Add(New RecordSyncQueueEntity With {.CountyKey = args.CountyKey, .RecordType = args.RecordType, .RecordId = args.RecordId})
             context.SaveChanges()
         End Using
     End Sub
 
-    ''' <summary>Queues the filter's documents changed since the county's last export and not queued yet.</summary>
-    Public Function PopulateRecordSyncQueue(criteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
+    ' Queues the filter's documents changed since the county's last export and not queued yet (record type 0 is a document).
+    Public Sub PopulateRecordSyncQueue(criteria As iDocExportCriteria)
         Dim county As String = criteria.CountyKey
-        Dim pattern As String = iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)
         Using context = CreateContext()
-            Dim lastSync As DateTime = If(context.IDocSyncHistories.Where(Function(h) h.CountyKey = county).Max(Function(h) CType(h.SyncDate, DateTime?)), Date.MinValue)
-            Dim queued = context.RecordSyncQueues.Where(Function(q) q.CountyKey = county AndAlso Not q.IsChecked AndAlso q.RecordType = SyncRecordTypes.Document).Select(Function(q) q.RecordId).ToList()
-            Dim changed = context.Database.SqlQuery(Of Integer)($"SELECT document_id AS ""Value"" FROM documents
-                WHERE coalesce(last_modified_date, record_date) > {lastSync} AND coalesce(document_number, '') LIKE {pattern} ORDER BY document_id").ToList()
-            context.RecordSyncQueues.AddRange(changed.Except(queued).Select(Function(id) New RecordSyncQueueEntity With {
-                .CountyKey = county, .RecordType = SyncRecordTypes.Document, .RecordId = id, .QueuedDate = Now}))
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO record_sync_queues (county_key, record_type, record_id) SELECT {county}, 0, document_id FROM documents d
+                WHERE coalesce(last_modified_date, record_date) > coalesce((SELECT max(sync_date) FROM i_doc_sync_histories WHERE county_key = {county}), '-infinity')
+                AND coalesce(document_number, '') LIKE {iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)} AND NOT EXISTS (SELECT 1 FROM record_sync_queues q
+                WHERE q.county_key = {county} AND NOT q.is_checked AND q.record_type = 0 AND q.record_id = d.document_id) ORDER BY document_id")
         End Using
-        Return GetRecordSyncQueueProcessArgs(county, criteria.EnableLogging)
-    End Function
+    End Sub
 
-    ''' <summary>The unchecked records queued for the county, one item for each record.</summary>
+    ' The unchecked records queued for the county, one item for each record.
     Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)
         Using context = CreateContext()
-            Dim rows = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).ToList()
-            Dim args = rows.GroupBy(Function(q) (q.RecordType, q.RecordId)).Select(Function(g) New RecordSyncQueueProcessArgs With {
+            Dim args = context.RecordSyncQueues.Where(Function(q) q.CountyKey = countyKey AndAlso Not q.IsChecked).OrderBy(Function(q) q.RecordSyncQueueId).AsEnumerable().
+                GroupBy(Function(q) (q.RecordType, q.RecordId)).Select(Function(g) New RecordSyncQueueProcessArgs With {
                 .CountyKey = countyKey, .RecordType = g.Key.RecordType, .RecordId = g.Key.RecordId, .QueueRecordIds = g.Select(Function(q) q.RecordSyncQueueId).ToList()}).ToList()
             WriteEventLog($"{args.Count} records are queued for {countyKey}.", EventLogEntryType.Information, enableLogging)
             Return args
@@ -55,10 +48,8 @@ Partial Public Class RecordSyncQueueProcessor
     Public Sub MarkItemAsChecked(recordSyncQueueEntity As RecordSyncQueueEntity, queueRecordIds As List(Of Integer), message As String)
         Dim ids As New List(Of Integer)(If(queueRecordIds, New List(Of Integer)))
         If recordSyncQueueEntity IsNot Nothing Then ids.Add(recordSyncQueueEntity.RecordSyncQueueId)
-        Dim checkedDate As DateTime? = Now
         Using context = CreateContext()
-            context.RecordSyncQueues.Where(Function(q) ids.Contains(q.RecordSyncQueueId)).ExecuteUpdate(
-                Sub(s) s.SetProperty(Function(q) q.IsChecked, True).SetProperty(Function(q) q.CheckedDate, checkedDate).SetProperty(Function(q) q.Message, message))
+            context.RecordSyncQueues.Where(Function(q) ids.Contains(q.RecordSyncQueueId)).ExecuteUpdate(Sub(s) s.SetProperty(Function(q) q.IsChecked, True).SetProperty(Function(q) q.Message, message))
         End Using
     End Sub
 
