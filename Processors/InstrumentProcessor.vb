@@ -11,10 +11,7 @@ Imports DocuProCommon.POCO.Results
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Instrument types: keeping them, their rules, lists and import, their fees per department, their
-''' report forms, and what uses them.
-''' </summary>
+''' <summary>Instrument types: keeping them, their rules, lists, import, fees per department, report forms and what uses them.</summary>
 Partial Public Class InstrumentProcessor
     Inherits ProcessorBase
 
@@ -32,7 +29,7 @@ Partial Public Class InstrumentProcessor
     Private Shared ReadOnly _codePattern As New Regex("^[A-Za-z0-9-]{1,10}$")
 #End Region
 #Region " Keep Instruments "
-    ''' <summary>Adds (setting the new id on it) or updates the instrument.</summary>
+    ' Sets the new id on an added instrument; InstrumentGroupIds Nothing leaves its groups.
     Public Function SaveInstrument(args As SaveInstrumentArgs, doValidation As Boolean) As List(Of ValidationItem)
         Dim instrument = args.Instrument
         Using context = CreateContext()
@@ -48,22 +45,17 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>Saves the rows of the list screen (id 0 adds); when any row fails, none is saved.</summary>
+    ' Id 0 adds; when any row fails, none is saved.
     Public Function SaveInstrumentListItems(itemsToSave As List(Of InstrumentListItem), doValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
             Dim items As New List(Of ValidationItem)
             If doValidation Then
-                For Each item In itemsToSave
-                    items.AddRange(_Validate(context, item.InstrumentId, item.Name, item.Code))
-                Next
-                For Each code In itemsToSave.GroupBy(Function(i) If(i.Code, "").Trim().ToUpper()).Where(Function(g) g.Count() > 1)
-                    items.Add(New ValidationItem("Code", $"The code {code.Key} is given to more than one instrument."))
-                Next
+                items = itemsToSave.SelectMany(Function(i) _Validate(context, i.InstrumentId, i.Name, i.Code)).ToList()
+                items.AddRange(itemsToSave.GroupBy(Function(i) If(i.Code, "").Trim().ToUpper()).Where(Function(g) g.Count() > 1).
+                    Select(Function(g) New ValidationItem("Code", $"The code {g.Key} is given to more than one instrument.")))
                 If items.Count > 0 Then Return items
             End If
-            For Each item In itemsToSave
-                _SaveRow(context, item.InstrumentId, item)
-            Next
+            itemsToSave.ForEach(Sub(i) _SaveRow(context, i.InstrumentId, i))
             context.SaveChanges()
             Return items
         End Using
@@ -77,7 +69,6 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>The instrument of that name, whatever its case, or Nothing.</summary>
     Public Function GetInstrumentByName(instrumentName As String) As InstrumentEntity
         Dim name As String = If(instrumentName, "").Trim().ToUpper()
         Using context = CreateContext()
@@ -85,10 +76,10 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>Refused while documents use the instrument; else it goes with its links.</summary>
+    ' Refused while documents use the instrument; else it goes with its links.
     Public Function DeleteInstrument(instrumentID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
-            Dim uses = context.Database.SqlQuery(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM document_instruments WHERE instrument_id = {instrumentID}").Single()
+            Dim uses = context.DocumentInstruments.Count(Function(d) d.InstrumentId = instrumentID)
             If uses > 0 Then Return New List(Of ValidationItem) From {New ValidationItem("InstrumentId", $"The instrument is used by {uses} document(s) and can't be deleted.")}
             context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentID).ExecuteDelete()
             context.DepartmentInstruments.Where(Function(d) d.InstrumentId = instrumentID).ExecuteDelete()
@@ -104,7 +95,6 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>Empties the instruments and the tables that only link to them; ids start again.</summary>
     Public Sub TruncateInstrumentsTable()
         Using context = CreateContext()
             context.Database.ExecuteSqlRaw("TRUNCATE instruments, instrument_group_instruments, instrument_forms, department_instruments RESTART IDENTITY")
@@ -128,7 +118,6 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>Each name (case aside) that more than one instrument has.</summary>
     Public Function GetDuplicatedInstrumentNames() As List(Of String)
         Using context = CreateContext()
             Return context.Instruments.GroupBy(Function(i) i.Name.ToUpper()).Where(Function(g) g.Count() > 1).
@@ -139,19 +128,16 @@ Partial Public Class InstrumentProcessor
 #Region " Lists "
     Public Function GetInstrumentListing(criteria As InstrumentCriteria) As List(Of InstrumentListItem)
         Using context = CreateContext()
-            Return _Filter(context, criteria).Select(Function(i) New InstrumentListItem With {
+            Return context.Instruments.OrderBy(Function(i) i.Name).Select(Function(i) New InstrumentListItem With {
                 .InstrumentId = i.InstrumentId, .Name = i.Name, .Code = i.Code, .Active = i.Active, .IsDocumentType = i.IsDocumentType,
                 .BookTypeId = i.BookTypeId, .UseAutoBook = i.UseAutoBook, .WorkflowSchemaId = i.WorkflowSchemaId,
                 .ERecordingWorkflowSchemaId = i.ERecordingWorkflowSchemaId, .CustomFieldGroupId = i.CustomFieldGroupId}).ToList()
         End Using
     End Function
 
-    ''' <summary>The active instruments, to choose from.</summary>
     Public Function GetInstrumentsForSelection(criteria As InstrumentCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = _Filter(context, criteria).Where(Function(i) i.Active).Select(Function(i) New StandardComboBoxItem With {.Value = i.InstrumentId, .Display = i.Name}).ToList()
-            If criteria.IncludeAdditionalItemFirst Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.AdditionalFirstItemText, "")))
-            Return items
+            Return context.Instruments.Where(Function(i) i.Active).OrderBy(Function(i) i.Name).Select(Function(i) New StandardComboBoxItem With {.Value = i.InstrumentId, .Display = i.Name}).ToList()
         End Using
     End Function
 
@@ -164,31 +150,25 @@ Partial Public Class InstrumentProcessor
     End Function
 #End Region
 #Region " Import "
-    ''' <summary>Adds the instruments of a file of "code,name" lines (a first line "Code,..." is a header), each checked as a save is.</summary>
+    ' A file of "code,name" lines (a first line "Code,..." is a header), each checked as a save is.
     Public Function ImportInstruments(fileFullPath As String) As InstrumentImportResult
         Dim result As New InstrumentImportResult
         Dim lines As String() = File.ReadAllLines(fileFullPath)
-        Using context = CreateContext()
-            For index As Integer = 0 To lines.Length - 1
-                Dim fields As String() = lines(index).Split(","c, 2, StringSplitOptions.TrimEntries)
-                If lines(index).Trim() = "" OrElse (index = 0 AndAlso fields(0).Equals("Code", StringComparison.OrdinalIgnoreCase)) Then Continue For
-                Dim name As String = If(fields.Length > 1, fields(1), "")
-                Dim items = _Validate(context, 0, name, fields(0))
-                If items.Count > 0 Then
-                    result.RefusedInstruments.Add($"Line {index + 1}: {String.Join(" ", items.Select(Function(i) i.Message))}")
-                    Continue For
-                End If
-                context.Instruments.Add(New InstrumentEntity With {.Code = fields(0), .Name = name, .Active = True, .IsDocumentType = True})
-                ' Saved line by line, so that a later line with the same code is refused as taken.
-                context.SaveChanges()
-                result.AddedInstruments.Add(name)
-            Next
-        End Using
+        For index As Integer = 0 To lines.Length - 1
+            Dim fields As String() = lines(index).Split(","c, 2, StringSplitOptions.TrimEntries)
+            If lines(index).Trim() = "" OrElse (index = 0 AndAlso fields(0).Equals("Code", StringComparison.OrdinalIgnoreCase)) Then Continue For
+            Dim instrument As New InstrumentEntity With {.Code = fields(0), .Name = If(fields.Length > 1, fields(1), ""), .Active = True, .IsDocumentType = True}
+            Dim items = SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument}, True)
+            If items.Count > 0 Then
+                result.RefusedInstruments.Add($"Line {index + 1}: {String.Join(" ", items.Select(Function(i) i.Message))}")
+            Else
+                result.AddedInstruments.Add(instrument.Name)
+            End If
+        Next
         Return result
     End Function
 #End Region
 #Region " Fees Per Department "
-    ''' <summary>The fee items of the fee structure that the department gives the instrument.</summary>
     Public Function GetFeeItemsForDepartmentAndInstrument(instrumentId As Integer, departmentId As Integer) As List(Of FeeItemEntity)
         Using context = CreateContext()
             Return _FeeItems(context, instrumentId, departmentId).OrderBy(Function(f) f.FeeItemId).ToList()
@@ -201,7 +181,6 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ''' <summary>The instruments to which the department gives the fee structure.</summary>
     Public Function GetFeeStructureDepartmentInstruments(feeStructureId As Integer, departmentId As Integer) As List(Of DepartmentInstrument)
         Using context = CreateContext()
             Return context.DepartmentInstruments.AsNoTracking().Where(Function(d) d.FeeStructureId.Value = feeStructureId AndAlso d.DepartmentId = departmentId).
@@ -211,18 +190,15 @@ Partial Public Class InstrumentProcessor
 
     Public Sub UpdateDepartmentInstrumentFeeStructureId(departmentId As Integer, instrumentId As Integer, feeStructureId As Integer)
         Using context = CreateContext()
-            Dim row = context.DepartmentInstruments.FirstOrDefault(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId)
-            If row Is Nothing Then
-                row = New DepartmentInstrument With {.DepartmentId = departmentId, .InstrumentId = instrumentId}
-                context.DepartmentInstruments.Add(row)
-            End If
+            Dim row = If(context.DepartmentInstruments.FirstOrDefault(Function(d) d.DepartmentId = departmentId AndAlso d.InstrumentId = instrumentId),
+                context.DepartmentInstruments.Add(New DepartmentInstrument With {.DepartmentId = departmentId, .InstrumentId = instrumentId}).Entity)
             row.FeeStructureId = feeStructureId
             context.SaveChanges()
         End Using
     End Sub
 #End Region
 #Region " Report Forms "
-    ''' <summary>Links the report definition to the instrument type for the report type; Nothing unlinks.</summary>
+    ' Links the report definition to the instrument type for the report type; Nothing unlinks.
     Public Sub UpdateInstrumentTypeReportDefinition(instrumentTypeId As Integer, reportType As ReportTypes, reportDefinitionId As Integer?)
         Using context = CreateContext()
             context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentTypeId AndAlso f.ReportType = reportType).ExecuteDelete()
@@ -233,14 +209,13 @@ Partial Public Class InstrumentProcessor
         End Using
     End Sub
 
-    ''' <summary>The linked report definition's id, or 0.</summary>
     Public Function GetReportDefinitionIdForInstrumentTypeAndReportType(instrumentId As Integer, reportType As ReportTypes) As Integer
         Using context = CreateContext()
             Return context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentId AndAlso f.ReportType = reportType).Select(Function(f) f.ReportDefinitionId).FirstOrDefault()
         End Using
     End Function
 
-    ''' <summary>Read by their columns: the reports area maps the table.</summary>
+    ' Read by their columns: the reports area maps the table.
     Public Function GetReportDefinitionsForInstrumentType(instrumentTypeId As Integer) As List(Of DocuProCommon.POCO.ReportDefinition)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of DocuProCommon.POCO.ReportDefinition)($"SELECT r.report_definition_id, r.name, coalesce(r.report_type, 0) AS report_type
@@ -252,7 +227,6 @@ Partial Public Class InstrumentProcessor
         Return GetInstrumentFormsForInstrumentAndReportType(New List(Of Integer) From {instrumentTypeId}, Nothing)
     End Function
 
-    ''' <summary>The forms of the instruments for the report type (every type when it is None).</summary>
     Public Function GetInstrumentFormsForInstrumentAndReportType(instrumentTypes As List(Of Integer), reportType As ReportTypes) As List(Of InstrumentForm)
         Using context = CreateContext()
             Return context.InstrumentForms.AsNoTracking().Where(Function(f) instrumentTypes.Contains(f.InstrumentId) AndAlso (reportType = ReportTypes.None OrElse f.ReportType = reportType)).
@@ -294,30 +268,18 @@ Partial Public Class InstrumentProcessor
         Return items
     End Function
 
-    ''' <summary>Copies the like-named values onto the row of that id, or onto a new row for id 0.</summary>
+    ' Like-named values go onto a new row before the add, so that the key the add generates is kept.
     Private Shared Function _SaveRow(context As DocuProContext, instrumentId As Integer, values As Object) As InstrumentEntity
-        Dim row = context.Instruments.Include(Function(i) i.InstrumentGroups).FirstOrDefault(Function(i) i.InstrumentId = instrumentId)
-        If row Is Nothing Then
-            row = New InstrumentEntity
-            ' Copied before the add, so that the key the add generates is kept.
-            context.Entry(row).CurrentValues.SetValues(values)
-            context.Instruments.Add(row)
-        Else
-            context.Entry(row).CurrentValues.SetValues(values)
-        End If
+        Dim row = If(context.Instruments.Include(Function(i) i.InstrumentGroups).FirstOrDefault(Function(i) i.InstrumentId = instrumentId), New InstrumentEntity)
+        context.Entry(row).CurrentValues.SetValues(values)
+        If context.Entry(row).State = EntityState.Detached Then context.Instruments.Add(row)
         Return row
     End Function
 
-    Private Shared Function _Filter(context As DocuProContext, criteria As InstrumentCriteria) As IQueryable(Of InstrumentEntity)
-        Dim groupId As Integer = criteria.InstrumentGroupId.GetValueOrDefault()
-        Return context.Instruments.Where(Function(i) groupId = 0 OrElse i.InstrumentGroups.Any(Function(g) g.InstrumentGroupId = groupId)).OrderBy(Function(i) i.Name)
-    End Function
-
-    ''' <summary>Read by their columns: the receipts area maps the table.</summary>
+    ' Read by their columns: the receipts area maps the table.
     Private Shared Function _FeeItems(context As DocuProContext, instrumentId As Integer, departmentId As Integer) As IQueryable(Of FeeItemEntity)
         Return context.Database.SqlQuery(Of FeeItemEntity)($"SELECT fee_item_id, fee_structure_id, description, formula FROM fee_items WHERE fee_structure_id IN
             (SELECT fee_structure_id FROM department_instruments WHERE department_id = {departmentId} AND instrument_id = {instrumentId})")
     End Function
-
 #End Region
 End Class

@@ -7,10 +7,7 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' The workflow: schemas, their tasks, the queue of documents waiting at each task, who may work a
-''' task, task options, and the auto-index confidences.
-''' </summary>
+''' <summary>The workflow: schemas, their tasks and queues, who may work a task, task options, auto-index confidences.</summary>
 Partial Public Class WorkflowProcessor
     Inherits ProcessorBase
 
@@ -38,12 +35,11 @@ Partial Public Class WorkflowProcessor
         End Using
     End Function
 
-    ''' <summary>The document that has waited longest in the queue and that nobody has checked out; 0 when none.</summary>
+    ' The document that has waited longest in the queue and that nobody has checked out; 0 when none.
     Public Function GetFirstAvailableDocumentIdForQueue(taskCriteria As PendingWorkflowTasksCriteria, checkoutCriteria As DocumentCheckoutCriteria) As Integer
         Using context = CreateContext()
-            ' The checkouts table belongs to the checkout jobs; it is read here by its columns alone.
-            Dim checkedOut = context.Database.SqlQuery(Of Integer)($"SELECT item_id AS ""Value"" FROM checkouts WHERE item_type = {checkoutCriteria.ItemType} AND item_id IS NOT NULL")
-            Return context.DocumentWorkflowStates.Where(Function(s) s.WorkflowTaskId = taskCriteria.WorkflowTaskId AndAlso Not checkedOut.Contains(s.DocumentId)).
+            Return context.DocumentWorkflowStates.Where(Function(s) s.WorkflowTaskId = taskCriteria.WorkflowTaskId AndAlso
+                Not context.Checkouts.Any(Function(c) c.ItemId = s.DocumentId AndAlso c.ItemType = checkoutCriteria.ItemType)).
                 OrderBy(Function(s) s.EnteredOn).ThenBy(Function(s) s.DocumentId).Select(Function(s) s.DocumentId).FirstOrDefault()
         End Using
     End Function
@@ -55,14 +51,13 @@ Partial Public Class WorkflowProcessor
     End Function
 #End Region
 #Region " A Document In The Workflow "
-    ''' <summary>Where the document waits; Nothing when it is not in the workflow.</summary>
     Public Function GetDocumentCurrentState(documentId As Integer) As DocumentWorkflowState
         Using context = CreateContext()
             Return context.DocumentWorkflowStates.AsNoTracking().FirstOrDefault(Function(s) s.DocumentId = documentId)
         End Using
     End Function
 
-    ''' <summary>Why the document (its id, and its number for the message) can't leave the workflow.</summary>
+    ' The document's id, and its number for the message.
     Public Function GetWorkFlowRemovalValidationItems(documentIds As Tuple(Of Integer, String)) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         If GetDocumentCurrentState(documentIds.Item1) Is Nothing Then items.Add(New ValidationItem("DocumentId", $"Document {documentIds.Item2} is not in the workflow."))
@@ -86,7 +81,7 @@ Partial Public Class WorkflowProcessor
         End Using
     End Function
 
-    ''' <summary>The eRecording schema that the instrument uses, or Nothing.</summary>
+    ' The eRecording schema that the instrument uses.
     Public Function GetWorkflowSchemaEntityByInstrument(instrumentID As Integer) As WorkflowSchemaEntity
         Using context = CreateContext()
             Dim ids = context.Instruments.Where(Function(i) i.InstrumentId = instrumentID).Select(Function(i) i.ERecordingWorkflowSchemaId)
@@ -97,17 +92,12 @@ Partial Public Class WorkflowProcessor
 #Region " Options And Confidences "
     Public Sub SaveTaskOption(taskID As Integer, optionKey As String, optionValue As String)
         Using context = CreateContext()
-            Dim row = context.WorkflowTaskOptions.Find(taskID, optionKey)
-            If row Is Nothing Then
-                row = New WorkflowTaskOption With {.WorkflowTaskId = taskID, .OptionKey = optionKey}
-                context.WorkflowTaskOptions.Add(row)
-            End If
+            Dim row = If(context.WorkflowTaskOptions.Find(taskID, optionKey), context.WorkflowTaskOptions.Add(New WorkflowTaskOption With {.WorkflowTaskId = taskID, .OptionKey = optionKey}).Entity)
             row.OptionValue = optionValue
             context.SaveChanges()
         End Using
     End Sub
 
-    ''' <summary>The task's value for the key; empty when unset.</summary>
     Public Function GetTaskOptionValue(optionKey As String, taskId As Integer) As String
         Using context = CreateContext()
             Return If(context.WorkflowTaskOptions.Find(taskId, optionKey)?.OptionValue, "")

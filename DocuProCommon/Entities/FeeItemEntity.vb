@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>One fee of a fee structure, as the receipts area stores it.</summary>
     Public Class FeeItemEntity
         Public Property FeeItemId As Integer
         Public Property FeeStructureId As Integer

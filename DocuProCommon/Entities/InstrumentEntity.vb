@@ -1,5 +1,4 @@
 Namespace Entities
-    ''' <summary>An instrument type (deed, mortgage, lien ...).</summary>
     Public Class InstrumentEntity
         Public Property InstrumentId As Integer
         Public Property Name As String

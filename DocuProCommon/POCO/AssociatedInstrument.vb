@@ -1,5 +1,5 @@
 Namespace POCO
-    ''' <summary>An instrument and the item (book type, custom field group) it uses.</summary>
+    ' An instrument and the book type or custom field group it uses.
     Public Class AssociatedInstrument
         Public Property InstrumentId As Integer
         Public Property InstrumentName As String

@@ -1,5 +1,5 @@
 Namespace POCO
-    ''' <summary>The least confidence (percent) at which a field read by auto-index needs no review.</summary>
+    ' The least confidence (percent) at which a field read by auto-index needs no review.
     Public Class AutoIndexConfidence
         Public Property AutoIndexConfidenceId As Integer
         Public Property FieldName As String

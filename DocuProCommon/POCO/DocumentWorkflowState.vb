@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>The task a document waits at, since when.</summary>
     Public Class DocumentWorkflowState
         Public Property DocumentId As Integer
         Public Property WorkflowTaskId As Integer

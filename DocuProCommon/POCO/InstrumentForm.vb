@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace POCO
-    ''' <summary>The report definition an instrument type prints for a report type.</summary>
     Public Class InstrumentForm
         Public Property InstrumentFormId As Integer
         Public Property InstrumentId As Integer

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>A row of the instrument list screen, edited in place.</summary>
     Public Class InstrumentListItem
         Public Property InstrumentId As Integer
         Public Property Name As String

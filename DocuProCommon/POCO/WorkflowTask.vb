@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>A step of a workflow schema; the documents waiting at it are its queue.</summary>
     Public Class WorkflowTask
         Public Property WorkflowTaskId As Integer
         Public Property WorkflowSchemaId As Integer
