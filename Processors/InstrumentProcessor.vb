@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Text.RegularExpressions
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Core
@@ -11,7 +10,6 @@ Imports DocuProCommon.POCO.Results
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>Instrument types: keeping them, their rules, lists, import, fees per department, report forms and what uses them.</summary>
 Partial Public Class InstrumentProcessor
     Inherits ProcessorBase
 
@@ -24,21 +22,14 @@ Partial Public Class InstrumentProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Private Class Members "
-    ' One to ten letters, digits or hyphens, such as "DEED" or "UCC-1".
-    Private Shared ReadOnly _codePattern As New Regex("^[A-Za-z0-9-]{1,10}$")
-#End Region
 #Region " Keep Instruments "
-    ' Sets the new id on an added instrument; InstrumentGroupIds Nothing leaves its groups.
+    ' Sets the new id on an added instrument.
     Public Function SaveInstrument(args As SaveInstrumentArgs, doValidation As Boolean) As List(Of ValidationItem)
         Dim instrument = args.Instrument
         Using context = CreateContext()
             Dim items = If(doValidation, _Validate(context, instrument.InstrumentId, instrument.Name, instrument.Code), New List(Of ValidationItem))
             If items.Count > 0 Then Return items
             Dim row = _SaveRow(context, instrument.InstrumentId, instrument)
-            If args.InstrumentGroupIds IsNot Nothing Then
-                row.InstrumentGroups = context.InstrumentGroups.Where(Function(g) args.InstrumentGroupIds.Contains(g.InstrumentGroupId)).ToList()
-            End If
             context.SaveChanges()
             instrument.InstrumentId = row.InstrumentId
             Return items
@@ -76,7 +67,7 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ' Refused while documents use the instrument; else it goes with its links.
+    ' Refused while documents use it.
     Public Function DeleteInstrument(instrumentID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             Dim uses = context.DocumentInstruments.Count(Function(d) d.InstrumentId = instrumentID)
@@ -103,7 +94,7 @@ Partial Public Class InstrumentProcessor
 #End Region
 #Region " Rules "
     Public Function IsInstrumentCodeValid(instrumentCode As String) As Boolean
-        Return _codePattern.IsMatch(If(instrumentCode, "").Trim())
+        Return Regex.IsMatch(If(instrumentCode, "").Trim(), "^[A-Za-z0-9-]{1,10}$")
     End Function
 
     Public Function IsInstrumentDocumentType(instrumentId As Integer) As Boolean
@@ -150,10 +141,10 @@ Partial Public Class InstrumentProcessor
     End Function
 #End Region
 #Region " Import "
-    ' A file of "code,name" lines (a first line "Code,..." is a header), each checked as a save is.
+    ' "code,name" lines; a first line "Code,..." is a header.
     Public Function ImportInstruments(fileFullPath As String) As InstrumentImportResult
         Dim result As New InstrumentImportResult
-        Dim lines As String() = File.ReadAllLines(fileFullPath)
+        Dim lines As String() = IO.File.ReadAllLines(fileFullPath)
         For index As Integer = 0 To lines.Length - 1
             Dim fields As String() = lines(index).Split(","c, 2, StringSplitOptions.TrimEntries)
             If lines(index).Trim() = "" OrElse (index = 0 AndAlso fields(0).Equals("Code", StringComparison.OrdinalIgnoreCase)) Then Continue For
@@ -198,7 +189,7 @@ Partial Public Class InstrumentProcessor
     End Sub
 #End Region
 #Region " Report Forms "
-    ' Links the report definition to the instrument type for the report type; Nothing unlinks.
+    ' Nothing unlinks.
     Public Sub UpdateInstrumentTypeReportDefinition(instrumentTypeId As Integer, reportType As ReportTypes, reportDefinitionId As Integer?)
         Using context = CreateContext()
             context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentTypeId AndAlso f.ReportType = reportType).ExecuteDelete()
@@ -270,7 +261,7 @@ Partial Public Class InstrumentProcessor
 
     ' Like-named values go onto a new row before the add, so that the key the add generates is kept.
     Private Shared Function _SaveRow(context As DocuProContext, instrumentId As Integer, values As Object) As InstrumentEntity
-        Dim row = If(context.Instruments.Include(Function(i) i.InstrumentGroups).FirstOrDefault(Function(i) i.InstrumentId = instrumentId), New InstrumentEntity)
+        Dim row = If(context.Instruments.FirstOrDefault(Function(i) i.InstrumentId = instrumentId), New InstrumentEntity)
         context.Entry(row).CurrentValues.SetValues(values)
         If context.Entry(row).State = EntityState.Detached Then context.Instruments.Add(row)
         Return row

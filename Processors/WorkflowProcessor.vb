@@ -7,7 +7,6 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>The workflow: schemas, their tasks and queues, who may work a task, task options, auto-index confidences.</summary>
 Partial Public Class WorkflowProcessor
     Inherits ProcessorBase
 
@@ -35,7 +34,7 @@ Partial Public Class WorkflowProcessor
         End Using
     End Function
 
-    ' The document that has waited longest in the queue and that nobody has checked out; 0 when none.
+    ' The document waiting longest that nobody has checked out.
     Public Function GetFirstAvailableDocumentIdForQueue(taskCriteria As PendingWorkflowTasksCriteria, checkoutCriteria As DocumentCheckoutCriteria) As Integer
         Using context = CreateContext()
             Return context.DocumentWorkflowStates.Where(Function(s) s.WorkflowTaskId = taskCriteria.WorkflowTaskId AndAlso
@@ -81,7 +80,6 @@ Partial Public Class WorkflowProcessor
         End Using
     End Function
 
-    ' The eRecording schema that the instrument uses.
     Public Function GetWorkflowSchemaEntityByInstrument(instrumentID As Integer) As WorkflowSchemaEntity
         Using context = CreateContext()
             Dim ids = context.Instruments.Where(Function(i) i.InstrumentId = instrumentID).Select(Function(i) i.ERecordingWorkflowSchemaId)

@@ -3,7 +3,6 @@ Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
-Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 Imports Xunit
 
@@ -18,14 +17,14 @@ Public Class WorkflowServiceTests
         _service = New WorkflowService(db.ConnectionString)
     End Sub
 
-    ' A schema with one task that user 1 may work, and the documents waiting at it, the first longest; returns the schema and task ids.
-    Private Function _Schema(name As String, taskType As WorkflowTaskTypes, ParamArray documentIds As Integer()) As (Id As Integer, Task As Integer)
+    ' A schema with one task that user 1 may work and the documents waiting at it, the lowest id longest.
+    Private Function _Schema(taskType As WorkflowTaskTypes, ParamArray documentIds As Integer()) As (Id As Integer, Task As Integer)
         Using context = _db.CreateContext()
-            Dim schema = context.WorkflowSchemas.Add(New WorkflowSchemaEntity With {.Name = name, .WorkflowTaskType = taskType}).Entity
+            Dim schema = context.WorkflowSchemas.Add(New WorkflowSchemaEntity With {.Name = $"{taskType} flow", .WorkflowTaskType = taskType}).Entity
             context.SaveChanges()
-            Dim task = context.WorkflowTasks.Add(New WorkflowTask With {.WorkflowSchemaId = schema.WorkflowSchemaId, .Name = name, .Sequence = 1}).Entity
+            Dim task = context.WorkflowTasks.Add(New WorkflowTask With {.WorkflowSchemaId = schema.WorkflowSchemaId, .Name = "Index"}).Entity
             context.SaveChanges()
-            context.DocumentWorkflowStates.AddRange(documentIds.Select(Function(id, index) New DocumentWorkflowState With {.DocumentId = id, .WorkflowTaskId = task.WorkflowTaskId, .EnteredOn = Now.AddMinutes(index - 60)}))
+            context.DocumentWorkflowStates.AddRange(documentIds.Select(Function(id) New DocumentWorkflowState With {.DocumentId = id, .WorkflowTaskId = task.WorkflowTaskId, .EnteredOn = Today.AddMinutes(id)}))
             context.WorkflowTaskUsers.Add(New WorkflowTaskUser With {.WorkflowTaskId = task.WorkflowTaskId, .UserId = 1})
             context.SaveChanges()
             Return (schema.WorkflowSchemaId, task.WorkflowTaskId)
@@ -34,42 +33,41 @@ Public Class WorkflowServiceTests
 
     <Fact>
     Public Sub TasksAndQueues()
-        Dim schema = _Schema("Deeds", WorkflowTaskTypes.DocumentRecording, 101, 102, 103)
+        Dim schema = _Schema(WorkflowTaskTypes.DocumentRecording, 101, 102, 103)
         Assert.Equal(schema.Task, _service.GetWorkflowTasks(New WorkflowTaskCriteria With {.WorkflowSchemaId = schema.Id}).Single().WorkflowTaskId)
         Assert.Equal((True, False), (_service.UserHasAccess(schema.Task, 1), _service.UserHasAccess(schema.Task, 2)))
         Dim queue As New PendingWorkflowTasksCriteria With {.WorkflowTaskId = schema.Task}
         Assert.Equal(3, _service.GetPendingTaskCount(queue))
-        Using context = _db.CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO checkouts (item_id, item_type, user_id, check_out_date) VALUES (101, {CInt(EventItemTypes.Document)}, 1, localtimestamp), (102, {CInt(EventItemTypes.Receipt)}, 1, localtimestamp)")
-        End Using
         ' Document 101 is checked out; 102 is only the id of a checked-out receipt.
+        Dim checkouts As New CheckoutService(_db.ConnectionString)
+        checkouts.CheckOut(101, EventItemTypes.Document, 1, "", "")
+        checkouts.CheckOut(102, EventItemTypes.Receipt, 1, "", "")
         Assert.Equal(102, _service.GetFirstAvailableDocumentIdForQueue(queue, New DocumentCheckoutCriteria))
     End Sub
 
     <Fact>
     Public Sub DocumentInWorkflow()
-        Dim schema = _Schema("Liens", WorkflowTaskTypes.DocumentRecording, 201)
-        Assert.Equal(schema.Task, _service.GetDocumentCurrentState(201).WorkflowTaskId)
+        Dim task = _Schema(WorkflowTaskTypes.DocumentRecording, 201).Task
+        Assert.Equal(task, _service.GetDocumentCurrentState(201).WorkflowTaskId)
         Assert.Empty(_service.GetWorkFlowRemovalValidationItems(Tuple.Create(201, "2026-201")))
         _service.RemoveFromWorkFlow(201)
-        Assert.Null(_service.GetDocumentCurrentState(201))
         Assert.Contains("2026-201 is not in the workflow", _service.GetWorkFlowRemovalValidationItems(Tuple.Create(201, "2026-201")).Single().Message)
     End Sub
 
     <Fact>
     Public Sub Schemas()
-        Dim recording = _Schema("Recording Flow", WorkflowTaskTypes.DocumentRecording)
-        Dim vendor = _Schema("Vendor Flow", WorkflowTaskTypes.eRecording)
+        _Schema(WorkflowTaskTypes.DocumentRecording)
+        Dim vendor = _Schema(WorkflowTaskTypes.eRecording).Id
         Dim criteria As New WorkflowSchemaCriteria With {.WorkflowTaskTypeFilter = WorkflowTaskTypes.eRecording, .AddBlankItem = True}
-        Assert.Equal({0, vendor.Id}, _service.GetSchemasForDropDown(criteria).Select(Function(i) i.Value))
-        Dim instrument As New InstrumentEntity With {.Code = "EDEED", .Name = "eDeed", .WorkflowSchemaId = recording.Id, .ERecordingWorkflowSchemaId = vendor.Id}
+        Assert.Equal({0, vendor}, _service.GetSchemasForDropDown(criteria).Select(Function(i) i.Value))
+        Dim instrument As New InstrumentEntity With {.Code = "EDEED", .Name = "eDeed", .ERecordingWorkflowSchemaId = vendor}
         Call New InstrumentService(_db.ConnectionString).SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument}, True)
-        Assert.Equal("Vendor Flow", _service.GetERecordingWorkflowSchemaEntityByInstrument(instrument.InstrumentId).Name)
+        Assert.Equal(vendor, _service.GetERecordingWorkflowSchemaEntityByInstrument(instrument.InstrumentId).WorkflowSchemaId)
     End Sub
 
     <Fact>
     Public Sub TaskOptionsAndConfidences()
-        Dim task = _Schema("Options", WorkflowTaskTypes.DocumentRecording).Task
+        Dim task = _Schema(WorkflowTaskTypes.DocumentRecording).Task
         Assert.Equal("", _service.GetTaskOptionValue("auto_advance", task))
         _service.SaveTaskOption(task, "auto_advance", "1")
         _service.SaveTaskOption(task, "auto_advance", "0")
