@@ -23,7 +23,6 @@ Partial Public Class InstrumentProcessor
     End Sub
 #End Region
 #Region " Keep Instruments "
-    ' Sets the new id on an added instrument.
     Public Function SaveInstrument(args As SaveInstrumentArgs, doValidation As Boolean) As List(Of ValidationItem)
         Dim instrument = args.Instrument
         Using context = CreateContext()
@@ -67,7 +66,6 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    ' Refused while documents use it.
     Public Function DeleteInstrument(instrumentID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             Dim uses = context.DocumentInstruments.Count(Function(d) d.InstrumentId = instrumentID)
@@ -174,7 +172,7 @@ Partial Public Class InstrumentProcessor
 
     Public Function GetFeeStructureDepartmentInstruments(feeStructureId As Integer, departmentId As Integer) As List(Of DepartmentInstrument)
         Using context = CreateContext()
-            Return context.DepartmentInstruments.AsNoTracking().Where(Function(d) d.FeeStructureId.Value = feeStructureId AndAlso d.DepartmentId = departmentId).
+            Return context.DepartmentInstruments.AsNoTracking().Where(Function(d) d.FeeStructureId = feeStructureId AndAlso d.DepartmentId = departmentId).
                 OrderBy(Function(d) d.InstrumentId).ToList()
         End Using
     End Function
@@ -189,7 +187,6 @@ Partial Public Class InstrumentProcessor
     End Sub
 #End Region
 #Region " Report Forms "
-    ' Nothing unlinks.
     Public Sub UpdateInstrumentTypeReportDefinition(instrumentTypeId As Integer, reportType As ReportTypes, reportDefinitionId As Integer?)
         Using context = CreateContext()
             context.InstrumentForms.Where(Function(f) f.InstrumentId = instrumentTypeId AndAlso f.ReportType = reportType).ExecuteDelete()
@@ -259,7 +256,7 @@ Partial Public Class InstrumentProcessor
         Return items
     End Function
 
-    ' Like-named values go onto a new row before the add, so that the key the add generates is kept.
+    ' Values go onto a new row before the add, so that the key the add generates is kept.
     Private Shared Function _SaveRow(context As DocuProContext, instrumentId As Integer, values As Object) As InstrumentEntity
         Dim row = If(context.Instruments.FirstOrDefault(Function(i) i.InstrumentId = instrumentId), New InstrumentEntity)
         context.Entry(row).CurrentValues.SetValues(values)

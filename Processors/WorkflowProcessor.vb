@@ -56,7 +56,6 @@ Partial Public Class WorkflowProcessor
         End Using
     End Function
 
-    ' The document's id, and its number for the message.
     Public Function GetWorkFlowRemovalValidationItems(documentIds As Tuple(Of Integer, String)) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         If GetDocumentCurrentState(documentIds.Item1) Is Nothing Then items.Add(New ValidationItem("DocumentId", $"Document {documentIds.Item2} is not in the workflow."))

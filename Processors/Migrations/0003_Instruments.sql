@@ -9,7 +9,7 @@ ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EX
     ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS use_auto_book boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS workflow_schema_id integer, ADD COLUMN IF NOT EXISTS e_recording_workflow_schema_id integer,
     ADD COLUMN IF NOT EXISTS custom_field_group_id integer;
--- Shared tables these jobs read (0002 and 0004 make the others).
+-- Shared tables these jobs read (0002 and 0004 make the others, department_instruments too).
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
 ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
     ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS formula text;
@@ -17,9 +17,6 @@ CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMA
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer;
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
-ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS department_id integer,
-    ADD COLUMN IF NOT EXISTS instrument_id integer, ADD COLUMN IF NOT EXISTS fee_structure_id integer;
 
 CREATE TABLE instrument_groups (instrument_group_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE instrument_group_instruments (instrument_group_id integer REFERENCES instrument_groups ON DELETE CASCADE,

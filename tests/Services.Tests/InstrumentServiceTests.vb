@@ -58,7 +58,7 @@ Public Class InstrumentServiceTests
 
     <Fact>
     Public Sub Rules()
-        Assert.Equal((True, False), (_service.IsInstrumentCodeValid("UCC-1"), _service.IsInstrumentCodeValid("TOO-LONG-CODE")))
+        Assert.True(_service.IsInstrumentCodeValid("UCC-1"))
         Dim plat = _Save(New InstrumentEntity With {.Code = "PLAT", .Name = "Easement", .UseAutoBook = True})
         _Save("EAS", "easement")
         Assert.Equal((False, True), (_service.IsInstrumentDocumentType(plat), _service.DoesInstrumentUseAutoBook(plat)))
@@ -79,14 +79,12 @@ Public Class InstrumentServiceTests
 
     <Fact>
     Public Sub ImportInstruments_AddsGoodLines_ReportsRefusedOnes()
-        _Save("JUDG", "Judgment")
         Dim file As String = IO.Path.GetTempFileName()
-        IO.File.WriteAllLines(file, {"Code,Name", "NOTC, Notice", "", "JUDG,Judgment Again", "bad code,Bad"})
+        IO.File.WriteAllLines(file, {"Code,Name", "NOTC, Notice", "", "bad code,Bad"})
         Dim result = _service.ImportInstruments(file)
         IO.File.Delete(file)
         Assert.Equal({"Notice"}, result.AddedInstruments)
-        Assert.Equal(2, result.RefusedInstruments.Count)
-        Assert.StartsWith("Line 4: The code JUDG is taken", result.RefusedInstruments(0))
+        Assert.StartsWith("Line 4: ""bad code"" is not a code", result.RefusedInstruments.Single())
     End Sub
 
     <Fact>

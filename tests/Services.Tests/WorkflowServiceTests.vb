@@ -3,7 +3,7 @@ Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
-Imports Processors.Data
+Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
 Public Class WorkflowServiceTests
@@ -24,9 +24,8 @@ Public Class WorkflowServiceTests
             context.SaveChanges()
             Dim task = context.WorkflowTasks.Add(New WorkflowTask With {.WorkflowSchemaId = schema.WorkflowSchemaId, .Name = "Index"}).Entity
             context.SaveChanges()
-            context.DocumentWorkflowStates.AddRange(documentIds.Select(Function(id) New DocumentWorkflowState With {.DocumentId = id, .WorkflowTaskId = task.WorkflowTaskId, .EnteredOn = Today.AddMinutes(id)}))
-            context.WorkflowTaskUsers.Add(New WorkflowTaskUser With {.WorkflowTaskId = task.WorkflowTaskId, .UserId = 1})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO workflow_task_users VALUES ({task.WorkflowTaskId}, 1);
+                INSERT INTO document_workflow_states SELECT d, {task.WorkflowTaskId}, localtimestamp + d * interval '1 minute' FROM unnest({documentIds}) d")
             Return (schema.WorkflowSchemaId, task.WorkflowTaskId)
         End Using
     End Function
@@ -48,18 +47,18 @@ Public Class WorkflowServiceTests
     <Fact>
     Public Sub DocumentInWorkflow()
         Dim task = _Schema(WorkflowTaskTypes.DocumentRecording, 201).Task
+        Dim document = Tuple.Create(201, "2026-201")
         Assert.Equal(task, _service.GetDocumentCurrentState(201).WorkflowTaskId)
-        Assert.Empty(_service.GetWorkFlowRemovalValidationItems(Tuple.Create(201, "2026-201")))
+        Assert.Empty(_service.GetWorkFlowRemovalValidationItems(document))
         _service.RemoveFromWorkFlow(201)
-        Assert.Contains("2026-201 is not in the workflow", _service.GetWorkFlowRemovalValidationItems(Tuple.Create(201, "2026-201")).Single().Message)
+        Assert.Contains("2026-201 is not in the workflow", _service.GetWorkFlowRemovalValidationItems(document).Single().Message)
     End Sub
 
     <Fact>
     Public Sub Schemas()
         _Schema(WorkflowTaskTypes.DocumentRecording)
         Dim vendor = _Schema(WorkflowTaskTypes.eRecording).Id
-        Dim criteria As New WorkflowSchemaCriteria With {.WorkflowTaskTypeFilter = WorkflowTaskTypes.eRecording, .AddBlankItem = True}
-        Assert.Equal({0, vendor}, _service.GetSchemasForDropDown(criteria).Select(Function(i) i.Value))
+        Assert.Equal({0, vendor}, _service.GetSchemasForDropDown(New WorkflowSchemaCriteria With {.WorkflowTaskTypeFilter = WorkflowTaskTypes.eRecording, .AddBlankItem = True}).Select(Function(i) i.Value))
         Dim instrument As New InstrumentEntity With {.Code = "EDEED", .Name = "eDeed", .ERecordingWorkflowSchemaId = vendor}
         Call New InstrumentService(_db.ConnectionString).SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument}, True)
         Assert.Equal(vendor, _service.GetERecordingWorkflowSchemaEntityByInstrument(instrument.InstrumentId).WorkflowSchemaId)
