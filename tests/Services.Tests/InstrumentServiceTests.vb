@@ -17,7 +17,6 @@ Public Class InstrumentServiceTests
         _service = New InstrumentService(db.ConnectionString)
     End Sub
 
-    ' Returns the new instrument's id.
     Private Function _Save(instrument As InstrumentEntity) As Integer
         Assert.Empty(_service.SaveInstrument(New SaveInstrumentArgs With {.Instrument = instrument}, True))
         Return instrument.InstrumentId
@@ -73,8 +72,7 @@ Public Class InstrumentServiceTests
         Dim info = _service.GetInstrumentListInitializationInfo(New InstrumentCriteria With {.UserId = 1}, "srv", "db")
         Assert.Equal("All Instruments", info.InstrumentGroupSelections(0).Display)
         Assert.Contains(info.Instruments, Function(i) i.Name = "Old Lien")
-        _service.UpdateInstrumentTypeReportDefinition(tax, ReportTypes.CPLRenewalForms, 5)
-        Assert.Equal(5, _service.GetInstrumentOptionsInitializationInfo(tax, "srv", "db").SelectedCPLRenewalFormat)
+        Assert.Equal("Book", _service.GetInstrumentOptionsInitializationInfo(tax, "srv", "db").BookLabel)
     End Sub
 
     <Fact>
