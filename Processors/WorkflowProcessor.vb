@@ -22,9 +22,7 @@ Partial Public Class WorkflowProcessor
 #Region " Tasks And Queues "
     Public Function GetWorkflowTasks(criteria As WorkflowTaskCriteria) As List(Of WorkflowTask)
         Using context = CreateContext()
-            Dim schemaId As Integer = criteria.WorkflowSchemaId.GetValueOrDefault()
-            Return context.WorkflowTasks.Where(Function(t) schemaId = 0 OrElse t.WorkflowSchemaId = schemaId).
-                OrderBy(Function(t) t.WorkflowSchemaId).ThenBy(Function(t) t.Sequence).ToList()
+            Return context.WorkflowTasks.OrderBy(Function(t) t.WorkflowSchemaId).ThenBy(Function(t) t.Sequence).ToList()
         End Using
     End Function
 

@@ -1,5 +1,4 @@
 Namespace Criteria
     Public Class WorkflowTaskCriteria
-        Public Property WorkflowSchemaId As Integer?
     End Class
 End Namespace

@@ -27,7 +27,6 @@ Partial Public Class DocuProContext
         modelBuilder.Entity(Of WorkflowTaskUser)().HasKey(Function(x) New With {x.WorkflowTaskId, x.UserId})
         modelBuilder.Entity(Of WorkflowTaskOption)().HasKey(Function(x) New With {x.WorkflowTaskId, x.OptionKey})
         modelBuilder.Entity(Of DocumentWorkflowState)().HasKey(Function(x) x.DocumentId)
-        modelBuilder.Entity(Of DocumentWorkflowState)().Property(Function(x) x.DocumentId).ValueGeneratedNever()
     End Sub
 #End Region
 End Class

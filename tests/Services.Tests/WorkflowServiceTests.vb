@@ -32,10 +32,10 @@ Public Class WorkflowServiceTests
 
     <Fact>
     Public Sub TasksAndQueues()
-        Dim schema = _Schema(WorkflowTaskTypes.DocumentRecording, 101, 102, 103)
-        Assert.Equal(schema.Task, _service.GetWorkflowTasks(New WorkflowTaskCriteria With {.WorkflowSchemaId = schema.Id}).Single().WorkflowTaskId)
-        Assert.Equal((True, False), (_service.UserHasAccess(schema.Task, 1), _service.UserHasAccess(schema.Task, 2)))
-        Dim queue As New PendingWorkflowTasksCriteria With {.WorkflowTaskId = schema.Task}
+        Dim task = _Schema(WorkflowTaskTypes.DocumentRecording, 101, 102, 103).Task
+        Assert.Contains(_service.GetWorkflowTasks(New WorkflowTaskCriteria), Function(t) t.WorkflowTaskId = task)
+        Assert.Equal((True, False), (_service.UserHasAccess(task, 1), _service.UserHasAccess(task, 2)))
+        Dim queue As New PendingWorkflowTasksCriteria With {.WorkflowTaskId = task}
         Assert.Equal(3, _service.GetPendingTaskCount(queue))
         ' Document 101 is checked out; 102 is only the id of a checked-out receipt.
         Dim checkouts As New CheckoutService(_db.ConnectionString)
