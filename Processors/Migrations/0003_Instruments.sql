@@ -9,7 +9,10 @@ ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EX
     ADD COLUMN IF NOT EXISTS book_type_id integer, ADD COLUMN IF NOT EXISTS use_auto_book boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS workflow_schema_id integer, ADD COLUMN IF NOT EXISTS e_recording_workflow_schema_id integer,
     ADD COLUMN IF NOT EXISTS custom_field_group_id integer;
--- Shared tables these jobs read that 0002 and 0004 don't make.
+-- Shared tables these jobs use that 0002 and 0004 don't make.
+CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
+ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS department_id integer,
+    ADD COLUMN IF NOT EXISTS instrument_id integer, ADD COLUMN IF NOT EXISTS fee_structure_id integer;
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
 ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
     ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS formula text;
