@@ -13,13 +13,6 @@ ALTER TABLE instruments ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EX
 CREATE TABLE IF NOT EXISTS department_instruments (department_instrument_id serial PRIMARY KEY);
 ALTER TABLE department_instruments ADD COLUMN IF NOT EXISTS department_id integer,
     ADD COLUMN IF NOT EXISTS instrument_id integer, ADD COLUMN IF NOT EXISTS fee_structure_id integer;
-CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
-ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer NOT NULL DEFAULT 0,
-    ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS formula text;
-CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
-ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer;
-CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
-ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
 
 CREATE TABLE instrument_groups (instrument_group_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE instrument_group_instruments (instrument_group_id integer REFERENCES instrument_groups ON DELETE CASCADE,
