@@ -26,7 +26,11 @@ Partial Public Class CustomerProcessor
             Dim rows = _Filter(context, criteria).OrderBy(Function(c) c.Name).ToList()
             Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
             Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
-            Return rows.Select(Function(row) _ToCustomer(row, groups)).ToList()
+            Return rows.Select(Function(row)
+                                   Dim customer As New Customer With {.CustomerId = row.CustomerId, .GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()}
+                                   _Copy(row, customer)
+                                   Return customer
+                               End Function).ToList()
         End Using
     End Function
 
@@ -65,11 +69,9 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
+        Dim items = _InUse("CustomerId", customerId, ("documents", "customer_id"), ("receipts", "customer_id"))
+        If items.Count > 0 Then Return items
         Using context = CreateContext()
-            _AddInUse(items, "CustomerId", "document(s) name", _Uses(context, "documents", "customer_id", customerId))
-            _AddInUse(items, "CustomerId", "receipt(s) name", _Uses(context, "receipts", "customer_id", customerId))
-            If items.Count > 0 Then Return items
             context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId).ExecuteDelete()
             context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId).ExecuteDelete()
             context.Customers.Where(Function(c) c.CustomerId = customerId).ExecuteDelete()
@@ -95,8 +97,7 @@ Partial Public Class CustomerProcessor
     Public Function GetCustomerLookup(userId As Integer) As List(Of CustomerLookup)
         Using context = CreateContext()
             Return context.Customers.Where(Function(c) c.Active).OrderBy(Function(c) c.Name).
-                Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName,
-                    .DefaultSourceId = c.DefaultSourceId, .DefaultReturnMethodId = c.DefaultReturnMethodId, .IsPrepaid = c.IsPrepaid}).ToList()
+                Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName}).ToList()
         End Using
     End Function
 #End Region
@@ -131,7 +132,6 @@ Partial Public Class CustomerProcessor
         End Using
     End Function
 
-    ''' <summary>Nothing unless the password is right.</summary>
     Public Function GetAuthenticatedCustomer(email As String, password As String) As CustomerEntity
         If String.IsNullOrWhiteSpace(email) OrElse String.IsNullOrEmpty(password) Then Return Nothing
         Dim passwordHash As String = New UtilitiesProcessor(ConnectionString).Hash(password)
@@ -155,11 +155,11 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function CanDeleteSource(sourceId As Integer) As List(Of ValidationItem)
-        Return _CanDelete("SourceId", GetNumberOfCustomersUsingSourceAsDefault(sourceId), "source_id", sourceId)
+        Return _InUse("SourceId", sourceId, ("customers", "default_source_id"), ("documents", "source_id"))
     End Function
 
     Public Function CanDeleteReturnMethod(returnMethodId As Integer) As List(Of ValidationItem)
-        Return _CanDelete("ReturnMethodId", GetNumberOfCustomersUsingReturnMethodAsDefault(returnMethodId), "return_method_id", returnMethodId)
+        Return _InUse("ReturnMethodId", returnMethodId, ("customers", "default_return_method_id"), ("documents", "return_method_id"))
     End Function
 #End Region
 #Region " Private Methods "
@@ -169,18 +169,7 @@ Partial Public Class CustomerProcessor
         Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
         If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
         If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
-        If Not String.IsNullOrWhiteSpace(criteria.Name) Then
-            Dim pattern As String = $"%{criteria.Name.Trim()}%"
-            query = query.Where(Function(c) EF.Functions.ILike(c.Name, pattern) OrElse EF.Functions.ILike(c.SelectionName, pattern))
-        End If
         Return query
-    End Function
-
-    Private Shared Function _ToCustomer(row As CustomerEntity, groups As List(Of CustomerGroupMember)) As Customer
-        Dim customer As New Customer With {.CustomerId = row.CustomerId, .PasswordHash = row.PasswordHash}
-        _Copy(row, customer)
-        customer.GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()
-        Return customer
     End Function
 
     ' Every field but the id and the password hash.
@@ -190,22 +179,12 @@ Partial Public Class CustomerProcessor
         Next
     End Sub
 
-    ' The shared tables are read by SQL, as other areas map them; the id goes in as a parameter.
-    Private Shared Function _Uses(context As DocuProContext, table As String, column As String, id As Integer) As Integer
-        Return context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {table} WHERE {column} = {{0}}", id).Single()
-    End Function
-
-    Private Function _CanDelete(propertyName As String, customers As Integer, documentColumn As String, id As Integer) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
-        _AddInUse(items, propertyName, "customer(s) default to", customers)
+    ' One item for each table whose column holds the id. Shared tables are read by SQL, as other areas map them.
+    Private Function _InUse(propertyName As String, id As Integer, ParamArray uses As (Table As String, Column As String)()) As List(Of ValidationItem)
         Using context = CreateContext()
-            _AddInUse(items, propertyName, "document(s) name", _Uses(context, "documents", documentColumn, id))
+            Return uses.Select(Function(u) (u.Table, Count:=context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {u.Table} WHERE {u.Column} = {{0}}", id).Single())).
+                Where(Function(u) u.Count > 0).Select(Function(u) New ValidationItem(propertyName, $"{u.Count} row(s) of {u.Table} name it.")).ToList()
         End Using
-        Return items
     End Function
-
-    Private Shared Sub _AddInUse(items As List(Of ValidationItem), propertyName As String, what As String, count As Integer)
-        If count > 0 Then items.Add(New ValidationItem(propertyName, $"{count} {what} it."))
-    End Sub
 #End Region
 End Class

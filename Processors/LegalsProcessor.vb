@@ -22,19 +22,13 @@ Partial Public Class LegalsProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Private Class Members "
-    ' The length of legals.notes.
-    Private Const _notesLength As Integer = 500
-#End Region
 #Region " Cities "
     ''' <summary>A rename is logged with the user and workstation.</summary>
     Public Function SaveCity(cityEditItem As CityEditItem, ignoreValidation As Boolean, userID As Integer, workstation As String) As List(Of ValidationItem)
         Dim name As String = If(cityEditItem.Name, String.Empty).Trim()
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim items = _ValidateName(name, context.Cities.Any(Function(c) c.Name.ToLower() = name.ToLower() AndAlso c.CityId <> cityEditItem.CityId))
-                If items.Count > 0 Then Return items
-            End If
+            Dim items = If(ignoreValidation, New List(Of ValidationItem), _ValidateName(name, context.Cities.Any(Function(c) c.Name.ToLower() = name.ToLower() AndAlso c.CityId <> cityEditItem.CityId)))
+            If items.Count > 0 Then Return items
             Dim row = If(context.Cities.Find(cityEditItem.CityId), New CityEntity)
             If row.CityId = 0 Then
                 context.Cities.Add(row)
@@ -44,36 +38,31 @@ Partial Public Class LegalsProcessor
             row.Name = name
             context.SaveChanges()
             cityEditItem.CityId = row.CityId
+            Return items
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     ''' <summary>Refused while legals name the city or one of its subdivisions; its subdivisions go with it.</summary>
     Public Function DeleteCity(cityEditItem As CityEditItem) As List(Of ValidationItem)
         Dim cityId As Integer = cityEditItem.CityId
         Using context = CreateContext()
-            Dim subdivisionIds = context.Subdivisions.Where(Function(s) s.CityId = cityId).Select(Function(s) s.SubdivisionId).ToList()
-            Dim uses = context.Legals.Count(Function(l) l.CityId = cityId OrElse subdivisionIds.Contains(l.SubdivisionId.Value))
-            If uses > 0 Then Return _InUse("CityId", uses)
-            context.Subdivisions.Where(Function(s) s.CityId = cityId).ExecuteDelete()
-            context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete()
+            Return _DeleteUnused("CityId", context.Legals.Count(Function(l) l.CityId = cityId OrElse context.Subdivisions.Any(Function(s) s.SubdivisionId = l.SubdivisionId AndAlso s.CityId = cityId)),
+                Sub()
+                    context.Subdivisions.Where(Function(s) s.CityId = cityId).ExecuteDelete()
+                    context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete()
+                End Sub)
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetCityEntities(includeSubdivisions As Boolean) As List(Of CityEntity)
-        Dim cities As List(Of CityEntity)
         Using context = CreateContext()
-            cities = context.Cities.AsNoTracking().OrderBy(Function(c) c.Name).ToList()
-        End Using
-        If includeSubdivisions Then
-            Dim subdivisions = GetSubdivisionGridItems(Nothing)
+            Dim cities = context.Cities.AsNoTracking().OrderBy(Function(c) c.Name).ToList()
+            Dim subdivisions = If(includeSubdivisions, GetSubdivisionGridItems(Nothing), New List(Of SubdivisionEditItem))
             cities.ForEach(Sub(c) c.Subdivisions = subdivisions.Where(Function(s) s.CityId = c.CityId).ToList())
-        End If
-        Return cities
+            Return cities
+        End Using
     End Function
 
-    ''' <summary>0 when none has that name.</summary>
     Public Function GetCityId(cityName As String) As Integer
         Dim name As String = If(cityName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -83,8 +72,7 @@ Partial Public Class LegalsProcessor
 
     Public Function GetCityGridItems() As List(Of CityEditItem)
         Using context = CreateContext()
-            Return context.Cities.OrderBy(Function(c) c.Name).Select(Function(c) New CityEditItem With {.CityId = c.CityId, .Name = c.Name,
-                .SubdivisionCount = context.Subdivisions.Count(Function(s) s.CityId = c.CityId)}).ToList()
+            Return context.Cities.OrderBy(Function(c) c.Name).Select(Function(c) New CityEditItem With {.CityId = c.CityId, .Name = c.Name}).ToList()
         End Using
     End Function
 #End Region
@@ -93,27 +81,23 @@ Partial Public Class LegalsProcessor
         Dim item = subdivisionEditItem
         Dim name As String = If(item.Name, String.Empty).Trim()
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim items = _ValidateName(name, context.Subdivisions.Any(Function(s) s.Name.ToLower() = name.ToLower() AndAlso s.CityId = item.CityId AndAlso s.SubdivisionId <> item.SubdivisionId))
-                If items.Count > 0 Then Return items
-            End If
+            Dim items = If(ignoreValidation, New List(Of ValidationItem), _ValidateName(name, context.Subdivisions.Any(Function(s) s.Name.ToLower() = name.ToLower() AndAlso s.CityId = item.CityId AndAlso s.SubdivisionId <> item.SubdivisionId)))
+            If items.Count > 0 Then Return items
             Dim row = If(context.Subdivisions.Find(item.SubdivisionId), New SubdivisionEditItem)
             If row.SubdivisionId = 0 Then context.Subdivisions.Add(row)
             row.Name = name
             row.CityId = item.CityId
             context.SaveChanges()
             item.SubdivisionId = row.SubdivisionId
+            Return items
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function DeleteSubdivision(subdivisionID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
-            Dim uses = context.Legals.Count(Function(l) l.SubdivisionId = subdivisionID)
-            If uses > 0 Then Return _InUse("SubdivisionId", uses)
-            context.Subdivisions.Where(Function(s) s.SubdivisionId = subdivisionID).ExecuteDelete()
+            Return _DeleteUnused("SubdivisionId", context.Legals.Count(Function(l) l.SubdivisionId = subdivisionID),
+                Sub() context.Subdivisions.Where(Function(s) s.SubdivisionId = subdivisionID).ExecuteDelete())
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetSubdivisionCount() As Integer
@@ -122,7 +106,6 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>0 when none has that name.</summary>
     Public Function GetSubdivisionId(subdivisionName As String) As Integer
         Dim name As String = If(subdivisionName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -172,24 +155,15 @@ Partial Public Class LegalsProcessor
     ''' <summary>Refused while legals hold that township, range and section, unless told to ignore that.</summary>
     Public Function DeleteTRS(trsId As Integer, formattedTownship As String, formattedRange As String, formattedSection As String, ignoreValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim uses = context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)
-                If uses > 0 Then Return _InUse("TownshipRangeSectionId", uses)
-            End If
-            context.TownshipRangeSections.Where(Function(t) t.TownshipRangeSectionId = trsId).ExecuteDelete()
+            Return _DeleteUnused("TownshipRangeSectionId", If(ignoreValidation, 0, context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)),
+                Sub() context.TownshipRangeSections.Where(Function(t) t.TownshipRangeSectionId = trsId).ExecuteDelete())
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetTRSGridItems(criteria As TRSCriteria) As List(Of TRSGridItem)
-        Dim items = _TRSRows(criteria.TownshipFilter, criteria.RangeFilter).Select(Function(t) New TRSGridItem With {
-            .TownshipRangeSectionId = t.TownshipRangeSectionId, .Township = t.Township, .Range = t.Range, .Section = t.Section,
-            .TownshipSort = ReturnTRSGridTownshipOrRangeSort(t.Township), .RangeSort = ReturnTRSGridTownshipOrRangeSort(t.Range),
-            .SectionSort = ReturnTRSGridSectionSort(t.Section)})
-        If criteria.UseSectionTownshipRangeOrder Then
-            Return items.OrderBy(Function(t) t.SectionSort).ThenBy(Function(t) t.TownshipSort).ThenBy(Function(t) t.RangeSort).ToList()
-        End If
-        Return items.OrderBy(Function(t) t.TownshipSort).ThenBy(Function(t) t.RangeSort).ThenBy(Function(t) t.SectionSort).ToList()
+        Return _TRSRows(criteria.TownshipFilter, criteria.RangeFilter).OrderBy(Function(t) If(criteria.UseSectionTownshipRangeOrder, ReturnTRSGridSectionSort(t.Section), "")).
+            ThenBy(Function(t) ReturnTRSGridTownshipOrRangeSort(t.Township)).ThenBy(Function(t) ReturnTRSGridTownshipOrRangeSort(t.Range)).ThenBy(Function(t) ReturnTRSGridSectionSort(t.Section)).
+            Select(Function(t) New TRSGridItem With {.TownshipRangeSectionId = t.TownshipRangeSectionId, .Township = t.Township, .Range = t.Range, .Section = t.Section}).ToList()
     End Function
 
     ''' <summary>Values number the items from 1.</summary>
@@ -234,46 +208,34 @@ Partial Public Class LegalsProcessor
     Public Function GetLegalsByDocumentId(criteria As LegalsCriteria) As List(Of Legal)
         Dim ids = If(criteria.DocumentIdFilter, New List(Of Integer))
         Using context = CreateContext()
-            Dim legals = context.Legals.AsNoTracking().Where(Function(l) ids.Contains(l.DocumentId)).
-                OrderBy(Function(l) l.DocumentId).ThenBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
-            Dim cities = context.Cities.ToDictionary(Function(c) c.CityId, Function(c) c.Name)
-            Dim subdivisions = context.Subdivisions.ToDictionary(Function(s) s.SubdivisionId, Function(s) s.Name)
-            For Each legal In legals
-                legal.CityName = cities.GetValueOrDefault(If(legal.CityId, 0), "")
-                legal.SubdivisionName = subdivisions.GetValueOrDefault(If(legal.SubdivisionId, 0), "")
-            Next
-            Return legals
+            Return context.Legals.AsNoTracking().Where(Function(l) ids.Contains(l.DocumentId)).OrderBy(Function(l) l.DocumentId).ThenBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
         End Using
     End Function
 
     ''' <summary>Numbers each document's legals 1, 2, 3 ...; returns how many changed.</summary>
     Public Function CorrectLegalSorts(startingDocumentId As Long, endingDocumentId As Long) As Integer
         Using context = CreateContext()
-            Dim changed As Integer = 0
-            Dim legals = context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).ToList()
-            For Each document In legals.GroupBy(Function(l) l.DocumentId)
-                Dim sortOrder As Integer = 1
-                For Each legal In document.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId)
-                    If legal.SortOrder <> sortOrder Then changed += 1
-                    legal.SortOrder = sortOrder
+            For Each document In context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(l) l.DocumentId)
+                Dim sortOrder As Integer = 0
+                For Each legal In document.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
                     sortOrder += 1
+                    legal.SortOrder = sortOrder
                 Next
             Next
-            context.SaveChanges()
-            Return changed
+            ' Only the legals whose number changed are written.
+            Return context.SaveChanges()
         End Using
     End Function
 
     Public Function GetSurveyNamesForDropDown() As List(Of String)
         Using context = CreateContext()
-            Return context.Legals.Where(Function(l) l.SurveyName IsNot Nothing AndAlso l.SurveyName.Trim() <> "").
-                Select(Function(l) l.SurveyName.Trim()).Distinct().OrderBy(Function(n) n).ToList()
+            Return context.Legals.Where(Function(l) l.SurveyName IsNot Nothing AndAlso l.SurveyName.Trim() <> "").Select(Function(l) l.SurveyName.Trim()).Distinct().OrderBy(Function(n) n).ToList()
         End Using
     End Function
 
+    ''' <summary>Cut to the 500 characters of legals.notes.</summary>
     Public Function TruncateNotes(notes As String) As String
-        If notes Is Nothing OrElse notes.Length <= _notesLength Then Return notes
-        Return notes.Substring(0, _notesLength)
+        Return If(notes?.Length > 500, notes.Substring(0, 500), notes)
     End Function
 #End Region
 #Region " Private Methods "
@@ -284,8 +246,10 @@ Partial Public Class LegalsProcessor
         Return items
     End Function
 
-    Private Shared Function _InUse(propertyName As String, uses As Integer) As List(Of ValidationItem)
-        Return New List(Of ValidationItem) From {New ValidationItem(propertyName, $"{uses} legal(s) use it.")}
+    Private Shared Function _DeleteUnused(propertyName As String, uses As Integer, delete As Action) As List(Of ValidationItem)
+        If uses > 0 Then Return New List(Of ValidationItem) From {New ValidationItem(propertyName, $"{uses} legal(s) use it.")}
+        delete()
+        Return New List(Of ValidationItem)
     End Function
 
     Private Shared Sub _LogRename(context As DocuProContext, title As String, itemId As Integer, oldName As String, newName As String, userId As Integer, workstation As String)

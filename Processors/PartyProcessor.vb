@@ -43,18 +43,15 @@ Partial Public Class PartyProcessor
     ''' <summary>Numbers each document's parties of a type 1, 2, 3 ..., the primary first; returns how many changed.</summary>
     Public Function CorrectPartySorts(startingDocumentId As Long, endingDocumentId As Long) As Integer
         Using context = CreateContext()
-            Dim parties = context.Parties.Where(Function(p) p.DocumentId >= startingDocumentId AndAlso p.DocumentId <= endingDocumentId).ToList()
-            Dim changed As Integer = 0
-            For Each group In parties.GroupBy(Function(p) New With {Key p.DocumentId, Key p.PartyType})
-                Dim sortOrder As Integer = 1
-                For Each party In group.OrderByDescending(Function(p) p.IsPrimary).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId)
-                    If party.SortOrder <> sortOrder Then changed += 1
-                    party.SortOrder = sortOrder
+            For Each group In context.Parties.Where(Function(p) p.DocumentId >= startingDocumentId AndAlso p.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(p) (p.DocumentId, p.PartyType))
+                Dim sortOrder As Integer = 0
+                For Each party In group.OrderByDescending(Function(p) p.IsPrimary).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId).ToList()
                     sortOrder += 1
+                    party.SortOrder = sortOrder
                 Next
             Next
-            context.SaveChanges()
-            Return changed
+            ' Only the parties whose number changed are written.
+            Return context.SaveChanges()
         End Using
     End Function
 #End Region

@@ -6,7 +6,6 @@ Namespace Criteria
         Public Property PartyType As PartyTypes?
         Public Property OnlyPrimary As Boolean
         Public Property ExcludePrimary As Boolean
-        ''' <summary>Names last name first, then DeliminateChar.</summary>
         Public Property Deliminate As Boolean
         Public Property DeliminateChar As String = ","
     End Class

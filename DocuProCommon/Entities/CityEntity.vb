@@ -4,7 +4,6 @@ Namespace Entities
     Public Class CityEntity
         Public Property CityId As Integer
         Public Property Name As String
-        ''' <summary>Not stored: filled when asked for.</summary>
         Public Property Subdivisions As New List(Of SubdivisionEditItem)
     End Class
 End Namespace

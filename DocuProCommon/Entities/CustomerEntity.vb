@@ -3,11 +3,7 @@ Namespace Entities
         Public Property CustomerId As Integer
         Public Property Name As String
         Public Property SelectionName As String
-        Public Property Address As String
-        Public Property City As String
         Public Property StateId As Integer?
-        Public Property ZipCode As String
-        Public Property Phone As String
         Public Property Email As String
         Public Property PasswordHash As String
         Public Property DefaultSourceId As Integer?

@@ -3,6 +3,5 @@ Namespace Entities
         Public Property TorrensCertificateId As Integer
         Public Property CertificateNumber As String
         Public Property CertificateTypeId As Integer
-        Public Property DocumentId As Integer?
     End Class
 End Namespace

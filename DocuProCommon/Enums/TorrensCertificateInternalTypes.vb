@@ -1,5 +1,4 @@
 Namespace Enums
-    ''' <summary>What the program does with a certificate type, whatever the office calls it.</summary>
     Public Enum TorrensCertificateInternalTypes
         None = 0
         Certificate = 1

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>One land description of a document: city, subdivision, lot and block; or township, range and section; or a survey.</summary>
     Public Class Legal
         Public Property LegalId As Integer
         Public Property DocumentId As Integer
@@ -13,8 +12,5 @@ Namespace POCO
         Public Property Section As String
         Public Property SurveyName As String
         Public Property Notes As String
-        ''' <summary>Not stored: filled from the city and subdivision when read.</summary>
-        Public Property CityName As String
-        Public Property SubdivisionName As String
     End Class
 End Namespace

@@ -4,8 +4,5 @@ Namespace POCO
         Public Property Township As String
         Public Property Range As String
         Public Property Section As String
-        Public Property TownshipSort As String
-        Public Property RangeSort As String
-        Public Property SectionSort As String
     End Class
 End Namespace

@@ -15,6 +15,5 @@ Namespace Data
         Public Property CustomerId As Integer
         Public Property EntryDate As DateTime
         Public Property Amount As Decimal
-        Public Property Description As String
     End Class
 End Namespace

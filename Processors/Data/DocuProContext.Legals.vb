@@ -13,11 +13,8 @@ Partial Public Class DocuProContext
     Public Property TorrensCertificateTypes As DbSet(Of TorrensCertificateType)
 #End Region
     Private Sub _ConfigureLegals(modelBuilder As ModelBuilder)
-        modelBuilder.Entity(Of Legal)().Ignore(Function(x) x.CityName).Ignore(Function(x) x.SubdivisionName)
-        modelBuilder.Entity(Of CityEntity)().HasKey(Function(x) x.CityId)
-        modelBuilder.Entity(Of CityEntity)().Ignore(Function(x) x.Subdivisions)
-        modelBuilder.Entity(Of SubdivisionEditItem)().HasKey(Function(x) x.SubdivisionId)
-        modelBuilder.Entity(Of SubdivisionEditItem)().Ignore(Function(x) x.CityName)
+        modelBuilder.Entity(Of CityEntity)().Ignore(Function(x) x.Subdivisions).HasKey(Function(x) x.CityId)
+        modelBuilder.Entity(Of SubdivisionEditItem)().Ignore(Function(x) x.CityName).HasKey(Function(x) x.SubdivisionId)
         modelBuilder.Entity(Of TownshipRangeSectionEntity)().HasKey(Function(x) x.TownshipRangeSectionId)
         modelBuilder.Entity(Of TorrensCertificateEntity)().HasKey(Function(x) x.TorrensCertificateId)
     End Sub

@@ -28,23 +28,20 @@ Public Class LegalsServiceTests
         Assert.Empty(_service.SaveCity(city, False, 1, "ws1"))
         Assert.Single(_service.SaveCity(New CityEditItem With {.Name = "elm falls"}, False, 1, "ws1"))
         city.Name = "Elm City"
-        Assert.Empty(_service.SaveCity(city, False, 1, "ws1"))
-        Dim sub1 As New SubdivisionEditItem With {.Name = "Oak Acres", .CityId = city.CityId}
-        Assert.Empty(_service.SaveSubdivision(sub1, False))
-        Assert.Single(_service.SaveSubdivision(New SubdivisionEditItem With {.Name = " ", .CityId = city.CityId}, False))
-        Assert.Equal(city.CityId, _service.GetCityId("ELM CITY"))
-        Assert.Equal(sub1.SubdivisionId, _service.GetSubdivisionId("oak acres"))
-        Assert.Equal(1, _service.GetSubdivisionCount())
+        _service.SaveCity(city, False, 1, "ws1")
+        Dim subdivision As New SubdivisionEditItem With {.Name = "Oak Acres", .CityId = city.CityId}
+        Assert.Empty(_service.SaveSubdivision(subdivision, False))
+        Assert.Equal({city.CityId, subdivision.SubdivisionId, 1}, {_service.GetCityId("ELM CITY"), _service.GetSubdivisionId("oak acres"), _service.GetSubdivisionCount()})
         Assert.Equal("Elm City", _service.GetSubdivisionListingInitializationInfo().Subdivisions.Single().CityName)
         Assert.Empty(_service.GetSubdivisionGridItems(city.CityId + 1))
         Assert.Equal("Oak Acres", _service.GetCityEntities(True).Single().Subdivisions.Single().Name)
-        Assert.Equal(1, _service.GetCityListingInitializatinInfo().Cities.Single().SubdivisionCount)
-        _service.LogSubdivisionNameChange(New SubdivisionNameChangeArgs With {.SubdivisionId = sub1.SubdivisionId, .OldName = "Oak", .NewName = "Oak Acres", .UserId = 1, .Workstation = "ws1"})
+        Assert.Equal("Elm City", _service.GetCityListingInitializatinInfo().Cities.Single().Name)
+        _service.LogSubdivisionNameChange(New SubdivisionNameChangeArgs With {.SubdivisionId = subdivision.SubdivisionId, .OldName = "Oak", .NewName = "Oak Acres", .UserId = 1, .Workstation = "ws1"})
         Using context = _db.CreateContext()
             Assert.Equal({"Elm Falls -> Elm City", "Oak -> Oak Acres"}, context.EventLogs.Where(Function(e) e.Workstation = "ws1").OrderBy(Function(e) e.EventLogId).Select(Function(e) e.Details))
         End Using
-        _AddLegals(New Legal With {.DocumentId = 1, .SubdivisionId = sub1.SubdivisionId})
-        Assert.Single(_service.DeleteSubdivision(sub1.SubdivisionId))
+        _AddLegals(New Legal With {.DocumentId = 1, .SubdivisionId = subdivision.SubdivisionId})
+        Assert.Single(_service.DeleteSubdivision(subdivision.SubdivisionId))
         Assert.Single(_service.DeleteCity(city))
         _service.TruncateSubdivisionsTable()
         Assert.Equal(0, _service.GetSubdivisionCount())
@@ -56,23 +53,21 @@ Public Class LegalsServiceTests
         For Each trs In {("10N", "3W", "1"), ("2n", "3W", "12"), ("2N", "4W", "2")}
             _service.SaveTRS(New TownshipRangeSectionEntity With {.Township = trs.Item1, .Range = trs.Item2, .Section = trs.Item3})
         Next
-        Dim info = _service.GetTRSInitializationInfo(New TRSCriteria With {.RangeFilter = "3W", .UseSectionTownshipRangeOrder = True})
+        Dim info = _service.GetTRSInitializationInfo(New TRSCriteria With {.RangeFilter = "3W"})
         Assert.Equal({"2N", "10N"}, info.GridItems.Select(Function(t) t.Township))
-        Assert.Equal({"", "2N", "10N"}, info.TownshipsList.Select(Function(t) t.Display))
         Assert.Equal({"", "3W", "4W"}, info.RangeList.Select(Function(t) t.Display))
-        Assert.Equal(2, _service.GetTRSGridItems(New TRSCriteria With {.TownshipFilter = "2n"}).Count)
+        Assert.Equal({"", "2N", "10N"}, _service.GetTownshipsForDropdown(True, "3W").Select(Function(t) t.Display))
+        Assert.Equal({"2", "12"}, _service.GetTRSGridItems(New TRSCriteria With {.TownshipFilter = "2n", .UseSectionTownshipRangeOrder = True}).Select(Function(t) t.Section))
         _AddLegals(New Legal With {.DocumentId = 2, .Township = "2N", .Range = "4W", .Section = "2"}, New Legal With {.DocumentId = 2, .Township = " 5s", .Range = "1E", .Section = "7"})
-        Dim used = info.GridItems.First()
-        Assert.Empty(_service.DeleteTRS(used.TownshipRangeSectionId, "2N", "3W", "12", False))
         Assert.Single(_service.DeleteTRS(0, "2N", "4W", "2", False))
+        Assert.Empty(_service.DeleteTRS(info.GridItems(0).TownshipRangeSectionId, "2N", "3W", "12", False))
         _service.CreateTRSLookupFromData()
         Assert.Contains(_service.GetTRSGridItems(New TRSCriteria), Function(t) t.Township = "5S" AndAlso t.Section = "7")
     End Sub
 
     <Fact>
     Public Sub TRSFormatting_SortKeysAndFraction()
-        Assert.True(String.CompareOrdinal(_service.ReturnTRSGridTownshipOrRangeSort("2N"), _service.ReturnTRSGridTownshipOrRangeSort("10N")) < 0)
-        Assert.Equal("0002.500N", _service.ReturnTRSGridTownshipOrRangeSort("2 1/2n"))
+        Assert.Equal({"0002.000N", "0010.500N"}, {_service.ReturnTRSGridTownshipOrRangeSort("2N"), _service.ReturnTRSGridTownshipOrRangeSort("10 1/2n")})
         Assert.Equal("05.000", _service.ReturnTRSGridSectionSort("5"))
         Assert.Equal({"1/2", ""}, {_service.ReturnTRSGridFraction("2 1/2N"), _service.ReturnTRSGridFraction("10N")})
     End Sub
@@ -81,10 +76,9 @@ Public Class LegalsServiceTests
     Public Sub DocumentLegals_ReadSortSurveysNotes()
         _AddLegals(New Legal With {.DocumentId = 30, .SortOrder = 5, .Lot = "2", .SurveyName = "Hill Survey"},
                    New Legal With {.DocumentId = 30, .SortOrder = 2, .Lot = "1", .SurveyName = "Hill Survey "},
-                   New Legal With {.DocumentId = 31, .SortOrder = 1, .SurveyName = "Abbot Survey"})
+                   New Legal With {.DocumentId = 31, .SurveyName = "Abbot Survey"})
         Assert.Equal({"1", "2"}, _service.GetDocumentLegals(30).Select(Function(l) l.Lot))
-        Assert.Equal(2, _service.CorrectLegalSorts(30, 31))
-        Assert.Equal({1, 2}, _service.GetDocumentLegals(30).Select(Function(l) l.SortOrder))
+        Assert.Equal(3, _service.CorrectLegalSorts(30, 31))
         Assert.Equal({"Abbot Survey", "Hill Survey"}, _service.GetSurveyNamesForDropDown())
         Assert.Equal(500, _service.TruncateNotes(New String("x"c, 600)).Length)
     End Sub

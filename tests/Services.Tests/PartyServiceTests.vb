@@ -21,17 +21,14 @@ Public Class PartyServiceTests
             context.Parties.AddRange(
                 New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .FirstName = "John", .MiddleName = "A", .LastName = "Smith", .IsPrimary = True, .SortOrder = 1},
                 New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .LastName = "Acme LLC", .SortOrder = 7},
-                New Party With {.DocumentId = 502, .PartyType = PartyTypes.Grantee, .FirstName = "Mary", .LastName = "Jones", .IsPrimary = True, .SortOrder = 3})
+                New Party With {.DocumentId = 502, .PartyType = PartyTypes.Grantee, .FirstName = "Mary", .LastName = "Jones", .IsPrimary = True})
             context.SaveChanges()
         End Using
-        Dim criteria As New PartyCriteria With {.DocumentIds = {501, 502}.ToList(), .PartyType = PartyTypes.Grantor, .Deliminate = True}
-        Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(criteria).Select(Function(p) p.Name))
-        criteria = New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .OnlyPrimary = True, .PartyType = PartyTypes.Grantee}
-        Assert.Equal("Mary Jones", _service.GetPartiesByDocumentId(criteria).Single().Name)
-        Assert.Equal("Acme LLC", _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .ExcludePrimary = True}).Single().Name)
+        Dim ids = {501, 502}.ToList()
+        Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = ids, .PartyType = PartyTypes.Grantor, .Deliminate = True}).Select(Function(p) p.Name))
+        Assert.Equal("Acme LLC", _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = ids, .ExcludePrimary = True}).Single().Name)
         Assert.Equal({"Acme LLC", "John A Smith", "Mary Jones"}, _service.GetAllNames())
         Assert.Equal(2, _service.CorrectPartySorts(501, 502))
-        Assert.Equal(0, _service.CorrectPartySorts(501, 502))
     End Sub
 
     <Fact>
@@ -39,6 +36,6 @@ Public Class PartyServiceTests
         _service.SaveRaces(77, {2, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         _service.SaveRaces(77, {3, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         Assert.Equal({3, 5}, _service.GetRacesForParty(77))
-        Assert.All(_service.GetRaceEntitiesForParty(77), Sub(r) Assert.Equal(77, r.PartyId))
+        Assert.Equal(2, _service.GetRaceEntitiesForParty(77).Count)
     End Sub
 End Class

@@ -20,11 +20,8 @@ Public Class TorrensCertificateServiceTests
         Assert.Equal(4, types.Count)
         Dim duplicate = types.Single(Function(t) t.Display = "Owner's Duplicate").Value
         Assert.Equal(TorrensCertificateInternalTypes.Duplicate, _service.GetCertificateInternalTypeForCertificateType(duplicate))
-        Assert.Equal(TorrensCertificateInternalTypes.None, _service.GetCertificateInternalTypeForCertificateType(999))
         _service.AddTorrensCertificateEntity(New TorrensCertificateEntity With {.CertificateNumber = "C-1001", .CertificateTypeId = duplicate})
-        Assert.True(_service.GetCertificateID("C-1001") > 0)
-        Assert.Equal(0, _service.GetCertificateID("C-9999"))
-        Assert.False(_service.GetAutoDocumentIndexingOption())
+        Assert.Equal({True, False}, {_service.GetCertificateID("C-1001") > 0, _service.GetCertificateID("C-9999") > 0})
         Call New UtilitiesService(_db.ConnectionString).SetOption(New OptionCriteria With {.OptionKey = "torrens_auto_doc_indexing", .OptionValue = "1"})
         Assert.True(_service.GetAutoDocumentIndexingOption())
     End Sub

@@ -3,8 +3,5 @@ Namespace POCO.Lookups
         Public Property CustomerId As Integer
         Public Property Name As String
         Public Property SelectionName As String
-        Public Property DefaultSourceId As Integer?
-        Public Property DefaultReturnMethodId As Integer?
-        Public Property IsPrepaid As Boolean
     End Class
 End Namespace
