@@ -26,11 +26,7 @@ Partial Public Class CustomerProcessor
             Dim rows = _Filter(context, criteria).OrderBy(Function(c) c.Name).ToList()
             Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
             Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
-            Return rows.Select(Function(row)
-                                   Dim customer As New Customer With {.CustomerId = row.CustomerId, .GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()}
-                                   _Copy(row, customer)
-                                   Return customer
-                               End Function).ToList()
+            Return rows.Select(Function(row) _Copy(row, New Customer With {.CustomerId = row.CustomerId, .GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()})).ToList()
         End Using
     End Function
 
@@ -61,9 +57,6 @@ Partial Public Class CustomerProcessor
             context.SaveChanges()
             customer.CustomerId = row.CustomerId
             customer.SelectionName = row.SelectionName
-            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = row.CustomerId).ExecuteDelete()
-            context.CustomerGroupMembers.AddRange(customer.GroupIds.Distinct().Select(Function(g) New CustomerGroupMember With {.CustomerId = row.CustomerId, .GroupId = g}))
-            context.SaveChanges()
         End Using
         Return items
     End Function
@@ -71,9 +64,8 @@ Partial Public Class CustomerProcessor
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
         Dim items = _InUse("CustomerId", customerId, ("documents", "customer_id"), ("receipts", "customer_id"))
         If items.Count > 0 Then Return items
+        ' Its groups and account entries go with it (ON DELETE CASCADE).
         Using context = CreateContext()
-            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId).ExecuteDelete()
-            context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId).ExecuteDelete()
             context.Customers.Where(Function(c) c.CustomerId = customerId).ExecuteDelete()
         End Using
         Return items
@@ -104,9 +96,7 @@ Partial Public Class CustomerProcessor
 #Region " Groups "
     Public Sub AddCustomerGroup(customerId As Integer, groupId As Integer)
         Using context = CreateContext()
-            If context.CustomerGroupMembers.Find(customerId, groupId) IsNot Nothing Then Return
-            context.CustomerGroupMembers.Add(New CustomerGroupMember With {.CustomerId = customerId, .GroupId = groupId})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO customer_group_members (customer_id, group_id) VALUES ({customerId}, {groupId}) ON CONFLICT DO NOTHING")
         End Using
     End Sub
 
@@ -125,7 +115,6 @@ Partial Public Class CustomerProcessor
     End Function
 #End Region
 #Region " Balance And Sign-In "
-    ''' <summary>Deposits less charges on the customer's account up to and including the date.</summary>
     Public Function GetCustomerBalance(customerId As Integer, asOfDate As Date) As Decimal
         Using context = CreateContext()
             Return context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId AndAlso e.EntryDate <= asOfDate).Sum(Function(e) e.Amount)
@@ -173,11 +162,12 @@ Partial Public Class CustomerProcessor
     End Function
 
     ' Every field but the id and the password hash.
-    Private Shared Sub _Copy(source As CustomerEntity, target As CustomerEntity)
+    Private Shared Function _Copy(Of T As CustomerEntity)(source As CustomerEntity, target As T) As T
         For Each prop In GetType(CustomerEntity).GetProperties().Where(Function(p) p.Name <> "CustomerId" AndAlso p.Name <> "PasswordHash")
             prop.SetValue(target, prop.GetValue(source))
         Next
-    End Sub
+        Return target
+    End Function
 
     ' One item for each table whose column holds the id. Shared tables are read by SQL, as other areas map them.
     Private Function _InUse(propertyName As String, id As Integer, ParamArray uses As (Table As String, Column As String)()) As List(Of ValidationItem)

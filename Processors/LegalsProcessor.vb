@@ -23,7 +23,6 @@ Partial Public Class LegalsProcessor
     End Sub
 #End Region
 #Region " Cities "
-    ''' <summary>A rename is logged with the user and workstation.</summary>
     Public Function SaveCity(cityEditItem As CityEditItem, ignoreValidation As Boolean, userID As Integer, workstation As String) As List(Of ValidationItem)
         Dim name As String = If(cityEditItem.Name, String.Empty).Trim()
         Using context = CreateContext()
@@ -42,15 +41,12 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>Refused while legals name the city or one of its subdivisions; its subdivisions go with it.</summary>
+    ''' <summary>Refused while legals name the city or one of its subdivisions, which go with it (ON DELETE CASCADE).</summary>
     Public Function DeleteCity(cityEditItem As CityEditItem) As List(Of ValidationItem)
         Dim cityId As Integer = cityEditItem.CityId
         Using context = CreateContext()
             Return _DeleteUnused("CityId", context.Legals.Count(Function(l) l.CityId = cityId OrElse context.Subdivisions.Any(Function(s) s.SubdivisionId = l.SubdivisionId AndAlso s.CityId = cityId)),
-                Sub()
-                    context.Subdivisions.Where(Function(s) s.CityId = cityId).ExecuteDelete()
-                    context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete()
-                End Sub)
+                Sub() context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete())
         End Using
     End Function
 
@@ -152,7 +148,6 @@ Partial Public Class LegalsProcessor
         End Using
     End Sub
 
-    ''' <summary>Refused while legals hold that township, range and section, unless told to ignore that.</summary>
     Public Function DeleteTRS(trsId As Integer, formattedTownship As String, formattedRange As String, formattedSection As String, ignoreValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
             Return _DeleteUnused("TownshipRangeSectionId", If(ignoreValidation, 0, context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)),
@@ -212,16 +207,11 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>Numbers each document's legals 1, 2, 3 ...; returns how many changed.</summary>
     Public Function CorrectLegalSorts(startingDocumentId As Long, endingDocumentId As Long) As Integer
         Using context = CreateContext()
-            For Each document In context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(l) l.DocumentId)
-                Dim sortOrder As Integer = 0
-                For Each legal In document.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
-                    sortOrder += 1
-                    legal.SortOrder = sortOrder
-                Next
-            Next
+            context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(l) l.DocumentId).
+                SelectMany(Function(g) g.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).Select(Function(l, i) (Legal:=l, SortOrder:=i + 1))).
+                ToList().ForEach(Sub(n) n.Legal.SortOrder = n.SortOrder)
             ' Only the legals whose number changed are written.
             Return context.SaveChanges()
         End Using
@@ -233,7 +223,7 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>Cut to the 500 characters of legals.notes.</summary>
+    ' legals.notes holds 500 characters.
     Public Function TruncateNotes(notes As String) As String
         Return If(notes?.Length > 500, notes.Substring(0, 500), notes)
     End Function

@@ -26,9 +26,7 @@ Partial Public Class PartyProcessor
             If criteria.OnlyPrimary Then query = query.Where(Function(p) p.IsPrimary)
             If criteria.ExcludePrimary Then query = query.Where(Function(p) Not p.IsPrimary)
             Dim parties = query.OrderBy(Function(p) p.DocumentId).ThenBy(Function(p) p.PartyType).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId).ToList()
-            For Each party In parties
-                party.Name = _FormatName(party, criteria.Deliminate, criteria.DeliminateChar)
-            Next
+            parties.ForEach(Sub(p) p.Name = _FormatName(p, criteria.Deliminate, criteria.DeliminateChar))
             Return parties
         End Using
     End Function
@@ -43,13 +41,9 @@ Partial Public Class PartyProcessor
     ''' <summary>Numbers each document's parties of a type 1, 2, 3 ..., the primary first; returns how many changed.</summary>
     Public Function CorrectPartySorts(startingDocumentId As Long, endingDocumentId As Long) As Integer
         Using context = CreateContext()
-            For Each group In context.Parties.Where(Function(p) p.DocumentId >= startingDocumentId AndAlso p.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(p) (p.DocumentId, p.PartyType))
-                Dim sortOrder As Integer = 0
-                For Each party In group.OrderByDescending(Function(p) p.IsPrimary).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId).ToList()
-                    sortOrder += 1
-                    party.SortOrder = sortOrder
-                Next
-            Next
+            context.Parties.Where(Function(p) p.DocumentId >= startingDocumentId AndAlso p.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(p) (p.DocumentId, p.PartyType)).
+                SelectMany(Function(g) g.OrderByDescending(Function(p) p.IsPrimary).ThenBy(Function(p) p.SortOrder).ThenBy(Function(p) p.PartyId).Select(Function(p, i) (Party:=p, SortOrder:=i + 1))).
+                ToList().ForEach(Sub(n) n.Party.SortOrder = n.SortOrder)
             ' Only the parties whose number changed are written.
             Return context.SaveChanges()
         End Using
@@ -59,9 +53,7 @@ Partial Public Class PartyProcessor
     Public Sub SaveRaces(partyId As Integer, races As List(Of MarriagePartyRacesEntity))
         Using context = CreateContext()
             context.MarriagePartyRaces.Where(Function(r) r.PartyId = partyId).ExecuteDelete()
-            For Each raceId In If(races, New List(Of MarriagePartyRacesEntity)).Select(Function(r) r.RaceId).Distinct()
-                context.MarriagePartyRaces.Add(New MarriagePartyRacesEntity With {.PartyId = partyId, .RaceId = raceId})
-            Next
+            context.MarriagePartyRaces.AddRange(If(races, New List(Of MarriagePartyRacesEntity)).Select(Function(r) r.RaceId).Distinct().Select(Function(r) New MarriagePartyRacesEntity With {.PartyId = partyId, .RaceId = r}))
             context.SaveChanges()
         End Using
     End Sub

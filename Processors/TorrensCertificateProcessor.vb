@@ -24,7 +24,6 @@ Partial Public Class TorrensCertificateProcessor
         End Using
     End Sub
 
-    ''' <summary>0 when none has that number.</summary>
     Public Function GetCertificateID(certificateNumber As String) As Integer
         Dim number As String = If(certificateNumber, String.Empty).Trim()
         Using context = CreateContext()
@@ -34,14 +33,13 @@ Partial Public Class TorrensCertificateProcessor
 
     Public Function GetCertificateTypesForSelection(criteria As TorrensCertificateLookupItemCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.TorrensCertificateTypes.Where(Function(t) t.Active OrElse criteria.IncludeInactive).OrderBy(Function(t) t.Name).
+            Dim items = context.TorrensCertificateTypes.OrderBy(Function(t) t.Name).
                 Select(Function(t) New StandardComboBoxItem(t.TorrensCertificateTypeId, t.Name)).ToList()
             If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
             Return items
         End Using
     End Function
 
-    ''' <summary>None when no type has that id.</summary>
     Public Function GetCertificateInternalTypeForCertificateType(certificateTypeId As Integer) As TorrensCertificateInternalTypes
         Using context = CreateContext()
             Return CType(context.TorrensCertificateTypes.Where(Function(t) t.TorrensCertificateTypeId = certificateTypeId).Select(Function(t) t.InternalType).FirstOrDefault(), TorrensCertificateInternalTypes)

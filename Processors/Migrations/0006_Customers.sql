@@ -5,8 +5,8 @@ ALTER TABLE customers ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXIS
     ADD COLUMN IF NOT EXISTS default_source_id integer, ADD COLUMN IF NOT EXISTS default_return_method_id integer,
     ADD COLUMN IF NOT EXISTS is_prepaid boolean NOT NULL DEFAULT false, ADD COLUMN IF NOT EXISTS active boolean NOT NULL DEFAULT true;
 CREATE TABLE customer_groups (customer_group_id serial PRIMARY KEY, name text NOT NULL);
-CREATE TABLE customer_group_members (customer_id integer NOT NULL, group_id integer NOT NULL REFERENCES customer_groups, PRIMARY KEY (customer_id, group_id));
-CREATE TABLE customer_account_entries (customer_account_entry_id serial PRIMARY KEY, customer_id integer NOT NULL, entry_date timestamp NOT NULL, amount numeric(12,2) NOT NULL);
+CREATE TABLE customer_group_members (customer_id integer NOT NULL REFERENCES customers ON DELETE CASCADE, group_id integer NOT NULL REFERENCES customer_groups, PRIMARY KEY (customer_id, group_id));
+CREATE TABLE customer_account_entries (customer_account_entry_id serial PRIMARY KEY, customer_id integer NOT NULL REFERENCES customers ON DELETE CASCADE, entry_date timestamp NOT NULL, amount numeric(12,2) NOT NULL);
 CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
 ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
