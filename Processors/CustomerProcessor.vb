@@ -5,7 +5,6 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>Customers (account holders): groups, prepaid balance, sign-in, default source and return method.</summary>
 Partial Public Class CustomerProcessor
@@ -23,7 +22,12 @@ Partial Public Class CustomerProcessor
 #Region " Customers "
     Public Function GetCustomers(criteria As CustomerCriteria) As List(Of Customer)
         Using context = CreateContext()
-            Dim rows = _Filter(context, criteria).OrderBy(Function(c) c.Name).ToList()
+            Dim query = context.Customers.AsNoTracking()
+            If Not criteria.IncludeInactiveCustomers Then query = query.Where(Function(c) c.Active)
+            Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
+            If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
+            If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
+            Dim rows = query.OrderBy(Function(c) c.Name).ToList()
             Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
             Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
             Return rows.Select(Function(row) _Copy(row, New Customer With {.CustomerId = row.CustomerId, .GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()})).ToList()
@@ -72,11 +76,9 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function GetCustomerDropDownItems(criteria As CustomerCriteria) As List(Of StandardComboBoxItem)
-        Using context = CreateContext()
-            Dim items = _Filter(context, criteria).OrderBy(Function(c) c.Name).Select(Function(c) New StandardComboBoxItem(c.CustomerId, c.Name)).ToList()
-            If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
-            Return items
-        End Using
+        Dim items = GetCustomers(criteria).Select(Function(c) New StandardComboBoxItem(c.CustomerId, c.Name)).ToList()
+        If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
+        Return items
     End Function
 
     ''' <summary>At most ten upper-case letters and digits of the name: "Abc Title Co." gives ABCTITLECO.</summary>
@@ -87,10 +89,7 @@ Partial Public Class CustomerProcessor
 
     ''' <summary>The active customers; every user sees the same list.</summary>
     Public Function GetCustomerLookup(userId As Integer) As List(Of CustomerLookup)
-        Using context = CreateContext()
-            Return context.Customers.Where(Function(c) c.Active).OrderBy(Function(c) c.Name).
-                Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName}).ToList()
-        End Using
+        Return GetCustomers(New CustomerCriteria).Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName}).ToList()
     End Function
 #End Region
 #Region " Groups "
@@ -152,15 +151,6 @@ Partial Public Class CustomerProcessor
     End Function
 #End Region
 #Region " Private Methods "
-    Private Shared Function _Filter(context As DocuProContext, criteria As CustomerCriteria) As IQueryable(Of CustomerEntity)
-        Dim query = context.Customers.AsNoTracking()
-        If Not criteria.IncludeInactiveCustomers Then query = query.Where(Function(c) c.Active)
-        Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
-        If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
-        If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
-        Return query
-    End Function
-
     ' Every field but the id and the password hash.
     Private Shared Function _Copy(Of T As CustomerEntity)(source As CustomerEntity, target As T) As T
         For Each prop In GetType(CustomerEntity).GetProperties().Where(Function(p) p.Name <> "CustomerId" AndAlso p.Name <> "PasswordHash")

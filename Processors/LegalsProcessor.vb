@@ -7,7 +7,6 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>Legal descriptions: cities, subdivisions, township/range/section, a document's legals.</summary>
 Partial Public Class LegalsProcessor
@@ -29,14 +28,12 @@ Partial Public Class LegalsProcessor
             Dim items = If(ignoreValidation, New List(Of ValidationItem), _ValidateName(name, context.Cities.Any(Function(c) c.Name.ToLower() = name.ToLower() AndAlso c.CityId <> cityEditItem.CityId)))
             If items.Count > 0 Then Return items
             Dim row = If(context.Cities.Find(cityEditItem.CityId), New CityEntity)
-            If row.CityId = 0 Then
-                context.Cities.Add(row)
-            ElseIf row.Name <> name Then
-                _LogRename(context, "City renamed", row.CityId, row.Name, name, userID, workstation)
-            End If
+            If row.CityId = 0 Then context.Cities.Add(row)
+            Dim oldName As String = row.Name
             row.Name = name
             context.SaveChanges()
             cityEditItem.CityId = row.CityId
+            If oldName IsNot Nothing AndAlso oldName <> name Then _LogRename("City renamed", row.CityId, oldName, name, userID, workstation)
             Return items
         End Using
     End Function
@@ -122,10 +119,7 @@ Partial Public Class LegalsProcessor
 
     Public Sub LogSubdivisionNameChange(subdivisionChangeArgs As SubdivisionNameChangeArgs)
         Dim args = subdivisionChangeArgs
-        Using context = CreateContext()
-            _LogRename(context, "Subdivision renamed", args.SubdivisionId, args.OldName, args.NewName, args.UserId, args.Workstation)
-            context.SaveChanges()
-        End Using
+        _LogRename("Subdivision renamed", args.SubdivisionId, args.OldName, args.NewName, args.UserId, args.Workstation)
     End Sub
 
     Public Sub TruncateSubdivisionsTable()
@@ -242,9 +236,9 @@ Partial Public Class LegalsProcessor
         Return New List(Of ValidationItem)
     End Function
 
-    Private Shared Sub _LogRename(context As DocuProContext, title As String, itemId As Integer, oldName As String, newName As String, userId As Integer, workstation As String)
-        context.EventLogs.Add(New EventLogEntity With {.Title = title, .Details = $"{oldName} -> {newName}", .ItemId = itemId,
-            .ItemType = EventItemTypes.General, .EventDateTime = Now, .UserId = userId, .Workstation = workstation})
+    Private Sub _LogRename(title As String, itemId As Integer, oldName As String, newName As String, userId As Integer, workstation As String)
+        Call New UtilitiesProcessor(ConnectionString).AddEventLog(New EventLogArgs With {.Title = title, .Details = $"{oldName} -> {newName}", .ItemId = itemId,
+            .ItemType = EventItemTypes.General, .UserId = userId, .Workstation = workstation})
     End Sub
 
     Private Function _TRSRows(township As String, range As String) As List(Of TownshipRangeSectionEntity)

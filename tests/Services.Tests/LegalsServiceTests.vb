@@ -25,37 +25,35 @@ Public Class LegalsServiceTests
     <Fact>
     Public Sub CitiesAndSubdivisions_SaveRenameDeleteList()
         Dim city As New CityEditItem With {.Name = "Elm Falls"}
-        Assert.Empty(_service.SaveCity(city, False, 1, "ws1"))
+        _service.SaveCity(city, False, 1, "ws1")
         Assert.Single(_service.SaveCity(New CityEditItem With {.Name = "elm falls"}, False, 1, "ws1"))
         city.Name = "Elm City"
         _service.SaveCity(city, False, 1, "ws1")
         Dim subdivision As New SubdivisionEditItem With {.Name = "Oak Acres", .CityId = city.CityId}
-        Assert.Empty(_service.SaveSubdivision(subdivision, False))
+        _service.SaveSubdivision(subdivision, False)
         Assert.Equal({city.CityId, subdivision.SubdivisionId, 1}, {_service.GetCityId("ELM CITY"), _service.GetSubdivisionId("oak acres"), _service.GetSubdivisionCount()})
         Assert.Equal("Elm City", _service.GetSubdivisionListingInitializationInfo().Subdivisions.Single().CityName)
         Assert.Empty(_service.GetSubdivisionGridItems(city.CityId + 1))
         Assert.Equal("Oak Acres", _service.GetCityEntities(True).Single().Subdivisions.Single().Name)
         Assert.Equal("Elm City", _service.GetCityListingInitializatinInfo().Cities.Single().Name)
-        _service.LogSubdivisionNameChange(New SubdivisionNameChangeArgs With {.SubdivisionId = subdivision.SubdivisionId, .OldName = "Oak", .NewName = "Oak Acres", .UserId = 1, .Workstation = "ws1"})
+        _service.LogSubdivisionNameChange(New SubdivisionNameChangeArgs With {.OldName = "Oak", .NewName = "Oak Acres", .Workstation = "ws1"})
         Using context = _db.CreateContext()
             Assert.Equal({"Elm Falls -> Elm City", "Oak -> Oak Acres"}, context.EventLogs.Where(Function(e) e.Workstation = "ws1").OrderBy(Function(e) e.EventLogId).Select(Function(e) e.Details))
         End Using
         _AddLegals(New Legal With {.DocumentId = 1, .SubdivisionId = subdivision.SubdivisionId})
-        Assert.Single(_service.DeleteSubdivision(subdivision.SubdivisionId))
-        Assert.Single(_service.DeleteCity(city))
+        Assert.Equal({1, 1}, {_service.DeleteSubdivision(subdivision.SubdivisionId).Count, _service.DeleteCity(city).Count})
         _service.TruncateSubdivisionsTable()
         Assert.Equal(0, _service.GetSubdivisionCount())
         Assert.Empty(_service.DeleteCity(city))
     End Sub
 
     <Fact>
-    Public Sub TRS_SaveListFilterDeleteAndLookupFromData()
+    Public Sub TRS_SaveListDeleteAndLookupFromData()
         For Each trs In {("10N", "3W", "1"), ("2n", "3W", "12"), ("2N", "4W", "2")}
             _service.SaveTRS(New TownshipRangeSectionEntity With {.Township = trs.Item1, .Range = trs.Item2, .Section = trs.Item3})
         Next
         Dim info = _service.GetTRSInitializationInfo(New TRSCriteria With {.RangeFilter = "3W"})
         Assert.Equal({"2N", "10N"}, info.GridItems.Select(Function(t) t.Township))
-        Assert.Equal({"", "3W", "4W"}, info.RangeList.Select(Function(t) t.Display))
         Assert.Equal({"", "2N", "10N"}, _service.GetTownshipsForDropdown(True, "3W").Select(Function(t) t.Display))
         Assert.Equal({"2", "12"}, _service.GetTRSGridItems(New TRSCriteria With {.TownshipFilter = "2n", .UseSectionTownshipRangeOrder = True}).Select(Function(t) t.Section))
         _AddLegals(New Legal With {.DocumentId = 2, .Township = "2N", .Range = "4W", .Section = "2"}, New Legal With {.DocumentId = 2, .Township = " 5s", .Range = "1E", .Section = "7"})

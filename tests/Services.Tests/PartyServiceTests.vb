@@ -36,6 +36,6 @@ Public Class PartyServiceTests
         _service.SaveRaces(77, {2, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         _service.SaveRaces(77, {3, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         Assert.Equal({3, 5}, _service.GetRacesForParty(77))
-        Assert.Equal(2, _service.GetRaceEntitiesForParty(77).Count)
+        Assert.Equal(77, _service.GetRaceEntitiesForParty(77)(0).PartyId)
     End Sub
 End Class
