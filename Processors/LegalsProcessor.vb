@@ -38,7 +38,7 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>Refused while legals name the city or one of its subdivisions, which go with it (ON DELETE CASCADE).</summary>
+    ''' <summary>Refused while legals name the city or its subdivisions, which go with it (ON DELETE CASCADE).</summary>
     Public Function DeleteCity(cityEditItem As CityEditItem) As List(Of ValidationItem)
         Dim cityId As Integer = cityEditItem.CityId
         Using context = CreateContext()
@@ -50,8 +50,7 @@ Partial Public Class LegalsProcessor
     Public Function GetCityEntities(includeSubdivisions As Boolean) As List(Of CityEntity)
         Using context = CreateContext()
             Dim cities = context.Cities.AsNoTracking().OrderBy(Function(c) c.Name).ToList()
-            Dim subdivisions = If(includeSubdivisions, GetSubdivisionGridItems(Nothing), New List(Of SubdivisionEditItem))
-            cities.ForEach(Sub(c) c.Subdivisions = subdivisions.Where(Function(s) s.CityId = c.CityId).ToList())
+            If includeSubdivisions Then cities.ForEach(Sub(c) c.Subdivisions = GetSubdivisionGridItems(c.CityId))
             Return cities
         End Using
     End Function

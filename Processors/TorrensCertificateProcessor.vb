@@ -33,8 +33,7 @@ Partial Public Class TorrensCertificateProcessor
 
     Public Function GetCertificateTypesForSelection(criteria As TorrensCertificateLookupItemCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
-            Dim items = context.TorrensCertificateTypes.OrderBy(Function(t) t.Name).
-                Select(Function(t) New StandardComboBoxItem(t.TorrensCertificateTypeId, t.Name)).ToList()
+            Dim items = context.TorrensCertificateTypes.OrderBy(Function(t) t.Name).Select(Function(t) New StandardComboBoxItem(t.TorrensCertificateTypeId, t.Name)).ToList()
             If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
             Return items
         End Using

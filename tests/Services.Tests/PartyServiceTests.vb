@@ -1,7 +1,7 @@
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
-Imports DocuProCommon.POCO
+Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
 Public Class PartyServiceTests
@@ -18,11 +18,8 @@ Public Class PartyServiceTests
     <Fact>
     Public Sub Parties_FilterTransposeNamesAndSorts()
         Using context = _db.CreateContext()
-            context.Parties.AddRange(
-                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .FirstName = "John", .MiddleName = "A", .LastName = "Smith", .IsPrimary = True, .SortOrder = 1},
-                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .LastName = "Acme LLC", .SortOrder = 7},
-                New Party With {.DocumentId = 502, .PartyType = PartyTypes.Grantee, .FirstName = "Mary", .LastName = "Jones", .IsPrimary = True})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO parties (document_id, party_type, first_name, middle_name, last_name, is_primary, sort_order) VALUES
+                (501, 1, 'John', 'A', 'Smith', true, 1), (501, 1, NULL, NULL, 'Acme LLC', false, 7), (502, 2, 'Mary', NULL, 'Jones', true, 0)")
         End Using
         Dim ids = {501, 502}.ToList()
         Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = ids, .PartyType = PartyTypes.Grantor, .Deliminate = True}).Select(Function(p) p.Name))
