@@ -27,10 +27,8 @@ Partial Public Class CustomerProcessor
             Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
             If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
             If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
-            Dim rows = query.OrderBy(Function(c) c.Name).ToList()
-            Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
-            Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
-            Return rows.Select(Function(row) _Copy(row, New Customer With {.CustomerId = row.CustomerId, .GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()})).ToList()
+            Return query.OrderBy(Function(c) c.Name).Select(Function(c) New With {.Row = c, .GroupIds = context.CustomerGroupMembers.Where(Function(m) m.CustomerId = c.CustomerId).Select(Function(m) m.GroupId).ToList()}).
+                AsEnumerable().Select(Function(r) _Copy(r.Row, New Customer With {.CustomerId = r.Row.CustomerId, .GroupIds = r.GroupIds})).ToList()
         End Using
     End Function
 
