@@ -5,7 +5,6 @@ Imports DocuProCommon.Entities
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>Customers (account holders): groups, prepaid balance, sign-in, default source and return method.</summary>
 Partial Public Class CustomerProcessor
@@ -23,10 +22,13 @@ Partial Public Class CustomerProcessor
 #Region " Customers "
     Public Function GetCustomers(criteria As CustomerCriteria) As List(Of Customer)
         Using context = CreateContext()
-            Dim rows = _Filter(context, criteria).OrderBy(Function(c) c.Name).ToList()
-            Dim ids = rows.Select(Function(c) c.CustomerId).ToList()
-            Dim groups = context.CustomerGroupMembers.Where(Function(m) ids.Contains(m.CustomerId)).ToList()
-            Return rows.Select(Function(row) _ToCustomer(row, groups)).ToList()
+            Dim query = context.Customers.AsNoTracking()
+            If Not criteria.IncludeInactiveCustomers Then query = query.Where(Function(c) c.Active)
+            Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
+            If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
+            If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
+            Return query.OrderBy(Function(c) c.Name).Select(Function(c) New With {.Row = c, .GroupIds = context.CustomerGroupMembers.Where(Function(m) m.CustomerId = c.CustomerId).Select(Function(m) m.GroupId).ToList()}).
+                AsEnumerable().Select(Function(r) _Copy(r.Row, New Customer With {.CustomerId = r.Row.CustomerId, .GroupIds = r.GroupIds})).ToList()
         End Using
     End Function
 
@@ -57,32 +59,24 @@ Partial Public Class CustomerProcessor
             context.SaveChanges()
             customer.CustomerId = row.CustomerId
             customer.SelectionName = row.SelectionName
-            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = row.CustomerId).ExecuteDelete()
-            context.CustomerGroupMembers.AddRange(customer.GroupIds.Distinct().Select(Function(g) New CustomerGroupMember With {.CustomerId = row.CustomerId, .GroupId = g}))
-            context.SaveChanges()
         End Using
         Return items
     End Function
 
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
+        Dim items = _InUse("CustomerId", customerId, ("documents", "customer_id"), ("receipts", "customer_id"))
+        If items.Count > 0 Then Return items
+        ' Its groups and account entries go with it (ON DELETE CASCADE).
         Using context = CreateContext()
-            _AddInUse(items, "CustomerId", "document(s) name", _Uses(context, "documents", "customer_id", customerId))
-            _AddInUse(items, "CustomerId", "receipt(s) name", _Uses(context, "receipts", "customer_id", customerId))
-            If items.Count > 0 Then Return items
-            context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId).ExecuteDelete()
-            context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId).ExecuteDelete()
             context.Customers.Where(Function(c) c.CustomerId = customerId).ExecuteDelete()
         End Using
         Return items
     End Function
 
     Public Function GetCustomerDropDownItems(criteria As CustomerCriteria) As List(Of StandardComboBoxItem)
-        Using context = CreateContext()
-            Dim items = _Filter(context, criteria).OrderBy(Function(c) c.Name).Select(Function(c) New StandardComboBoxItem(c.CustomerId, c.Name)).ToList()
-            If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
-            Return items
-        End Using
+        Dim items = GetCustomers(criteria).Select(Function(c) New StandardComboBoxItem(c.CustomerId, c.Name)).ToList()
+        If criteria.IncludeBlankEntry Then items.Insert(0, New StandardComboBoxItem(0, If(criteria.InitialEntryText, String.Empty)))
+        Return items
     End Function
 
     ''' <summary>At most ten upper-case letters and digits of the name: "Abc Title Co." gives ABCTITLECO.</summary>
@@ -93,19 +87,13 @@ Partial Public Class CustomerProcessor
 
     ''' <summary>The active customers; every user sees the same list.</summary>
     Public Function GetCustomerLookup(userId As Integer) As List(Of CustomerLookup)
-        Using context = CreateContext()
-            Return context.Customers.Where(Function(c) c.Active).OrderBy(Function(c) c.Name).
-                Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName,
-                    .DefaultSourceId = c.DefaultSourceId, .DefaultReturnMethodId = c.DefaultReturnMethodId, .IsPrepaid = c.IsPrepaid}).ToList()
-        End Using
+        Return GetCustomers(New CustomerCriteria).Select(Function(c) New CustomerLookup With {.CustomerId = c.CustomerId, .Name = c.Name, .SelectionName = c.SelectionName}).ToList()
     End Function
 #End Region
 #Region " Groups "
     Public Sub AddCustomerGroup(customerId As Integer, groupId As Integer)
         Using context = CreateContext()
-            If context.CustomerGroupMembers.Find(customerId, groupId) IsNot Nothing Then Return
-            context.CustomerGroupMembers.Add(New CustomerGroupMember With {.CustomerId = customerId, .GroupId = groupId})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO customer_group_members (customer_id, group_id) VALUES ({customerId}, {groupId}) ON CONFLICT DO NOTHING")
         End Using
     End Sub
 
@@ -124,14 +112,12 @@ Partial Public Class CustomerProcessor
     End Function
 #End Region
 #Region " Balance And Sign-In "
-    ''' <summary>Deposits less charges on the customer's account up to and including the date.</summary>
     Public Function GetCustomerBalance(customerId As Integer, asOfDate As Date) As Decimal
         Using context = CreateContext()
             Return context.CustomerAccountEntries.Where(Function(e) e.CustomerId = customerId AndAlso e.EntryDate <= asOfDate).Sum(Function(e) e.Amount)
         End Using
     End Function
 
-    ''' <summary>Nothing unless the password is right.</summary>
     Public Function GetAuthenticatedCustomer(email As String, password As String) As CustomerEntity
         If String.IsNullOrWhiteSpace(email) OrElse String.IsNullOrEmpty(password) Then Return Nothing
         Dim passwordHash As String = New UtilitiesProcessor(ConnectionString).Hash(password)
@@ -155,57 +141,28 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function CanDeleteSource(sourceId As Integer) As List(Of ValidationItem)
-        Return _CanDelete("SourceId", GetNumberOfCustomersUsingSourceAsDefault(sourceId), "source_id", sourceId)
+        Return _InUse("SourceId", sourceId, ("customers", "default_source_id"), ("documents", "source_id"))
     End Function
 
     Public Function CanDeleteReturnMethod(returnMethodId As Integer) As List(Of ValidationItem)
-        Return _CanDelete("ReturnMethodId", GetNumberOfCustomersUsingReturnMethodAsDefault(returnMethodId), "return_method_id", returnMethodId)
+        Return _InUse("ReturnMethodId", returnMethodId, ("customers", "default_return_method_id"), ("documents", "return_method_id"))
     End Function
 #End Region
 #Region " Private Methods "
-    Private Shared Function _Filter(context As DocuProContext, criteria As CustomerCriteria) As IQueryable(Of CustomerEntity)
-        Dim query = context.Customers.AsNoTracking()
-        If Not criteria.IncludeInactiveCustomers Then query = query.Where(Function(c) c.Active)
-        Dim customerId = criteria.CustomerId, groupId = criteria.GroupId
-        If customerId.HasValue Then query = query.Where(Function(c) c.CustomerId = customerId.Value)
-        If groupId.HasValue Then query = query.Where(Function(c) context.CustomerGroupMembers.Any(Function(m) m.CustomerId = c.CustomerId AndAlso m.GroupId = groupId.Value))
-        If Not String.IsNullOrWhiteSpace(criteria.Name) Then
-            Dim pattern As String = $"%{criteria.Name.Trim()}%"
-            query = query.Where(Function(c) EF.Functions.ILike(c.Name, pattern) OrElse EF.Functions.ILike(c.SelectionName, pattern))
-        End If
-        Return query
-    End Function
-
-    Private Shared Function _ToCustomer(row As CustomerEntity, groups As List(Of CustomerGroupMember)) As Customer
-        Dim customer As New Customer With {.CustomerId = row.CustomerId, .PasswordHash = row.PasswordHash}
-        _Copy(row, customer)
-        customer.GroupIds = groups.Where(Function(m) m.CustomerId = row.CustomerId).Select(Function(m) m.GroupId).ToList()
-        Return customer
-    End Function
-
     ' Every field but the id and the password hash.
-    Private Shared Sub _Copy(source As CustomerEntity, target As CustomerEntity)
+    Private Shared Function _Copy(Of T As CustomerEntity)(source As CustomerEntity, target As T) As T
         For Each prop In GetType(CustomerEntity).GetProperties().Where(Function(p) p.Name <> "CustomerId" AndAlso p.Name <> "PasswordHash")
             prop.SetValue(target, prop.GetValue(source))
         Next
-    End Sub
-
-    ' The shared tables are read by SQL, as other areas map them; the id goes in as a parameter.
-    Private Shared Function _Uses(context As DocuProContext, table As String, column As String, id As Integer) As Integer
-        Return context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {table} WHERE {column} = {{0}}", id).Single()
+        Return target
     End Function
 
-    Private Function _CanDelete(propertyName As String, customers As Integer, documentColumn As String, id As Integer) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
-        _AddInUse(items, propertyName, "customer(s) default to", customers)
+    ' One item for each table whose column holds the id. Shared tables are read by SQL, as other areas map them.
+    Private Function _InUse(propertyName As String, id As Integer, ParamArray uses As (Table As String, Column As String)()) As List(Of ValidationItem)
         Using context = CreateContext()
-            _AddInUse(items, propertyName, "document(s) name", _Uses(context, "documents", documentColumn, id))
+            Return uses.Select(Function(u) (u.Table, Count:=context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {u.Table} WHERE {u.Column} = {{0}}", id).Single())).
+                Where(Function(u) u.Count > 0).Select(Function(u) New ValidationItem(propertyName, $"{u.Count} row(s) of {u.Table} name it.")).ToList()
         End Using
-        Return items
     End Function
-
-    Private Shared Sub _AddInUse(items As List(Of ValidationItem), propertyName As String, what As String, count As Integer)
-        If count > 0 Then items.Add(New ValidationItem(propertyName, $"{count} {what} it."))
-    End Sub
 #End Region
 End Class

@@ -7,7 +7,6 @@ Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
-Imports Processors.Data
 
 ''' <summary>Legal descriptions: cities, subdivisions, township/range/section, a document's legals.</summary>
 Partial Public Class LegalsProcessor
@@ -22,58 +21,40 @@ Partial Public Class LegalsProcessor
         MyBase.New(connectionString)
     End Sub
 #End Region
-#Region " Private Class Members "
-    ' The length of legals.notes.
-    Private Const _notesLength As Integer = 500
-#End Region
 #Region " Cities "
-    ''' <summary>A rename is logged with the user and workstation.</summary>
     Public Function SaveCity(cityEditItem As CityEditItem, ignoreValidation As Boolean, userID As Integer, workstation As String) As List(Of ValidationItem)
         Dim name As String = If(cityEditItem.Name, String.Empty).Trim()
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim items = _ValidateName(name, context.Cities.Any(Function(c) c.Name.ToLower() = name.ToLower() AndAlso c.CityId <> cityEditItem.CityId))
-                If items.Count > 0 Then Return items
-            End If
+            Dim items = If(ignoreValidation, New List(Of ValidationItem), _ValidateName(name, context.Cities.Any(Function(c) c.Name.ToLower() = name.ToLower() AndAlso c.CityId <> cityEditItem.CityId)))
+            If items.Count > 0 Then Return items
             Dim row = If(context.Cities.Find(cityEditItem.CityId), New CityEntity)
-            If row.CityId = 0 Then
-                context.Cities.Add(row)
-            ElseIf row.Name <> name Then
-                _LogRename(context, "City renamed", row.CityId, row.Name, name, userID, workstation)
-            End If
+            If row.CityId = 0 Then context.Cities.Add(row)
+            Dim oldName As String = row.Name
             row.Name = name
             context.SaveChanges()
             cityEditItem.CityId = row.CityId
+            If oldName IsNot Nothing AndAlso oldName <> name Then _LogRename("City renamed", row.CityId, oldName, name, userID, workstation)
+            Return items
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
-    ''' <summary>Refused while legals name the city or one of its subdivisions; its subdivisions go with it.</summary>
+    ''' <summary>Refused while legals name the city or its subdivisions, which go with it (ON DELETE CASCADE).</summary>
     Public Function DeleteCity(cityEditItem As CityEditItem) As List(Of ValidationItem)
         Dim cityId As Integer = cityEditItem.CityId
         Using context = CreateContext()
-            Dim subdivisionIds = context.Subdivisions.Where(Function(s) s.CityId = cityId).Select(Function(s) s.SubdivisionId).ToList()
-            Dim uses = context.Legals.Count(Function(l) l.CityId = cityId OrElse subdivisionIds.Contains(l.SubdivisionId.Value))
-            If uses > 0 Then Return _InUse("CityId", uses)
-            context.Subdivisions.Where(Function(s) s.CityId = cityId).ExecuteDelete()
-            context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete()
+            Return _DeleteUnused("CityId", context.Legals.Count(Function(l) l.CityId = cityId OrElse context.Subdivisions.Any(Function(s) s.SubdivisionId = l.SubdivisionId AndAlso s.CityId = cityId)),
+                Sub() context.Cities.Where(Function(c) c.CityId = cityId).ExecuteDelete())
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetCityEntities(includeSubdivisions As Boolean) As List(Of CityEntity)
-        Dim cities As List(Of CityEntity)
         Using context = CreateContext()
-            cities = context.Cities.AsNoTracking().OrderBy(Function(c) c.Name).ToList()
+            Dim cities = context.Cities.AsNoTracking().OrderBy(Function(c) c.Name).ToList()
+            If includeSubdivisions Then cities.ForEach(Sub(c) c.Subdivisions = GetSubdivisionGridItems(c.CityId))
+            Return cities
         End Using
-        If includeSubdivisions Then
-            Dim subdivisions = GetSubdivisionGridItems(Nothing)
-            cities.ForEach(Sub(c) c.Subdivisions = subdivisions.Where(Function(s) s.CityId = c.CityId).ToList())
-        End If
-        Return cities
     End Function
 
-    ''' <summary>0 when none has that name.</summary>
     Public Function GetCityId(cityName As String) As Integer
         Dim name As String = If(cityName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -83,8 +64,7 @@ Partial Public Class LegalsProcessor
 
     Public Function GetCityGridItems() As List(Of CityEditItem)
         Using context = CreateContext()
-            Return context.Cities.OrderBy(Function(c) c.Name).Select(Function(c) New CityEditItem With {.CityId = c.CityId, .Name = c.Name,
-                .SubdivisionCount = context.Subdivisions.Count(Function(s) s.CityId = c.CityId)}).ToList()
+            Return context.Cities.OrderBy(Function(c) c.Name).Select(Function(c) New CityEditItem With {.CityId = c.CityId, .Name = c.Name}).ToList()
         End Using
     End Function
 #End Region
@@ -93,27 +73,23 @@ Partial Public Class LegalsProcessor
         Dim item = subdivisionEditItem
         Dim name As String = If(item.Name, String.Empty).Trim()
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim items = _ValidateName(name, context.Subdivisions.Any(Function(s) s.Name.ToLower() = name.ToLower() AndAlso s.CityId = item.CityId AndAlso s.SubdivisionId <> item.SubdivisionId))
-                If items.Count > 0 Then Return items
-            End If
+            Dim items = If(ignoreValidation, New List(Of ValidationItem), _ValidateName(name, context.Subdivisions.Any(Function(s) s.Name.ToLower() = name.ToLower() AndAlso s.CityId = item.CityId AndAlso s.SubdivisionId <> item.SubdivisionId)))
+            If items.Count > 0 Then Return items
             Dim row = If(context.Subdivisions.Find(item.SubdivisionId), New SubdivisionEditItem)
             If row.SubdivisionId = 0 Then context.Subdivisions.Add(row)
             row.Name = name
             row.CityId = item.CityId
             context.SaveChanges()
             item.SubdivisionId = row.SubdivisionId
+            Return items
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function DeleteSubdivision(subdivisionID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
-            Dim uses = context.Legals.Count(Function(l) l.SubdivisionId = subdivisionID)
-            If uses > 0 Then Return _InUse("SubdivisionId", uses)
-            context.Subdivisions.Where(Function(s) s.SubdivisionId = subdivisionID).ExecuteDelete()
+            Return _DeleteUnused("SubdivisionId", context.Legals.Count(Function(l) l.SubdivisionId = subdivisionID),
+                Sub() context.Subdivisions.Where(Function(s) s.SubdivisionId = subdivisionID).ExecuteDelete())
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetSubdivisionCount() As Integer
@@ -122,7 +98,6 @@ Partial Public Class LegalsProcessor
         End Using
     End Function
 
-    ''' <summary>0 when none has that name.</summary>
     Public Function GetSubdivisionId(subdivisionName As String) As Integer
         Dim name As String = If(subdivisionName, String.Empty).Trim().ToLower()
         Using context = CreateContext()
@@ -143,10 +118,7 @@ Partial Public Class LegalsProcessor
 
     Public Sub LogSubdivisionNameChange(subdivisionChangeArgs As SubdivisionNameChangeArgs)
         Dim args = subdivisionChangeArgs
-        Using context = CreateContext()
-            _LogRename(context, "Subdivision renamed", args.SubdivisionId, args.OldName, args.NewName, args.UserId, args.Workstation)
-            context.SaveChanges()
-        End Using
+        _LogRename("Subdivision renamed", args.SubdivisionId, args.OldName, args.NewName, args.UserId, args.Workstation)
     End Sub
 
     Public Sub TruncateSubdivisionsTable()
@@ -169,27 +141,17 @@ Partial Public Class LegalsProcessor
         End Using
     End Sub
 
-    ''' <summary>Refused while legals hold that township, range and section, unless told to ignore that.</summary>
     Public Function DeleteTRS(trsId As Integer, formattedTownship As String, formattedRange As String, formattedSection As String, ignoreValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
-            If Not ignoreValidation Then
-                Dim uses = context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)
-                If uses > 0 Then Return _InUse("TownshipRangeSectionId", uses)
-            End If
-            context.TownshipRangeSections.Where(Function(t) t.TownshipRangeSectionId = trsId).ExecuteDelete()
+            Return _DeleteUnused("TownshipRangeSectionId", If(ignoreValidation, 0, context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)),
+                Sub() context.TownshipRangeSections.Where(Function(t) t.TownshipRangeSectionId = trsId).ExecuteDelete())
         End Using
-        Return New List(Of ValidationItem)
     End Function
 
     Public Function GetTRSGridItems(criteria As TRSCriteria) As List(Of TRSGridItem)
-        Dim items = _TRSRows(criteria.TownshipFilter, criteria.RangeFilter).Select(Function(t) New TRSGridItem With {
-            .TownshipRangeSectionId = t.TownshipRangeSectionId, .Township = t.Township, .Range = t.Range, .Section = t.Section,
-            .TownshipSort = ReturnTRSGridTownshipOrRangeSort(t.Township), .RangeSort = ReturnTRSGridTownshipOrRangeSort(t.Range),
-            .SectionSort = ReturnTRSGridSectionSort(t.Section)})
-        If criteria.UseSectionTownshipRangeOrder Then
-            Return items.OrderBy(Function(t) t.SectionSort).ThenBy(Function(t) t.TownshipSort).ThenBy(Function(t) t.RangeSort).ToList()
-        End If
-        Return items.OrderBy(Function(t) t.TownshipSort).ThenBy(Function(t) t.RangeSort).ThenBy(Function(t) t.SectionSort).ToList()
+        Return _TRSRows(criteria.TownshipFilter, criteria.RangeFilter).OrderBy(Function(t) If(criteria.UseSectionTownshipRangeOrder, ReturnTRSGridSectionSort(t.Section), "")).
+            ThenBy(Function(t) ReturnTRSGridTownshipOrRangeSort(t.Township)).ThenBy(Function(t) ReturnTRSGridTownshipOrRangeSort(t.Range)).ThenBy(Function(t) ReturnTRSGridSectionSort(t.Section)).
+            Select(Function(t) New TRSGridItem With {.TownshipRangeSectionId = t.TownshipRangeSectionId, .Township = t.Township, .Range = t.Range, .Section = t.Section}).ToList()
     End Function
 
     ''' <summary>Values number the items from 1.</summary>
@@ -234,46 +196,29 @@ Partial Public Class LegalsProcessor
     Public Function GetLegalsByDocumentId(criteria As LegalsCriteria) As List(Of Legal)
         Dim ids = If(criteria.DocumentIdFilter, New List(Of Integer))
         Using context = CreateContext()
-            Dim legals = context.Legals.AsNoTracking().Where(Function(l) ids.Contains(l.DocumentId)).
-                OrderBy(Function(l) l.DocumentId).ThenBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
-            Dim cities = context.Cities.ToDictionary(Function(c) c.CityId, Function(c) c.Name)
-            Dim subdivisions = context.Subdivisions.ToDictionary(Function(s) s.SubdivisionId, Function(s) s.Name)
-            For Each legal In legals
-                legal.CityName = cities.GetValueOrDefault(If(legal.CityId, 0), "")
-                legal.SubdivisionName = subdivisions.GetValueOrDefault(If(legal.SubdivisionId, 0), "")
-            Next
-            Return legals
+            Return context.Legals.AsNoTracking().Where(Function(l) ids.Contains(l.DocumentId)).OrderBy(Function(l) l.DocumentId).ThenBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).ToList()
         End Using
     End Function
 
-    ''' <summary>Numbers each document's legals 1, 2, 3 ...; returns how many changed.</summary>
     Public Function CorrectLegalSorts(startingDocumentId As Long, endingDocumentId As Long) As Integer
         Using context = CreateContext()
-            Dim changed As Integer = 0
-            Dim legals = context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).ToList()
-            For Each document In legals.GroupBy(Function(l) l.DocumentId)
-                Dim sortOrder As Integer = 1
-                For Each legal In document.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId)
-                    If legal.SortOrder <> sortOrder Then changed += 1
-                    legal.SortOrder = sortOrder
-                    sortOrder += 1
-                Next
-            Next
-            context.SaveChanges()
-            Return changed
+            context.Legals.Where(Function(l) l.DocumentId >= startingDocumentId AndAlso l.DocumentId <= endingDocumentId).AsEnumerable().GroupBy(Function(l) l.DocumentId).
+                SelectMany(Function(g) g.OrderBy(Function(l) l.SortOrder).ThenBy(Function(l) l.LegalId).Select(Function(l, i) (Legal:=l, SortOrder:=i + 1))).
+                ToList().ForEach(Sub(n) n.Legal.SortOrder = n.SortOrder)
+            ' Only the legals whose number changed are written.
+            Return context.SaveChanges()
         End Using
     End Function
 
     Public Function GetSurveyNamesForDropDown() As List(Of String)
         Using context = CreateContext()
-            Return context.Legals.Where(Function(l) l.SurveyName IsNot Nothing AndAlso l.SurveyName.Trim() <> "").
-                Select(Function(l) l.SurveyName.Trim()).Distinct().OrderBy(Function(n) n).ToList()
+            Return context.Legals.Where(Function(l) l.SurveyName IsNot Nothing AndAlso l.SurveyName.Trim() <> "").Select(Function(l) l.SurveyName.Trim()).Distinct().OrderBy(Function(n) n).ToList()
         End Using
     End Function
 
+    ' legals.notes holds 500 characters.
     Public Function TruncateNotes(notes As String) As String
-        If notes Is Nothing OrElse notes.Length <= _notesLength Then Return notes
-        Return notes.Substring(0, _notesLength)
+        Return If(notes?.Length > 500, notes.Substring(0, 500), notes)
     End Function
 #End Region
 #Region " Private Methods "
@@ -284,13 +229,15 @@ Partial Public Class LegalsProcessor
         Return items
     End Function
 
-    Private Shared Function _InUse(propertyName As String, uses As Integer) As List(Of ValidationItem)
-        Return New List(Of ValidationItem) From {New ValidationItem(propertyName, $"{uses} legal(s) use it.")}
+    Private Shared Function _DeleteUnused(propertyName As String, uses As Integer, delete As Action) As List(Of ValidationItem)
+        If uses > 0 Then Return New List(Of ValidationItem) From {New ValidationItem(propertyName, $"{uses} legal(s) use it.")}
+        delete()
+        Return New List(Of ValidationItem)
     End Function
 
-    Private Shared Sub _LogRename(context As DocuProContext, title As String, itemId As Integer, oldName As String, newName As String, userId As Integer, workstation As String)
-        context.EventLogs.Add(New EventLogEntity With {.Title = title, .Details = $"{oldName} -> {newName}", .ItemId = itemId,
-            .ItemType = EventItemTypes.General, .EventDateTime = Now, .UserId = userId, .Workstation = workstation})
+    Private Sub _LogRename(title As String, itemId As Integer, oldName As String, newName As String, userId As Integer, workstation As String)
+        Call New UtilitiesProcessor(ConnectionString).AddEventLog(New EventLogArgs With {.Title = title, .Details = $"{oldName} -> {newName}", .ItemId = itemId,
+            .ItemType = EventItemTypes.General, .UserId = userId, .Workstation = workstation})
     End Sub
 
     Private Function _TRSRows(township As String, range As String) As List(Of TownshipRangeSectionEntity)

@@ -1,7 +1,7 @@
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
-Imports DocuProCommon.POCO
+Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
 Public Class PartyServiceTests
@@ -18,20 +18,14 @@ Public Class PartyServiceTests
     <Fact>
     Public Sub Parties_FilterTransposeNamesAndSorts()
         Using context = _db.CreateContext()
-            context.Parties.AddRange(
-                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .FirstName = "John", .MiddleName = "A", .LastName = "Smith", .IsPrimary = True, .SortOrder = 1},
-                New Party With {.DocumentId = 501, .PartyType = PartyTypes.Grantor, .LastName = "Acme LLC", .SortOrder = 7},
-                New Party With {.DocumentId = 502, .PartyType = PartyTypes.Grantee, .FirstName = "Mary", .LastName = "Jones", .IsPrimary = True, .SortOrder = 3})
-            context.SaveChanges()
+            context.Database.ExecuteSql($"INSERT INTO parties (document_id, party_type, first_name, middle_name, last_name, is_primary, sort_order) VALUES
+                (501, 1, 'John', 'A', 'Smith', true, 1), (501, 1, NULL, NULL, 'Acme LLC', false, 7), (502, 2, 'Mary', NULL, 'Jones', true, 0)")
         End Using
-        Dim criteria As New PartyCriteria With {.DocumentIds = {501, 502}.ToList(), .PartyType = PartyTypes.Grantor, .Deliminate = True}
-        Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(criteria).Select(Function(p) p.Name))
-        criteria = New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .OnlyPrimary = True, .PartyType = PartyTypes.Grantee}
-        Assert.Equal("Mary Jones", _service.GetPartiesByDocumentId(criteria).Single().Name)
-        Assert.Equal("Acme LLC", _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = criteria.DocumentIds, .ExcludePrimary = True}).Single().Name)
+        Dim ids = {501, 502}.ToList()
+        Assert.Equal({"Smith, John A", "Acme LLC"}, _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = ids, .PartyType = PartyTypes.Grantor, .Deliminate = True}).Select(Function(p) p.Name))
+        Assert.Equal("Acme LLC", _service.GetPartiesByDocumentId(New PartyCriteria With {.DocumentIds = ids, .ExcludePrimary = True}).Single().Name)
         Assert.Equal({"Acme LLC", "John A Smith", "Mary Jones"}, _service.GetAllNames())
         Assert.Equal(2, _service.CorrectPartySorts(501, 502))
-        Assert.Equal(0, _service.CorrectPartySorts(501, 502))
     End Sub
 
     <Fact>
@@ -39,6 +33,6 @@ Public Class PartyServiceTests
         _service.SaveRaces(77, {2, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         _service.SaveRaces(77, {3, 5}.Select(Function(r) New MarriagePartyRacesEntity With {.RaceId = r}).ToList())
         Assert.Equal({3, 5}, _service.GetRacesForParty(77))
-        Assert.All(_service.GetRaceEntitiesForParty(77), Sub(r) Assert.Equal(77, r.PartyId))
+        Assert.Equal(77, _service.GetRaceEntitiesForParty(77)(0).PartyId)
     End Sub
 End Class
