@@ -13,10 +13,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>
-''' Receipts and what they hold (items, fee inputs entered, fees charged, payments and revenue
-''' postings), the fee setup that prices them, payment types, cash drawers and adjustments.
-''' </summary>
+''' <summary>Receipts, the fee setup that prices them, payment types, cash drawers and adjustments.</summary>
 Partial Public Class ReceiptProcessor
     Inherits ProcessorBase
 
@@ -40,12 +37,7 @@ Partial Public Class ReceiptProcessor
             Include(Function(r) r.Transactions).FirstOrDefault(Function(r) r.ReceiptId = receiptId))
     End Function
 
-    ''' <summary>
-    ''' Saves the receipt with its items, their inputs and its transactions; a new one takes the next
-    ''' number. Items with a fee structure are priced by its active fee items from the inputs
-    ''' entered, and each fee posts to its fee item's revenue account (postings made here carry
-    ''' the fee item and are made anew on each save).
-    ''' </summary>
+    ' Items are priced by their fee structure's active fee items; each fee posts to its fee item's account anew on each save.
     Public Sub UpdateReceipt(ByRef receipt As ReceiptEntity)
         Using context = CreateContext()
             Using transaction = context.Database.BeginTransaction()
@@ -74,12 +66,7 @@ Partial Public Class ReceiptProcessor
                     If receiptTransaction.UserId = 0 Then receiptTransaction.UserId = receipt.UserId
                 Next
                 ' Items keep their ids (return-tos hang on them); the rest of a saved receipt is written anew.
-                Dim receiptId As Integer = receipt.ReceiptId
-                Dim itemIds = receipt.Items.Select(Function(i) i.ReceiptItemId).ToList()
-                _DeleteItemRows(context, context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptId AndAlso Not itemIds.Contains(i.ReceiptItemId)).Select(Function(i) i.ReceiptItemId).ToList())
-                context.ReceiptInputs.Where(Function(i) itemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
-                context.ReceiptItemFees.Where(Function(f) itemIds.Contains(f.ReceiptItemId)).ExecuteDelete()
-                context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId).ExecuteDelete()
+                _DeleteContents(context, receipt.ReceiptId, receipt.Items.Select(Function(i) i.ReceiptItemId).ToList())
                 context.Receipts.Update(receipt)
                 context.SaveChanges()
                 transaction.Commit()
@@ -91,7 +78,6 @@ Partial Public Class ReceiptProcessor
         Return _Read(Function(c) c.Receipts.Where(Function(r) r.ReceiptNumber = receiptNumber).Select(Function(r) r.ReceiptId).FirstOrDefault())
     End Function
 
-    ''' <summary>With reverseAutoNumber, a receipt holding the last number handed out gives it back.</summary>
     Public Sub DeleteReceipt(receiptId As Integer, reverseAutoNumber As Boolean)
         Using context = CreateContext()
             Dim number As Long
@@ -103,11 +89,9 @@ Partial Public Class ReceiptProcessor
         End Using
     End Sub
 
-    ''' <summary>Deletes the receipt with all it holds; its number stays used.</summary>
     Public Sub RemoveReceipt(receiptID As Integer)
         Using context = CreateContext()
-            _DeleteItemRows(context, context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptID).Select(Function(i) i.ReceiptItemId).ToList())
-            context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptID).ExecuteDelete()
+            _DeleteContents(context, receiptID, New List(Of Integer))
             context.Receipts.Where(Function(r) r.ReceiptId = receiptID).ExecuteDelete()
         End Using
     End Sub
@@ -168,20 +152,13 @@ Partial Public Class ReceiptProcessor
     End Function
 #End Region
 #Region " Fee Structures "
-    ''' <summary>Saves the fee structure with the fee items it holds (new ones added, the others updated).</summary>
     Public Function SaveFeeStructure(feeStructure As FeeStructure, doValidation As Boolean) As List(Of ValidationItem)
-        Dim items As List(Of ValidationItem) = Nothing
-        If doValidation Then
-            items = _ValidateName(feeStructure.Name, Function(c) c.FeeStructures.Where(Function(f) f.FeeStructureId <> feeStructure.FeeStructureId).Select(Function(f) f.Name))
-            items.AddRange(feeStructure.FeeItems.SelectMany(Function(i) _ValidateFeeItem(i, False)))
-        End If
-        Return _Save(feeStructure, feeStructure.FeeStructureId = 0, items)
+        Return _Save(feeStructure, feeStructure.FeeStructureId = 0, If(doValidation, _ValidateName(feeStructure.Name, Function(c) c.FeeStructures.
+            Where(Function(f) f.FeeStructureId <> feeStructure.FeeStructureId).Select(Function(f) f.Name)).Concat(feeStructure.FeeItems.SelectMany(AddressOf _ValidateFeeItem)).ToList(), Nothing))
     End Function
 
     Public Function GetFeeStructures() As List(Of FeeStructure)
-        Dim structures = _Read(Function(c) c.FeeStructures.AsNoTracking().Include(Function(f) f.FeeItems).OrderBy(Function(f) f.Name).ToList())
-        structures.ForEach(Sub(f) f.FeeItems = f.FeeItems.OrderBy(Function(i) i.SortOrder).ToList())
-        Return structures
+        Return _Read(Function(c) c.FeeStructures.AsNoTracking().Include(Function(f) f.FeeItems.OrderBy(Function(i) i.SortOrder)).OrderBy(Function(f) f.Name).ToList())
     End Function
 
     Public Function GetFeeStructuresForDropDown(includeAdditionalItemFirst As Boolean, additionalItemText As String) As List(Of StandardComboBoxItem)
@@ -199,7 +176,6 @@ Partial Public Class ReceiptProcessor
             Any(Function(formula) _FormulaCodes(formula).Contains(_pagesCode))
     End Function
 
-    ''' <summary>Those of the names that fee structures here already have.</summary>
     Public Function GetMatchingFeeStructures(feeStructureNamesToFind As List(Of String)) As List(Of String)
         Dim existing = _Read(Function(c) c.FeeStructures.Select(Function(f) f.Name.ToUpper()).ToList())
         Return feeStructureNamesToFind.Where(Function(n) existing.Contains(n.ToUpperInvariant())).ToList()
@@ -214,16 +190,8 @@ Partial Public Class ReceiptProcessor
     Public Function SaveFeeInput(ByRef feeInput As FeeInput, doValidation As Boolean) As List(Of ValidationItem)
         Dim code As String = If(feeInput.Code, String.Empty).Trim().ToUpperInvariant(), feeInputId As Integer = feeInput.FeeInputId
         feeInput.Code = code
-        Dim items As New List(Of ValidationItem)
-        If doValidation Then
-            If Not Regex.IsMatch(code, "^[A-Z]$") Then
-                items.Add(New ValidationItem("Code", "The code must be one letter."))
-            ElseIf _Read(Function(c) c.FeeInputs.Any(Function(f) f.Code = code AndAlso f.FeeInputId <> feeInputId)) Then
-                items.Add(New ValidationItem("Code", $"The code {code} is used by another fee input."))
-            End If
-            If String.IsNullOrWhiteSpace(feeInput.Name) Then items.Add(New ValidationItem("Name", "The name is required."))
-        End If
-        Return _Save(feeInput, feeInputId = 0, items)
+        Dim isBad As Boolean = doValidation AndAlso (Not Regex.IsMatch(code, "^[A-Z]$") OrElse _Read(Function(c) c.FeeInputs.Any(Function(f) f.Code = code AndAlso f.FeeInputId <> feeInputId)))
+        Return _Save(feeInput, feeInputId = 0, If(isBad, New List(Of ValidationItem) From {New ValidationItem("Code", "The code must be one letter that no other fee input has.")}, Nothing))
     End Function
 
     Public Function GetFeeInputs() As List(Of FeeInput)
@@ -232,16 +200,14 @@ Partial Public Class ReceiptProcessor
 
     Public Function GetFeeInputEntity(feeInputId As Integer) As FeeInputEntity
         Return _Read(Function(c) c.FeeInputs.Where(Function(f) f.FeeInputId = feeInputId).Select(Function(f) New FeeInputEntity With {
-            .FeeInputId = f.FeeInputId, .Code = f.Code, .Name = f.Name, .CustomFieldId = f.CustomFieldId,
-            .CustomFieldName = c.CustomFields.Where(Function(x) x.CustomFieldId = f.CustomFieldId).Select(Function(x) x.Name).FirstOrDefault()}).FirstOrDefault())
+            .FeeInputId = f.FeeInputId, .Code = f.Code, .Name = f.Name, .CustomFieldId = f.CustomFieldId}).FirstOrDefault())
     End Function
 
-    ''' <summary>Refused while a fee item's formula uses the code.</summary>
     Public Function DeleteFeeInput(feeInputId As Integer, feeInputCode As String) As List(Of ValidationItem)
         Dim code As String = feeInputCode.Trim().ToUpperInvariant()
-        Dim usedBy = _Read(Function(c) c.FeeItems.Select(Function(f) New With {f.Description, f.Formula}).ToList()).
-            Where(Function(f) _FormulaCodes(f.Formula).Contains(code)).Select(Function(f) f.Description).ToList()
-        If usedBy.Count > 0 Then Return New List(Of ValidationItem) From {New ValidationItem("Code", $"The fee input {code} is used by the fee items {String.Join(", ", usedBy)}.")}
+        If _Read(Function(c) c.FeeItems.Select(Function(f) f.Formula).ToList()).Any(Function(f) _FormulaCodes(f).Contains(code)) Then
+            Return New List(Of ValidationItem) From {New ValidationItem("Code", $"The fee input {code} is used by a fee item.")}
+        End If
         _Read(Function(c) c.FeeInputs.Where(Function(f) f.FeeInputId = feeInputId).ExecuteDelete())
         Return New List(Of ValidationItem)
     End Function
@@ -252,11 +218,11 @@ Partial Public Class ReceiptProcessor
 #End Region
 #Region " Fee Items "
     Public Function SaveFeeItem(feeItem As FeeItem, doValidation As Boolean) As List(Of ValidationItem)
-        Return _Save(feeItem, feeItem.FeeItemId = 0, If(doValidation, _ValidateFeeItem(feeItem, True), Nothing))
+        Return _Save(feeItem, feeItem.FeeItemId = 0, If(doValidation, _ValidateFeeItem(feeItem), Nothing))
     End Function
 
     Public Function ValidateFeeItem(feeItem As FeeItem) As List(Of ValidationItem)
-        Return _ValidateFeeItem(feeItem, True)
+        Return _ValidateFeeItem(feeItem)
     End Function
 
     Public Sub UpdateFeeItemActiveStatus(feeItemId As Integer, isActive As Boolean)
@@ -267,7 +233,6 @@ Partial Public Class ReceiptProcessor
     End Sub
 #End Region
 #Region " Fee Setup Export And Import "
-    ''' <summary>The fee inputs that the formulas of the structures' fee items use.</summary>
     Public Function GetFeeInputsForExport(feeStructureIds As List(Of Integer)) As List(Of FeeInputExport)
         Dim codes = GetFeeStructuresForExport(feeStructureIds).SelectMany(Function(f) f.FeeItems).SelectMany(Function(i) _FormulaCodes(i.Formula)).ToList()
         Return GetFeeInputs().Where(Function(f) codes.Contains(f.Code)).Select(Function(f) New FeeInputExport With {.Code = f.Code, .Name = f.Name}).ToList()
@@ -290,7 +255,7 @@ Partial Public Class ReceiptProcessor
         Next
     End Sub
 
-    ''' <summary>Adds imported fee structures as new ones; an account that this office lacks is left off.</summary>
+    ' An account that this office lacks is left off.
     Public Sub AddFeeStructureEntities(feeStructureEntities As List(Of FeeStructureEntity))
         Dim accountIds = _Read(Function(c) c.Accounts.Select(Function(a) CType(a.AccountId, Integer?)).ToList())
         For Each imported In feeStructureEntities
@@ -315,7 +280,6 @@ Partial Public Class ReceiptProcessor
         Return _Items(Function(c) GetPaymentTypes(criteria).Select(Function(p) New StandardComboBoxItem(p.PaymentTypeId, p.Name)).AsQueryable(), criteria.IncludeInitialEntry, criteria.InitialEntryText)
     End Function
 
-    ''' <summary>Refused while a transaction or an adjustment type uses the payment type.</summary>
     Public Function DeletePaymentType(paymentTypeID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             If context.ReceiptTransactions.Any(Function(t) t.PaymentTypeId = paymentTypeID) OrElse context.ReceiptAdjustmentTypes.Any(Function(a) a.PaymentTypeId = paymentTypeID) Then
@@ -380,22 +344,14 @@ Partial Public Class ReceiptProcessor
     End Function
 #End Region
 #Region " Adjustments And Voids "
-    ''' <summary>
-    ''' Adjusts a receipt by a receipt of its own: Amount posts to the adjustment type's revenue
-    ''' account and, with a payment type, goes into (or, negative, out of) the cash drawer.
-    ''' </summary>
+    ' An adjustment is a receipt of its own: Amount posts to the type's account and, with a payment type, goes into (negative: out of) the cash drawer.
     Public Function SaveReceiptAdjustment(adjustment As AdjustmentReceipt, userId As Integer, workstation As String) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Dim original = GetReceiptById(adjustment.OriginalReceiptId)
         If original Is Nothing OrElse original.IsVoid Then items.Add(New ValidationItem("OriginalReceiptId", "The receipt to adjust does not exist or is void."))
-        Dim adjustmentType = GetReceiptAdjustmentTypes(New ReceiptAdjustmentTypeCriteria With {.IncludeInactive = True}).
-            FirstOrDefault(Function(a) a.ReceiptAdjustmentTypeId = adjustment.ReceiptAdjustmentTypeId)
+        Dim adjustmentType = _Read(Function(c) c.ReceiptAdjustmentTypes.Find(adjustment.ReceiptAdjustmentTypeId))
         If adjustmentType?.AccountId Is Nothing Then items.Add(New ValidationItem("ReceiptAdjustmentTypeId", "An adjustment type with a revenue account is required."))
-        If adjustment.Amount = 0 Then items.Add(New ValidationItem("Amount", "The amount is required."))
         If adjustment.PaymentTypeId.HasValue AndAlso Not adjustment.CashDrawerId.HasValue Then items.Add(New ValidationItem("CashDrawerId", "The cash drawer is required with a payment type."))
-        If adjustment.PaymentTypeId.HasValue AndAlso IsReferenceRequiredForPaymentType(adjustment.PaymentTypeId.Value) AndAlso String.IsNullOrWhiteSpace(adjustment.Reference) Then
-            items.Add(New ValidationItem("Reference", "The payment type requires a reference."))
-        End If
         If items.Count > 0 Then Return items
         Dim receipt As New ReceiptEntity With {.ReceiptType = ReceiptTypes.Adjustment, .ReceiptDate = adjustment.ReceiptDate, .UserId = userId, .Workstation = workstation,
             .OriginalReceiptId = original.ReceiptId, .ReceiptAdjustmentTypeId = adjustmentType.ReceiptAdjustmentTypeId, .CustomerId = original.CustomerId, .PoaId = original.PoaId}
@@ -419,12 +375,11 @@ Partial Public Class ReceiptProcessor
             .PaymentTypeId = payment?.PaymentTypeId, .CashDrawerId = payment?.CashDrawerId, .Reference = payment?.Reference}
     End Function
 
-    ''' <summary>The sum that adjustments posted to revenue accounts in the period.</summary>
     Public Function GetAdjustmentTotal(criteria As TransactionCriteria) As Decimal
         Return _GetPostings(criteria).Where(Function(p) p.IsAdjustment).Sum(Function(p) p.Amount)
     End Function
 
-    ''' <summary>The accounts that only adjustments posted to in the period, with what they posted.</summary>
+    ' The accounts that only adjustments posted to in the period.
     Public Function GetAccountsWithAdjustmentsOnlySummary(criteria As TransactionCriteria) As List(Of RevenueAccountAdjustmentReportItem)
         Dim names = _Read(Function(c) c.Accounts.ToDictionary(Function(a) a.AccountId, Function(a) a.Name))
         Return _GetPostings(criteria).GroupBy(Function(p) p.AccountId).Where(Function(g) g.All(Function(p) p.IsAdjustment)).
@@ -436,7 +391,6 @@ Partial Public Class ReceiptProcessor
         Return GetAdjustmentReceipt(receiptId)
     End Function
 
-    ''' <summary>Voids the adjustment receipt and its transactions, and notes why beside the event log.</summary>
     Public Sub VoidAdjustmentAndRelatedTransactions(args As VoidAdjustmentArgs)
         Using context = CreateContext()
             Dim receipt = context.Receipts.Include(Function(r) r.Transactions).Single(Function(r) r.ReceiptId = args.ReceiptId)
@@ -489,7 +443,6 @@ Partial Public Class ReceiptProcessor
         End Using
     End Function
 
-    ''' <summary>Saves the row unless validation found something, and returns what it found.</summary>
     Private Function _Save(Of T As Class)(row As T, isNew As Boolean, items As List(Of ValidationItem)) As List(Of ValidationItem)
         If items?.Count > 0 Then Return items
         Using context = CreateContext()
@@ -505,7 +458,7 @@ Partial Public Class ReceiptProcessor
         Return items
     End Function
 
-    ''' <summary>Deletes the row (after deleteChildren), or, while it is in use, makes it inactive and says so.</summary>
+    ' Deletes the row (after deleteChildren), or, while it is in use, makes it inactive and says so.
     Private Function _DeleteOrMakeInactive(Of T As Class)(id As Integer, inUse As Func(Of DocuProContext, Boolean), makeInactive As Action(Of T), why As String,
                                                          deleteChildren As Action(Of DocuProContext)) As DeleteModelThatCanBeMadeInactiveResult
         Using context = CreateContext()
@@ -530,14 +483,16 @@ Partial Public Class ReceiptProcessor
         Return context.Database.SqlQueryRaw(Of Long)("SELECT nextval('receipt_number_seq') AS ""Value""").Single().ToString(CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Sub _DeleteItemRows(context As DocuProContext, itemIds As List(Of Integer))
+    ' Deletes what the receipt holds but the items kept.
+    Private Shared Sub _DeleteContents(context As DocuProContext, receiptId As Integer, keptItemIds As List(Of Integer))
+        Dim itemIds = context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptId).Select(Function(i) i.ReceiptItemId)
         context.ReceiptInputs.Where(Function(i) itemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
         context.ReceiptItemFees.Where(Function(f) itemIds.Contains(f.ReceiptItemId)).ExecuteDelete()
-        context.ReceiptItemReturnTos.Where(Function(r) itemIds.Contains(r.ReceiptItemId)).ExecuteDelete()
-        context.ReceiptItems.Where(Function(i) itemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
+        context.ReceiptItemReturnTos.Where(Function(r) itemIds.Contains(r.ReceiptItemId) AndAlso Not keptItemIds.Contains(r.ReceiptItemId)).ExecuteDelete()
+        context.ReceiptItems.Where(Function(i) i.ReceiptId = receiptId AndAlso Not keptItemIds.Contains(i.ReceiptItemId)).ExecuteDelete()
+        context.ReceiptTransactions.Where(Function(t) t.ReceiptId = receiptId).ExecuteDelete()
     End Sub
 
-    ''' <summary>Revenue postings that are not void, in the criteria's period and of its user.</summary>
     Private Function _GetPostings(criteria As TransactionCriteria) As List(Of (AccountId As Integer, Amount As Decimal, IsAdjustment As Boolean))
         Dim startDate As DateTime = If(criteria.StartDate, DateTime.MinValue), endDate As DateTime = If(criteria.EndDate, DateTime.MaxValue)
         Dim anyUser As Boolean = Not criteria.UserId.HasValue, userId As Integer = criteria.UserId.GetValueOrDefault()
@@ -555,32 +510,23 @@ Partial Public Class ReceiptProcessor
         Return If(message Is Nothing, New List(Of ValidationItem), New List(Of ValidationItem) From {New ValidationItem("Name", message)})
     End Function
 
-    Private Function _ValidateFeeItem(feeItem As FeeItem, checkStructure As Boolean) As List(Of ValidationItem)
-        Dim items As New List(Of ValidationItem)
-        If String.IsNullOrWhiteSpace(feeItem.Description) Then items.Add(New ValidationItem("Description", "The description is required."))
-        If checkStructure AndAlso Not _Read(Function(c) c.FeeStructures.Any(Function(f) f.FeeStructureId = feeItem.FeeStructureId)) Then
-            items.Add(New ValidationItem("FeeStructureId", "The fee structure does not exist."))
-        End If
+    Private Function _ValidateFeeItem(feeItem As FeeItem) As List(Of ValidationItem)
         Dim knownCodes = GetFeeInputs().Select(Function(f) f.Code).ToList()
         Dim unknown = _FormulaCodes(feeItem.Formula).Except(knownCodes).ToList()
-        If unknown.Count > 0 Then
-            items.Add(New ValidationItem("Formula", $"The formula uses unknown fee input codes: {String.Join(", ", unknown)}."))
-        Else
-            Try
-                If String.IsNullOrWhiteSpace(feeItem.Formula) Then Throw New SyntaxErrorException()
-                _EvaluateFormula(feeItem.Formula, knownCodes.ToDictionary(Function(c) c, Function(c) "1"))
-            Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
-                items.Add(New ValidationItem("Formula", "The formula is missing or cannot be worked out."))
-            End Try
-        End If
-        Return items
+        Dim message As String = $"The formula uses unknown fee input codes: {String.Join(", ", unknown)}."
+        Try
+            If unknown.Count = 0 Then _EvaluateFormula(feeItem.Formula, knownCodes.ToDictionary(Function(c) c, Function(c) "1")) : message = Nothing
+        Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+            message = "The formula cannot be worked out."
+        End Try
+        Return If(message Is Nothing, New List(Of ValidationItem), New List(Of ValidationItem) From {New ValidationItem("Formula", message)})
     End Function
 
     Private Shared Function _FormulaCodes(formula As String) As List(Of String)
         Return _codeToken.Matches(If(formula, String.Empty)).Select(Function(m) m.Value.ToUpperInvariant()).Distinct().ToList()
     End Function
 
-    ''' <summary>Works out a formula with each code replaced by its input value (0 when none is given).</summary>
+    ' Each code stands for its input value (0 when none is given).
     Private Shared Function _EvaluateFormula(formula As String, values As Dictionary(Of String, String)) As Decimal
         If String.IsNullOrWhiteSpace(formula) Then Return 0
         Dim expression As String = _codeToken.Replace(formula, Function(m) Val(values.GetValueOrDefault(m.Value.ToUpperInvariant())).ToString(CultureInfo.InvariantCulture))

@@ -1,7 +1,6 @@
 Namespace Entities
     Public Class EventLogReceiptDetailsEntity
         Public Property EventLogReceiptDetailId As Integer
-        Public Property EventLogId As Integer?
         Public Property ReceiptId As Integer
         Public Property Details As String
         Public Property UserId As Integer

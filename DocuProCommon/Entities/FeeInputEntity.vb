@@ -4,6 +4,5 @@ Namespace Entities
         Public Property Code As String
         Public Property Name As String
         Public Property CustomFieldId As Integer?
-        Public Property CustomFieldName As String
     End Class
 End Namespace

@@ -34,8 +34,6 @@ Partial Public Class DocuProContext
         modelBuilder.Entity(Of ReceiptInputEntity)().HasKey(Function(x) x.ReceiptInputId)
         modelBuilder.Entity(Of ReceiptTransactionEntity)().HasKey(Function(x) x.ReceiptTransactionId)
         modelBuilder.Entity(Of EventLogReceiptDetailsEntity)().HasKey(Function(x) x.EventLogReceiptDetailId)
-        modelBuilder.Entity(Of FeeStructure)().HasMany(Function(x) x.FeeItems).WithOne().HasForeignKey(Function(x) x.FeeStructureId)
-        modelBuilder.Entity(Of CustomFieldGroup)().HasMany(Function(x) x.Fields).WithOne().HasForeignKey(Function(x) x.CustomFieldGroupId)
         modelBuilder.Entity(Of ReceiptItemReturnToEntity)().HasKey(Function(x) x.ReceiptItemReturnToId)
     End Sub
 End Class

@@ -1,6 +1,4 @@
--- Receipts and fees: receipts with their items, the fee inputs entered, the fees charged and the
--- transactions (payments into cash drawers, postings to revenue accounts); the fee setup, payment
--- types, cash drawers, adjustment types, custom field groups and where receipt items go back to.
+-- Receipts and fees, payment types, cash drawers, adjustment types and custom fields.
 CREATE TABLE IF NOT EXISTS receipts (receipt_id serial PRIMARY KEY);
 ALTER TABLE receipts ADD COLUMN IF NOT EXISTS receipt_number text, ADD COLUMN IF NOT EXISTS receipt_type integer NOT NULL DEFAULT 1,
     ADD COLUMN IF NOT EXISTS receipt_date timestamp, ADD COLUMN IF NOT EXISTS user_id integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS workstation text,
@@ -27,7 +25,6 @@ ALTER TABLE return_methods ADD COLUMN IF NOT EXISTS source_id integer, ADD COLUM
 CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS is_custom_receipt boolean NOT NULL DEFAULT false,
     ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
--- Instruments read custom field groups too.
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS custom_fields (custom_field_id serial PRIMARY KEY);
@@ -43,17 +40,16 @@ CREATE TABLE payment_types (payment_type_id serial PRIMARY KEY, name text NOT NU
     is_reference_required boolean NOT NULL DEFAULT false, is_refund boolean NOT NULL DEFAULT false, is_active boolean NOT NULL DEFAULT true);
 CREATE TABLE cash_drawers (cash_drawer_id serial PRIMARY KEY, name text NOT NULL, is_active boolean NOT NULL DEFAULT true);
 CREATE TABLE receipt_adjustment_types (receipt_adjustment_type_id serial PRIMARY KEY, name text NOT NULL, account_id integer,
-    payment_type_id integer REFERENCES payment_types, is_active boolean NOT NULL DEFAULT true);
+    payment_type_id integer, is_active boolean NOT NULL DEFAULT true);
 CREATE TABLE receipt_transactions (receipt_transaction_id serial PRIMARY KEY, receipt_id integer NOT NULL, transaction_type integer NOT NULL,
-    payment_type_id integer REFERENCES payment_types, cash_drawer_id integer REFERENCES cash_drawers, account_id integer, fee_item_id integer, poa_id integer,
+    payment_type_id integer, cash_drawer_id integer, account_id integer, fee_item_id integer, poa_id integer,
     amount numeric(12,2) NOT NULL, reference text, transaction_date timestamp NOT NULL, user_id integer NOT NULL, is_void boolean NOT NULL DEFAULT false);
-CREATE INDEX receipt_transactions_receipt ON receipt_transactions (receipt_id);
-CREATE TABLE event_log_receipt_details (event_log_receipt_detail_id serial PRIMARY KEY, event_log_id integer, receipt_id integer NOT NULL, details text,
+CREATE TABLE event_log_receipt_details (event_log_receipt_detail_id serial PRIMARY KEY, receipt_id integer NOT NULL, details text,
     user_id integer NOT NULL, event_date_time timestamp NOT NULL);
 CREATE TABLE receipt_item_return_tos (receipt_item_return_to_id serial PRIMARY KEY, receipt_item_id integer NOT NULL UNIQUE, return_method_id integer,
     name text, address text);
 
--- Reference data: the cash payment type, and the pages input that fee formulas name as P.
+-- The cash payment type, and the pages input that fee formulas name as P.
 INSERT INTO payment_types (name, is_cash) VALUES ('Cash', true);
 INSERT INTO payment_types (name, is_reference_required) VALUES ('Check', true);
 INSERT INTO fee_inputs (code, name) SELECT 'P', 'Pages' WHERE NOT EXISTS (SELECT 1 FROM fee_inputs WHERE code = 'P');
