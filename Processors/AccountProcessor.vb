@@ -2,9 +2,7 @@ Imports DocuProCommon.Criteria
 Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO.Lookups
 
-''' <summary>
-''' The accounts that receipt amounts post to.
-''' </summary>
+''' <summary>The accounts that receipt amounts post to.</summary>
 Partial Public Class AccountProcessor
     Inherits ProcessorBase
 
@@ -18,7 +16,6 @@ Partial Public Class AccountProcessor
     End Sub
 #End Region
 #Region " Accounts "
-    ''' <summary>Accounts of the type asked for (all when the filter is All), active ones unless inactive ones are asked for too.</summary>
     Public Function GetAccountsForSelection(criteria As AccountCriteria) As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Dim accountType As RevenueAccountTypes = criteria.RevenueAccountTypeFilter

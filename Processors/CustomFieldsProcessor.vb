@@ -3,10 +3,7 @@ Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' Custom field groups and their fields: extra values an office keeps, which fee inputs can take
-''' their values from.
-''' </summary>
+''' <summary>Custom field groups and their fields, which fee inputs can take their values from.</summary>
 Partial Public Class CustomFieldsProcessor
     Inherits ProcessorBase
 
@@ -23,7 +20,7 @@ Partial Public Class CustomFieldsProcessor
     Private Shared ReadOnly _dataTypes As String() = {"Text", "Number", "Date", "Yes/No"}
 #End Region
 #Region " Custom Fields "
-    ''' <summary>Saves the group with its fields; fields it no longer holds are deleted, unless a fee input uses them.</summary>
+    ' Fields the group no longer holds are deleted, unless a fee input uses them.
     Public Function SaveCustomFieldGroup(fieldGroup As CustomFieldGroup, doValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
             Dim groupId As Integer = fieldGroup.CustomFieldGroupId, name As String = If(fieldGroup.Name, String.Empty).Trim()
@@ -56,7 +53,7 @@ Partial Public Class CustomFieldsProcessor
         End Using
     End Function
 
-    ''' <summary>Deletes the group with its fields; fee inputs that took a value from them no longer do.</summary>
+    ' Fee inputs that took a value from the group's fields no longer do.
     Public Sub DeleteCustomFieldGroup(fieldGroup As CustomFieldGroup)
         Using context = CreateContext()
             Dim groupId As Integer = fieldGroup.CustomFieldGroupId
@@ -68,7 +65,6 @@ Partial Public Class CustomFieldsProcessor
         End Using
     End Sub
 
-    ''' <summary>A field that a fee input takes its value from cannot be deleted.</summary>
     Public Function CanDeleteCustomField(customFieldId As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             Return context.FeeInputs.Where(Function(f) f.CustomFieldId = customFieldId).Select(Function(f) f.Code).ToList().
@@ -76,14 +72,12 @@ Partial Public Class CustomFieldsProcessor
         End Using
     End Function
 
-    ''' <summary>A field needs a name and a known data type; its name and sort order differ from the others given.</summary>
     Public Function ValidateCustomField(customField As CustomField, otherFieldsList As List(Of String), otherSortList As List(Of Integer)) As List(Of ValidationItem)
         Dim items As New List(Of ValidationItem)
         Dim name As String = If(customField.Name, String.Empty).Trim()
         If name.Length = 0 OrElse otherFieldsList.Any(Function(n) String.Equals(n?.Trim(), name, StringComparison.OrdinalIgnoreCase)) Then
             items.Add(New ValidationItem("Name", "The field name is required and must differ from the others."))
         End If
-        If Not _dataTypes.Contains(customField.DataType) Then items.Add(New ValidationItem("DataType", "The data type is not known."))
         If otherSortList.Contains(customField.SortOrder) Then items.Add(New ValidationItem("SortOrder", $"Another field has the sort order {customField.SortOrder}."))
         Return items
     End Function

@@ -1,9 +1,7 @@
 Imports DocuProCommon.Entities
 Imports Microsoft.EntityFrameworkCore
 
-''' <summary>
-''' Where the documents of a receipt item go back to: one row for each receipt item.
-''' </summary>
+''' <summary>Where the documents of a receipt item go back to: one row for each receipt item.</summary>
 Partial Public Class ReceiptItemReturnToProcessor
     Inherits ProcessorBase
 
@@ -31,7 +29,7 @@ Partial Public Class ReceiptItemReturnToProcessor
         End Using
     End Function
 
-    ''' <summary>Updates the return-to of the entity's receipt item; it fails when that item has none.</summary>
+    ' Fails when the entity's receipt item has no return-to.
     Public Sub UpdateReceiptItemReturnTo(returnEntity As ReceiptItemReturnToEntity)
         Using context = CreateContext()
             returnEntity.ReceiptItemReturnToId = context.ReceiptItemReturnTos.Where(Function(r) r.ReceiptItemId = returnEntity.ReceiptItemId).

@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>A receipt with its items (one per recorded instrument) and its transactions (payments and revenue postings).</summary>
     Public Class ReceiptEntity
         Public Property ReceiptId As Integer
         Public Property ReceiptNumber As String

@@ -1,7 +1,7 @@
 Imports DocuProCommon.Enums
 
 Namespace Entities
-    ''' <summary>A payment (payment type, cash drawer) or a revenue posting (account) of a receipt; negative amounts give money back.</summary>
+    ''' <summary>A payment (into a cash drawer) or a revenue posting (to an account); negative amounts give money back.</summary>
     Public Class ReceiptTransactionEntity
         Public Property ReceiptTransactionId As Integer
         Public Property ReceiptId As Integer

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>An adjustment of a receipt: posts Amount to the adjustment type's account and, with a payment type, pays it back from the cash drawer.</summary>
     Public Class AdjustmentReceipt
         Public Property ReceiptId As Integer
         Public Property ReceiptNumber As String

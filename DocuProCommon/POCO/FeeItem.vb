@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>One fee of a fee structure: its formula uses numbers and fee input codes (one letter each), and its amount posts to the account.</summary>
     Public Class FeeItem
         Public Property FeeItemId As Integer
         Public Property FeeStructureId As Integer

@@ -1,5 +1,5 @@
 Namespace POCO
-    ''' <summary>What one fee item charged on a receipt item, as the receipt shows it.</summary>
+    ''' <summary>What one fee item charged on a receipt item.</summary>
     Public Class FeeItemAsReceiptItem
         Public Property ReceiptItemFeeId As Integer
         Public Property ReceiptItemId As Integer

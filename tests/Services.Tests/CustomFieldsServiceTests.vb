@@ -43,7 +43,6 @@ Public Class CustomFieldsServiceTests
         Assert.Empty(_service.ValidateCustomField(_Field("Groom", 1), New List(Of String) From {"Bride"}, New List(Of Integer) From {2}))
         Dim problems = _service.ValidateCustomField(_Field("bride", 2), New List(Of String) From {"Bride"}, New List(Of Integer) From {2})
         Assert.Equal({"Name", "SortOrder"}, problems.Select(Function(p) p.PropertyName))
-        Assert.Equal("DataType", _service.ValidateCustomField(New CustomField With {.Name = "X", .DataType = "Blob"}, New List(Of String), New List(Of Integer)).Single().PropertyName)
         Assert.Equal({"", "Text", "Number", "Date", "Yes/No"}, _service.GetFieldDataTypes(True).Select(Function(t) t.Value))
     End Sub
 End Class

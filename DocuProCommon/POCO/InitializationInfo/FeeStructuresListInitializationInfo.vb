@@ -1,5 +1,3 @@
-Imports DocuProCommon.POCO
-
 Namespace POCO.InitializationInfo
     Public Class FeeStructuresListInitializationInfo
         Public Property FeeInputInputInitializationInfo As EditFeeInputInitializationInfo

@@ -1,4 +1,3 @@
-Imports DocuProCommon.Enums
 Imports DocuProCommon.POCO.Lookups
 
 Namespace POCO.InitializationInfo

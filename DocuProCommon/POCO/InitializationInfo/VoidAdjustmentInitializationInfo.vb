@@ -1,5 +1,3 @@
-Imports DocuProCommon.POCO
-
 Namespace POCO.InitializationInfo
     Public Class VoidAdjustmentInitializationInfo
         Public Property VoidReceipt As AdjustmentReceipt
