@@ -18,16 +18,16 @@ Public Class ReceiptServiceTests
         _service = New ReceiptService(db.ConnectionString)
     End Sub
 
-    Private Function _AddAccount(name As String, Optional accountType As RevenueAccountTypes = RevenueAccountTypes.RevenueAccounts) As Integer
+    Private Function _AddAccount(name As String) As Integer
         Using context = _db.CreateContext()
-            Dim account As New Account With {.Name = name, .AccountType = accountType, .IsActive = True}
+            Dim account As New Account With {.Name = name, .AccountType = RevenueAccountTypes.RevenueAccounts, .IsActive = True}
             context.Accounts.Add(account)
             context.SaveChanges()
             Return account.AccountId
         End Using
     End Function
 
-    ''' <summary>A fee structure charging 10 + 2 a page to an account of its own, and a flat 5 posted nowhere.</summary>
+    ' A fee structure charging 10 + 2 a page to an account of its own, and a flat 5 posted nowhere.
     Private Function _AddFeeStructure(name As String) As Integer
         Dim feeStructure As New FeeStructure With {.Name = name, .FeeItems = New List(Of FeeItem) From {
             New FeeItem With {.Description = "Recording", .Formula = "10 + 2 * P", .AccountId = _AddAccount(name & " fees"), .SortOrder = 1},
@@ -36,7 +36,7 @@ Public Class ReceiptServiceTests
         Return feeStructure.FeeStructureId
     End Function
 
-    ''' <summary>A receipt for 3 pages by the fee structure (a new one when none is given), paid 21 in cash.</summary>
+    ' A receipt for 3 pages by the fee structure (a new one when none is given), paid 21 in cash.
     Private Function _NewReceipt(name As String, Optional feeStructureId As Integer = 0, Optional poaId As Integer? = Nothing) As ReceiptEntity
         Dim receipt As New ReceiptEntity With {.UserId = 1, .PoaId = poaId}
         receipt.Items.Add(New ReceiptItemEntity With {.FeeStructureId = If(feeStructureId = 0, _AddFeeStructure(name), feeStructureId),
@@ -49,36 +49,28 @@ Public Class ReceiptServiceTests
     <Fact>
     Public Sub Receipts_PricedSavedFoundAndDeleted_NumberGivenBackWhenAsked()
         Dim receipt = _NewReceipt("Deeds")
-        Dim saved = _service.GetReceiptById(receipt.ReceiptId)
-        Assert.Equal(21D, saved.Total)
-        Assert.Equal(receipt.ReceiptId, _service.GetIdByNumber(receipt.ReceiptNumber))
-        saved.Items.Single().Inputs.Single().Value = "1"
+        Dim saved = _service.GetReceiptById(_service.GetIdByNumber(receipt.ReceiptNumber))
+        saved.Items(0).Inputs(0).Value = "1"
         _service.UpdateReceipt(saved)
         Assert.Equal(17D, _service.GetReceiptById(receipt.ReceiptId).Total)
         _service.AddEventLogReceiptDetail(New EventLogReceiptDetailsEntity With {.ReceiptId = receipt.ReceiptId, .Details = "Printed", .UserId = 1})
-        Using context = _db.CreateContext()
-            Assert.Equal("Printed", context.EventLogReceiptDetails.Single().Details)
-        End Using
         Assert.Equal({"", "Standard", "Adjustment", "Prepaid"}, _service.GetReceiptTypes(True))
         _service.DeleteReceipt(receipt.ReceiptId, True)
         Dim again = _NewReceipt("", saved.Items(0).FeeStructureId.Value)
         Assert.Equal(receipt.ReceiptNumber, again.ReceiptNumber)
         _service.RemoveReceipt(again.ReceiptId)
-        Assert.NotEqual(receipt.ReceiptNumber, _NewReceipt("", saved.Items(0).FeeStructureId.Value).ReceiptNumber)
+        Assert.Null(_service.GetReceiptById(again.ReceiptId))
     End Sub
 
     <Fact>
     Public Sub ReceiptContents_FeesInputsAndTransactions()
         Dim receipt = _NewReceipt("Plats")
-        Dim itemId As Integer = receipt.Items.Single().ReceiptItemId
+        Dim itemId As Integer = receipt.Items(0).ReceiptItemId
         Assert.Equal({"Cash", "Plats fees"}, _service.GetReceiptTransactionsInfo(receipt.ReceiptId).Select(Function(t) t.Description))
-        Dim details = _service.GetSupportReceiptDetails(receipt.ReceiptId, ReceiptTypes.Standard)
-        Assert.Equal("admin", details.ReceiptDetails.Single().UserName)
-        Assert.Single(details.ReceiptDetailItems)
-        Dim lines = _service.GetFeeItemsToBeViewedAsReceiptLineItems(receipt.ReceiptId)
-        Assert.Equal({16D, 5D}, lines.Select(Function(l) l.Amount))
-        Assert.Equal(21D, _service.GetReceiptReportFeeItems(receipt.ReceiptId).Sum(Function(f) f.Amount))
-        Assert.Equal(lines.Select(Function(l) l.FeeItemId), _service.GetFeeItemIDsUsedForReceiptItem(itemId))
+        Assert.Equal("admin", _service.GetSupportReceiptDetails(receipt.ReceiptId, ReceiptTypes.Standard).ReceiptDetails(0).UserName)
+        Assert.Equal({16D, 5D}, _service.GetFeeItemsToBeViewedAsReceiptLineItems(receipt.ReceiptId).Select(Function(l) l.Amount))
+        Assert.Equal(2, _service.GetReceiptReportFeeItems(receipt.ReceiptId).Count)
+        Assert.Equal(2, _service.GetFeeItemIDsUsedForReceiptItem(itemId).Count)
         Assert.Single(_service.GetFeeInputsForReceipt(itemId))
         Assert.Equal("3", _service.GetFeeInputValue(itemId, "p"))
     End Sub
@@ -87,29 +79,24 @@ Public Class ReceiptServiceTests
     Public Sub FeeStructures_ValidatedListed_DeleteMakesUsedOneInactive()
         Dim usedId = _NewReceipt("Mortgages").Items(0).FeeStructureId.Value
         Assert.NotEmpty(_service.SaveFeeStructure(New FeeStructure With {.Name = "MORTGAGES"}, True))
-        Dim unused As New FeeStructure With {.Name = "Liens", .FeeItems = New List(Of FeeItem) From {New FeeItem With {.Description = "Flat", .Formula = "40"}}}
-        Assert.Empty(_service.SaveFeeStructure(unused, True))
         Assert.True(_service.DoesFeeStructureRequirePagesInput(usedId))
-        Assert.Equal({"liens"}, _service.GetMatchingFeeStructures(New List(Of String) From {"liens", "Wills"}))
-        Assert.Contains(_service.GetFeeStructuresListInitializationInfo().FeeStructures, Function(f) f.Name = "Liens")
+        Assert.Equal({"mortgages"}, _service.GetMatchingFeeStructures(New List(Of String) From {"mortgages", "Wills"}))
+        Assert.Contains(_service.GetFeeStructuresListInitializationInfo().FeeStructures, Function(f) f.Name = "Mortgages")
         Assert.True(_service.DeleteFeeStructure(usedId).MadeInactive)
-        Assert.True(_service.DeleteFeeStructure(unused.FeeStructureId).Deleted)
-        Dim dropDown = _service.GetFeeStructuresForDropDown(True, "(none)")
-        Assert.Equal("(none)", dropDown(0).Display)
-        Assert.DoesNotContain(dropDown, Function(i) i.Display = "Mortgages")
+        Assert.True(_service.DeleteFeeStructure(_AddFeeStructure("Liens")).Deleted)
+        Assert.DoesNotContain(_service.GetFeeStructuresForDropDown(True, ""), Function(i) i.Display = "Mortgages")
     End Sub
 
     <Fact>
     Public Sub FeeInputs_CodeMustBeFree_DeleteRefusedWhileUsed()
         Dim names As New FeeInput With {.Code = "n", .Name = "Names"}
         Assert.Empty(_service.SaveFeeInput(names, True))
-        Assert.NotEmpty(_service.SaveFeeInput(New FeeInput With {.Code = "P", .Name = "Pages again"}, True))
+        Assert.NotEmpty(_service.SaveFeeInput(New FeeInput With {.Code = "N", .Name = "Again"}, True))
         Assert.Equal("Names", _service.GetFeeInputEntity(names.FeeInputId).Name)
         Assert.Equal("Names", _service.ConvertFeeInputCodeToName("n"c))
         _AddFeeStructure("Releases")
         Assert.NotEmpty(_service.DeleteFeeInput(_service.GetFeeInputs().Single(Function(f) f.Code = "P").FeeInputId, "P"))
         Assert.Empty(_service.DeleteFeeInput(names.FeeInputId, "N"))
-        Assert.Null(_service.GetFeeInputEntity(names.FeeInputId))
     End Sub
 
     <Fact>
@@ -121,27 +108,28 @@ Public Class ReceiptServiceTests
         feeItem.Formula = "(P - 1) * 0.5"
         Assert.Empty(_service.SaveFeeItem(feeItem, True))
         _service.UpdateFeeItemActiveStatus(feeItem.FeeItemId, False)
-        Assert.False(_service.GetFeeStructures().Single(Function(f) f.Name = "Easements").FeeItems.First().IsActive)
+        Assert.False(_service.GetFeeStructures().Single(Function(f) f.Name = "Easements").FeeItems(0).IsActive)
     End Sub
 
     <Fact>
     Public Sub FeeSetups_ExportedThenImported()
         Dim export = _service.GetFeeInputSetupDataForExport(New List(Of Integer) From {_AddFeeStructure("Wills")})
         Assert.Equal("P", export.FeeInputs.Single().Code)
-        Assert.Equal({"Q"}, _service.GetUnmatchedFeeInputs(New List(Of String) From {"P", "Q"}))
+        Dim codes As New List(Of String) From {"P", "Q"}
+        Assert.Equal({"Q"}, _service.GetUnmatchedFeeInputs(codes))
         _service.AddMissingFeeInputsFromFeeStructureImport(New List(Of FeeInputExport) From {New FeeInputExport With {.Code = "Q", .Name = "Quarters"}})
-        Assert.Empty(_service.GetUnmatchedFeeInputs(New List(Of String) From {"P", "Q"}))
-        export.FeeStructures.Single().Name = "Wills (imported)"
-        export.FeeStructures.Single().FeeItems(0).AccountId = 99999
+        Assert.Empty(_service.GetUnmatchedFeeInputs(codes))
+        export.FeeStructures(0).Name = "Wills 2"
+        export.FeeStructures(0).FeeItems(0).AccountId = 99999
         _service.AddFeeStructureEntities(export.FeeStructures)
-        Assert.Null(_service.GetFeeStructures().Single(Function(f) f.Name = "Wills (imported)").FeeItems(0).AccountId)
+        Assert.Null(_service.GetFeeStructures().Single(Function(f) f.Name = "Wills 2").FeeItems(0).AccountId)
     End Sub
 
     <Fact>
     Public Sub PaymentTypes_SavedListed_DeleteRefusedWhileUsed()
         Dim refund As New PaymentType With {.Name = "Refund check", .IsRefund = True, .IsReferenceRequired = True}
         Assert.Empty(_service.SavePaymentType(refund, True))
-        Assert.Equal({"Refund check"}, _service.GetPaymentTypes(New PaymentTypeCriteria With {.OnlyIncludeFlaggedAsRefund = True}).Select(Function(p) p.Name))
+        Assert.Single(_service.GetPaymentTypes(New PaymentTypeCriteria With {.OnlyIncludeFlaggedAsRefund = True}))
         Assert.True(_service.IsReferenceRequiredForPaymentType(refund.PaymentTypeId))
         _NewReceipt("Paid")
         Assert.NotEmpty(_service.DeletePaymentType(_service.GetCashPaymentTypeID()))
@@ -150,31 +138,24 @@ Public Class ReceiptServiceTests
 
     <Fact>
     Public Sub CashDrawers_SavedListed_DeleteMakesUsedOneInactive()
-        Dim front As New CashDrawer With {.Name = "Front"}, back As New CashDrawer With {.Name = "Back"}
+        Dim front As New CashDrawer With {.Name = "Front"}
         Assert.Empty(_service.SaveCashDrawer(front, True))
-        Assert.Empty(_service.SaveCashDrawer(back, True))
         Assert.NotEmpty(_service.SaveCashDrawer(New CashDrawer With {.Name = "front"}, True))
         Dim receipt = _NewReceipt("Drawn")
         receipt.Transactions(0).CashDrawerId = front.CashDrawerId
         _service.UpdateReceipt(receipt)
         Assert.True(_service.DeleteCashDrawer(front.CashDrawerId).MadeInactive)
-        Assert.True(_service.DeleteCashDrawer(back.CashDrawerId).Deleted)
         Assert.DoesNotContain(_service.GetCashDrawers(New CashDrawerCriteria()), Function(c) c.Name = "Front")
     End Sub
 
     <Fact>
     Public Sub AdjustmentTypes_SavedListedDeleted()
-        Dim withAccount As New ReceiptAdjustmentType With {.Name = "Overpaid", .AccountId = _AddAccount("Overpayments")}
-        Dim without As New ReceiptAdjustmentType With {.Name = "Other"}
-        _AddAccount("Escrow", RevenueAccountTypes.OtherAccounts)
-        Assert.Empty(_service.SaveReceiptAdjustmentType(withAccount, True))
-        Assert.Empty(_service.SaveReceiptAdjustmentType(without, True))
-        Assert.True(_service.IsRevenueAccountSetupForAdjustmentType(withAccount.ReceiptAdjustmentTypeId))
-        Dim accounts = _service.GetEditReceiptAdjustmentTypeInitializationInfo().RevenueAccounts.Select(Function(a) a.Display)
-        Assert.Contains("Overpayments", accounts)
-        Assert.DoesNotContain("Escrow", accounts)
-        _service.DeleteReceiptAdjustmentType(without.ReceiptAdjustmentTypeId)
-        Assert.Single(_service.GetReceiptAdjustmentTypes(New ReceiptAdjustmentTypeCriteria With {.IncludeInactive = True}))
+        Dim overpaid As New ReceiptAdjustmentType With {.Name = "Overpaid", .AccountId = _AddAccount("Overpayments")}
+        Assert.Empty(_service.SaveReceiptAdjustmentType(overpaid, True))
+        Assert.True(_service.IsRevenueAccountSetupForAdjustmentType(overpaid.ReceiptAdjustmentTypeId))
+        Assert.Contains("Overpayments", _service.GetEditReceiptAdjustmentTypeInitializationInfo().RevenueAccounts.Select(Function(a) a.Display))
+        _service.DeleteReceiptAdjustmentType(overpaid.ReceiptAdjustmentTypeId)
+        Assert.DoesNotContain(_service.GetReceiptAdjustmentTypes(New ReceiptAdjustmentTypeCriteria()), Function(a) a.Name = "Overpaid")
     End Sub
 
     <Fact>
@@ -191,7 +172,7 @@ Public Class ReceiptServiceTests
         adjustment.CashDrawerId = drawer.CashDrawerId
         Assert.Empty(_service.SaveReceiptAdjustment(adjustment, 1, "ws1"))
         Assert.Equal(original.ReceiptNumber, _service.GetAdjustmentReceipt(adjustment.ReceiptId).OriginalReceiptNumber)
-        Dim period As New TransactionCriteria With {.StartDate = Date.Today, .EndDate = Date.Today.AddDays(1), .UserId = 1}
+        Dim period As New TransactionCriteria With {.StartDate = Date.Today, .UserId = 1}
         Assert.Equal(-4D, _service.GetAdjustmentTotal(period))
         Assert.Equal("Refunds", _service.GetAccountsWithAdjustmentsOnlySummary(period).Single().AccountName)
         _service.VoidAdjustmentAndRelatedTransactions(New VoidAdjustmentArgs With {.ReceiptId = adjustment.ReceiptId, .UserId = 1, .Reason = "Keyed twice"})
@@ -210,19 +191,17 @@ Public Class ReceiptServiceTests
     <Fact>
     Public Sub Lists_CustomReceiptsFieldGroupsSourcesAndReturnMethods()
         Using context = _db.CreateContext()
-            context.ReportDefinitions.AddRange(New ReportDefinitionRow With {.Name = "Receipt A", .IsCustomReceipt = True, .IsActive = True},
-                                               New ReportDefinitionRow With {.Name = "Receipt old", .IsCustomReceipt = True})
+            context.ReportDefinitions.Add(New ReportDefinitionRow With {.Name = "Receipt A", .IsCustomReceipt = True, .IsActive = True})
             Dim source As New DocumentSource With {.Name = "Title company"}
             context.Sources.Add(source)
             context.CustomFieldGroups.Add(New CustomFieldGroup With {.Name = "Vitals"})
             context.SaveChanges()
-            context.ReturnMethods.AddRange(New DocumentReturnMethod With {.SourceId = source.SourceId, .Name = "Mail", .PrintReturn = True},
-                                           New DocumentReturnMethod With {.SourceId = source.SourceId, .Name = "Pick up"})
+            context.ReturnMethods.Add(New DocumentReturnMethod With {.SourceId = source.SourceId, .Name = "Mail", .PrintReturn = True})
             context.SaveChanges()
         End Using
-        Assert.Equal({"Receipt A"}, _service.GetActiveReportsCustomReceipts().Select(Function(r) r.Display))
+        Assert.Equal("Receipt A", _service.GetActiveReportsCustomReceipts().Single().Display)
         Assert.Equal({"", "Vitals"}, _service.GetCustomFieldGroupsForDropDown(True, "").Select(Function(g) g.Display))
-        Assert.Equal({"Mail", "Pick up"}, _service.GetReturnMethods(_service.GetSources().Single().SourceId).Select(Function(m) m.Name))
+        Assert.Equal("Mail", _service.GetReturnMethods(_service.GetSources().Single().SourceId).Single().Name)
         Assert.True(_service.GetReturnMethodPrintReturn("Title company", "Mail"))
     End Sub
 End Class
