@@ -191,7 +191,7 @@ Partial Public Class ReceiptProcessor
         Dim code As String = If(feeInput.Code, String.Empty).Trim().ToUpperInvariant(), feeInputId As Integer = feeInput.FeeInputId
         feeInput.Code = code
         Dim isBad As Boolean = doValidation AndAlso (Not Regex.IsMatch(code, "^[A-Z]$") OrElse _Read(Function(c) c.FeeInputs.Any(Function(f) f.Code = code AndAlso f.FeeInputId <> feeInputId)))
-        Return _Save(feeInput, feeInputId = 0, If(isBad, New List(Of ValidationItem) From {New ValidationItem("Code", "The code must be one letter that no other fee input has.")}, Nothing))
+        Return _Save(feeInput, feeInputId = 0, _Problem("Code", If(isBad, "The code must be one letter that no other fee input has.", Nothing)))
     End Function
 
     Public Function GetFeeInputs() As List(Of FeeInput)
@@ -205,9 +205,7 @@ Partial Public Class ReceiptProcessor
 
     Public Function DeleteFeeInput(feeInputId As Integer, feeInputCode As String) As List(Of ValidationItem)
         Dim code As String = feeInputCode.Trim().ToUpperInvariant()
-        If _Read(Function(c) c.FeeItems.Select(Function(f) f.Formula).ToList()).Any(Function(f) _FormulaCodes(f).Contains(code)) Then
-            Return New List(Of ValidationItem) From {New ValidationItem("Code", $"The fee input {code} is used by a fee item.")}
-        End If
+        If _Read(Function(c) c.FeeItems.Select(Function(f) f.Formula).ToList()).Any(Function(f) _FormulaCodes(f).Contains(code)) Then Return _Problem("Code", $"The fee input {code} is used by a fee item.")
         _Read(Function(c) c.FeeInputs.Where(Function(f) f.FeeInputId = feeInputId).ExecuteDelete())
         Return New List(Of ValidationItem)
     End Function
@@ -240,7 +238,7 @@ Partial Public Class ReceiptProcessor
 
     Public Function GetFeeStructuresForExport(feeStructureIds As List(Of Integer)) As List(Of FeeStructureEntity)
         Return GetFeeStructures().Where(Function(f) feeStructureIds.Contains(f.FeeStructureId)).Select(Function(f) New FeeStructureEntity With {
-            .FeeStructureId = f.FeeStructureId, .Name = f.Name, .Description = f.Description, .IsActive = f.IsActive, .FeeItems = f.FeeItems}).ToList()
+            .FeeStructureId = f.FeeStructureId, .Name = f.Name, .IsActive = f.IsActive, .FeeItems = f.FeeItems}).ToList()
     End Function
 
     Public Function GetUnmatchedFeeInputs(feeInputCodesToCheck As List(Of String)) As List(Of String)
@@ -259,7 +257,7 @@ Partial Public Class ReceiptProcessor
     Public Sub AddFeeStructureEntities(feeStructureEntities As List(Of FeeStructureEntity))
         Dim accountIds = _Read(Function(c) c.Accounts.Select(Function(a) CType(a.AccountId, Integer?)).ToList())
         For Each imported In feeStructureEntities
-            _Save(New FeeStructure With {.Name = imported.Name, .Description = imported.Description, .IsActive = imported.IsActive,
+            _Save(New FeeStructure With {.Name = imported.Name, .IsActive = imported.IsActive,
                 .FeeItems = imported.FeeItems.Select(Function(i) New FeeItem With {.Description = i.Description, .Formula = i.Formula, .SortOrder = i.SortOrder,
                     .IsActive = i.IsActive, .AccountId = If(accountIds.Contains(i.AccountId), i.AccountId, Nothing)}).ToList()}, True, Nothing)
         Next
@@ -283,7 +281,7 @@ Partial Public Class ReceiptProcessor
     Public Function DeletePaymentType(paymentTypeID As Integer) As List(Of ValidationItem)
         Using context = CreateContext()
             If context.ReceiptTransactions.Any(Function(t) t.PaymentTypeId = paymentTypeID) OrElse context.ReceiptAdjustmentTypes.Any(Function(a) a.PaymentTypeId = paymentTypeID) Then
-                Return New List(Of ValidationItem) From {New ValidationItem("PaymentTypeId", "The payment type is in use and cannot be deleted.")}
+                Return _Problem("PaymentTypeId", "The payment type is in use and cannot be deleted.")
             End If
             context.PaymentTypes.Where(Function(p) p.PaymentTypeId = paymentTypeID).ExecuteDelete()
             Return New List(Of ValidationItem)
@@ -463,10 +461,8 @@ Partial Public Class ReceiptProcessor
                                                          deleteChildren As Action(Of DocuProContext)) As DeleteModelThatCanBeMadeInactiveResult
         Using context = CreateContext()
             Dim row As T = context.Find(Of T)(id)
-            Dim result As New DeleteModelThatCanBeMadeInactiveResult With {.MadeInactive = row IsNot Nothing AndAlso inUse(context)}
-            If row Is Nothing Then
-                result.Message = "It does not exist."
-            ElseIf result.MadeInactive Then
+            Dim result As New DeleteModelThatCanBeMadeInactiveResult With {.MadeInactive = inUse(context)}
+            If result.MadeInactive Then
                 makeInactive(row)
                 result.Message = $"The {why}, so it was made inactive instead."
             Else
@@ -507,7 +503,7 @@ Partial Public Class ReceiptProcessor
         Dim lowerName As String = If(name, String.Empty).Trim().ToLowerInvariant()
         Dim message As String = If(lowerName.Length = 0, "The name is required.",
             If(_Read(Function(c) otherNames(c).Any(Function(n) n.ToLower() = lowerName)), $"The name {name.Trim()} is taken.", Nothing))
-        Return If(message Is Nothing, New List(Of ValidationItem), New List(Of ValidationItem) From {New ValidationItem("Name", message)})
+        Return _Problem("Name", message)
     End Function
 
     Private Function _ValidateFeeItem(feeItem As FeeItem) As List(Of ValidationItem)
@@ -519,7 +515,11 @@ Partial Public Class ReceiptProcessor
         Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
             message = "The formula cannot be worked out."
         End Try
-        Return If(message Is Nothing, New List(Of ValidationItem), New List(Of ValidationItem) From {New ValidationItem("Formula", message)})
+        Return _Problem("Formula", message)
+    End Function
+
+    Private Shared Function _Problem(propertyName As String, message As String) As List(Of ValidationItem)
+        Return If(message Is Nothing, New List(Of ValidationItem), New List(Of ValidationItem) From {New ValidationItem(propertyName, message)})
     End Function
 
     Private Shared Function _FormulaCodes(formula As String) As List(Of String)

@@ -4,7 +4,6 @@ Namespace Entities
     Public Class FeeStructureEntity
         Public Property FeeStructureId As Integer
         Public Property Name As String
-        Public Property Description As String
         Public Property IsActive As Boolean
         Public Property FeeItems As New List(Of FeeItem)
     End Class

@@ -1,5 +1,4 @@
 Namespace POCO
-    ''' <summary>What one fee item charged on a receipt item.</summary>
     Public Class FeeItemAsReceiptItem
         Public Property ReceiptItemFeeId As Integer
         Public Property ReceiptItemId As Integer

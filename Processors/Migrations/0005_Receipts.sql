@@ -9,7 +9,7 @@ CREATE TABLE IF NOT EXISTS receipt_items (receipt_item_id serial PRIMARY KEY);
 ALTER TABLE receipt_items ADD COLUMN IF NOT EXISTS receipt_id integer, ADD COLUMN IF NOT EXISTS document_id integer, ADD COLUMN IF NOT EXISTS instrument_id integer,
     ADD COLUMN IF NOT EXISTS fee_structure_id integer, ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS amount numeric(12,2) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS fee_structures (fee_structure_id serial PRIMARY KEY);
-ALTER TABLE fee_structures ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
+ALTER TABLE fee_structures ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
 CREATE TABLE IF NOT EXISTS fee_items (fee_item_id serial PRIMARY KEY);
 ALTER TABLE fee_items ADD COLUMN IF NOT EXISTS fee_structure_id integer, ADD COLUMN IF NOT EXISTS description text, ADD COLUMN IF NOT EXISTS formula text,
     ADD COLUMN IF NOT EXISTS account_id integer, ADD COLUMN IF NOT EXISTS sort_order integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
@@ -51,5 +51,4 @@ CREATE TABLE receipt_item_return_tos (receipt_item_return_to_id serial PRIMARY K
 
 -- The cash payment type, and the pages input that fee formulas name as P.
 INSERT INTO payment_types (name, is_cash) VALUES ('Cash', true);
-INSERT INTO payment_types (name, is_reference_required) VALUES ('Check', true);
 INSERT INTO fee_inputs (code, name) SELECT 'P', 'Pages' WHERE NOT EXISTS (SELECT 1 FROM fee_inputs WHERE code = 'P');

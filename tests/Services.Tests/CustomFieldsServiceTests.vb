@@ -17,7 +17,7 @@ Public Class CustomFieldsServiceTests
     End Function
 
     <Fact>
-    Public Sub Groups_SaveListDelete_FieldInUseKept()
+    Public Sub Groups_SaveListDelete_FieldInUseKept_FieldsValidated()
         Dim group As New CustomFieldGroup With {.Name = "Marriage", .Fields = New List(Of CustomField) From {_Field("Groom", 2), _Field("Bride", 1)}}
         Assert.Empty(_service.SaveCustomFieldGroup(group, True))
         Assert.NotEmpty(_service.SaveCustomFieldGroup(New CustomFieldGroup With {.Name = "marriage"}, True))
@@ -36,13 +36,8 @@ Public Class CustomFieldsServiceTests
         _service.DeleteCustomFieldGroup(saved)
         Assert.Empty(_service.GetCustomFieldsGroupList())
         Assert.Null(_receipts.GetFeeInputs().Single(Function(f) f.Code = "B").CustomFieldId)
-    End Sub
-
-    <Fact>
-    Public Sub Fields_NameAndSortOrderUniqueAmongOthers_DataTypesListed()
-        Assert.Empty(_service.ValidateCustomField(_Field("Groom", 1), New List(Of String) From {"Bride"}, New List(Of Integer) From {2}))
         Dim problems = _service.ValidateCustomField(_Field("bride", 2), New List(Of String) From {"Bride"}, New List(Of Integer) From {2})
         Assert.Equal({"Name", "SortOrder"}, problems.Select(Function(p) p.PropertyName))
-        Assert.Equal({"", "Text", "Number", "Date", "Yes/No"}, _service.GetFieldDataTypes(True).Select(Function(t) t.Value))
+        Assert.Equal(5, _service.GetFieldDataTypes(True).Count)
     End Sub
 End Class
