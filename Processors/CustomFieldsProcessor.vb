@@ -31,10 +31,8 @@ Partial Public Class CustomFieldsProcessor
                 If name.Length = 0 OrElse context.CustomFieldGroups.Any(Function(g) g.CustomFieldGroupId <> groupId AndAlso g.Name.ToLower() = name.ToLower()) Then
                     items.Add(New ValidationItem("Name", "The name is required and must differ from the other groups'."))
                 End If
-                For Each field In fieldGroup.Fields
-                    Dim others = fieldGroup.Fields.Where(Function(f) f IsNot field)
-                    items.AddRange(ValidateCustomField(field, others.Select(Function(f) f.Name).ToList(), others.Select(Function(f) f.SortOrder).ToList()))
-                Next
+                Dim others = Function(field As CustomField) fieldGroup.Fields.Where(Function(f) f IsNot field)
+                items.AddRange(fieldGroup.Fields.SelectMany(Function(field) ValidateCustomField(field, others(field).Select(Function(f) f.Name).ToList(), others(field).Select(Function(f) f.SortOrder).ToList())))
                 items.AddRange(droppedIds.SelectMany(Function(id) CanDeleteCustomField(id)))
                 If items.Count > 0 Then Return items
             End If

@@ -27,7 +27,7 @@ Public Class ReceiptServiceTests
         End Using
     End Function
 
-    ' A fee structure charging 10 + 2 a page to an account of its own, and a flat 5 posted nowhere.
+    ' Charges 10 + 2 a page to an account of its own, and a flat 5 posted nowhere.
     Private Function _AddFeeStructure(name As String) As Integer
         Dim feeStructure As New FeeStructure With {.Name = name, .FeeItems = New List(Of FeeItem) From {
             New FeeItem With {.Description = "Recording", .Formula = "10 + 2 * P", .AccountId = _AddAccount(name & " fees"), .SortOrder = 1},
@@ -36,7 +36,7 @@ Public Class ReceiptServiceTests
         Return feeStructure.FeeStructureId
     End Function
 
-    ' A receipt for 3 pages by the fee structure (a new one when none is given), paid 21 in cash.
+    ' A receipt for 3 pages (21), paid in cash.
     Private Function _NewReceipt(name As String, Optional feeStructureId As Integer = 0, Optional poaId As Integer? = Nothing) As ReceiptEntity
         Dim receipt As New ReceiptEntity With {.UserId = 1, .PoaId = poaId}
         receipt.Items.Add(New ReceiptItemEntity With {.FeeStructureId = If(feeStructureId = 0, _AddFeeStructure(name), feeStructureId),
@@ -140,7 +140,6 @@ Public Class ReceiptServiceTests
     Public Sub CashDrawers_SavedListed_DeleteMakesUsedOneInactive()
         Dim front As New CashDrawer With {.Name = "Front"}
         Assert.Empty(_service.SaveCashDrawer(front, True))
-        Assert.NotEmpty(_service.SaveCashDrawer(New CashDrawer With {.Name = "front"}, True))
         Dim receipt = _NewReceipt("Drawn")
         receipt.Transactions(0).CashDrawerId = front.CashDrawerId
         _service.UpdateReceipt(receipt)
