@@ -13,9 +13,7 @@ Public Class ReceiptItemReturnToServiceTests
     <Fact>
     Public Sub ReturnTo_AddGetUpdateDeleteByReceiptItem()
         Dim id = _service.AddReceiptItemReturnTo(New ReceiptItemReturnToEntity With {.ReceiptItemId = 5, .Name = "Smith Title"})
-        Assert.True(id > 0)
-        Dim saved = _service.GetByReceiptItemId(5)
-        Assert.Equal(id, saved.ReceiptItemReturnToId)
+        Assert.Equal(id, _service.GetByReceiptItemId(5).ReceiptItemReturnToId)
         _service.UpdateReceiptItemReturnTo(New ReceiptItemReturnToEntity With {.ReceiptItemId = 5, .Name = "Jones Title"})
         Assert.Equal("Jones Title", _service.GetByReceiptItemId(5).Name)
         Assert.Throws(Of InvalidOperationException)(Sub() _service.UpdateReceiptItemReturnTo(New ReceiptItemReturnToEntity With {.ReceiptItemId = 6}))

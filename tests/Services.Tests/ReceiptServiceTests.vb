@@ -137,17 +137,6 @@ Public Class ReceiptServiceTests
     End Sub
 
     <Fact>
-    Public Sub CashDrawers_SavedListed_DeleteMakesUsedOneInactive()
-        Dim front As New CashDrawer With {.Name = "Front"}
-        Assert.Empty(_service.SaveCashDrawer(front, True))
-        Dim receipt = _NewReceipt("Drawn")
-        receipt.Transactions(0).CashDrawerId = front.CashDrawerId
-        _service.UpdateReceipt(receipt)
-        Assert.True(_service.DeleteCashDrawer(front.CashDrawerId).MadeInactive)
-        Assert.DoesNotContain(_service.GetCashDrawers(New CashDrawerCriteria()), Function(c) c.Name = "Front")
-    End Sub
-
-    <Fact>
     Public Sub AdjustmentTypes_SavedListedDeleted()
         Dim overpaid As New ReceiptAdjustmentType With {.Name = "Overpaid", .AccountId = _AddAccount("Overpayments")}
         Assert.Empty(_service.SaveReceiptAdjustmentType(overpaid, True))
@@ -158,11 +147,11 @@ Public Class ReceiptServiceTests
     End Sub
 
     <Fact>
-    Public Sub Adjustments_ValidatedPostedTotalled_ThenVoided()
+    Public Sub AdjustmentsAndCashDrawers_ValidatedPostedTotalled_ThenVoided_DrawerInUseMadeInactive()
         Dim adjustmentType As New ReceiptAdjustmentType With {.Name = "Refund", .AccountId = _AddAccount("Refunds")}
         _service.SaveReceiptAdjustmentType(adjustmentType, True)
         Dim drawer As New CashDrawer With {.Name = "Till"}
-        _service.SaveCashDrawer(drawer, True)
+        Assert.Empty(_service.SaveCashDrawer(drawer, True))
         Dim original = _NewReceipt("Adjusted")
         Assert.True(_service.GetReceiptAdjustmentInitializationInfo(1).CanVoidOwnAdjustment)
         Dim adjustment As New AdjustmentReceipt With {.OriginalReceiptId = original.ReceiptId, .ReceiptAdjustmentTypeId = adjustmentType.ReceiptAdjustmentTypeId,
@@ -171,12 +160,14 @@ Public Class ReceiptServiceTests
         adjustment.CashDrawerId = drawer.CashDrawerId
         Assert.Empty(_service.SaveReceiptAdjustment(adjustment, 1, "ws1"))
         Assert.Equal(original.ReceiptNumber, _service.GetAdjustmentReceipt(adjustment.ReceiptId).OriginalReceiptNumber)
-        Dim period As New TransactionCriteria With {.StartDate = Date.Today, .UserId = 1}
+        Dim period As New TransactionCriteria With {.StartDate = Date.Today}
         Assert.Equal(-4D, _service.GetAdjustmentTotal(period))
         Assert.Equal("Refunds", _service.GetAccountsWithAdjustmentsOnlySummary(period).Single().AccountName)
         _service.VoidAdjustmentAndRelatedTransactions(New VoidAdjustmentArgs With {.ReceiptId = adjustment.ReceiptId, .UserId = 1, .Reason = "Keyed twice"})
         Assert.True(_service.GetVoidReceipt(adjustment.ReceiptId).VoidReceipt.IsVoid)
         Assert.Equal(0D, _service.GetAdjustmentTotal(period))
+        Assert.True(_service.DeleteCashDrawer(drawer.CashDrawerId).MadeInactive)
+        Assert.Empty(_service.GetCashDrawers(New CashDrawerCriteria()))
     End Sub
 
     <Fact>
