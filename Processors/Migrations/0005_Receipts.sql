@@ -18,18 +18,12 @@ ALTER TABLE fee_inputs ADD COLUMN IF NOT EXISTS code text, ADD COLUMN IF NOT EXI
 CREATE TABLE IF NOT EXISTS accounts (account_id serial PRIMARY KEY);
 ALTER TABLE accounts ADD COLUMN IF NOT EXISTS name text,
     ADD COLUMN IF NOT EXISTS account_type integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
-CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
-ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS return_methods (return_method_id serial PRIMARY KEY);
-ALTER TABLE return_methods ADD COLUMN IF NOT EXISTS source_id integer, ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS print_return boolean NOT NULL DEFAULT false;
-CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
-ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS is_custom_receipt boolean NOT NULL DEFAULT false,
-    ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
+-- sources, return_methods (0004) and report_definitions (0003) are there already.
+ALTER TABLE return_methods ADD COLUMN IF NOT EXISTS print_return boolean NOT NULL DEFAULT false;
+ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS is_custom_receipt boolean NOT NULL DEFAULT false, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
-CREATE TABLE IF NOT EXISTS custom_fields (custom_field_id serial PRIMARY KEY);
-ALTER TABLE custom_fields ADD COLUMN IF NOT EXISTS custom_field_group_id integer, ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS data_type text,
-    ADD COLUMN IF NOT EXISTS sort_order integer NOT NULL DEFAULT 0;
+CREATE TABLE custom_fields (custom_field_id serial PRIMARY KEY, custom_field_group_id integer, name text, data_type text, sort_order integer NOT NULL DEFAULT 0);
 
 -- Receipt numbers come from this sequence; a deleted receipt may give its number back.
 CREATE SEQUENCE receipt_number_seq;
