@@ -97,9 +97,7 @@ Partial Public Class ReceiptProcessor
     End Sub
 
     Public Function GetReceiptTypes(includeBlankEntryFirst As Boolean) As List(Of String)
-        Dim types = [Enum].GetNames(GetType(ReceiptTypes)).ToList()
-        If includeBlankEntryFirst Then types.Insert(0, String.Empty)
-        Return types
+        Return If(includeBlankEntryFirst, {String.Empty}, {}).Concat([Enum].GetNames(GetType(ReceiptTypes))).ToList()
     End Function
 
     Public Sub AddEventLogReceiptDetail(receiptEvent As EventLogReceiptDetailsEntity)
@@ -224,10 +222,7 @@ Partial Public Class ReceiptProcessor
     End Function
 
     Public Sub UpdateFeeItemActiveStatus(feeItemId As Integer, isActive As Boolean)
-        Using context = CreateContext()
-            context.FeeItems.Single(Function(f) f.FeeItemId = feeItemId).IsActive = isActive
-            context.SaveChanges()
-        End Using
+        _Read(Function(c) c.FeeItems.Where(Function(f) f.FeeItemId = feeItemId).ExecuteUpdate(Sub(s) s.SetProperty(Function(f) f.IsActive, isActive)))
     End Sub
 #End Region
 #Region " Fee Setup Export And Import "
@@ -323,7 +318,7 @@ Partial Public Class ReceiptProcessor
     End Function
 
     Public Function GetReceiptAdjustmentTypes(criteria As ReceiptAdjustmentTypeCriteria) As List(Of ReceiptAdjustmentType)
-        Dim includeInactive As Boolean = criteria IsNot Nothing AndAlso criteria.IncludeInactive
+        Dim includeInactive As Boolean = If(criteria?.IncludeInactive, False)
         Return _Read(Function(c) c.ReceiptAdjustmentTypes.AsNoTracking().Where(Function(a) includeInactive OrElse a.IsActive).OrderBy(Function(a) a.Name).ToList())
     End Function
 
