@@ -45,9 +45,7 @@ Partial Public Class CustomFieldsProcessor
 
     Public Function GetCustomFieldsGroupList() As List(Of CustomFieldGroup)
         Using context = CreateContext()
-            Dim groups = context.CustomFieldGroups.AsNoTracking().Include(Function(g) g.Fields).OrderBy(Function(g) g.Name).ToList()
-            groups.ForEach(Sub(g) g.Fields = g.Fields.OrderBy(Function(f) f.SortOrder).ToList())
-            Return groups
+            Return context.CustomFieldGroups.AsNoTracking().Include(Function(g) g.Fields.OrderBy(Function(f) f.SortOrder)).OrderBy(Function(g) g.Name).ToList()
         End Using
     End Function
 
@@ -56,8 +54,7 @@ Partial Public Class CustomFieldsProcessor
         Using context = CreateContext()
             Dim groupId As Integer = fieldGroup.CustomFieldGroupId
             Dim fields = context.CustomFields.Where(Function(f) f.CustomFieldGroupId = groupId)
-            context.FeeInputs.Where(Function(f) fields.Any(Function(x) x.CustomFieldId = f.CustomFieldId)).ToList().ForEach(Sub(f) f.CustomFieldId = Nothing)
-            context.SaveChanges()
+            context.FeeInputs.Where(Function(f) fields.Any(Function(x) x.CustomFieldId = f.CustomFieldId)).ExecuteUpdate(Sub(u) u.SetProperty(Function(f) f.CustomFieldId, CType(Nothing, Integer?)))
             fields.ExecuteDelete()
             context.CustomFieldGroups.Where(Function(g) g.CustomFieldGroupId = groupId).ExecuteDelete()
         End Using
