@@ -18,8 +18,9 @@ ALTER TABLE fee_inputs ADD COLUMN IF NOT EXISTS code text, ADD COLUMN IF NOT EXI
 CREATE TABLE IF NOT EXISTS accounts (account_id serial PRIMARY KEY);
 ALTER TABLE accounts ADD COLUMN IF NOT EXISTS name text,
     ADD COLUMN IF NOT EXISTS account_type integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
--- sources, return_methods (0004) and report_definitions (0003) are there already.
+-- sources and return_methods (0004) are there already.
 ALTER TABLE return_methods ADD COLUMN IF NOT EXISTS print_return boolean NOT NULL DEFAULT false;
+CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
 ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS is_custom_receipt boolean NOT NULL DEFAULT false, ADD COLUMN IF NOT EXISTS is_active boolean NOT NULL DEFAULT true;
 CREATE TABLE IF NOT EXISTS custom_field_groups (custom_field_group_id serial PRIMARY KEY);
 ALTER TABLE custom_field_groups ADD COLUMN IF NOT EXISTS name text;
