@@ -166,6 +166,7 @@ Public Class ERecordingService
 				If Not String.IsNullOrWhiteSpace(g4tifFile) Then
 					Dim g4FileInfo As New FileInfo(g4tifFile)
 					Dim archivedPackagesFolder = Path.Combine(args.ArchiveFolder, packageDirectory.Name)
+					Directory.CreateDirectory(archivedPackagesFolder)
 					Dim archivedFilePath = Path.Combine(archivedPackagesFolder, g4FileInfo.Name)
 					' On a name clash the counter goes before the extension of the current
 					' candidate path. For example, with "a.tif" taken the next try is "a_1.tif",

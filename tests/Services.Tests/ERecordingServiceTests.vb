@@ -80,8 +80,6 @@ Public Class ERecordingServiceTests
     Public Sub G2G_PackageConvertedSubmittedAnsweredAndArchived()
         Dim package = Path.Combine(_dir, "in", "pkgA"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
         Directory.CreateDirectory(package)
-        ' The service moves the G4 images into this folder without making it.
-        Directory.CreateDirectory(Path.Combine(archive, "pkgA"))
         Using image = Tiff.Open(Path.Combine(package, "page1.tif"), "w")
             For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
                 image.SetField(tag, 8)
