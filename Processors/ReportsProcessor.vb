@@ -68,47 +68,40 @@ ORDER BY upper(p.last_name), upper(p.first_name), d.record_date")}
     ''' <summary>The receipt with its items; Nothing when there is none.</summary>
     Public Function GetReceiptReportData(receiptId As Integer) As ReceiptDesignerDataItem
         Dim receipt = _Query(Of ReceiptDesignerDataItem)($"
-SELECT r.receipt_id, r.receipt_number, r.receipt_date, c.name AS customer_name, coalesce(u.full_name, u.user_name) AS user_name, 0::numeric AS total
+SELECT r.receipt_id, r.receipt_number, r.receipt_date, c.name AS customer_name, coalesce(u.full_name, u.user_name) AS user_name, r.total
 FROM receipts r LEFT JOIN customers c USING (customer_id) LEFT JOIN users u USING (user_id) WHERE r.receipt_id = {receiptId}").SingleOrDefault()
-        If receipt Is Nothing Then Return Nothing
-        receipt.Items = _Query(Of ReceiptDesignerLineItem)($"
-SELECT ri.description, d.document_number, coalesce(ri.amount, 0) AS amount
-FROM receipt_items ri LEFT JOIN documents d USING (document_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id")
-        receipt.Total = receipt.Items.Sum(Function(i) i.Amount)
+        If receipt IsNot Nothing Then receipt.Items = _Query(Of ReceiptDesignerLineItem)($"
+SELECT ri.description, d.document_number, ri.amount FROM receipt_items ri LEFT JOIN documents d USING (document_id) WHERE ri.receipt_id = {receiptId} ORDER BY ri.receipt_item_id")
         Return receipt
     End Function
 
     Public Function GetReceiptReportDataByReceiptNumber(receiptNumber As String) As ReceiptDesignerDataItem
-        Dim found = _Query(Of Integer)($"SELECT receipt_id AS value FROM receipts WHERE receipt_number = {receiptNumber}")
-        Return If(found.Count = 0, Nothing, GetReceiptReportData(found(0)))
+        Return GetReceiptReportData(New ReceiptProcessor(ConnectionString).GetIdByNumber(receiptNumber))
     End Function
 
     Public Function GetReceiptAdjustmentReportItems(criteria As AdjustmentReportCriteria) As List(Of AdjustmentReportItem)
-        Dim range = _Range(criteria.StartDate, criteria.EndDate), userId = criteria.UserId
-        Return _Query(Of AdjustmentReportItem)($"
-SELECT a.adjustment_transaction_id, r.receipt_number, acc.name AS account_name, a.amount, a.adjustment_date, a.affects_cash, a.reason
-FROM adjustments a LEFT JOIN receipts r USING (receipt_id) LEFT JOIN accounts acc USING (account_id)
-WHERE a.adjustment_date >= {range.Start} AND a.adjustment_date < {range.Until}
- AND ({userId}::integer IS NULL OR a.user_id = {userId}) ORDER BY a.adjustment_date, a.adjustment_id")
+        Return _Adjustments(_Range(criteria.StartDate, criteria.EndDate), criteria.UserId, Nothing)
     End Function
 
+    ''' <summary>By account, the adjustments of those transaction ids (all, or those that did or did not move cash).</summary>
     Public Function GetReceiptAdjustmentSummaryItems(adjustmentTransactionIds As List(Of String), affectsCash As Boolean?) As List(Of AdjustmentSummaryItem)
-        Dim ids As String() = adjustmentTransactionIds.ToArray()
-        Return _Query(Of AdjustmentSummaryItem)($"
-SELECT acc.name AS account_name, sum(a.amount) AS amount, count(*)::int AS adjustment_count FROM adjustments a LEFT JOIN accounts acc USING (account_id)
-WHERE a.adjustment_transaction_id = ANY({ids}) AND a.affects_cash = coalesce({affectsCash}::boolean, a.affects_cash) GROUP BY acc.name ORDER BY 1")
+        Return _Adjustments(_Range(Nothing, Nothing), Nothing, adjustmentTransactionIds.ToArray()).Where(Function(a) affectsCash Is Nothing OrElse a.AffectsCash = affectsCash.Value).
+            GroupBy(Function(a) a.AccountName).OrderBy(Function(g) g.Key).
+            Select(Function(g) New AdjustmentSummaryItem With {.AccountName = g.Key, .Amount = g.Sum(Function(a) a.Amount), .AdjustmentCount = g.Count()}).ToList()
     End Function
 
+    ''' <summary>What each revenue account took in the range (postings not void), with the pages and instruments of the documents whose fees went to it.</summary>
     Public Function GetRevenueSummaryReportData(criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As List(Of RevenueSummaryReportItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim pages As Boolean = criteria.ShowNumberOfPages, instruments As Boolean = criteria.ShowNumberOfInstruments
+        Dim revenue As Integer = ReceiptTransactionTypes.Revenue, revenueAccount As Integer = RevenueAccountTypes.RevenueAccounts
         Return _Query(Of RevenueSummaryReportItem)($"
-WITH items AS (SELECT ri.account_id, ri.amount, ri.document_id FROM receipt_items ri JOIN receipts r USING (receipt_id) WHERE r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}),
- docs AS (SELECT DISTINCT account_id, document_id FROM items)
-SELECT a.account_id, a.name AS account_name, (SELECT sum(amount) FROM items WHERE account_id = a.account_id) AS amount,
+WITH posts AS (SELECT account_id, amount, receipt_id FROM receipt_transactions WHERE transaction_type = {revenue} AND NOT is_void AND transaction_date >= {range.Start} AND transaction_date < {range.Until}),
+ docs AS (SELECT DISTINCT fi.account_id, ri.document_id FROM receipt_item_fees f JOIN receipt_items ri USING (receipt_item_id) JOIN fee_items fi USING (fee_item_id) WHERE ri.receipt_id IN (SELECT receipt_id FROM posts))
+SELECT a.account_id, a.name AS account_name, p.amount,
  CASE WHEN {pages} THEN (SELECT coalesce(sum(d.number_of_pages), 0)::int FROM docs JOIN documents d USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_pages,
  CASE WHEN {instruments} THEN (SELECT count(*)::int FROM docs JOIN document_instruments USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_instruments
-FROM accounts a WHERE a.is_revenue AND a.account_id IN (SELECT account_id FROM items) ORDER BY a.name")
+FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p JOIN accounts a USING (account_id) WHERE a.account_type = {revenueAccount} ORDER BY a.name")
     End Function
 #End Region
 #Region " Report Definitions "
@@ -206,6 +199,22 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_
     End Function
 #End Region
 #Region " Private Methods "
+    ''' <summary>
+    ''' An adjustment is a receipt of its own: each of its revenue postings that is not void is one item,
+    ''' for the receipt it adjusts; it moved cash when that receipt also took a payment.
+    ''' </summary>
+    Private Function _Adjustments(range As (Start As Date, Until As Date), userId As Integer?, transactionIds As String()) As List(Of AdjustmentReportItem)
+        Dim revenue As Integer = ReceiptTransactionTypes.Revenue, payment As Integer = ReceiptTransactionTypes.Payment, adjustment As Integer = ReceiptTypes.Adjustment
+        Return _Query(Of AdjustmentReportItem)($"
+SELECT t.receipt_transaction_id::text AS adjustment_transaction_id, o.receipt_number, a.name AS account_name, t.amount, r.receipt_date AS adjustment_date, k.name AS reason,
+ EXISTS (SELECT 1 FROM receipt_transactions p WHERE p.receipt_id = r.receipt_id AND p.transaction_type = {payment} AND NOT p.is_void) AS affects_cash
+FROM receipt_transactions t JOIN receipts r USING (receipt_id) JOIN receipts o ON o.receipt_id = r.original_receipt_id LEFT JOIN accounts a ON a.account_id = t.account_id
+ LEFT JOIN receipt_adjustment_types k ON k.receipt_adjustment_type_id = r.receipt_adjustment_type_id
+WHERE t.transaction_type = {revenue} AND NOT t.is_void AND r.receipt_type = {adjustment} AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}
+ AND ({userId}::integer IS NULL OR r.user_id = {userId}) AND ({transactionIds}::text[] IS NULL OR t.receipt_transaction_id::text = ANY({transactionIds}::text[]))
+ORDER BY r.receipt_date, t.receipt_transaction_id")
+    End Function
+
     Private Function _Query(Of T)(sql As FormattableString) As List(Of T)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of T)(sql).ToList()

@@ -1,6 +1,8 @@
 Imports System.Configuration
 Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
+Imports DocuProCommon.POCO
 Imports DocuProCommon.Reports.Criteria
 Imports DocuProCommon.Reports.POCO
 Imports DocuProCommon.ReportCriteriaForms.InitializationInfo
@@ -33,11 +35,11 @@ INSERT INTO parties (document_id, party_type, last_name, first_name, middle_name
  (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (1, 1, 'Smith', 'Jane', NULL, false, NULL), (2, 1, 'Doe', 'Jane', NULL, true, NULL);
 INSERT INTO legals (document_id, sort_order, auto_index_item_id) VALUES (1, 1, 77), (1, 2, NULL), (2, 1, NULL);
 INSERT INTO related_documents (document_id, related_id) VALUES (2, 1);
-INSERT INTO accounts (name, is_revenue) VALUES ('Recording', true), ('Deed Tax', true), ('Escrow', false);
-INSERT INTO receipts (receipt_number, receipt_date, user_id, customer_id) VALUES ('26-1', '2026-03-02 10:05', 1, 1);
-INSERT INTO receipt_items (receipt_id, document_id, account_id, amount) VALUES (1, 1, 1, 30), (1, 1, 2, 100), (1, 2, 1, 20), (1, NULL, 3, 5);
-INSERT INTO adjustments (adjustment_transaction_id, account_id, amount, adjustment_date, affects_cash, reason) VALUES
- ('T1', 1, -10, '2026-03-05', true, 'Over'), ('T1', 2, -5, '2026-03-05', false, 'Tax'), ('T2', 1, 2, '2026-04-01', true, 'Short');
+INSERT INTO accounts (name, account_type) VALUES ('Recording', 1), ('Deed Tax', 1), ('Escrow', 2);
+INSERT INTO fee_structures (name) VALUES ('Deed'), ('Mortgage'), ('Escrow');
+INSERT INTO fee_items (fee_structure_id, formula, account_id) VALUES (1, '10 * P', 1), (1, '100', 2), (2, '10 * P', 1), (3, '5', 3);
+INSERT INTO cash_drawers (name) VALUES ('Main');
+INSERT INTO receipt_adjustment_types (name, account_id) VALUES ('Over', 1), ('Tax', 2), ('Short', 1);
 INSERT INTO report_definitions (name, report_type, layout_data, parent_report_definition_id) VALUES
  ('Standard', 1, '<l/>', NULL), ('Page 2', 1, '<sub/>', 1), ('Notice', 2, '<r/>', NULL), ('Annual', 1, '<a/>', NULL);
 INSERT INTO business_registrations (business_name, document_id) VALUES ('Elm Bakery', 3), ('Acorn Cafe', NULL);
@@ -45,6 +47,17 @@ INSERT INTO concealed_pistol_licenses (license_number, last_name) VALUES ('C-1',
 INSERT INTO birth_death_records (record_type, document_number, last_name, first_name, event_date, marital_status_type_id) VALUES
  (2, 'D-1', 'Brown', 'Tom', '2026-02-01', 3), (1, 'B-1', 'Green', 'Amy', '2026-02-10', NULL);
 INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Clerk', true);")
+            ' Receipt 26-1 pays 130 for R-1 (3 pages), 20 for R-2 (2 pages) and 5 into escrow for R-1; then three adjustments, the Tax one without cash.
+            Dim receipts As New ReceiptService(db.ConnectionString)
+            Dim receipt As New ReceiptEntity With {.ReceiptNumber = "26-1", .ReceiptDate = #3/2/2026 10:05#, .UserId = 1, .CustomerId = 1}
+            For Each i In {(1, 1, "3"), (2, 2, "2"), (1, 3, "0")}
+                receipt.Items.Add(New ReceiptItemEntity With {.DocumentId = i.Item1, .FeeStructureId = i.Item2, .Inputs = {New ReceiptInputEntity With {.FeeInputCode = "P", .Value = i.Item3}}.ToList()})
+            Next
+            receipts.UpdateReceipt(receipt)
+            For Each a In {(1, -10D, #3/5/2026#), (2, -5D, #3/5/2026#), (3, 2D, #4/1/2026#)}
+                receipts.SaveReceiptAdjustment(New AdjustmentReceipt With {.OriginalReceiptId = receipt.ReceiptId, .ReceiptAdjustmentTypeId = a.Item1, .Amount = a.Item2,
+                    .ReceiptDate = a.Item3, .PaymentTypeId = If(a.Item1 = 2, Nothing, CType(1, Integer?)), .CashDrawerId = 1}, 1, "")
+            Next
         End Using
     End Sub
 
@@ -61,7 +74,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Dim criteria As New FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem) With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#,
             .ShowAccountBreakdown = True, .ShowAddresses = True, .OnlyPrimary = True, .ShowLegals = True, .ShowRelatedDocuments = True}
         Dim data = _service.GetFeeAndReceptionReportData(criteria)
-        Assert.Equal("R-1 Deed, Mortgage 130.00|R-2 Mortgage 20.00", _J(data.Documents, Function(d) $"{d.DocumentNumber} {d.Instruments} {d.Fees}"))
+        Assert.Equal("R-1 Deed, Mortgage 135.00|R-2 Mortgage 20.00", _J(data.Documents, Function(d) $"{d.DocumentNumber} {d.Instruments} {d.Fees}"))
         Assert.Equal("1 Deed Tax 100.00|1 Recording 30.00|2 Recording 20.00", _J(data.RevenueAccountsBreakdown, Function(b) $"{b.DocumentId} {b.AccountName} {b.Amount}"))
         Assert.Equal("John A Smith 1 Main St|Jane Doe ", _J(data.PrimaryGrantors, Function(p) $"{p.Name} {p.Address}"))
         Assert.Equal(3, data.Legals.Count)
@@ -86,14 +99,17 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
     <Fact>
     Public Sub ReceiptReport_ByIdAndNumber()
         Dim receipt = _service.GetReceiptReportData(1)
-        Assert.Equal("26-1 Acme Administrator 155.00 4", $"{receipt.ReceiptNumber} {receipt.CustomerName} {receipt.UserName} {receipt.Total} {receipt.Items.Count}")
+        Assert.Equal("26-1 Acme Administrator 155.00 3", $"{receipt.ReceiptNumber} {receipt.CustomerName} {receipt.UserName} {receipt.Total} {receipt.Items.Count}")
         Assert.Equal(1, _service.GetReceiptReportDataByReceiptNumber("26-1").ReceiptId)
     End Sub
 
     <Fact>
     Public Sub Adjustments_ItemsAndSummaries()
-        Assert.Equal("Over|Tax", _J(_service.GetReceiptAdjustmentReportItems(New AdjustmentReportCriteria With {.EndDate = #3/31/2026#}), Function(i) i.Reason))
-        Assert.Equal("Deed Tax -5.00 1|Recording -8.00 2", _J(_service.GetReceiptAdjustmentSummaryItems({"T1", "T2"}.ToList(), Nothing), Function(s) $"{s.AccountName} {s.Amount} {s.AdjustmentCount}"))
+        Dim march = _service.GetReceiptAdjustmentReportItems(New AdjustmentReportCriteria With {.EndDate = #3/31/2026#})
+        Assert.Equal("Over 26-1 Recording True|Tax 26-1 Deed Tax False", _J(march, Function(i) $"{i.Reason} {i.ReceiptNumber} {i.AccountName} {i.AffectsCash}"))
+        Dim all = _service.GetReceiptAdjustmentReportItems(New AdjustmentReportCriteria).Select(Function(i) i.AdjustmentTransactionId).ToList()
+        Assert.Equal("Recording -8.00 2", _J(_service.GetReceiptAdjustmentSummaryItems(all, True), Function(s) $"{s.AccountName} {s.Amount} {s.AdjustmentCount}"))
+        Assert.Equal("Deed Tax -5.00|Recording -10.00", _J(_service.GetReceiptAdjustmentSummaryItems(march.Select(Function(i) i.AdjustmentTransactionId).ToList(), Nothing), Function(s) $"{s.AccountName} {s.Amount}"))
     End Sub
 
     <Fact>
