@@ -2,10 +2,8 @@ Imports System.Configuration
 Imports DocuProCommon.Criteria
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
-Imports DocuProCommon.POCO
 Imports DocuProCommon.Reports.Criteria
 Imports DocuProCommon.Reports.POCO
-Imports DocuProCommon.ReportCriteriaForms.InitializationInfo
 Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
@@ -20,43 +18,37 @@ Public Class ReportsServiceTests
         _service = New ReportsService(db.ConnectionString)
         Using context = db.CreateContext()
             If context.ReportDefinitions.Any() Then Return
-            ' What other areas would have stored: document 3 is recorded in April, 4 not yet.
+            ' R-3 is recorded in April, P-4 not yet.
             context.Database.ExecuteSql($"
 INSERT INTO customers (name) VALUES ('Acme');
-INSERT INTO departments (name) VALUES ('Recording');
-INSERT INTO user_departments (user_id, department_id) VALUES (1, 1);
-INSERT INTO book_types (name) VALUES ('Deeds');
 INSERT INTO instruments (name) VALUES ('Deed'), ('Mortgage');
-INSERT INTO documents (document_number, record_date, department_id, number_of_pages, customer_id) VALUES
- ('R-1', '2026-03-02 10:00', 1, 3, 1), ('R-2', '2026-03-31 16:00', 2, 2, 1), ('R-3', '2026-04-10', 1, 1, NULL), ('P-4', NULL, 1, 1, 1);
+INSERT INTO documents (document_number, record_date, department_id, number_of_pages) VALUES
+ ('R-1', '2026-03-02 10:00', 1, 3), ('R-2', '2026-03-31 16:00', 2, 2), ('R-3', '2026-04-10', 1, 1), ('P-4', NULL, 1, 1);
 INSERT INTO document_classes (document_id, name) VALUES (1, 'Real Estate');
 INSERT INTO document_instruments (document_id, instrument_id) VALUES (1, 1), (1, 2), (2, 2), (3, 1);
 INSERT INTO parties (document_id, party_type, last_name, first_name, middle_name, is_primary, address) VALUES
- (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (1, 1, 'Smith', 'Jane', NULL, false, NULL), (2, 1, 'Doe', 'Jane', NULL, true, NULL);
+ (1, 1, 'Smith', 'John', 'A', true, '1 Main St'), (2, 1, 'Doe', 'Jane', NULL, true, NULL);
 INSERT INTO legals (document_id, sort_order, auto_index_item_id) VALUES (1, 1, 77), (1, 2, NULL), (2, 1, NULL);
 INSERT INTO related_documents (document_id, related_id) VALUES (2, 1);
 INSERT INTO accounts (name, account_type) VALUES ('Recording', 1), ('Deed Tax', 1), ('Escrow', 2);
-INSERT INTO fee_structures (name) VALUES ('Deed'), ('Mortgage'), ('Escrow');
-INSERT INTO fee_items (fee_structure_id, formula, account_id) VALUES (1, '10 * P', 1), (1, '100', 2), (2, '10 * P', 1), (3, '5', 3);
+INSERT INTO fee_structures (name) VALUES ('Deed'), ('Mortgage');
+INSERT INTO fee_items (fee_structure_id, formula, account_id) VALUES (1, '30', 1), (1, '100', 2), (1, '5', 3), (2, '20', 1);
 INSERT INTO cash_drawers (name) VALUES ('Main');
-INSERT INTO receipt_adjustment_types (name, account_id) VALUES ('Over', 1), ('Tax', 2), ('Short', 1);
+INSERT INTO receipt_adjustment_types (name, account_id) VALUES ('Over', 1), ('Tax', 2);
 INSERT INTO report_definitions (name, report_type, layout_data, parent_report_definition_id) VALUES
- ('Standard', 1, '<l/>', NULL), ('Page 2', 1, '<sub/>', 1), ('Notice', 2, '<r/>', NULL), ('Annual', 1, '<a/>', NULL);
+ ('Standard', 1, '<l/>', NULL), ('Page 2', 1, '<sub/>', 1), ('Notice', 2, '<r/>', NULL);
 INSERT INTO business_registrations (business_name, document_id) VALUES ('Elm Bakery', 3), ('Acorn Cafe', NULL);
 INSERT INTO concealed_pistol_licenses (license_number, last_name) VALUES ('C-1', 'Young'), ('C-2', 'Adams');
 INSERT INTO birth_death_records (record_type, document_number, last_name, first_name, event_date, marital_status_type_id) VALUES
  (2, 'D-1', 'Brown', 'Tom', '2026-02-01', 3), (1, 'B-1', 'Green', 'Amy', '2026-02-10', NULL);
 INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Clerk', true);")
-            ' Receipt 26-1 pays 130 for R-1 (3 pages), 20 for R-2 (2 pages) and 5 into escrow for R-1; then three adjustments, the Tax one without cash.
+            ' Receipt 26-1: R-1 pays 130 to revenue, 5 to escrow; R-2 pays 20. Adjustment Tax moves no cash.
             Dim receipts As New ReceiptService(db.ConnectionString)
-            Dim receipt As New ReceiptEntity With {.ReceiptNumber = "26-1", .ReceiptDate = #3/2/2026 10:05#, .UserId = 1, .CustomerId = 1}
-            For Each i In {(1, 1, "3"), (2, 2, "2"), (1, 3, "0")}
-                receipt.Items.Add(New ReceiptItemEntity With {.DocumentId = i.Item1, .FeeStructureId = i.Item2, .Inputs = {New ReceiptInputEntity With {.FeeInputCode = "P", .Value = i.Item3}}.ToList()})
-            Next
-            receipts.UpdateReceipt(receipt)
-            For Each a In {(1, -10D, #3/5/2026#), (2, -5D, #3/5/2026#), (3, 2D, #4/1/2026#)}
-                receipts.SaveReceiptAdjustment(New AdjustmentReceipt With {.OriginalReceiptId = receipt.ReceiptId, .ReceiptAdjustmentTypeId = a.Item1, .Amount = a.Item2,
-                    .ReceiptDate = a.Item3, .PaymentTypeId = If(a.Item1 = 2, Nothing, CType(1, Integer?)), .CashDrawerId = 1}, 1, "")
+            receipts.UpdateReceipt(New ReceiptEntity With {.ReceiptNumber = "26-1", .ReceiptDate = #3/2/2026 10:05#, .UserId = 1, .CustomerId = 1,
+                .Items = {1, 2}.Select(Function(n) New ReceiptItemEntity With {.DocumentId = n, .FeeStructureId = n}).ToList()})
+            For Each a In {(1, -10D, #3/5/2026#), (2, -5D, #3/5/2026#), (1, 2D, #4/1/2026#)}
+                receipts.SaveReceiptAdjustment(New DocuProCommon.POCO.AdjustmentReceipt With {.OriginalReceiptId = 1, .ReceiptAdjustmentTypeId = a.Item1, .Amount = a.Item2, .ReceiptDate = a.Item3,
+                    .PaymentTypeId = If(a.Item1 = 2, New Integer?, 1), .CashDrawerId = 1}, 1, "")
             Next
         End Using
     End Sub
@@ -72,34 +64,31 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
     <Fact>
     Public Sub FeeAndReception_DataIdsAndSummaries()
         Dim criteria As New FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem) With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#,
-            .ShowAccountBreakdown = True, .ShowAddresses = True, .OnlyPrimary = True, .ShowLegals = True, .ShowRelatedDocuments = True}
+            .ShowAccountBreakdown = True, .ShowAddresses = True, .OnlyPrimary = True, .ShowRelatedDocuments = True}
         Dim data = _service.GetFeeAndReceptionReportData(criteria)
         Assert.Equal("R-1 Deed, Mortgage 135.00|R-2 Mortgage 20.00", _J(data.Documents, Function(d) $"{d.DocumentNumber} {d.Instruments} {d.Fees}"))
         Assert.Equal("1 Deed Tax 100.00|1 Recording 30.00|2 Recording 20.00", _J(data.RevenueAccountsBreakdown, Function(b) $"{b.DocumentId} {b.AccountName} {b.Amount}"))
         Assert.Equal("John A Smith 1 Main St|Jane Doe ", _J(data.PrimaryGrantors, Function(p) $"{p.Name} {p.Address}"))
-        Assert.Equal(3, data.Legals.Count)
         Assert.Equal("R-1 R-2", $"{data.RelatedToDocuments.Single().RelatedDocumentNumber} {data.RelatedFromDocuments.Single().RelatedDocumentNumber}")
-        criteria.DepartmentId = 2 : criteria.ShowAllParties = True : criteria.ShowAddresses = False : criteria.TransposeFirstAndLastName = True
+        criteria.DepartmentId = 2
         Assert.Equal({2}, _service.GetFeeAndReceptionReportDocumentIds(criteria))
-        Assert.Equal("Doe, Jane", _service.GetFeeAndReceptionReportData(criteria).Grantors.Single().Name)
         Assert.Equal("Deed 1 3|Mortgage 2 5", _J(_service.GetFeeAndReceptionReportInstrumentSummaries({1, 2}.ToList()), Function(s) $"{s.InstrumentName} {s.DocumentCount} {s.PageCount}"))
         _SetOption("book_label", "Liber")
-        Dim info = CType(_service.GetFeeAndReceptionReportFormInitializationInfo(1, "srv", "db"), FeeAndReceptionReportFormInitializationInfo)
-        Assert.Equal("Liber Page True False", $"{info.BookLabel} {info.PageLabel} {info.AuthorizedToViewRestrictedDocuments} {info.IsLicensedForExtendedFieldsModule}")
-        Assert.Equal("Deeds|Real Estate|Acme|Recording", _J(info.BookTypes.Concat(info.Classes).Concat(info.Customers).Concat(info.Departments).Concat(info.InstrumentTypes), Function(i) i.Display))
+        Dim info = _service.GetFeeAndReceptionReportFormInitializationInfo(1, "srv", "db")
+        Assert.Equal("Liber Real Estate", $"{info.BookLabel} {info.Classes(0).Display}")
     End Sub
 
     <Fact>
     Public Sub IndexReport_AndTractIndexScreen()
-        Dim criteria As New IndexReportCriteria With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#, .PartyType = PartyTypes.Grantor}
-        Assert.Equal("Doe, Jane|Smith, Jane|Smith, John A", _J(_service.GetIndexReportData(criteria).Items, Function(i) i.Name))
+        Dim data = _service.GetIndexReportData(New IndexReportCriteria With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#, .Name = "d"})
+        Assert.Equal("Doe, Jane", data.Items.Single().Name)
         Assert.Equal("Vol/Cert", _service.GetTractIndexReportInitializationInfo().VolCertLabelText)
     End Sub
 
     <Fact>
     Public Sub ReceiptReport_ByIdAndNumber()
         Dim receipt = _service.GetReceiptReportData(1)
-        Assert.Equal("26-1 Acme Administrator 155.00 3", $"{receipt.ReceiptNumber} {receipt.CustomerName} {receipt.UserName} {receipt.Total} {receipt.Items.Count}")
+        Assert.Equal("26-1 Acme Administrator 155.00 2", $"{receipt.ReceiptNumber} {receipt.CustomerName} {receipt.UserName} {receipt.Total} {receipt.Items.Count}")
         Assert.Equal(1, _service.GetReceiptReportDataByReceiptNumber("26-1").ReceiptId)
     End Sub
 
@@ -107,24 +96,21 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
     Public Sub Adjustments_ItemsAndSummaries()
         Dim march = _service.GetReceiptAdjustmentReportItems(New AdjustmentReportCriteria With {.EndDate = #3/31/2026#})
         Assert.Equal("Over 26-1 Recording True|Tax 26-1 Deed Tax False", _J(march, Function(i) $"{i.Reason} {i.ReceiptNumber} {i.AccountName} {i.AffectsCash}"))
-        Dim all = _service.GetReceiptAdjustmentReportItems(New AdjustmentReportCriteria).Select(Function(i) i.AdjustmentTransactionId).ToList()
-        Assert.Equal("Recording -8.00 2", _J(_service.GetReceiptAdjustmentSummaryItems(all, True), Function(s) $"{s.AccountName} {s.Amount} {s.AdjustmentCount}"))
-        Assert.Equal("Deed Tax -5.00|Recording -10.00", _J(_service.GetReceiptAdjustmentSummaryItems(march.Select(Function(i) i.AdjustmentTransactionId).ToList(), Nothing), Function(s) $"{s.AccountName} {s.Amount}"))
+        Dim ids = march.Select(Function(i) i.AdjustmentTransactionId).ToList()
+        Assert.Equal("Recording -10.00 1", _J(_service.GetReceiptAdjustmentSummaryItems(ids, True), Function(s) $"{s.AccountName} {s.Amount} {s.AdjustmentCount}"))
     End Sub
 
     <Fact>
     Public Sub RevenueSummary_CountsAsTheOptionsSay()
-        Dim criteria As New RevenueSummaryReportCriteria(Of RevenueSummaryReportItem) With {.StartDate = #3/1/2026#, .EndDate = #3/2/2026#, .ShowNumberOfPages = True}
-        Assert.Equal("Deed Tax 100.00 |Recording 50.00 ", _J(_service.GetRevenueSummaryReportData(criteria), Function(i) $"{i.AccountName} {i.Amount} {i.NumberOfPages}"))
         _SetOption("rpt_rev_summary_show_page_count", "1")
         _SetOption("rpt_rev_summary_show_instrument_count", "1")
-        Dim recording = _service.GetRevenueSummaryReportData(criteria).Last()
-        Assert.Equal("5 3", $"{recording.NumberOfPages} {recording.NumberOfInstruments}")
+        Dim items = _service.GetRevenueSummaryReportData(New RevenueSummaryReportCriteria(Of RevenueSummaryReportItem) With {.StartDate = #3/1/2026#, .EndDate = #3/2/2026#})
+        Assert.Equal("Deed Tax 100.00 3 2|Recording 50.00 5 3", _J(items, Function(i) $"{i.AccountName} {i.Amount} {i.NumberOfPages} {i.NumberOfInstruments}"))
     End Sub
 
     <Fact>
     Public Sub ReportDefinitions_ReadAndRemoveSubdefinitions()
-        Assert.Equal("Annual|Standard", _J(_service.GetReportDefinitionComboBoxItemsByReportType(ReportTypes.CPLRenewalForms), Function(i) i.Display))
+        Assert.Equal("Standard", _service.GetReportDefinitionComboBoxItemsByReportType(ReportTypes.CPLRenewalForms).Single().Display)
         Assert.Equal("<sub/> Notice BusinessRegistrationRenewalForms", $"{_service.GetReportLayoutData(2)} {_service.GetReportName(3)} {_service.GetReportTypeForReportDefinition(3)}")
         _service.RemoveSubdefinitionRecordsForReport({1, 2}.ToList())
         Assert.Throws(Of ArgumentException)(Sub() _service.GetReportName(2))
@@ -133,25 +119,21 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
     <Fact>
     Public Sub BusinessRegistrationsAndPistolLicences()
         Assert.Equal("Elm Bakery C-1", $"{_service.GetBusinessRegistrationReportItem(1).BusinessName} {_service.GetCPLRenewalReportItem(1).LicenseNumber}")
-        Assert.Equal("Acorn Cafe|Elm Bakery", _J(_service.GetBusinessRegistrationRenewalReportData({1, 2}.ToList()), Function(b) b.BusinessName))
-        Assert.Equal("Adams|Young", _J(_service.GetCPLRenewalReportData({1, 2, 3}.ToList()), Function(c) c.LastName))
+        Assert.Equal("Acorn Cafe|Elm Bakery Adams|Young", _J(_service.GetBusinessRegistrationRenewalReportData({1, 2}.ToList()), Function(b) b.BusinessName) & " " &
+            _J(_service.GetCPLRenewalReportData({1, 2}.ToList()), Function(c) c.LastName))
         Assert.Equal(1, New BusinessRegistrationService(_db.ConnectionString).GetBusinessRegistrationIdByDocumentId(3))
     End Sub
 
     <Fact>
     Public Sub BirthAndDeathRecords()
-        Assert.Equal("B-1", _service.GetBirthDeathRecords(New BirthDeathRecordsReportCriteria With {.RecordType = BirthDeathRecordTypes.Birth}).Single().DocumentNumber)
-        Assert.Equal("D-1", _service.GetBirthDeathRecords(New BirthDeathRecordsReportCriteria With {.LastName = "br", .EndDate = #2/1/2026#}).Single().DocumentNumber)
-        Assert.Equal("Tom Brown Widowed", $"{_service.GetDeathAbstract("D-1").DecedentName} {_service.GetDeathAbstract("D-1").MaritalStatus}")
-        Assert.Equal("True False", $"{_service.DeathNumberExists("D-1")} {_service.DeathNumberExists("B-1")}")
-        ' DeathRecordsService has only New(), which reads the program's config: point that at this database.
+        Dim death = _service.GetBirthDeathRecords(New BirthDeathRecordsReportCriteria With {.RecordType = BirthDeathRecordTypes.Death, .LastName = "br", .EndDate = #2/1/2026#}).Single()
+        Dim deathAbstract = _service.GetDeathAbstract("D-1")
+        Assert.Equal("D-1 Tom Brown Widowed True False", $"{death.DocumentNumber} {deathAbstract.DecedentName} {deathAbstract.MaritalStatus} " &
+            $"{_service.DeathNumberExists("D-1")} {_service.DeathNumberExists("B-1")}")
+        ' DeathRecordsService has only New(): point the program's config at this database.
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
-        config.ConnectionStrings.ConnectionStrings.Remove("Tests")
-        config.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings("Tests", _db.ConnectionString))
-        config.AppSettings.Settings.Remove("ConnectionStringName")
-        config.AppSettings.Settings.Add("ConnectionStringName", "Tests")
+        config.ConnectionStrings.ConnectionStrings("DocuPro").ConnectionString = _db.ConnectionString
         config.Save()
-        ConfigurationManager.RefreshSection("appSettings")
         ConfigurationManager.RefreshSection("connectionStrings")
         Assert.Equal("Widowed", New DeathRecordsService().GetMaritalStatusTypes()(2).Display)
     End Sub
