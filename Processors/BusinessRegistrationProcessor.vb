@@ -13,7 +13,7 @@ Partial Public Class BusinessRegistrationProcessor
     ''' <summary>The registration the document filed; 0 when none.</summary>
     Public Function GetBusinessRegistrationIdByDocumentId(documentId As Integer) As Integer
         Using context = CreateContext()
-            Return context.BusinessRegistrations.Where(Function(b) b.DocumentId = documentId).Min(Function(b) CType(b.BusinessRegistrationId, Integer?)).GetValueOrDefault()
+            Return context.BusinessRegistrations.Where(Function(b) b.DocumentId = documentId).Select(Function(b) b.BusinessRegistrationId).FirstOrDefault()
         End Using
     End Function
 End Class

@@ -8,7 +8,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>The data behind the reports. Other areas' tables are read through SQL of its own.</summary>
+''' <summary>The data behind the reports; other areas' tables are read through SQL.</summary>
 Partial Public Class ReportsProcessor
     Inherits ProcessorBase
 
@@ -24,13 +24,12 @@ Partial Public Class ReportsProcessor
 #Region " Fee And Reception "
     Public Function GetFeeAndReceptionReportDocuments(criteria As FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem)) As List(Of FeeAndReceptionReportIntermediateItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Dim customerId = criteria.CustomerId, departmentId = criteria.DepartmentId
         Return _Query(Of FeeAndReceptionReportIntermediateItem)($"
 SELECT d.document_id, d.document_number, d.record_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
  coalesce((SELECT sum(ri.amount) FROM receipt_items ri WHERE ri.document_id = d.document_id), 0) AS fees
 FROM documents d LEFT JOIN customers c USING (customer_id)
 WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
- AND ({customerId}::integer IS NULL OR d.customer_id = {customerId}) AND ({departmentId}::integer IS NULL OR d.department_id = {departmentId})
+ AND ({criteria.CustomerId}::integer IS NULL OR d.customer_id = {criteria.CustomerId}) AND ({criteria.DepartmentId}::integer IS NULL OR d.department_id = {criteria.DepartmentId})
 ORDER BY d.record_date, d.document_number")
     End Function
 
@@ -43,24 +42,22 @@ ORDER BY d.record_date, d.document_number")
     End Function
 
     Public Function GetFeeAndReceptionReportInstrumentSummaries(documentIds As List(Of Integer)) As List(Of FeeAndReceptionReportInstrumentSummary)
-        Dim ids As Integer() = documentIds.ToArray()
         Return _Query(Of FeeAndReceptionReportInstrumentSummary)($"
 SELECT i.name AS instrument_name, count(*)::int AS document_count, coalesce(sum(d.number_of_pages), 0)::int AS page_count
 FROM document_instruments di JOIN instruments i USING (instrument_id) JOIN documents d USING (document_id)
-WHERE di.document_id = ANY({ids}) GROUP BY i.name ORDER BY i.name")
+WHERE di.document_id = ANY({documentIds.ToArray()}) GROUP BY i.name ORDER BY i.name")
     End Function
 #End Region
 #Region " Index "
     Public Function GetIndexReportData(criteria As IndexReportCriteria) As IndexReportData
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
-        Dim prefix As String = If(criteria.Name, "").Trim() & "%"
         Return New IndexReportData With {.Items = _Query(Of IndexReportItem)($"
 SELECT concat_ws(', ', nullif(trim(p.last_name), ''), nullif(trim(concat_ws(' ', p.first_name, p.middle_name)), '')) AS name, p.party_type,
  d.document_number, d.record_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
 FROM parties p JOIN documents d USING (document_id)
 WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
- AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {prefix}
+ AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {If(criteria.Name, "").Trim() & "%"}
 ORDER BY upper(p.last_name), upper(p.first_name), d.record_date")}
     End Function
 #End Region
@@ -80,28 +77,26 @@ SELECT ri.description, d.document_number, ri.amount FROM receipt_items ri LEFT J
     End Function
 
     Public Function GetReceiptAdjustmentReportItems(criteria As AdjustmentReportCriteria) As List(Of AdjustmentReportItem)
-        Return _Adjustments(_Range(criteria.StartDate, criteria.EndDate), criteria.UserId, Nothing)
+        Return _Adjustments(criteria, Nothing)
     End Function
 
-    ''' <summary>By account, the adjustments of those transaction ids (all, or those that did or did not move cash).</summary>
+    ''' <summary>By account; affectsCash Nothing takes all.</summary>
     Public Function GetReceiptAdjustmentSummaryItems(adjustmentTransactionIds As List(Of String), affectsCash As Boolean?) As List(Of AdjustmentSummaryItem)
-        Return _Adjustments(_Range(Nothing, Nothing), Nothing, adjustmentTransactionIds.ToArray()).Where(Function(a) affectsCash Is Nothing OrElse a.AffectsCash = affectsCash.Value).
+        Return _Adjustments(New AdjustmentReportCriteria, adjustmentTransactionIds.ToArray()).Where(Function(a) affectsCash Is Nothing OrElse a.AffectsCash = affectsCash.Value).
             GroupBy(Function(a) a.AccountName).OrderBy(Function(g) g.Key).
             Select(Function(g) New AdjustmentSummaryItem With {.AccountName = g.Key, .Amount = g.Sum(Function(a) a.Amount), .AdjustmentCount = g.Count()}).ToList()
     End Function
 
-    ''' <summary>What each revenue account took in the range (postings not void), with the pages and instruments of the documents whose fees went to it.</summary>
+    ''' <summary>Revenue postings by account, with the pages and instruments of the documents whose fees went to it.</summary>
     Public Function GetRevenueSummaryReportData(criteria As RevenueSummaryReportCriteria(Of RevenueSummaryReportItem)) As List(Of RevenueSummaryReportItem)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Dim pages As Boolean = criteria.ShowNumberOfPages, instruments As Boolean = criteria.ShowNumberOfInstruments
-        Dim revenue As Integer = ReceiptTransactionTypes.Revenue, revenueAccount As Integer = RevenueAccountTypes.RevenueAccounts
         Return _Query(Of RevenueSummaryReportItem)($"
-WITH posts AS (SELECT account_id, amount, receipt_id FROM receipt_transactions WHERE transaction_type = {revenue} AND NOT is_void AND transaction_date >= {range.Start} AND transaction_date < {range.Until}),
+WITH posts AS (SELECT account_id, amount, receipt_id FROM receipt_transactions WHERE transaction_type = 2 /* revenue */ AND NOT is_void AND transaction_date >= {range.Start} AND transaction_date < {range.Until}),
  docs AS (SELECT DISTINCT fi.account_id, ri.document_id FROM receipt_item_fees f JOIN receipt_items ri USING (receipt_item_id) JOIN fee_items fi USING (fee_item_id) WHERE ri.receipt_id IN (SELECT receipt_id FROM posts))
 SELECT a.account_id, a.name AS account_name, p.amount,
- CASE WHEN {pages} THEN (SELECT coalesce(sum(d.number_of_pages), 0)::int FROM docs JOIN documents d USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_pages,
- CASE WHEN {instruments} THEN (SELECT count(*)::int FROM docs JOIN document_instruments USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_instruments
-FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p JOIN accounts a USING (account_id) WHERE a.account_type = {revenueAccount} ORDER BY a.name")
+ CASE WHEN {criteria.ShowNumberOfPages} THEN (SELECT coalesce(sum(d.number_of_pages), 0)::int FROM docs JOIN documents d USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_pages,
+ CASE WHEN {criteria.ShowNumberOfInstruments} THEN (SELECT count(*)::int FROM docs JOIN document_instruments USING (document_id) WHERE docs.account_id = a.account_id) END AS number_of_instruments
+FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p JOIN accounts a USING (account_id) WHERE a.account_type = 1 /* revenue */ ORDER BY a.name")
     End Function
 #End Region
 #Region " Report Definitions "
@@ -161,7 +156,6 @@ FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p
         End Using
     End Function
 
-    ''' <summary>The abstract of the death record of that number; Nothing when there is none.</summary>
     Public Function GetDeathAbstract(documentNumber As String) As AbstractOfDeath
         Using context = CreateContext()
             Return (From r In context.BirthDeathRecords
@@ -179,7 +173,7 @@ FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p
     End Function
 #End Region
 #Region " Auto-Index Audit "
-    ''' <summary>The documents recorded in the range that have at least one legal the auto-indexer wrote.</summary>
+    ''' <summary>The documents recorded in the range with a legal the auto-indexer wrote.</summary>
     Public Function GetAutoIndexDocumentsByRange(criteria As AutoIndexAuditReportCriteria) As List(Of AutoIndexDocument)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Return _Query(Of AutoIndexDocument)($"
@@ -188,7 +182,7 @@ FROM documents d JOIN legals l USING (document_id) WHERE d.record_date >= {range
 GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_date, d.document_number")
     End Function
 
-    ''' <summary>For each legal of the document, in order, the auto-index item it came from (Nothing when keyed by hand).</summary>
+    ''' <summary>For each legal of the document, the auto-index item it came from (Nothing when keyed by hand).</summary>
     Public Function GetAutoIndexedLegalItemIds(documentId As Long) As List(Of Integer?)
         Return _Query(Of Integer?)($"SELECT auto_index_item_id AS value FROM legals WHERE document_id = {documentId} ORDER BY sort_order, legal_id")
     End Function
@@ -199,18 +193,15 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_
     End Function
 #End Region
 #Region " Private Methods "
-    ''' <summary>
-    ''' An adjustment is a receipt of its own: each of its revenue postings that is not void is one item,
-    ''' for the receipt it adjusts; it moved cash when that receipt also took a payment.
-    ''' </summary>
-    Private Function _Adjustments(range As (Start As Date, Until As Date), userId As Integer?, transactionIds As String()) As List(Of AdjustmentReportItem)
-        Dim revenue As Integer = ReceiptTransactionTypes.Revenue, payment As Integer = ReceiptTransactionTypes.Payment, adjustment As Integer = ReceiptTypes.Adjustment
+    ''' <summary>An adjustment is a receipt of its own: an item per revenue posting not void; it moved cash when it took a payment.</summary>
+    Private Function _Adjustments(criteria As AdjustmentReportCriteria, transactionIds As String()) As List(Of AdjustmentReportItem)
+        Dim range = _Range(criteria.StartDate, criteria.EndDate), userId = criteria.UserId
         Return _Query(Of AdjustmentReportItem)($"
 SELECT t.receipt_transaction_id::text AS adjustment_transaction_id, o.receipt_number, a.name AS account_name, t.amount, r.receipt_date AS adjustment_date, k.name AS reason,
- EXISTS (SELECT 1 FROM receipt_transactions p WHERE p.receipt_id = r.receipt_id AND p.transaction_type = {payment} AND NOT p.is_void) AS affects_cash
+ EXISTS (SELECT 1 FROM receipt_transactions p WHERE p.receipt_id = r.receipt_id AND p.transaction_type = 1 /* payment */ AND NOT p.is_void) AS affects_cash
 FROM receipt_transactions t JOIN receipts r USING (receipt_id) JOIN receipts o ON o.receipt_id = r.original_receipt_id LEFT JOIN accounts a ON a.account_id = t.account_id
  LEFT JOIN receipt_adjustment_types k ON k.receipt_adjustment_type_id = r.receipt_adjustment_type_id
-WHERE t.transaction_type = {revenue} AND NOT t.is_void AND r.receipt_type = {adjustment} AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}
+WHERE t.transaction_type = 2 AND NOT t.is_void AND r.receipt_type = 2 /* adjustment */ AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}
  AND ({userId}::integer IS NULL OR r.user_id = {userId}) AND ({transactionIds}::text[] IS NULL OR t.receipt_transaction_id::text = ANY({transactionIds}::text[]))
 ORDER BY r.receipt_date, t.receipt_transaction_id")
     End Function

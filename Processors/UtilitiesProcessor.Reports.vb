@@ -2,7 +2,6 @@ Imports DocuProCommon.POCO.Lookups
 Imports Microsoft.EntityFrameworkCore
 
 Partial Public Class UtilitiesProcessor
-    ''' <summary>The class names that documents carry, by name.</summary>
     Public Function GetClassComboBoxItems() As List(Of StandardComboBoxItem)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of StandardComboBoxItem)($"SELECT min(document_class_id) AS value, name AS display FROM document_classes WHERE name <> '' GROUP BY name ORDER BY name").ToList()

@@ -3,13 +3,11 @@ Imports Microsoft.EntityFrameworkCore
 
 Namespace Data
 Partial Public Class DocuProContext
-#Region " Reports Sets "
     Public Property ReportDefinitions As DbSet(Of ReportDefinitionRow)
     Public Property BusinessRegistrations As DbSet(Of BusinessRegistrationReportItem)
     Public Property ConcealedPistolLicenses As DbSet(Of CPLRenewalReportItem)
     Public Property BirthDeathRecords As DbSet(Of BirthDeathRecordsData)
     Public Property MaritalStatusTypes As DbSet(Of MaritalStatusType)
-#End Region
     Private Sub _ConfigureReports(modelBuilder As ModelBuilder)
         modelBuilder.Entity(Of ReportDefinitionRow)().HasKey(Function(x) x.ReportDefinitionId)
         modelBuilder.Entity(Of BusinessRegistrationReportItem)().HasKey(Function(x) x.BusinessRegistrationId)

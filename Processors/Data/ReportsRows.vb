@@ -1,7 +1,6 @@
 Imports DocuProCommon.Enums
 
 Namespace Data
-    ''' <summary>A report layout; a sub-definition points at its parent.</summary>
     Public Class ReportDefinitionRow
         Public Property ReportDefinitionId As Integer
         Public Property Name As String

@@ -1,5 +1,5 @@
 Namespace Reports.POCO
-    ''' <summary>One recorded document of the fee and reception report, its instruments comma separated.</summary>
+    ''' <summary>Instruments: comma separated.</summary>
     Public Class FeeAndReceptionReportIntermediateItem
         Public Property DocumentId As Integer
         Public Property DocumentNumber As String
