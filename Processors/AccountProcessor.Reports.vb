@@ -2,7 +2,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 
 Partial Public Class AccountProcessor
-    ''' <summary>What each document paid into each revenue account: its receipt items' fees, by their fee items' accounts.</summary>
+    ''' <summary>Per document, its receipt items' fees by their fee items' revenue accounts.</summary>
     Public Function GetRevenueAccountBreakdownsByDocumentId(documentIds As List(Of Integer)) As List(Of RevenueAccountBreakdown)
         Using context = CreateContext()
             Return context.Database.SqlQuery(Of RevenueAccountBreakdown)($"

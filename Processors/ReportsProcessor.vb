@@ -8,7 +8,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Processors.Data
 
-''' <summary>The data behind the reports; other areas' tables are read through SQL.</summary>
+''' <summary>The data behind the reports, read from other areas' tables.</summary>
 Partial Public Class ReportsProcessor
     Inherits ProcessorBase
 
@@ -51,13 +51,12 @@ WHERE di.document_id = ANY({documentIds.ToArray()}) GROUP BY i.name ORDER BY i.n
 #Region " Index "
     Public Function GetIndexReportData(criteria As IndexReportCriteria) As IndexReportData
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
-        Dim partyType As Integer? = CType(criteria.PartyType, Integer?)
         Return New IndexReportData With {.Items = _Query(Of IndexReportItem)($"
 SELECT concat_ws(', ', nullif(trim(p.last_name), ''), nullif(trim(concat_ws(' ', p.first_name, p.middle_name)), '')) AS name, p.party_type,
  d.document_number, d.record_date, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments
 FROM parties p JOIN documents d USING (document_id)
 WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
- AND ({partyType}::integer IS NULL OR p.party_type = {partyType}) AND p.last_name ILIKE {If(criteria.Name, "").Trim() & "%"}
+ AND ({CType(criteria.PartyType, Integer?)}::integer IS NULL OR p.party_type = {CType(criteria.PartyType, Integer?)}) AND p.last_name ILIKE {If(criteria.Name, "").Trim() & "%"}
 ORDER BY upper(p.last_name), upper(p.first_name), d.record_date")}
     End Function
 #End Region
@@ -119,7 +118,7 @@ FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p
         Return _ReportDefinition(reportDefinitionId).ReportType
     End Function
 
-    ''' <summary>Deletes those of the definitions that are sub-definitions; top-level ones stay.</summary>
+    ''' <summary>Only sub-definitions go; top-level ones stay.</summary>
     Public Sub RemoveSubdefinitionRecordsForReport(subDefinitionIdsToRemove As List(Of Integer))
         Using context = CreateContext()
             context.ReportDefinitions.Where(Function(r) subDefinitionIdsToRemove.Contains(r.ReportDefinitionId) AndAlso r.ParentReportDefinitionId IsNot Nothing).ExecuteDelete()
@@ -167,9 +166,7 @@ FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p
     End Function
 
     Public Function DeathNumberExists(documentNumber As String) As Boolean
-        Using context = CreateContext()
-            Return context.BirthDeathRecords.Any(Function(r) r.RecordType = BirthDeathRecordTypes.Death AndAlso r.DocumentNumber = documentNumber)
-        End Using
+        Return GetDeathAbstract(documentNumber) IsNot Nothing
     End Function
 #End Region
 #Region " Auto-Index Audit "
@@ -182,7 +179,7 @@ FROM documents d JOIN legals l USING (document_id) WHERE d.record_date >= {range
 GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_date, d.document_number")
     End Function
 
-    ''' <summary>For each legal of the document, the auto-index item it came from (Nothing when keyed by hand).</summary>
+    ''' <summary>Per legal in order, its auto-index item (Nothing when keyed by hand).</summary>
     Public Function GetAutoIndexedLegalItemIds(documentId As Long) As List(Of Integer?)
         Return _Query(Of Integer?)($"SELECT auto_index_item_id AS value FROM legals WHERE document_id = {documentId} ORDER BY sort_order, legal_id")
     End Function
@@ -195,14 +192,14 @@ GROUP BY d.document_id HAVING count(l.auto_index_item_id) > 0 ORDER BY d.record_
 #Region " Private Methods "
     ''' <summary>An adjustment is a receipt of its own: an item per revenue posting not void; it moved cash when it took a payment.</summary>
     Private Function _Adjustments(criteria As AdjustmentReportCriteria, transactionIds As String()) As List(Of AdjustmentReportItem)
-        Dim range = _Range(criteria.StartDate, criteria.EndDate), userId = criteria.UserId
+        Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Return _Query(Of AdjustmentReportItem)($"
 SELECT t.receipt_transaction_id::text AS adjustment_transaction_id, o.receipt_number, a.name AS account_name, t.amount, r.receipt_date AS adjustment_date, k.name AS reason,
  EXISTS (SELECT 1 FROM receipt_transactions p WHERE p.receipt_id = r.receipt_id AND p.transaction_type = 1 /* payment */ AND NOT p.is_void) AS affects_cash
-FROM receipt_transactions t JOIN receipts r USING (receipt_id) JOIN receipts o ON o.receipt_id = r.original_receipt_id LEFT JOIN accounts a ON a.account_id = t.account_id
+FROM receipt_transactions t JOIN receipts r USING (receipt_id) JOIN receipts o ON o.receipt_id = r.original_receipt_id LEFT JOIN accounts a USING (account_id)
  LEFT JOIN receipt_adjustment_types k ON k.receipt_adjustment_type_id = r.receipt_adjustment_type_id
 WHERE t.transaction_type = 2 AND NOT t.is_void AND r.receipt_type = 2 /* adjustment */ AND r.receipt_date >= {range.Start} AND r.receipt_date < {range.Until}
- AND ({userId}::integer IS NULL OR r.user_id = {userId}) AND ({transactionIds}::text[] IS NULL OR t.receipt_transaction_id::text = ANY({transactionIds}::text[]))
+ AND ({criteria.UserId}::integer IS NULL OR r.user_id = {criteria.UserId}) AND ({transactionIds}::text[] IS NULL OR t.receipt_transaction_id::text = ANY({transactionIds}::text[]))
 ORDER BY r.receipt_date, t.receipt_transaction_id")
     End Function
 

@@ -130,7 +130,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Dim deathAbstract = _service.GetDeathAbstract("D-1")
         Assert.Equal("D-1 Tom Brown Widowed True False", $"{death.DocumentNumber} {deathAbstract.DecedentName} {deathAbstract.MaritalStatus} " &
             $"{_service.DeathNumberExists("D-1")} {_service.DeathNumberExists("B-1")}")
-        ' DeathRecordsService has only New(): point the program's config at this database.
+        ' DeathRecordsService has only New(): it reads the program's config.
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.ConnectionStrings.ConnectionStrings("DocuPro").ConnectionString = _db.ConnectionString
         config.Save()

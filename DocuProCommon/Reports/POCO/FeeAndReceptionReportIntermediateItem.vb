@@ -1,5 +1,4 @@
 Namespace Reports.POCO
-    ''' <summary>Instruments: comma separated.</summary>
     Public Class FeeAndReceptionReportIntermediateItem
         Public Property DocumentId As Integer
         Public Property DocumentNumber As String
