@@ -61,7 +61,6 @@ ORDER BY upper(p.last_name), upper(p.first_name), d.record_date")}
     End Function
 #End Region
 #Region " Receipts And Adjustments "
-    ''' <summary>The receipt with its items; Nothing when there is none.</summary>
     Public Function GetReceiptReportData(receiptId As Integer) As ReceiptDesignerDataItem
         Dim receipt = _Query(Of ReceiptDesignerDataItem)($"
 SELECT r.receipt_id, r.receipt_number, r.receipt_date, c.name AS customer_name, coalesce(u.full_name, u.user_name) AS user_name, r.total
@@ -170,7 +169,6 @@ FROM (SELECT account_id, sum(amount) AS amount FROM posts GROUP BY account_id) p
     End Function
 #End Region
 #Region " Auto-Index Audit "
-    ''' <summary>The documents recorded in the range with a legal the auto-indexer wrote.</summary>
     Public Function GetAutoIndexDocumentsByRange(criteria As AutoIndexAuditReportCriteria) As List(Of AutoIndexDocument)
         Dim range = _Range(criteria.StartDate, criteria.EndDate)
         Return _Query(Of AutoIndexDocument)($"

@@ -1,5 +1,7 @@
 -- Reports: report definitions, business registrations, pistol licences, birth and death records.
-ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS layout_data text, ADD COLUMN IF NOT EXISTS parent_report_definition_id integer;
+CREATE TABLE IF NOT EXISTS report_definitions (report_definition_id serial PRIMARY KEY);
+ALTER TABLE report_definitions ADD COLUMN IF NOT EXISTS name text, ADD COLUMN IF NOT EXISTS report_type integer, ADD COLUMN IF NOT EXISTS layout_data text,
+    ADD COLUMN IF NOT EXISTS parent_report_definition_id integer;
 CREATE TABLE business_registrations (business_registration_id serial PRIMARY KEY, document_id integer, business_name text NOT NULL,
     owner_name text, address text, expiration_date timestamp);
 CREATE TABLE concealed_pistol_licenses (cpl_id serial PRIMARY KEY, license_number text NOT NULL, first_name text, last_name text,
