@@ -27,9 +27,9 @@ Partial Public Class ReportsProcessor
         Return _Query(Of FeeAndReceptionReportIntermediateItem)($"
 SELECT d.document_id, d.document_number, d.record_date, d.number_of_pages, c.name AS customer_name, (SELECT string_agg(i.name, ', ' ORDER BY di.document_instrument_id) FROM document_instruments di JOIN instruments i USING (instrument_id) WHERE di.document_id = d.document_id) AS instruments,
  coalesce((SELECT sum(ri.amount) FROM receipt_items ri WHERE ri.document_id = d.document_id), 0) AS fees
-FROM documents d LEFT JOIN customers c USING (customer_id)
+FROM documents d LEFT JOIN customers c ON c.customer_id = (SELECT r.customer_id FROM receipt_items ri JOIN receipts r USING (receipt_id) WHERE ri.document_id = d.document_id ORDER BY ri.receipt_item_id LIMIT 1)
 WHERE d.record_date >= {range.Start} AND d.record_date < {range.Until}
- AND ({criteria.CustomerId}::integer IS NULL OR d.customer_id = {criteria.CustomerId}) AND ({criteria.DepartmentId}::integer IS NULL OR d.department_id = {criteria.DepartmentId})
+ AND ({criteria.CustomerId}::integer IS NULL OR c.customer_id = {criteria.CustomerId}) AND ({criteria.DepartmentId}::integer IS NULL OR d.department_id = {criteria.DepartmentId})
 ORDER BY d.record_date, d.document_number")
     End Function
 

@@ -66,7 +66,7 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Dim criteria As New FeeAndReceptionReportCriteria(Of FeeAndReceptionReportIntermediateItem) With {.StartDate = #3/1/2026#, .EndDate = #3/31/2026#,
             .ShowAccountBreakdown = True, .ShowAddresses = True, .OnlyPrimary = True, .ShowRelatedDocuments = True}
         Dim data = _service.GetFeeAndReceptionReportData(criteria)
-        Assert.Equal("R-1 Deed, Mortgage 135.00|R-2 Mortgage 20.00", _J(data.Documents, Function(d) $"{d.DocumentNumber} {d.Instruments} {d.Fees}"))
+        Assert.Equal("R-1 Deed, Mortgage 135.00 Acme|R-2 Mortgage 20.00 Acme", _J(data.Documents, Function(d) $"{d.DocumentNumber} {d.Instruments} {d.Fees} {d.CustomerName}"))
         Assert.Equal("1 Deed Tax 100.00|1 Recording 30.00|2 Recording 20.00", _J(data.RevenueAccountsBreakdown, Function(b) $"{b.DocumentId} {b.AccountName} {b.Amount}"))
         Assert.Equal("John A Smith 1 Main St|Jane Doe ", _J(data.PrimaryGrantors, Function(p) $"{p.Name} {p.Address}"))
         Assert.Equal("R-1 R-2", $"{data.RelatedToDocuments.Single().RelatedDocumentNumber} {data.RelatedFromDocuments.Single().RelatedDocumentNumber}")
