@@ -29,6 +29,11 @@ Partial Public Class InstrumentProcessor
             Dim items = If(doValidation, _Validate(context, instrument.InstrumentId, instrument.Name, instrument.Code), New List(Of ValidationItem))
             If items.Count > 0 Then Return items
             Dim row = _SaveRow(context, instrument.InstrumentId, instrument)
+            ' The instrument's groups become its stored group links.
+            Dim groupIds = instrument.InstrumentGroups.Select(Function(g) g.InstrumentGroupId).ToList()
+            If row.InstrumentId <> 0 Then context.Entry(row).Collection(Function(i) i.InstrumentGroups).Load()
+            row.InstrumentGroups.Clear()
+            row.InstrumentGroups.AddRange(context.InstrumentGroups.Where(Function(g) groupIds.Contains(g.InstrumentGroupId)))
             context.SaveChanges()
             instrument.InstrumentId = row.InstrumentId
             Return items
