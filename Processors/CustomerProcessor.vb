@@ -64,7 +64,7 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
-        Dim items = _InUse("CustomerId", customerId, ("documents", "customer_id"), ("receipts", "customer_id"))
+        Dim items = _InUse("CustomerId", customerId, ("receipts", "customer_id"))
         If items.Count > 0 Then Return items
         ' Its groups and account entries go with it (ON DELETE CASCADE).
         Using context = CreateContext()

@@ -10,7 +10,7 @@ CREATE TABLE customer_account_entries (customer_account_entry_id serial PRIMARY 
 CREATE TABLE IF NOT EXISTS sources (source_id serial PRIMARY KEY);
 ALTER TABLE sources ADD COLUMN IF NOT EXISTS name text;
 CREATE TABLE IF NOT EXISTS documents (document_id serial PRIMARY KEY);
-ALTER TABLE documents ADD COLUMN IF NOT EXISTS customer_id integer, ADD COLUMN IF NOT EXISTS source_id integer, ADD COLUMN IF NOT EXISTS return_method_id integer;
+ALTER TABLE documents ADD COLUMN IF NOT EXISTS source_id integer, ADD COLUMN IF NOT EXISTS return_method_id integer;
 CREATE TABLE IF NOT EXISTS receipts (receipt_id serial PRIMARY KEY);
 ALTER TABLE receipts ADD COLUMN IF NOT EXISTS customer_id integer;
 CREATE TABLE IF NOT EXISTS parties (party_id serial PRIMARY KEY);
