@@ -143,7 +143,7 @@ Partial Public Class LegalsProcessor
 
     Public Function DeleteTRS(trsId As Integer, formattedTownship As String, formattedRange As String, formattedSection As String, ignoreValidation As Boolean) As List(Of ValidationItem)
         Using context = CreateContext()
-            Return _DeleteUnused("TownshipRangeSectionId", If(ignoreValidation, 0, context.Legals.Count(Function(l) l.Township = formattedTownship AndAlso l.Range = formattedRange AndAlso l.Section = formattedSection)),
+            Return _DeleteUnused("TownshipRangeSectionId", If(ignoreValidation, 0, context.Legals.Count(Function(l) l.Township.Trim().ToUpper() = formattedTownship AndAlso l.Range.Trim().ToUpper() = formattedRange AndAlso l.Section.Trim().ToUpper() = formattedSection)),
                 Sub() context.TownshipRangeSections.Where(Function(t) t.TownshipRangeSectionId = trsId).ExecuteDelete())
         End Using
     End Function

@@ -61,6 +61,7 @@ Public Class LegalsServiceTests
         Assert.Empty(_service.DeleteTRS(info.GridItems(0).TownshipRangeSectionId, "2N", "3W", "12", False))
         _service.CreateTRSLookupFromData()
         Assert.Contains(_service.GetTRSGridItems(New TRSCriteria), Function(t) t.Township = "5S" AndAlso t.Section = "7")
+        Assert.Single(_service.DeleteTRS(0, "5S", "1E", "7", False))
     End Sub
 
     <Fact>
