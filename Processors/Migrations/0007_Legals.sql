@@ -1,6 +1,6 @@
 -- Legal descriptions: cities and their subdivisions, townships/ranges/sections, a document's legals;
 -- Torrens certificates and their types.
-CREATE TABLE cities (city_id serial PRIMARY KEY, name text NOT NULL UNIQUE);
+CREATE TABLE cities (city_id serial PRIMARY KEY, name text NOT NULL);
 CREATE TABLE subdivisions (subdivision_id serial PRIMARY KEY, city_id integer REFERENCES cities ON DELETE CASCADE, name text NOT NULL);
 CREATE TABLE township_range_sections (township_range_section_id serial PRIMARY KEY, township text NOT NULL, range text NOT NULL,
     section text NOT NULL, UNIQUE (township, range, section));
