@@ -64,9 +64,7 @@ Partial Public Class CustomerProcessor
     End Function
 
     Public Function DeleteCustomer(customerId As Integer) As List(Of ValidationItem)
-        ' Documents name their customer by its selection name (return to).
-        Dim items = _InUse("CustomerId", customerId, ("receipts", "customer_id")).
-            Concat(_InUse("CustomerId", If(GetById(customerId)?.SelectionName, String.Empty), ("documents", "return_to_selection_name"))).ToList()
+        Dim items = _InUse("CustomerId", customerId, ("documents", "customer_id"), ("receipts", "customer_id"))
         If items.Count > 0 Then Return items
         ' Its groups and account entries go with it (ON DELETE CASCADE).
         Using context = CreateContext()
@@ -159,8 +157,8 @@ Partial Public Class CustomerProcessor
         Return target
     End Function
 
-    ' One item for each table whose column holds the value. Shared tables are read by SQL, as other areas map them.
-    Private Function _InUse(propertyName As String, id As Object, ParamArray uses As (Table As String, Column As String)()) As List(Of ValidationItem)
+    ' One item for each table whose column holds the id. Shared tables are read by SQL, as other areas map them.
+    Private Function _InUse(propertyName As String, id As Integer, ParamArray uses As (Table As String, Column As String)()) As List(Of ValidationItem)
         Using context = CreateContext()
             Return uses.Select(Function(u) (u.Table, Count:=context.Database.SqlQueryRaw(Of Integer)($"SELECT count(*)::int AS ""Value"" FROM {u.Table} WHERE {u.Column} = {{0}}", id).Single())).
                 Where(Function(u) u.Count > 0).Select(Function(u) New ValidationItem(propertyName, $"{u.Count} row(s) of {u.Table} name it.")).ToList()

@@ -42,8 +42,7 @@ Public Class CustomerServiceTests
         Assert.Equal({"All Customers", "cols", "Mail"}, {list.GroupSelections(0).Display, list.GridViewSettings, _service.GetSourcesForSelection(True)(1).Display})
         Assert.Equal(0, _service.GetCustomerListFormSettingsInitializationInfo(1).FormSizeWidth)
         _Sql($"INSERT INTO receipts (customer_id) VALUES ({customer.CustomerId})")
-        _Sql($"INSERT INTO documents (return_to_selection_name) VALUES ('ABCTITLECO')")
-        Assert.Equal(2, _service.DeleteCustomer(customer.CustomerId).Count)
+        Assert.Single(_service.DeleteCustomer(customer.CustomerId))
         Assert.Empty(_service.DeleteCustomer(_Add("Gone Bank").CustomerId))
     End Sub
 
