@@ -107,7 +107,7 @@ Partial Public Class PrintQueueProcessor
             Dim formulas = context.Database.SqlQuery(Of String)($"SELECT f.formula AS ""Value"" FROM fee_items f JOIN department_instruments d ON d.fee_structure_id = f.fee_structure_id WHERE d.department_id = {departmentId} AND d.instrument_id = {instrumentId} AND f.is_active AND f.formula <> ''").ToList()
             ' DataTable.Compute works out a formula's arithmetic, such as "1 + (P - 1) * 0.5".
             Dim perCopy As Decimal = formulas.Sum(Function(f) Convert.ToDecimal(New DataTable().Compute(
-                Regex.Replace(f, "[A-Za-z_]\w*", Function(m) If(m.Value.ToUpperInvariant() = "P", args.Pages.ToString(), "0")), Nothing), CultureInfo.InvariantCulture))
+                Regex.Replace(f, "[A-Za-z_]\w*", Function(m) If(m.Value.ToUpperInvariant() = "P", $"({args.Pages})", "0")), Nothing), CultureInfo.InvariantCulture))
             Return Math.Round(perCopy * args.Copies, 2)
         End Using
     End Function

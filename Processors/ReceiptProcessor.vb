@@ -521,10 +521,11 @@ Partial Public Class ReceiptProcessor
         Return _codeToken.Matches(If(formula, String.Empty)).Select(Function(m) m.Value.ToUpperInvariant()).Distinct().ToList()
     End Function
 
-    ' Each code stands for its input value (0 when none is given).
+    ' Each code stands for its input value (0 when none is given), in brackets, so that "2P" is refused
+    ' rather than read as the digits side by side.
     Private Shared Function _EvaluateFormula(formula As String, values As Dictionary(Of String, String)) As Decimal
         If String.IsNullOrWhiteSpace(formula) Then Return 0
-        Dim expression As String = _codeToken.Replace(formula, Function(m) Val(values.GetValueOrDefault(m.Value.ToUpperInvariant())).ToString(CultureInfo.InvariantCulture))
+        Dim expression As String = _codeToken.Replace(formula, Function(m) $"({Val(values.GetValueOrDefault(m.Value.ToUpperInvariant())).ToString(CultureInfo.InvariantCulture)})")
         Return Math.Round(Convert.ToDecimal(New DataTable().Compute(expression, Nothing), CultureInfo.InvariantCulture), 2)
     End Function
 #End Region

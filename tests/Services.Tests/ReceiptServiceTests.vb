@@ -103,7 +103,7 @@ Public Class ReceiptServiceTests
     Public Sub FeeItems_FormulaOfKnownCodesOnly()
         Dim feeItem As New FeeItem With {.FeeStructureId = _AddFeeStructure("Easements"), .Description = "Extra", .Formula = "X * 2"}
         Assert.Contains("X", _service.ValidateFeeItem(feeItem).Single().Message)
-        feeItem.Formula = "2 * (P"
+        feeItem.Formula = "2P"
         Assert.Single(_service.ValidateFeeItem(feeItem))
         feeItem.Formula = "(P - 1) * 0.5"
         Assert.Empty(_service.SaveFeeItem(feeItem, True))
