@@ -105,6 +105,7 @@ Friend Class ArchiveTree
     ' Returns the files written, relative to the export folder.
     Friend Shared Function Export(selection As (Folders As Dictionary(Of Integer, String), Images As List(Of Row)), resourcePath As String, exportPath As String) As List(Of String)
         _CheckFolder(resourcePath)
+        Directory.CreateDirectory(exportPath)
         For Each folder In selection.Folders.Values
             Directory.CreateDirectory(Path.Combine(exportPath, folder))
         Next
