@@ -171,7 +171,7 @@ Partial Public Class ERecordingProcessor
             For Each package In New DirectoryInfo(args.SubmissionFolder).GetDirectories().OrderBy(Function(d) d.CreationTime)
                 Dim archive As String = Directory.CreateDirectory(Path.Combine(args.ArchiveFolder, package.Name)).FullName
                 Dim xml = package.GetFiles("*.xml").Select(Function(f) File.ReadAllText(f.FullName)).FirstOrDefault()
-                Dim images As String() = Directory.GetFiles(archive, "*.tif*").Order().ToArray()
+                Dim images As String() = package.GetFiles("*.tif*").Select(Function(f) _ArchivedG4Copy(archive, f)).Where(AddressOf File.Exists).Order().ToArray()
                 Dim answer As String = endpoint.SubmitPackage(package.Name, xml, images.Select(AddressOf Path.GetFileName).ToArray(), images.Select(AddressOf File.ReadAllBytes).ToArray())
                 File.WriteAllText(Path.Combine(args.ResponseFolder, package.Name & "_response.xml"), answer)
                 For Each item In package.GetFiles()
@@ -199,5 +199,18 @@ Partial Public Class ERecordingProcessor
             Next
         Next
     End Sub
+
+    ' The G4 copy of an original that this run archived: the service moves it to the first free name of
+    ' "page1_g4.tif", "page1_g4_1.tif", "page1_g4_1_2.tif", ..., so it is the last one of them present.
+    Private Shared Function _ArchivedG4Copy(archive As String, original As FileInfo) As String
+        Dim copy As String = Path.Combine(archive, Path.GetFileNameWithoutExtension(original.Name) & "_g4" & original.Extension)
+        Dim counter = 1
+        Do
+            Dim nextCopy As String = $"{copy.Replace(original.Extension, String.Empty)}_{counter}{original.Extension}"
+            If Not File.Exists(nextCopy) Then Return copy
+            copy = nextCopy
+            counter += 1
+        Loop
+    End Function
 #End Region
 End Class

@@ -257,9 +257,9 @@ Partial Public Class LegalsProcessor
         Return If(value, String.Empty).Trim().ToUpperInvariant()
     End Function
 
-    ' Groups: 1 the whole number, 2 and 3 a fraction's numerator and denominator, 4 the rest.
+    ' Groups: 1 the whole number (never a fraction's numerator), 2 and 3 a fraction's numerator and denominator, 4 the rest.
     Private Shared Function _Parse(value As String) As Match
-        Return Regex.Match(_Clean(value), "^(\d*)\s*(?:(\d+)/(\d+))?\s*(.*)$")
+        Return Regex.Match(_Clean(value), "^((?:\d+(?!\d*/))?)\s*(?:(\d+)/(\d+))?\s*(.*)$")
     End Function
 
     Private Shared Function _SortKey(value As String, digits As Integer) As String

@@ -9,10 +9,9 @@ Public MustInherit Class ProcessorBase
 #Region " Constructor(s) "
     ''' <summary>
     ''' Reads the connection string that the calling program's app.config names in the appSetting
-    ''' ConnectionStringName.
+    ''' ConnectionStringName, when it is first needed.
     ''' </summary>
     Protected Sub New()
-        Me.New(_ConnectionStringFromConfig())
     End Sub
 
     Protected Sub New(connectionString As String)
@@ -20,17 +19,18 @@ Public MustInherit Class ProcessorBase
     End Sub
 #End Region
 #Region " Private Class Members "
-    Private ReadOnly _connectionString As String
+    Private _connectionString As String
 #End Region
 #Region " Protected Members "
     Protected ReadOnly Property ConnectionString As String
         Get
+            If _connectionString Is Nothing Then _connectionString = _ConnectionStringFromConfig()
             Return _connectionString
         End Get
     End Property
 
     Protected Function CreateContext() As DocuProContext
-        Return New DocuProContext(_connectionString)
+        Return New DocuProContext(ConnectionString)
     End Function
 #End Region
 #Region " Private Methods "

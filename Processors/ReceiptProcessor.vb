@@ -507,7 +507,7 @@ Partial Public Class ReceiptProcessor
         Dim message As String = $"The formula uses unknown fee input codes: {String.Join(", ", unknown)}."
         Try
             If unknown.Count = 0 Then _EvaluateFormula(feeItem.Formula, knownCodes.ToDictionary(Function(c) c, Function(c) "1")) : message = Nothing
-        Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+        Catch ex As Exception When TypeOf ex Is InvalidExpressionException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is ArithmeticException
             message = "The formula cannot be worked out."
         End Try
         Return _Problem("Formula", message)

@@ -23,14 +23,17 @@ Partial Public Class RecordSyncQueueProcessor
         End Using
     End Sub
 
-    ' Queues the filter's documents changed since the county's last export and not queued yet (record type 0 is a document).
+    ' Queues the filter's documents, and their images, changed since the county's last export and not queued yet
+    ' (record type 0 is a document, 3 an image).
     Public Sub PopulateRecordSyncQueue(criteria As iDocExportCriteria)
         Dim county As String = criteria.CountyKey
         Using context = CreateContext()
-            context.Database.ExecuteSql($"INSERT INTO record_sync_queues (county_key, record_type, record_id) SELECT {county}, 0, document_id FROM documents d
-                WHERE coalesce(last_modified_date, record_date) > coalesce((SELECT max(sync_date) FROM i_doc_sync_histories WHERE county_key = {county}), '-infinity')
-                AND coalesce(document_number, '') LIKE {iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)} AND NOT EXISTS (SELECT 1 FROM record_sync_queues q
-                WHERE q.county_key = {county} AND NOT q.is_checked AND q.record_type = 0 AND q.record_id = d.document_id) ORDER BY document_id")
+            context.Database.ExecuteSql($"INSERT INTO record_sync_queues (county_key, record_type, record_id) SELECT {county}, r.record_type, r.record_id
+                FROM (SELECT 0 AS record_type, document_id AS record_id, document_id, coalesce(last_modified_date, record_date) AS changed FROM documents
+                UNION ALL SELECT 3, image_id, document_id, last_modified_date FROM images) r JOIN documents d ON d.document_id = r.document_id
+                WHERE r.changed > coalesce((SELECT max(sync_date) FROM i_doc_sync_histories WHERE county_key = {county}), '-infinity')
+                AND coalesce(d.document_number, '') LIKE {iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)} AND NOT EXISTS (SELECT 1 FROM record_sync_queues q
+                WHERE q.county_key = {county} AND NOT q.is_checked AND q.record_type = r.record_type AND q.record_id = r.record_id) ORDER BY r.record_type, r.record_id")
         End Using
     End Sub
 

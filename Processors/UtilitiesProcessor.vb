@@ -423,12 +423,17 @@ Partial Public Class UtilitiesProcessor
     End Sub
 #End Region
 #Region " Menu, Registrar And System User "
-    ''' <summary>The shortcuts that need no security key, or one that the user holds.</summary>
+    ''' <summary>
+    ''' The shortcuts that need no security key, or one that the user holds; a licensed module's shortcut
+    ''' only when the module is licensed for the server and database.
+    ''' </summary>
     Public Function GetAvailableMenuItemsText(userID As Long, serverName As String, databaseName As String) As List(Of MenuItemShortcut)
         Dim security As New SecurityProcessor(ConnectionString)
+        Dim moduleKeys As New Dictionary(Of MenuItemTypes, String) From {{MenuItemTypes.Workflow, "WF"}, {MenuItemTypes.ERecording, "ER"}}
         Using context = CreateContext()
-            Return context.MenuItemShortcuts.AsNoTracking().OrderBy(Function(m) m.Description).AsEnumerable().
-                Where(Function(m) String.IsNullOrEmpty(m.SecurityKey) OrElse security.IsUserAuthorized(CInt(userID), m.SecurityKey)).ToList()
+            Return context.MenuItemShortcuts.AsNoTracking().OrderBy(Function(m) m.Description).ToList().
+                Where(Function(m) (Not moduleKeys.ContainsKey(m.MenuItemType) OrElse IsLicensedFor(moduleKeys(m.MenuItemType), serverName, databaseName)) AndAlso
+                    (String.IsNullOrEmpty(m.SecurityKey) OrElse security.IsUserAuthorized(CInt(userID), m.SecurityKey))).ToList()
         End Using
     End Function
 
@@ -463,23 +468,31 @@ Partial Public Class UtilitiesProcessor
         Using context = CreateContext()
             license = context.Licenses.Find(moduleKey)
         End Using
-        If license Is Nothing OrElse String.IsNullOrWhiteSpace(license.LicenseKey) Then Return False
+        Return license IsNot Nothing AndAlso _IsSigned($"{moduleKey}|{server}|{database}", license.LicenseKey)
+    End Function
+
+    ''' <summary>
+    ''' Days left until the override date in the license_override_expires option, written "date|signature"
+    ''' and signed like a licence key; 0 when unset, unsigned or past.
+    ''' </summary>
+    Public Function GetOverrideDaysRemaining() As Integer
+        Dim parts As String() = If(GetGlobalOption("license_override_expires"), String.Empty).Split("|"c)
+        Dim expires As Date
+        If parts.Length <> 2 OrElse Not Date.TryParse(parts(0), expires) OrElse Not _IsSigned($"OVERRIDE|{parts(0)}", parts(1)) Then Return 0
+        Return Math.Max(0, CInt((expires.Date - Today).TotalDays))
+    End Function
+
+    ''' <summary>True when the signature, in base 64, is the licence key's signature of the text.</summary>
+    Private Shared Function _IsSigned(text As String, signature As String) As Boolean
+        If String.IsNullOrWhiteSpace(signature) Then Return False
         Try
             Using rsa As RSA = RSA.Create()
                 rsa.ImportFromPem(_licensePublicKey)
-                Return rsa.VerifyData(Encoding.UTF8.GetBytes($"{moduleKey}|{server}|{database}".ToUpperInvariant()),
-                                      Convert.FromBase64String(license.LicenseKey), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
+                Return rsa.VerifyData(Encoding.UTF8.GetBytes(text.ToUpperInvariant()), Convert.FromBase64String(signature), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1)
             End Using
         Catch ex As FormatException
             Return False
         End Try
-    End Function
-
-    ''' <summary>Days left until the date in the license_override_expires option; 0 when unset or past.</summary>
-    Public Function GetOverrideDaysRemaining() As Integer
-        Dim expires As Date
-        If Not Date.TryParse(GetGlobalOption("license_override_expires"), expires) Then Return 0
-        Return Math.Max(0, CInt((expires.Date - Today).TotalDays))
     End Function
 #End Region
 #Region " Private Methods "
@@ -510,11 +523,11 @@ Partial Public Class UtilitiesProcessor
             words.RemoveAt(words.LastIndexOf(lastWord))
         End If
         Dim last As String = String.Empty
-        If nameFormat = NameFormats.LastFirstMiddle Then
-            If words.Count > 0 Then
-                last = words(0)
-                words.RemoveAt(0)
-            End If
+        If nameFormat = NameFormats.LastFirstMiddle AndAlso words.Count > 0 Then
+            ' The comma ends the last name; without one, the last name is the first word.
+            Dim lastNameWords As Integer = If(words.Contains(","), words.IndexOf(","), 1)
+            last = String.Join(" ", words.Take(lastNameWords))
+            words.RemoveRange(0, lastNameWords)
         End If
         words.RemoveAll(Function(w) w = ",")
         If nameFormat = NameFormats.FirstMiddleLast AndAlso words.Count > 1 Then

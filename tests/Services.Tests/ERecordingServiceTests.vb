@@ -10,6 +10,7 @@ Imports G2GEndpoint
 Imports Processors.Data
 Imports Xunit
 
+<Collection("Program config")>
 Public Class ERecordingServiceTests
     Implements IClassFixture(Of DatabaseFixture)
 
@@ -79,25 +80,29 @@ Public Class ERecordingServiceTests
     <Fact>
     Public Sub G2G_PackageConvertedSubmittedAnsweredAndArchived()
         Dim package = Path.Combine(_dir, "in", "pkgA"), archive = Path.Combine(_dir, "archive"), response = Path.Combine(_dir, "out")
-        Directory.CreateDirectory(package)
-        Using image = Tiff.Open(Path.Combine(package, "page1.tif"), "w")
-            For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
-                image.SetField(tag, 8)
-            Next
-            image.WriteEncodedStrip(0, New Byte(63) {}, 64)
-        End Using
-        File.WriteAllText(Path.Combine(package, "pkgA.xml"), "<PRIA_DOCUMENT/>")
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
         Dim address = $"http://127.0.0.1:{CType(listener.LocalEndpoint, Net.IPEndPoint).Port}/g2g/"
         listener.Stop()
-        Using New G2GStubServer(address)
-            _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_dir, "in"), .ArchiveFolder = archive, .ResponseFolder = response,
-                .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
-        End Using
-        ' Accepted: the images are group 4.
-        Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
-        Assert.Equal({"page1.tif", "page1_g4.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
+        ' The package is sent again under the same name: only the images of that run go, so it is accepted again.
+        ' The service is made with a connection string, and the test program's config names none.
+        For attempt = 1 To 2
+            Directory.CreateDirectory(package)
+            Using image = Tiff.Open(Path.Combine(package, "page1.tif"), "w")
+                For Each tag In {TiffTag.IMAGEWIDTH, TiffTag.IMAGELENGTH, TiffTag.BITSPERSAMPLE, TiffTag.ROWSPERSTRIP}
+                    image.SetField(tag, 8)
+                Next
+                image.WriteEncodedStrip(0, New Byte(63) {}, 64)
+            End Using
+            File.WriteAllText(Path.Combine(package, "pkgA.xml"), "<PRIA_DOCUMENT/>")
+            Using New G2GStubServer(address)
+                _service.ProcessG2GERecordingPackages(New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_dir, "in"), .ArchiveFolder = archive, .ResponseFolder = response,
+                    .Binding = New BasicHttpBinding(), .EndpointAddress = New EndpointAddress(address)})
+            End Using
+            ' Accepted: the images are group 4.
+            Assert.Contains("<Status>Accepted</Status>", File.ReadAllText(Path.Combine(response, "pkgA_response.xml")))
+        Next
+        Assert.Equal({"page1.tif", "page1_g4.tif", "page1_g4_1.tif", "pkgA.xml"}, Directory.GetFiles(Path.Combine(archive, "pkgA")).Select(AddressOf Path.GetFileName).Order(StringComparer.Ordinal))
     End Sub
 
     <Fact>

@@ -68,7 +68,8 @@ Public Class LegalsServiceTests
     Public Sub TRSFormatting_SortKeysAndFraction()
         Assert.Equal({"0002.000N", "0010.500N"}, {_service.ReturnTRSGridTownshipOrRangeSort("2N"), _service.ReturnTRSGridTownshipOrRangeSort("10 1/2n")})
         Assert.Equal("05.000", _service.ReturnTRSGridSectionSort("5"))
-        Assert.Equal({"1/2", ""}, {_service.ReturnTRSGridFraction("2 1/2N"), _service.ReturnTRSGridFraction("10N")})
+        Assert.Equal({"1/2", "", "3/4", "1/2"}, {"2 1/2N", "10N", "3/4", "1/2N"}.Select(AddressOf _service.ReturnTRSGridFraction))
+        Assert.True(String.CompareOrdinal(_service.ReturnTRSGridSectionSort("1/2"), _service.ReturnTRSGridSectionSort("1")) < 0)
     End Sub
 
     <Fact>

@@ -105,6 +105,8 @@ Public Class ReceiptServiceTests
         Assert.Contains("X", _service.ValidateFeeItem(feeItem).Single().Message)
         feeItem.Formula = "2P"
         Assert.Single(_service.ValidateFeeItem(feeItem))
+        feeItem.Formula = "2.5 / 0"
+        Assert.Equal("The formula cannot be worked out.", _service.ValidateFeeItem(feeItem).Single().Message)
         feeItem.Formula = "(P - 1) * 0.5"
         Assert.Empty(_service.SaveFeeItem(feeItem, True))
         _service.UpdateFeeItemActiveStatus(feeItem.FeeItemId, False)

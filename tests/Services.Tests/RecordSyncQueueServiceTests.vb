@@ -20,15 +20,18 @@ Public Class RecordSyncQueueServiceTests
     Public Sub Queue_PopulateAddListCheckRemoveAndLog()
         Using context = _db.CreateContext()
             context.Database.ExecuteSql($"INSERT INTO documents (document_id, document_number, last_modified_date) VALUES (501, 'A-1', {Now}), (502, 'B-1', {Now})")
+            context.Database.ExecuteSql($"INSERT INTO images (image_id, document_id, page_number) VALUES (601, 501, 1), (602, 501, 2)")
         End Using
+        ' A changed image is queued with its document; an unchanged one is not.
+        Call New ImageService(_db.ConnectionString).UpdateLastModifiedDateToNow(501, 1)
         Assert.Null(_service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent", .DocumentNumberFilter = "A*"}))
         _service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent"})
         For i = 1 To 2
             _service.AddQueueRecord(New AddSyncQueueRecordArgs With {.CountyKey = "kent", .RecordType = SyncRecordTypes.Image, .RecordId = 9})
         Next
         Dim queued = _service.GetRecordSyncQueueProcessArgs("kent", False)
-        Assert.Equal({501, 502, 9}, queued.Select(Function(q) q.RecordId))
-        _service.MarkItemAsChecked(Nothing, queued(2).QueueRecordIds, "sent")
+        Assert.Equal({"Document 501", "Image 601", "Document 502", "Image 9"}, queued.Select(Function(q) $"{q.RecordType} {q.RecordId}"))
+        _service.MarkItemAsChecked(Nothing, queued(3).QueueRecordIds.Concat(queued(2).QueueRecordIds).ToList(), "sent")
         Using context = _db.CreateContext()
             _service.DeleteQueueRecord(context.RecordSyncQueues.Find(queued(0).QueueRecordIds(0)))
         End Using

@@ -7,6 +7,7 @@ Imports DocuProCommon.Reports.POCO
 Imports Microsoft.EntityFrameworkCore
 Imports Xunit
 
+<Collection("Program config")>
 Public Class ReportsServiceTests
     Implements IClassFixture(Of DatabaseFixture)
 
@@ -130,12 +131,21 @@ INSERT INTO users (user_name, full_name, track_prints) VALUES ('clerk', 'Carl Cl
         Dim deathAbstract = _service.GetDeathAbstract("D-1")
         Assert.Equal("D-1 Tom Brown Widowed True False", $"{death.DocumentNumber} {deathAbstract.DecedentName} {deathAbstract.MaritalStatus} " &
             $"{_service.DeathNumberExists("D-1")} {_service.DeathNumberExists("B-1")}")
-        ' DeathRecordsService has only New(): it reads the program's config.
+        ' DeathRecordsService has only New(): it reads the connection string that the program's config names,
+        ' which the other tests' config leaves out (see the G2G test).
         Dim config = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         config.ConnectionStrings.ConnectionStrings("DocuPro").ConnectionString = _db.ConnectionString
+        config.AppSettings.Settings.Add("ConnectionStringName", "DocuPro")
         config.Save()
         ConfigurationManager.RefreshSection("connectionStrings")
-        Assert.Equal("Widowed", New DeathRecordsService().GetMaritalStatusTypes()(2).Display)
+        ConfigurationManager.RefreshSection("appSettings")
+        Try
+            Assert.Equal("Widowed", New DeathRecordsService().GetMaritalStatusTypes()(2).Display)
+        Finally
+            config.AppSettings.Settings.Remove("ConnectionStringName")
+            config.Save()
+            ConfigurationManager.RefreshSection("appSettings")
+        End Try
     End Sub
 
     <Fact>

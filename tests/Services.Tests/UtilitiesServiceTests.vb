@@ -85,6 +85,10 @@ Public Class UtilitiesServiceTests
         Assert.Equal("John", _service.GetFirstNameFromFullNameString("Smith, John Allen III", NameFormats.LastFirstMiddle))
         Assert.Equal("Allen", _service.GetMiddleNameFromFullNameString("Smith, John Allen III", NameFormats.LastFirstMiddle))
         Assert.Equal("III", _service.GetSuffixFromFullNameString("Smith, John Allen III", NameFormats.LastFirstMiddle))
+        ' The comma ends a last name of several words.
+        Assert.Equal("Van Buren|Martin|", String.Join("|", _service.GetLastNameFromFullNameString("Van Buren, Martin", NameFormats.LastFirstMiddle),
+            _service.GetFirstNameFromFullNameString("Van Buren, Martin", NameFormats.LastFirstMiddle), _service.GetMiddleNameFromFullNameString("Van Buren, Martin", NameFormats.LastFirstMiddle)))
+        Assert.Equal("Doe|Jane", _service.GetLastNameFromFullNameString("Doe Jane", NameFormats.LastFirstMiddle) & "|" & _service.GetFirstNameFromFullNameString("Doe Jane", NameFormats.LastFirstMiddle))
     End Sub
 
     <Fact>
@@ -184,7 +188,10 @@ Public Class UtilitiesServiceTests
             context.SaveChanges()
             clerkId = clerk.UserId
         End Using
-        Assert.Contains(_service.GetAvailableMenuItems(1, "srv", "db"), Function(m) m.Description = "Restricted Documents")
+        Dim adminItems = _service.GetAvailableMenuItems(1, "srv", "db")
+        Assert.Contains(adminItems, Function(m) m.Description = "Restricted Documents")
+        ' Workflow and eRecording are offered only where their modules are licensed.
+        Assert.DoesNotContain(adminItems, Function(m) m.Description = "Workflow" OrElse m.Description = "eRecording")
         Dim clerkItems = _service.GetAvailableMenuItems(clerkId, "srv", "db")
         Assert.Contains(clerkItems, Function(m) m.Description = "Receipting")
         Assert.DoesNotContain(clerkItems, Function(m) m.Description = "Restricted Documents")
@@ -214,8 +221,11 @@ Public Class UtilitiesServiceTests
         End Using
         Assert.False(_service.IsLicensedFor("erecording", "srv", "db"))
         Assert.Equal(0, _service.GetOverrideDaysRemaining())
-        _service.SetOption(New OptionCriteria With {.OptionKey = "license_override_expires", .OptionValue = Today.AddDays(10).ToString("yyyy-MM-dd")})
-        Assert.Equal(10, _service.GetOverrideDaysRemaining())
+        ' An override date counts only when signed like a licence key: a plain or wrongly signed one is refused.
+        For Each value In {"", "|" & Convert.ToBase64String(New Byte(255) {})}
+            _service.SetOption(New OptionCriteria With {.OptionKey = "license_override_expires", .OptionValue = Today.AddYears(20).ToString("yyyy-MM-dd") & value})
+            Assert.Equal(0, _service.GetOverrideDaysRemaining())
+        Next
         Assert.False(_service.IsLicensedFor("erecording", "srv", "db"))
     End Sub
 End Class
