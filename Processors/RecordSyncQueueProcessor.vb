@@ -24,8 +24,8 @@ Partial Public Class RecordSyncQueueProcessor
     End Sub
 
     ' Queues the filter's documents, and their images, changed since the county's last export and not queued yet
-    ' (record type 0 is a document, 3 an image).
-    Public Sub PopulateRecordSyncQueue(criteria As iDocExportCriteria)
+    ' (record type 0 is a document, 3 an image), and returns the county's unchecked queue.
+    Public Function PopulateRecordSyncQueue(criteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
         Dim county As String = criteria.CountyKey
         Using context = CreateContext()
             context.Database.ExecuteSql($"INSERT INTO record_sync_queues (county_key, record_type, record_id) SELECT {county}, r.record_type, r.record_id
@@ -35,7 +35,8 @@ Partial Public Class RecordSyncQueueProcessor
                 AND coalesce(d.document_number, '') LIKE {iDocExportProcessor.LikePattern(criteria.DocumentNumberFilter)} AND NOT EXISTS (SELECT 1 FROM record_sync_queues q
                 WHERE q.county_key = {county} AND NOT q.is_checked AND q.record_type = r.record_type AND q.record_id = r.record_id) ORDER BY r.record_type, r.record_id")
         End Using
-    End Sub
+        Return GetRecordSyncQueueProcessArgs(county, False)
+    End Function
 
     ' The unchecked records queued for the county, one item for each record.
     Public Function GetRecordSyncQueueProcessArgs(countyKey As String, enableLogging As Boolean) As List(Of RecordSyncQueueProcessArgs)

@@ -141,10 +141,9 @@ Public Class CustomerService
         GetCustomerListInitializationInfo.EditCustomerInitializationInfo =
             New EditCustomerInitializationInfo()
 
-        ' Fetched once with includeBlankEntry True and "All Customers" as the initial entry text,
-        ' then reused for the top-level GroupSelections.
+        ' As in GetEditCustomerInitializationInfo, the edit form's groups have no "All Customers" entry.
         GetCustomerListInitializationInfo.EditCustomerInitializationInfo.GroupSelections =
-            _customerProcessor.Value.GetGroupsForSelection(True, "All Customers")
+            _customerProcessor.Value.GetGroupsForSelection(False, "")
 
         GetCustomerListInitializationInfo.EditCustomerInitializationInfo.StateSelections =
             _utilitiesProcessor.Value.GetStatesForSelection(True)
@@ -155,10 +154,9 @@ Public Class CustomerService
         GetCustomerListInitializationInfo.Customers =
             _customerProcessor.Value.GetCustomers(customersCriteria)
 
-        ' Same List instance as the edit info's GroupSelections, not a copy. Changing one list
-        ' changes the other.
+        ' The list form's filter leads with "All Customers".
         GetCustomerListInitializationInfo.GroupSelections =
-            GetCustomerListInitializationInfo.EditCustomerInitializationInfo.GroupSelections
+            _customerProcessor.Value.GetGroupsForSelection(True, "All Customers")
 
         ' The grid view settings option is stored per user, so userId selects which user's saved
         ' layout is returned.

@@ -70,9 +70,8 @@ Public Class DashboardService
 
         returnValue = _dashboardProcessor.Value.GetWidgetCategories(criteria)
 
-        ' Both conditions are required. With FilterForSecurity set but no UserId, every widget is
-        ' returned unchecked.
-        If criteria.FilterForSecurity AndAlso criteria.UserId.HasValue Then
+        ' With FilterForSecurity set but no UserId, no secured widget is authorized.
+        If criteria.FilterForSecurity Then
             For Each category In returnValue
                 Dim filteredWidgets As New List(Of WidgetEntity)()
 
@@ -80,7 +79,7 @@ Public Class DashboardService
                 For Each widget In category.Widgets.Where(Function(widget1) (Not String.IsNullOrWhiteSpace(widget1.ViewSecurityKeyId)))
                     ' One authorization call per secured widget. For example, 3 categories with 4
                     ' secured widgets each make 12 calls.
-                    Dim isUserAuthorized As Boolean = _securityProcessor.Value.IsUserAuthorized(criteria.UserId.Value, widget.ViewSecurityKeyId)
+                    Dim isUserAuthorized As Boolean = criteria.UserId.HasValue AndAlso _securityProcessor.Value.IsUserAuthorized(criteria.UserId.Value, widget.ViewSecurityKeyId)
 
                     If Not isUserAuthorized Then
                         ' Unauthorized widgets are gathered first and removed afterwards, because

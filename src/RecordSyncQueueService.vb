@@ -100,7 +100,7 @@ Public Class RecordSyncQueueService
 
     Public Function PopulateRecordSyncQueue(iDocExportCriteria As iDocExportCriteria) As List(Of RecordSyncQueueProcessArgs)
 
-        _recordSyncQueueProcessor.Value.PopulateRecordSyncQueue(iDocExportCriteria)
+        Return _recordSyncQueueProcessor.Value.PopulateRecordSyncQueue(iDocExportCriteria)
 
     End Function
 

@@ -40,6 +40,7 @@ Public Class CustomerServiceTests
         _Sql($"INSERT INTO sources (name) VALUES ('Mail')")
         Dim list = _service.GetCustomerListInitializationInfo(1)
         Assert.Equal({"All Customers", "cols", "Mail"}, {list.GroupSelections(0).Display, list.GridViewSettings, _service.GetSourcesForSelection(True)(1).Display})
+        Assert.Equal(_service.GetEditCustomerInitializationInfo(Nothing).GroupSelections.Select(Function(g) g.Display), list.EditCustomerInitializationInfo.GroupSelections.Select(Function(g) g.Display))
         Assert.Equal(0, _service.GetCustomerListFormSettingsInitializationInfo(1).FormSizeWidth)
         _Sql($"INSERT INTO receipts (customer_id) VALUES ({customer.CustomerId})")
         Assert.Single(_service.DeleteCustomer(customer.CustomerId))

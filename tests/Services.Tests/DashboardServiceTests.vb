@@ -28,7 +28,9 @@ Public Class DashboardServiceTests
 
     <Fact>
     Public Sub Widgets()
-        Assert.Equal(3, _service.GetWidgetCategories(New DashboardCriteria With {.FilterForSecurity = True, .UserId = 2}).Sum(Function(c) c.Widgets.Count))
+        For Each userId In {2, CType(Nothing, Integer?)}
+            Assert.Equal(3, _service.GetWidgetCategories(New DashboardCriteria With {.FilterForSecurity = True, .UserId = userId}).Sum(Function(c) c.Widgets.Count))
+        Next
         Dim widgetId = _service.GetWidgetIdFromInternalKey(4)
         Assert.Equal(widgetId, _service.GetWidgetIdFromName("Receipts Today"))
         Dim board As New DashboardEntity With {.Name = "Board"}

@@ -24,7 +24,7 @@ Public Class RecordSyncQueueServiceTests
         End Using
         ' A changed image is queued with its document; an unchanged one is not.
         Call New ImageService(_db.ConnectionString).UpdateLastModifiedDateToNow(501, 1)
-        Assert.Null(_service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent", .DocumentNumberFilter = "A*"}))
+        Assert.Equal(2, _service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent", .DocumentNumberFilter = "A*"}).Count)
         _service.PopulateRecordSyncQueue(New iDocExportCriteria With {.CountyKey = "kent"})
         For i = 1 To 2
             _service.AddQueueRecord(New AddSyncQueueRecordArgs With {.CountyKey = "kent", .RecordType = SyncRecordTypes.Image, .RecordId = 9})
