@@ -51,11 +51,7 @@ Public Class CheckoutService
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ServiceLayerMethods_BusinessLayerHandlesTests)>
     Public Function IsCheckedOut(itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String) As DocuProCommon.POCO.CheckoutResponse
-        Dim returnValue As DocuProCommon.POCO.CheckoutResponse
-
-        returnValue = _checkoutProcessor.Value.IsCheckedOut(itemId, itemType, userId, workstation, applicationId)
-
-        Return returnValue
+        Return _checkoutProcessor.Value.IsCheckedOut(itemId, itemType, userId, workstation, applicationId)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ServiceLayerMethods_BusinessLayerHandlesTests)>

@@ -98,7 +98,7 @@ Public Class DepartmentService
     Public Function GetDepartmentName(departmentId As Integer) As String
         ' Only this method checks departmentId before the lookup. The other id-taking methods here
         ' pass ids straight to the processor.
-        Argument.IsNumericAndGreaterThanZero(CInt(departmentId), CStr(departmentId))
+        Argument.IsNumericAndGreaterThanZero(departmentId, CStr(departmentId))
         Return _departmentProcessor.Value.GetDepartmentName(departmentId)
     End Function
 

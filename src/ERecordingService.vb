@@ -162,7 +162,6 @@ Public Class ERecordingService
 			For Each tifFileInfo In packageDirectory.GetFiles("*.tif*").OrderBy(Function(item) item.CreationTime)
 				Dim tifFile = tifFileInfo.FullName
 				Dim g4tifFile = imageProcessor.ConvertTifToG4(tifFile)
-				'   have para to convert each tif into g4
 				If Not String.IsNullOrWhiteSpace(g4tifFile) Then
 					Dim g4FileInfo As New FileInfo(g4tifFile)
 					Dim archivedPackagesFolder = Path.Combine(args.ArchiveFolder, packageDirectory.Name)

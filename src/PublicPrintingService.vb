@@ -127,9 +127,8 @@ Public Class PublicPrintingService
         ' AndAlso short-circuits, so CDbl runs only after both values pass IsNumeric. A
         ' missing or non-numeric value returns False instead of throwing. Values such as "0"
         ' or "-3" also count as not set, while "2.5" counts as set.
-        Dim optionsSet = IsNumeric(publicPrintingInstrument) AndAlso IsNumeric(publicPrintingDepartment) AndAlso
-                         (CDbl(publicPrintingInstrument) > 0 AndAlso CDbl(publicPrintingDepartment) > 0)
-        Return optionsSet
+        Return IsNumeric(publicPrintingInstrument) AndAlso IsNumeric(publicPrintingDepartment) AndAlso
+               (CDbl(publicPrintingInstrument) > 0 AndAlso CDbl(publicPrintingDepartment) > 0)
     End Function
 
     ''' <summary>
