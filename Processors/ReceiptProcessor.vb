@@ -119,7 +119,7 @@ Partial Public Class ReceiptProcessor
             .UserName = c.Users.Where(Function(u) u.UserId = r.UserId).Select(Function(u) u.UserName).FirstOrDefault()}).FirstOrDefault())
     End Function
 
-    Public Function GetSupportTransactionItemsForReciept(receiptId As Long) As List(Of ReceiptTransactionEntity)
+    Public Function GetSupportTransactionItemsForReceipt(receiptId As Long) As List(Of ReceiptTransactionEntity)
         Return _Read(Function(c) c.ReceiptTransactions.AsNoTracking().Where(Function(t) t.ReceiptId = receiptId).OrderBy(Function(t) t.ReceiptTransactionId).ToList())
     End Function
 

@@ -37,7 +37,7 @@ ORDER BY d.record_date, d.document_number")
         Return GetFeeAndReceptionReportDocuments(criteria).Select(Function(d) d.DocumentId).ToList()
     End Function
 
-    Public Function GetFeeAndReceptioniReportParties(criteria As PartyCriteria) As List(Of Party)
+    Public Function GetFeeAndReceptionReportParties(criteria As PartyCriteria) As List(Of Party)
         Return New PartyProcessor(ConnectionString).GetPartiesByDocumentId(criteria)
     End Function
 

@@ -76,7 +76,7 @@ Public Class DashboardService
                 Dim filteredWidgets As New List(Of WidgetEntity)()
 
                 ' Widgets with a blank ViewSecurityKeyId are never checked and are always kept.
-                For Each widget In category.Widgets.Where(Function(widget1) (Not String.IsNullOrWhiteSpace(widget1.ViewSecurityKeyId)))
+                For Each widget In category.Widgets.Where(Function(item) Not String.IsNullOrWhiteSpace(item.ViewSecurityKeyId))
                     ' One authorization call per secured widget. For example, 3 categories with 4
                     ' secured widgets each make 12 calls.
                     Dim isUserAuthorized As Boolean = criteria.UserId.HasValue AndAlso _securityProcessor.Value.IsUserAuthorized(criteria.UserId.Value, widget.ViewSecurityKeyId)

@@ -60,7 +60,7 @@ Public Class ReceiptService
         _receiptProcessor = New Lazy(Of ReceiptProcessor)(Function() _LoadReceiptProcessor())
         _accountProcessor = New Lazy(Of AccountProcessor)(Function() _LoadAccountProcessor())
         _utilitiesProcessor = New Lazy(Of UtilitiesProcessor)(Function() _LoadUtilitiesProcessor())
-        _securityProcessor = New Lazy(Of SecurityProcessor)(Function() _LoadSecuirtyProcessor())
+        _securityProcessor = New Lazy(Of SecurityProcessor)(Function() _LoadSecurityProcessor())
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ConstructorOnly)>
@@ -85,7 +85,7 @@ Public Class ReceiptService
 
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ConstructorOnly)>
-    Private Function _LoadSecuirtyProcessor() As SecurityProcessor
+    Private Function _LoadSecurityProcessor() As SecurityProcessor
         If String.IsNullOrWhiteSpace(_connectionString) Then
             Return New SecurityProcessor()
         Else
@@ -388,7 +388,7 @@ Public Class ReceiptService
         ' a grid. Transactions and receipt items are fetched with two more calls using the
         ' same receiptId.
         receiptDetails.ReceiptDetails = New List(Of SupportReceiptDetailsGridItem) From {_receiptProcessor.Value.GetSupportReceiptDetails(receiptId)}
-        receiptDetails.Transactions = _receiptProcessor.Value.GetSupportTransactionItemsForReciept(receiptId)
+        receiptDetails.Transactions = _receiptProcessor.Value.GetSupportTransactionItemsForReceipt(receiptId)
         receiptDetails.ReceiptDetailItems = _receiptProcessor.Value.GetSupportReceiptItemsForReceipt(receiptId)
         Return receiptDetails
     End Function

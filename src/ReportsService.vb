@@ -56,9 +56,9 @@ Public Class ReportsService
 		_accountProcessor = New Lazy(Of AccountProcessor)(Function() _
 																  _LoadAccountProcessor)
 		_utilitiesProcessor = New Lazy(Of UtilitiesProcessor)(Function() _
-																  _LoadUtilitiesProcesor)
+																  _LoadUtilitiesProcessor)
 		_reportsProcessor = New Lazy(Of ReportsProcessor)(Function() _
-																  _LoadReportsProcesor)
+																  _LoadReportsProcessor)
 
 		_securityProcessor = New Lazy(Of SecurityProcessor)(Function() _
 																  _LoadSecurityProcessor)
@@ -99,21 +99,21 @@ Public Class ReportsService
 			If criteria.ShowAllParties Then
 				If criteria.ShowAddresses Then
 					.PartyType = PartyTypes.Grantor
-					reportData.PrimaryGrantors = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.PrimaryGrantors = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 					.PartyType = PartyTypes.Grantee
-					reportData.PrimaryGrantees = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.PrimaryGrantees = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 				Else
 					.PartyType = PartyTypes.Grantor
-					reportData.Grantors = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.Grantors = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 					.PartyType = PartyTypes.Grantee
-					reportData.Grantees = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.Grantees = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 				End If
 			Else
 				If criteria.ShowAddresses Then
 					.PartyType = PartyTypes.Grantor
-					reportData.PrimaryGrantors = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.PrimaryGrantors = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 					.PartyType = PartyTypes.Grantee
-					reportData.PrimaryGrantees = _reportsProcessor.Value.GetFeeAndReceptioniReportParties(partyCriteria)
+					reportData.PrimaryGrantees = _reportsProcessor.Value.GetFeeAndReceptionReportParties(partyCriteria)
 				End If
 			End If
 		End With
@@ -228,7 +228,7 @@ Public Class ReportsService
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Initialization)>
-    Private Function _LoadReportsProcesor() As ReportsProcessor
+    Private Function _LoadReportsProcessor() As ReportsProcessor
 
         If String.IsNullOrWhiteSpace(_connectionString) Then
 
@@ -273,7 +273,7 @@ Public Class ReportsService
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Initialization)>
-    Private Function _LoadUtilitiesProcesor() As UtilitiesProcessor
+    Private Function _LoadUtilitiesProcessor() As UtilitiesProcessor
 
         If String.IsNullOrWhiteSpace(_connectionString) Then
 

@@ -45,12 +45,12 @@ Public Class TitlesService
     Private Sub _InitializeProcessors()
         ' Two independent Lazy instances. The utilities processor is only created when form
         ' settings are requested, and creating one processor never creates the other.
-        _titlesProcessor = New Lazy(Of Processors.TitlesProcessor)(Function() _LoadDocumentProcessor())
+        _titlesProcessor = New Lazy(Of Processors.TitlesProcessor)(Function() _LoadTitlesProcessor())
         _utilitiesProcessor = New Lazy(Of Processors.UtilitiesProcessor)(Function() _LoadUtilitiesProcessor())
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.WrapsProcessorInitialization)>
-    Private Function _LoadDocumentProcessor() As Processors.TitlesProcessor
+    Private Function _LoadTitlesProcessor() As Processors.TitlesProcessor
         ' Whitespace counts as blank here, the same as null or empty.
         If String.IsNullOrWhiteSpace(_connectionString) Then
             Return New Processors.TitlesProcessor
@@ -72,7 +72,7 @@ Public Class TitlesService
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.WrapsProcessor)>
     Public Sub AddEventLog(ByVal args As TitleEventLogArgs)
-        _titlesProcessor.value.AddEventLog(args)
+        _titlesProcessor.Value.AddEventLog(args)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.WrapsProcessor)>

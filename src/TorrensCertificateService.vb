@@ -42,7 +42,7 @@ Public Class TorrensCertificateService
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.AutoProperties)>
     Private Sub _InitializeProcessors()
 
-        _torrensCertificateProcessor = New Lazy(Of TorrensCertificateProcessor)(Function() _LoadImageProcessor())
+        _torrensCertificateProcessor = New Lazy(Of TorrensCertificateProcessor)(Function() _LoadTorrensCertificateProcessor())
 
     End Sub
 
@@ -51,7 +51,7 @@ Public Class TorrensCertificateService
     ''' string falls back to the parameterless constructor, the same as New().
     ''' </summary>
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.AutoProperties)>
-    Private Function _LoadImageProcessor() As TorrensCertificateProcessor
+    Private Function _LoadTorrensCertificateProcessor() As TorrensCertificateProcessor
 
         If String.IsNullOrWhiteSpace(_connectionString) = True Then
 

@@ -12,13 +12,12 @@ Imports DocuProCommon.POCO
 Imports DocuProCommon.Entities
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.POCO.Lookups
-Imports PP = Processors.WorkflowProcessor
 Imports Processors
 
 #End Region
 
 ''' <summary>
-''' Facade over WorkflowProcessor, aliased PP. Every public method forwards one call to a processor
+''' Facade over WorkflowProcessor. Every public method forwards one call to a processor
 ''' that is built on first use.
 ''' </summary>
 Public Class WorkflowService
@@ -28,7 +27,7 @@ Public Class WorkflowService
         Call _InitializeProcessors()
     End Sub
     ''' <summary>
-    ''' A null or whitespace connectionString ends up using PP's parameterless constructor.
+    ''' A null or whitespace connectionString ends up using WorkflowProcessor's parameterless constructor.
     ''' </summary>
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Constructor)>
     Public Sub New(connectionString As String)
@@ -39,17 +38,17 @@ Public Class WorkflowService
     Private Sub _InitializeProcessors()
         ' Thread-safe Lazy: an exception from the factory is cached and rethrown on every later
         ' call.
-        _workflowProcessor = New Lazy(Of PP)(Function() _LoadWorkflowProcessor())
+        _workflowProcessor = New Lazy(Of WorkflowProcessor)(Function() _LoadWorkflowProcessor())
     End Sub
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Constructor)>
-    Private Function _LoadWorkflowProcessor() As PP
+    Private Function _LoadWorkflowProcessor() As WorkflowProcessor
         ' Whitespace-only counts as no connection string.
-        Return If(String.IsNullOrWhiteSpace(_connectionString), New PP, New PP(_connectionString))
+        Return If(String.IsNullOrWhiteSpace(_connectionString), New WorkflowProcessor, New WorkflowProcessor(_connectionString))
     End Function
 
 #End Region
 #Region " Private Class Members "
-    Private _workflowProcessor As Lazy(Of PP)
+    Private _workflowProcessor As Lazy(Of WorkflowProcessor)
     Private ReadOnly _connectionString As String = String.Empty
 #End Region
 #Region " Public Methods "

@@ -33,7 +33,7 @@ Public Class iDocExportService
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.AutoProperties)>
     Private Sub _InitializeProcessors()
 
-        _iDocExportProcessor = New Lazy(Of iDocExportProcessor)(Function() _LoadiDocSyncProcessor())
+        _iDocExportProcessor = New Lazy(Of iDocExportProcessor)(Function() _LoadiDocExportProcessor())
 
     End Sub
 
@@ -42,7 +42,7 @@ Public Class iDocExportService
     ''' connection string falls back to the parameterless constructor.
     ''' </summary>
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.AutoProperties)>
-    Private Function _LoadiDocSyncProcessor() As iDocExportProcessor
+    Private Function _LoadiDocExportProcessor() As iDocExportProcessor
 
         If String.IsNullOrWhiteSpace(_connectionString) = True Then
 
