@@ -242,7 +242,7 @@ Partial Public Class InstrumentProcessor
         End Using
     End Function
 
-    Public Function GetInstrumentIDsAssciatedToBookType(bookTypeID As Integer) As List(Of Integer)
+    Public Function GetInstrumentIDsAssociatedToBookType(bookTypeID As Integer) As List(Of Integer)
         Using context = CreateContext()
             Return context.Instruments.Where(Function(i) i.BookTypeId = bookTypeID).OrderBy(Function(i) i.InstrumentId).Select(Function(i) i.InstrumentId).ToList()
         End Using

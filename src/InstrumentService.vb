@@ -183,7 +183,7 @@ Public Class InstrumentService
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ExcessiveCoverage)>
     Public Function GetInstrumentIDsAssciatedToBookType(bookTypeID As Integer) As List(Of Integer)
-        Return _instrumentProcessor.Value.GetInstrumentIDsAssciatedToBookType(bookTypeID)
+        Return _instrumentProcessor.Value.GetInstrumentIDsAssociatedToBookType(bookTypeID)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ExcessiveCoverage)>
